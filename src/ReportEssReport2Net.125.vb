@@ -187,7 +187,7 @@ Partial Public Class ReportEssReport2Net
         DispRecord(DispStack, 6) = CStr(EndDate)
         DispRecord(DispStack, 7) = stateNo
 
-        Call AgeOutState(myForm, constring, Startdate, EndDateText, ReportFromDate, EndDate, stateNo, LoginOperator, RptMenuPath, RptLegend)
+        Call AgeOutState_g29042019(myForm, constring, Startdate, EndDateText, ReportFromDate, EndDate, stateNo, LoginOperator, RptMenuPath, RptLegend)
 
         ' The caller reads the new stack depth under key "1" and the record array under key
         ' "2".

@@ -548,7 +548,7 @@ TryAgain:
             ' overwritten with that single pcode.
             rs2.MoveFirst()
             SalesPersonPcodes = rs2.Fields.Item("pcode").Value
-            ProductLedgerBySalesMan_Time(myform, constring, y1, y2, ReportFromDate, EndDate, SalesPersonPcodes, ODFlag, RejFlag, CheckFlag, s1, RateColumn, tempTable, InvTypeFlag, ColNumFlag, LoginOperator, RptMenuPath, RptLegend)
+            ProductLedgerBySalesMan_Time_Original(myform, constring, y1, y2, ReportFromDate, EndDate, SalesPersonPcodes, ODFlag, RejFlag, CheckFlag, s1, RateColumn, tempTable, InvTypeFlag, ColNumFlag, LoginOperator, RptMenuPath, RptLegend)
             rs2.Close()
 
         End If

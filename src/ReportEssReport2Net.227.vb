@@ -79,7 +79,7 @@ Partial Public Class ReportEssReport2Net
 
         '' CALL WITH START AND END DATE FROM THE USERS
 
-        Call SK_StatReportDatewise_g210318(myform, constring, ReportFromDate, EndDate, CStr(cdt1new), CStr(cdt2new), LoginOperator)
+        Call SK_StatReportDatewise(myform, constring, ReportFromDate, EndDate, CStr(cdt1new), CStr(cdt2new), LoginOperator)
 
     End Sub
 

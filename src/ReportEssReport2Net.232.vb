@@ -2,8 +2,8 @@ Imports System.Collections.Specialized
 
 Partial Public Class ReportEssReport2Net
 
-    Function TrailBalanceHqtr_Main(ByVal myform, ByVal constring As String, ByVal UseReportDateUniv, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack, _
-    ByVal DispRecord, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Function TrailBalanceHqtr_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, _
+    ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
         ' Because of On Error Resume Next, a failing step does not stop the report; execution
         ' carries on with the next statement.

@@ -383,7 +383,7 @@ Partial Public Class ReportEssReport2Net
         DispRecord(DispStack, 9) = chngbt2
         DispRecord(DispStack, 10) = rstk
 
-        NK_ReplacementStockLedger(myform, constring, cdtb1, cdtb2, ReportFromDate, EndDate, chngbt1, slctproducts, chngbt2, rstk, LoginOperator, RptMenuPath, RptLegend, LetterFormat, pmsUseFastMode)
+        NK_ReplacementStockLedger_g160318(myform, constring, cdtb1, cdtb2, ReportFromDate, EndDate, chngbt1, slctproducts, chngbt2, rstk, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
         'Return DISP STACK ARRAY IF FUNCTION HAS BEEN CALLED FROM MAIN PMS PROGRAM ol.
         retval11.Clear()

@@ -8,8 +8,8 @@ Partial Public Class ReportEssReport2Net
     ''' account (party with accounttype 12) holding each bill's net amount for that account. P_RTYPE
     ''' selects the rows: 1 is purchases, 2 is transfers in, and 3 is both.
     ''' </summary>
-    Public Sub PurchaseReportAll_Original(ByVal myform, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, _
-            ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE, ByVal IN_PRETURN As String, ByVal LoginOperator As String)
+    Public Sub PurchaseReportAll_Original(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, _
+            ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal IN_PRETURN As String, ByVal LoginOperator As String)
         On Error Resume Next
         Dim i As Integer, j As Integer, k As Integer, x As Integer, u As Integer
         Dim SqlStr As String, MyStr As String

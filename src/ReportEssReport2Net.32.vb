@@ -1,13 +1,13 @@
 Imports ADODB
 
 Partial Public Class ReportEssReport2Net
-    Sub Sk_RplOutReport(ByVal myform, _
+    Sub Sk_RplOutReport(ByVal myform As Object, _
                         ByVal constring As String, _
                         ByVal p_Dt1 As String, _
                         ByVal p_Dt2 As String, _
                         ByVal cdt1 As Date, _
                         ByVal cdt2 As Date, _
-                        ByVal P_TName, _
+                        ByVal P_TName As Object, _
                         ByVal P_RTYPE As Integer, _
                         ByVal P_RT As Integer, _
                         ByVal S_RT As Integer, _

@@ -34,7 +34,7 @@ Partial Public Class ReportEssReport2Net
         ' The Mid$ positions expect the date as text in dd/MM/yyyy layout and rebuild it as a
         ' #MM-dd-yyyy# literal, e.g. 25/03/2024 becomes #03-25-2024#. val(creditno) sorts numbers
         ' within a day numerically, so 10 comes after 9.
-        rs1.Open("select replacein.* from replacein where creditdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#  and (pcode in(" & PartyCodeList(P_Tcode) & ")) order by creditdate,val(creditno)", cn, CursorTypeEnum.adOpenStatic)
+        rs1.Open("select replacein.* from replacein where creditdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#  and (pcode in(" & PartyCodeListNumeric(P_Tcode) & ")) order by creditdate,val(creditno)", cn, CursorTypeEnum.adOpenStatic)
 
         ' Row 0 is the fixed header and row 1 stays blank as a spacer; the section title goes in
         ' row 2.
@@ -267,7 +267,7 @@ Partial Public Class ReportEssReport2Net
         rs1 = Nothing
         rs1 = New ADODB.Recordset
         ' Same date layout and party filter as the replace-in query, applied to invdate and invno.
-        rs1.Open("select replaceout.* from replaceout where invdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#  and (pcode in(" & PartyCodeList(P_Tcode) & ")) order by invdate,val(invno)", cn, CursorTypeEnum.adOpenStatic)
+        rs1.Open("select replaceout.* from replaceout where invdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#  and (pcode in(" & PartyCodeListNumeric(P_Tcode) & ")) order by invdate,val(invno)", cn, CursorTypeEnum.adOpenStatic)
         If rs1.RecordCount > 0 Then rs1.MoveFirst()
         ' All sums and the counter are reset so the replace-out totals exclude replace-in figures.
         ' sumltax and tss are only filled here, for columns 8 and 9.
@@ -397,7 +397,7 @@ Partial Public Class ReportEssReport2Net
     ''' parses as a whole number after outer spaces and single quotes are stripped, e.g. "'12',
     ''' 7,abc" gives "12,7". Nothing or an empty value gives an empty string.
     ''' </summary>
-    Private Function PartyCodeList(ByVal codes As Object) As String
+    Private Function PartyCodeListNumeric(ByVal codes As Object) As String
         Dim parts As New List(Of String)
         Dim code As Long
         For Each item As String In Convert.ToString(codes).Split(","c)

@@ -1,4 +1,4 @@
-Partial Public Class ReportGaldaTo2Net
+Partial Public Class ReportEssReport2Net
 
     Public Sub AS_PartyWiseCreditNoteRegister_WithoutINVGroup_290311(ByVal myform As Object, ByVal constring As String, Optional ByVal SaleRet As Boolean = False, Optional ByVal Tout As Boolean = False, Optional ByVal PartyCode As String = "", Optional ByVal PartyName As String = "", Optional ByVal GroupBySupp As Boolean = False, Optional ByVal GroupByCompany As Boolean = False, Optional ByVal ProductCode As String = "", Optional ByVal ProductName As String = "", Optional ByVal pmsUseFastMode As Boolean = False)
 

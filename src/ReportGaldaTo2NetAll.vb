@@ -1,4 +1,4 @@
-Partial Public Class ReportGaldaTo2Net
+Partial Public Class ReportEssReport2Net
 
     Public Sub StockReconciliationAllBreakageComp_Batch(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As Object, ByVal btch As Boolean, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0, Optional ByVal pmsUseFastMode As Boolean = False)
         On Error Resume Next

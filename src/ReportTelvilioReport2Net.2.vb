@@ -3,9 +3,8 @@ Imports VB = Microsoft.VisualBasic
 Imports ADODB
 Imports System
 
-Partial Public Class ReportTelvilioReport2Net
+Partial Public Class ReportEssReport2Net
 
-    Public retval11 As Collections.Specialized.ListDictionary
 
     ''' <summary>
     ''' Asks for the period, head quarters, view and Dr/Cr filter, runs the report and pushes the

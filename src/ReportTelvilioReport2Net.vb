@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System.Drawing.Color
 
-Partial Public Class ReportTelvilioReport2Net
+Partial Public Class ReportEssReport2Net
     Public Sub Sk_GroupProductDetailReport_g170318(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String,
                                                    ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal P_group As Object,
                                                    ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "",
