@@ -118,7 +118,7 @@ Partial Public Class ReportEssReport2Net
               0, Nothing, "", 0,
               "", "", "", 0,
               Nothing, "", 0,
-              0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+              0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' A rejected supplier pick falls through to End Function and returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
@@ -176,7 +176,7 @@ Partial Public Class ReportEssReport2Net
                                    "", "", 0, Nothing,
                                    "", 0, "", "",
                                    "", 0, Nothing, "", 0,
-                                   0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+                                   0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
                 Exit Function
             End If

@@ -7,7 +7,7 @@ Partial Public Class ReportEssReport2Net
     Public Sub MR_BillWisePurSale(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal Compnm As String, ByVal billnum As String, ByVal srate1 As Boolean, ByRef LoginOperator As Object, Optional ByRef RptMenuPath As String = "", Optional ByRef RptLegend As String = "", Optional ByVal dorlelioUseFastMode As Boolean = False)
         On Error Resume Next
 
-        Dim errorLog As New clsDorlelioErrorLog
+        Dim errorLog As New clsPmsErrorLog
 
         Dim purconn As ADODB.Connection
         purconn = New ADODB.Connection
@@ -228,7 +228,7 @@ Partial Public Class ReportEssReport2Net
 
             reportTitle = "Daily Product Report From - " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(rowc) = 1 Then
-                et = SK_ModGlobal.dorlelioSetProcess("Please Wait !!! Preparing Report.....", reportTitle)
+                et = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", reportTitle)
             End If
 
             mStr = "Gathering Information....."
@@ -269,7 +269,7 @@ Partial Public Class ReportEssReport2Net
 
             Dim strsubtotal(RowCnt + 2, 2) As String
 
-            If SK_ModGlobal.dorlelioProcessStatus(et, "") Then
+            If SK_ModGlobal.pmsProcessStatus(et, "") Then
                 If dorlelioUseFastMode Then .MSHFlexGrid1.Redraw = True
                 Exit Sub
             End If
@@ -866,7 +866,7 @@ Partial Public Class ReportEssReport2Net
 
             If dorlelioUseFastMode Then .MSHFlexGrid1.Redraw = True
 
-            SK_ModGlobal.dorlelioCloseProcess(et)
+            SK_ModGlobal.pmsCloseProcess(et)
 
             WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
 
