@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports AxMSHierarchicalFlexGridLib
+Imports NorneNor
 
 ''' <summary>
 ''' The host's report window: the entry points fill MSHFlexGrid1 and read Label3.
@@ -73,15 +74,35 @@ Public Module Ui
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
-    ''' <summary>Queues what the user does when the next dialog of type T opens.</summary>
+    ''' <summary>Queues what the user does when the next dialog of type T opens (Form: any modal dialog, e.g. a message box).</summary>
     Public Sub Answer(Of T As Form)(ByVal act As Action(Of T))
         Answers.Enqueue(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) act(DirectCast(f, T))))
+    End Sub
+
+    ''' <summary>The user picks the period in the date dialog and presses OK.</summary>
+    Public Sub AnswerDates(ByVal fromDate As Date, ByVal toDate As Date)
+        Answer(Of FrmDateDialog)(Sub(f)
+                                     f.DTPicker1.Value = fromDate
+                                     f.DTPicker2.Value = toDate
+                                     f.cmdOK.PerformClick()
+                                 End Sub)
+    End Sub
+
+    ''' <summary>The user ticks the given rows of the selection form's grids (grid number, row) and presses OK.</summary>
+    Public Sub AnswerSelection(ByVal ParamArray ticks As Integer())
+        Answer(Of FrmCusparty)(Sub(f)
+                                   Dim grids() As AxMSHFlexGrid = {Nothing, f.MSHFlexGrid1, f.MSHFlexGrid2, f.MSHFlexGrid3, f.MSHFlexGrid4}
+                                   For i As Integer = 0 To ticks.Length - 2 Step 2
+                                       grids(ticks(i)).set_TextMatrix(ticks(i + 1), 1, "1")
+                                   Next
+                                   f.cmdOK.PerformClick()
+                               End Sub)
     End Sub
 
     Private Sub AnswerOpenDialog(ByVal sender As Object, ByVal e As EventArgs)
         If Answers.Count = 0 Then Return
         For Each f As Form In Application.OpenForms
-            If f.Visible AndAlso f.Modal AndAlso f.GetType() Is Answers.Peek().Key Then
+            If f.Visible AndAlso f.Modal AndAlso Answers.Peek().Key.IsInstanceOfType(f) Then
                 Dim act As Action(Of Form) = Answers.Dequeue().Value
                 Answered += 1
                 act(f)

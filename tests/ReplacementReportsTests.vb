@@ -11,14 +11,6 @@ Public Class ReplacementReportsTests
         Return db
     End Function
 
-    Private Shared Sub AnswerDates(ByVal fromDate As Date, ByVal toDate As Date)
-        Ui.Answer(Of FrmDateDialog)(Sub(f)
-                                        f.DTPicker1.Value = fromDate
-                                        f.DTPicker2.Value = toDate
-                                        f.cmdOK.PerformClick()
-                                    End Sub)
-    End Sub
-
     <Fact>
     Public Sub ReplaceInRegisterListsTheTickedPartysReplacementsWithTotals()
         Dim db As TestDb = NewDb()
@@ -30,10 +22,7 @@ Public Class ReplacementReportsTests
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
                    AnswerDates(#5/1/2024#, #5/31/2024#)
-                   Ui.Answer(Of FrmCusparty)(Sub(f)
-                                                 f.MSHFlexGrid1.set_TextMatrix(1, 1, "1")
-                                                 f.cmdOK.PerformClick()
-                                             End Sub)
+                   AnswerSelection(1, 1)
                    Dim result = New ReportEssReport2Net().ReplInRegister_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(1, result("1"))
                    Assert.Equal("Replace In Report All|PMS|5", DispRecord(1, 0))
