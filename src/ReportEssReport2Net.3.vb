@@ -1,6 +1,6 @@
 Imports ADODB
 Imports System.Data.SqlClient
-Imports System.Data.OleDb
+Imports NorneNor.OleDb
 Partial Public Class ReportEssReport2Net
 
     ''' <summary>

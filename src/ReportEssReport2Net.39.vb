@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Data.OleDb
+Imports NorneNor.OleDb
 Imports System.Windows.Forms
 
 Partial Public Class ReportEssReport2Net
