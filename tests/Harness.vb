@@ -49,6 +49,9 @@ Public Module Ui
                                           a()
                                       Next
                                   End Sub)
+            ' The program runs in a day-first locale: its date handling (CStr of a Date cut up with
+            ' Mid, "dd/MM/yyyy" texts) expects one.
+            UiThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
             UiThread.IsBackground = True
             UiThread.SetApartmentState(ApartmentState.STA)
             UiThread.Start()
