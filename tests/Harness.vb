@@ -131,6 +131,16 @@ Public Class TestDb
         Exec(schema)
     End Sub
 
+    Private Sub New(ByVal path As String, ByVal existing As Boolean)
+        FilePath = path
+        ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & FilePath & ";Persist Security Info=False"
+    End Sub
+
+    ''' <summary>An existing database file.</summary>
+    Public Shared Function Open(ByVal path As String) As TestDb
+        Return New TestDb(path, True)
+    End Function
+
     ''' <summary>Runs SQLite statements on the file; dates as 'yyyy-MM-dd HH:mm:ss' text.</summary>
     Public Sub Exec(ByVal sql As String)
         Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & FilePath)
