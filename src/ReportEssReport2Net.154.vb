@@ -200,9 +200,9 @@ Partial Public Class ReportEssReport2Net
         ' and passed on.
         Do While tempdate <= tempTodate
             If groupstr = "" Then
-                groupstr = tempdate
+                groupstr = tempdate.Day
             Else
-                groupstr = groupstr & "," & tempdate
+                groupstr = groupstr & "," & tempdate.Day
             End If
 
             monthstr = AddMonthToList(Month(tempdate), monthstr)

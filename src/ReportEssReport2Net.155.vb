@@ -217,7 +217,7 @@ Partial Public Class ReportEssReport2Net
                     End If
                 End If
                 mfg1.TextMatrix(mfg1.Rows - 1, 3) = asRecordset.Fields("pname").Value
-                mfg1.TextMatrix(mfg1.Rows - 1, 4) = IIf(IsDBNull(asRecordset.Fields("address").Value), "", asRecordset.Fields("address").Value)
+                mfg1.TextMatrix(mfg1.Rows - 1, 4) = IIf(IsDBNull(asRecordset.Fields("address1").Value), "", asRecordset.Fields("address1").Value)
                 mfg1.TextMatrix(mfg1.Rows - 1, 5) = IIf(IsDBNull(asRecordset.Fields("phone1").Value), "", asRecordset.Fields("phone1").Value)
                 mfg1.TextMatrix(mfg1.Rows - 1, 6) = IIf(IsDBNull(asRecordset.Fields("contactperson").Value), "", asRecordset.Fields("contactperson").Value)
                 mfg1.TextMatrix(mfg1.Rows - 1, 7) = IIf(IsDBNull(asRecordset.Fields("pincode").Value), "", asRecordset.Fields("pincode").Value)

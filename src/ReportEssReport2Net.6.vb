@@ -571,7 +571,7 @@ Partial Public Class ReportEssReport2Net
                         tstr = ""
                         noofcase = rs.Fields("noofcase").Value
                         [myform].MSHFlexGrid1.TextMatrix(cols, 14) = CaseConv(noofcase, totss, 0)
-                        tstr = [myform].MSHFlexGrid1.TextMatrix(cols, ([myform].MSHFlexGrid1.Cols - 1))
+                        tstr = [myform].MSHFlexGrid1.TextMatrix(cols, ([myform].MSHFlexGrid1.Cols - 2))
 
                         If IsDBNull("-") Then
                             TribTotRoundin = TribTotRoundin + Val(Mid(tstr, InStr(tstr, "-") - 1))

@@ -519,6 +519,7 @@ Partial Public Class ReportEssReport2Net
                     .MSHFlexGrid1.col = 12
                     .MSHFlexGrid1.cellbackcolor = Color.Yellow
                     .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 12, Format(pamt, "########0.00"))
+                    .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 2
                 End If
             End If
             ' Removes two rows from the end, matching the two added after the sale total.

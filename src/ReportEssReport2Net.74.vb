@@ -580,6 +580,7 @@ Partial Public Class ReportEssReport2Net
 				dia1.MSHFlexGrid1.col = 12
 				dia1.MSHFlexGrid1.cellbackcolor = System.Drawing.Color.Yellow
 				dia1.MSHFlexGrid1.TextMatrix(treocnt, 12) = Format(grosstot, "########0.00")
+				dia1.MSHFlexGrid1.Rows = dia1.MSHFlexGrid1.Rows + 2
 				
 			End If
 			

@@ -106,7 +106,7 @@ Partial Public Class ReportEssReport2Net
         CompName(2) = "PRODUCT"
         CompName(3) = "COMPANY"
         ' The batch heading uses the same BatchName setting that labels the batch elsewhere.
-        CompName(4) = BatchName(constring)
+        CompName(4) = Me.BatchName(constring)
         CompName(5) = "RATE"
         CompName(6) = "SCHEME"
         CompName(7) = "DISC %"

@@ -47,7 +47,8 @@ Public Module Sk_ModCusparty
             Next
         ElseIf src <> "" Then
             Dim rs As New ADODB.Recordset
-            rs.Open(src, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            ' A trailing "::n=m" (the account list of J60) is a mark for the form, not SQL: it is left out.
+            rs.Open(System.Text.RegularExpressions.Regex.Replace(src, "::\d+=\d+\s*$", ""), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             n = rs.Fields.Count
             Do While Not rs.EOF
                 Dim r(n - 1) As String
@@ -63,7 +64,7 @@ Public Module Sk_ModCusparty
         g.Rows = 0
         g.Cols = Math.Max(4, n + 2)
         g.Rows = items.Count + 1
-        Dim h = heads.Split(","c), w = widths.Split(","c)
+        Dim h = Split(heads, ","), w = Split(widths, ",")
         g.ColWidth(0) = 200
         g.ColWidth(1) = 500
         For c = 2 To g.Cols - 1

@@ -225,6 +225,11 @@ CREATE TABLE GODOWN (
   GODOWNNAME TEXT,
   GODOWNNO INTEGER
 );
+CREATE TABLE [group] (
+  gno INTEGER,
+  groupname TEXT,
+  groupno INTEGER
+);
 CREATE TABLE groupaccount (
   groupaccno INTEGER,
   groupname TEXT
@@ -759,8 +764,8 @@ CREATE TABLE salesreturndetail (
   taxamount REAL
 );
 CREATE TABLE Saletype (
-  Saletype INTEGER,
-  Sno TEXT
+  Saletype TEXT,
+  Sno INTEGER
 );
 CREATE TABLE sample (
   gross REAL,

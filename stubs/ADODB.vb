@@ -174,6 +174,11 @@ Namespace ADODB
             Return CStr(f.Value)
         End Operator
 
+        ' And a number plus rs!x (Tamt = Tamt + adoaccess!AMT), which it resolves by the operands' operators.
+        Public Shared Operator +(a As Double, f As Field) As Object
+            Return a + f.Value
+        End Operator
+
         Public Function GetTypeCode() As TypeCode Implements IConvertible.GetTypeCode
             Return Convert.GetTypeCode(Value)
         End Function
@@ -294,6 +299,8 @@ Namespace ADODB
                 cn = New Connection
                 cn.Open(CStr(ActiveConnection))
             End If
+            ' Reopened without one, it keeps the connection it had (as ADO's ActiveConnection does after Close).
+            If cn Is Nothing Then cn = db
             If cn Is Nothing Then Throw New InvalidOperationException("The connection cannot be used to perform this operation.")
             If CursorType <> CursorTypeEnum.adOpenUnspecified Then Me.CursorType = CursorType
             lock = LockType
@@ -467,6 +474,8 @@ Namespace ADODB
         ' ColumnDelimeter except the last, which RowDelimeter follows; Null gives NullExpr.
         Public Function GetString(Optional StringFormat As Integer = 2, Optional NumRows As Integer = -1, Optional ColumnDelimeter As String = vbTab, Optional RowDelimeter As String = vbCr, Optional NullExpr As String = "") As String
             Dim sb As New System.Text.StringBuilder
+            If ColumnDelimeter = "" Then ColumnDelimeter = vbTab ' an empty delimiter is ADO's "not given"
+            If RowDelimeter = "" Then RowDelimeter = vbCr
             Do While Not EOF AndAlso NumRows <> 0
                 Dim r = view(pos)
                 For i = 0 To r.Length - 1

@@ -211,7 +211,11 @@ Namespace ADODB
                 End If
                 i += 1
             Loop
-            Return SortUnion(sb.ToString())
+            ' Jet compares Val(...) or Len(...) with a quoted number as numbers; SQLite puts every number below any text.
+            Dim jet = Regex.Replace(sb.ToString(), "(\b(?:Val|Len)\s*\((?>[^()']+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\)\s*(<>|>=|<=|=|<|>)\s*)'(-?\d+(\.\d+)?)'", "$1$3", RegexOptions.IgnoreCase)
+            ' So too for a list of quoted numbers: Val(x) in ('1','2').
+            jet = Regex.Replace(jet, "(\bVal\s*\([^()']*\)\s*in\s*\()((\s*,?\s*'-?\d+(\.\d+)?')+\s*\))", Function(m) m.Groups(1).Value & m.Groups(2).Value.Replace("'", ""), RegexOptions.IgnoreCase)
+            Return SortUnion(jet)
         End Function
 
         ' Jet sorts a UNION by the names of its output columns; SQLite takes a bare name there only
