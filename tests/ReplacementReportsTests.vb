@@ -59,6 +59,10 @@ Public Class ReplacementReportsTests
                    Dim total As Integer = win.FindRow(9, "163.50")
                    Assert.True(total > 2)
                    Assert.Equal("150.00", win.Cell(total, 5))
+                   ' the selection rejected: nothing is run
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
+                   Assert.Null(New ReportEssReport2Net().ReplInRegister_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
                End Sub)
     End Sub
 
@@ -175,28 +179,26 @@ Public Class ReplacementReportsTests
         AddReplacements(db)
         db.Exec("insert into replacein(creditno, creditdate, pcode, amount, gross) values('4', '2024-04-20 00:00:00', 4, 70, 70);")
         Ui.Run(Sub()
-                   DayFirst(Sub()
-                                Dim win As New ReportWindow
-                                Dim DispRecord(10, 30) As Object
-                                AnswerDates(#5/1/2024#, #5/31/2024#)
-                                AnswerSelection(1, 1)
-                                Dim result = New ReportEssReport2Net().ReplInReplOutRegister_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                                Assert.Equal(1, result("1"))
-                                Assert.Equal("REPLACEMENT REPORTS->RPL IN-RPL OUT REGISTER|PMS|3", DispRecord(1, 0))
-                                Assert.Equal("Replace In Report", win.Cell(2, 2))
-                                Assert.Equal({"5", "10/05/24", "ALPHA MEDICALS", "MAIN ROAD", "PUNE", "80.00", "2.00", "4.00", "", "", "0.50", "82.50", "R1", "DAMAGED"}, RowCells(win, 3))
-                                Assert.Equal({"", "", "Total : 1", "", "", "80.00", "2.00", "4.00", "", "", "0.50", "82.50", "", ""}, RowCells(win, 5))
-                                Assert.Equal("Replace Out Report", win.Cell(7, 2))
-                                Assert.Equal({"21", "12/05/24", "ALPHA MEDICALS", "MAIN ROAD", "PUNE", "40.00", "1.00", "2.00", "0.50", "0.00", "0.50", "41.00", "SENT", ""}, RowCells(win, 8))
-                                Assert.Equal({"", "", "Total : 1", "", "", "40.00", "1.00", "2.00", "0.50", "0.00", "0.50", "41.00", "", ""}, RowCells(win, 10))
-                                ' _g160318 (its own body), nothing ticked: both parties
-                                AnswerDates(#5/1/2024#, #5/31/2024#)
-                                AnswerSelection()
-                                Call New ReportEssReport2Net().ReplInReplOutRegister_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                                Assert.Equal("6", win.Cell(4, 0))
-                                Assert.Equal({"Total-2", "140.00", "145.50"}, {win.Cell(6, 2), win.Cell(6, 5), win.Cell(6, 11)})
-                                Assert.Equal({"Total-2", "88.00", "89.00"}, {win.Cell(13, 2), win.Cell(13, 5), win.Cell(13, 11)})
-                            End Sub)
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Dim result = New ReportEssReport2Net().ReplInReplOutRegister_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(1, result("1"))
+                   Assert.Equal("REPLACEMENT REPORTS->RPL IN-RPL OUT REGISTER|PMS|3", DispRecord(1, 0))
+                   Assert.Equal("Replace In Report", win.Cell(2, 2))
+                   Assert.Equal({"5", "10/05/24", "ALPHA MEDICALS", "MAIN ROAD", "PUNE", "80.00", "2.00", "4.00", "", "", "0.50", "82.50", "R1", "DAMAGED"}, RowCells(win, 3))
+                   Assert.Equal({"", "", "Total : 1", "", "", "80.00", "2.00", "4.00", "", "", "0.50", "82.50", "", ""}, RowCells(win, 5))
+                   Assert.Equal("Replace Out Report", win.Cell(7, 2))
+                   Assert.Equal({"21", "12/05/24", "ALPHA MEDICALS", "MAIN ROAD", "PUNE", "40.00", "1.00", "2.00", "0.50", "0.00", "0.50", "41.00", "SENT", ""}, RowCells(win, 8))
+                   Assert.Equal({"", "", "Total : 1", "", "", "40.00", "1.00", "2.00", "0.50", "0.00", "0.50", "41.00", "", ""}, RowCells(win, 10))
+                   ' _g160318 (its own body), nothing ticked: both parties
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().ReplInReplOutRegister_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("6", win.Cell(4, 0))
+                   Assert.Equal({"Total-2", "140.00", "145.50"}, {win.Cell(6, 2), win.Cell(6, 5), win.Cell(6, 11)})
+                   Assert.Equal({"Total-2", "88.00", "89.00"}, {win.Cell(13, 2), win.Cell(13, 5), win.Cell(13, 11)})
                End Sub)
     End Sub
 
@@ -461,17 +463,41 @@ Public Class ReplacementReportsTests
                End Sub)
     End Sub
 
-    ''' <summary>Runs body in the host's day-first culture: the code cuts dates converted to text at dd/MM/yyyy places.</summary>
-    Private Shared Sub DayFirst(ByVal body As Action)
-        Dim was As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Try
-            body()
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = was
-        End Try
+    <Fact>
+    Public Sub ReplacementStockLedgerCarriesOpeningThroughInsAndOutsToClosing()
+        Dim db As TestDb = NewDb()
+        AddReplacements(db)
+        ' an April replace-in of AMOXY 250 gives the opening: 6 at 5.00
+        db.Exec("update product set pack1 = 1, pack2 = 10;" &
+                "insert into replacein(creditno, creditdate, pcode) values('4', '2024-04-20 00:00:00', 4);" &
+                "insert into replaceindetail(creditno, pno1, quantity, quantityfree, rate1) values('4', 1, 6, 0, 5);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Dim result = New ReportEssReport2Net().NK_ReplacementStockLedger_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(1, result("1"))
+                   Assert.Equal("REPLACEMENT STOCK LEDGER|PMS|5", DispRecord(1, 0))
+                   ' in: 10 + 2 free at 5.00; out: the SQL sums quantity + quantity + free = 8 + 8 + 1, valued (8 + 1) x 5.00
+                   Assert.Equal({"AMOXY 250", "1x10", "6", "30.00", "12", "60.00", "17", "45.00", "1", "45.00"}, RowCells(win, 1))
+                   Assert.Equal({"TOTAL-1", "", "6.00", "30.00", "12.00", "60.00", "17.00", "45.00", "1.00", "45.00"}, RowCells(win, 3))
+                   ' _main_Fast, nothing ticked: both products; PARACET 500 in 3 x 10.00 + 6 x 12.00, out 4 + 4 at 12.00
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().NK_ReplacementStockLedger_main_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"PARACET 500", "1x10", "0", "0.00", "9", "102.00", "8", "48.00", "1", "54.00"}, RowCells(win, 2))
+                   Assert.Equal({"TOTAL-2", "", "6.00", "30.00", "21.00", "162.00", "25.00", "93.00", "2.00", "99.00"}, RowCells(win, 4))
+                   ' _main_g160318 with weight (0.2 a piece) and cases (5 a case)
+                   db.Exec("update product set Weight = 0.2, noofcase = 5 where pno1 = 1;")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 1, 2, 2)
+                   Call New ReportEssReport2Net().NK_ReplacementStockLedger_main_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"AMOXY 250", "1x10", "0.2", "6", "30.00", "1.2", "1-1", "12", "60.00", "2.4", "2-2", "17", "45.00", "3.4", "3-2", "1", "45.00", "0.2", "0-1"}, RowCells(win, 1))
+               End Sub)
     End Sub
 
+    ''' <summary>Runs body in the host's day-first culture: the code cuts dates converted to text at dd/MM/yyyy places.</summary>
     Private Shared Function RowCells(ByVal win As ReportWindow, ByVal row As Integer) As String()
         Dim cells(win.MSHFlexGrid1.Cols - 1) As String
         For c As Integer = 0 To cells.Length - 1
