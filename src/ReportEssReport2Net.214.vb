@@ -220,7 +220,7 @@ Partial Public Class ReportEssReport2Net
                 iNTRATE = rsPurchase.Fields("intrate").Value
                 Vinst = 0
                 If iNTRATE > 0 Then
-                    vpurdis = nk_RetuRNPURINST(rsPurchase.Fields("INVNO").Value, cdt2, rsPurchase.Fields("DUEDATE").Value, ghtnet, iNTRATE, INTEREST_TYPE, Vinst, AdoConnectionString)
+                    vpurdis = nk_RetuRNPURINST(rsPurchase.Fields("INVNO").Value, cdt2, rsPurchase.Fields("DUEDATE").Value, ghtnet, iNTRATE, INTEREST_TYPE, Vinst, constring)
 
                     myform.MSHFlexGrid1.set_TextMatrix(row, Column, rsPurchase.Fields("INVNO").Value)
                     Column = Column + 1

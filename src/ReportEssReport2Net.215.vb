@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 Imports ADODB
 Partial Public Class ReportEssReport2Net
-	Public Function nk_RetuRNPURINST(ByVal invno As String, ByVal cdt2 As Date, ByVal duedate As Date, ByVal P_Amt As Double, ByVal in_rate As Double, ByVal INTEREST_TYPE As Object, ByVal R_amt As Object, Optional ByVal constring As String = "") As Double
+	Public Function nk_RetuRNPURINST(ByVal invno As String, ByVal cdt2 As Date, ByVal duedate As Date, ByVal P_Amt As Double, ByVal in_rate As Double, ByVal INTEREST_TYPE As Object, ByRef R_amt As Object, Optional ByVal constring As String = "") As Double
 		
 		On Error Resume Next
 		

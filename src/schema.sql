@@ -194,7 +194,6 @@ CREATE TABLE district (
 );
 CREATE TABLE emi (
   calculationon TEXT,
-  createdate DATETIME,
   emiduedateday TEXT,
   emino TEXT,
   INVNO TEXT,
@@ -202,9 +201,10 @@ CREATE TABLE emi (
   LOANAMOUNT REAL,
   mobileno TEXT,
   noifemi TEXT,
+  createdate DATETIME,
+  rateofinterest REAL,
   partyname TEXT,
-  pcode INTEGER,
-  rateofinterest REAL
+  pcode INTEGER
 );
 CREATE TABLE emidetail (
   EMIAMOUNT REAL,
