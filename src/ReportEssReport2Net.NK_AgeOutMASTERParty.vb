@@ -13,7 +13,6 @@ Partial Public Class ReportEssReport2Net
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim rs As New ADODB.Recordset
-        Dim cmd As New ADODB.Command
         Dim sel, sql, marks, party As String
         Dim codes() As String = Split(P_TSNO, ",")
         Dim age1, age2, age3 As Integer
@@ -56,18 +55,15 @@ Partial Public Class ReportEssReport2Net
               " From {T} INNER JOIN Party On {T}.Pcode = Party.Pcode" &
               " Where {T}.Invdate Between ? And ? And {T}.Paid < {T}.Gross And {T}.Pcode In (Select Mledger.Pcode From Mledger Where Mledger.Sno In (" & marks & "))"
         sql = Replace(sel, "{T}", "Sale") & " Union All " & Replace(sel, "{T}", "Transferout") & " Order By Pname,Pcode,Invdate,Invno"
-        cmd.ActiveConnection = cn
-        cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
-        cmd.CommandText = sql
+        Dim vals As New List(Of Object)
         For p = 1 To 2
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt1))
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt2))
+            vals.Add(cdt1)
+            vals.Add(cdt2)
             For i = 0 To UBound(codes)
-                cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(Trim(codes(i)))), Trim(codes(i))))
+                vals.Add(Trim(codes(i)))
             Next
         Next
-        rs = New ADODB.Recordset
-        rs.Open(cmd, , 3, -1)
+        rs = OpenWithParameters(cn, sql, vals.ToArray())
 
         With myform.MSHFlexGrid1
             While Not rs.EOF

@@ -13,7 +13,6 @@ Partial Public Class ReportEssReport2Net
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim rs As New ADODB.Recordset
-        Dim cmd As New ADODB.Command
         Dim sel, sql, cmarks, hmarks, hq As String, lasthq As String = "", lastparty As String = ""
         Dim comps() As String = Split(P_TCOMP, ",")
         Dim hqrs() As String = Split(P_THQR, ",")
@@ -63,22 +62,20 @@ Partial Public Class ReportEssReport2Net
         If P_RTYPE <> 2 Then sql = Replace(sel, "{T}", "Sale")
         If P_RTYPE <> 1 Then sql = sql & IIf(sql = "", "", " Union All ") & Replace(sel, "{T}", "Transferout")
         sql = sql & " Order By District,Party,Pcode,Invdate,Invno,Company,Product"
-        cmd.ActiveConnection = cn
-        cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
-        cmd.CommandText = sql
+        Dim vals As New List(Of Object)
         For p = 1 To IIf(P_RTYPE = 3, 2, 1)
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt1))
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt2))
+            vals.Add(cdt1)
+            vals.Add(cdt2)
             For i = 0 To UBound(comps)
-                cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDouble, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(comps(i))))
+                vals.Add(Val(comps(i)))
             Next
             If Trim(P_THQR) <> "" Then
                 For i = 0 To UBound(hqrs)
-                    cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDouble, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(hqrs(i))))
+                    vals.Add(Val(hqrs(i)))
                 Next
             End If
         Next
-        rs.Open(cmd, , 3, -1)
+        rs = OpenWithParameters(cn, sql, vals.ToArray())
 
         With myform.MSHFlexGrid1
             While Not rs.EOF

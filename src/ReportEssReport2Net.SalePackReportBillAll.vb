@@ -90,16 +90,12 @@ Partial Public Class ReportEssReport2Net
         Else
             sSql = ssale & " Union All " & spack
         End If
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = cn
-        cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
-        cmd.CommandText = sSql & " Order By Invdate,Invno"
-        For i = 1 To IIf(LPack = 3, 2, 1)
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, CDate(ReportFromDate)))
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, CDate(EndDate)))
-        Next
-        Dim rs As New ADODB.Recordset
-        rs.Open(cmd, , 3, -1)
+        Dim rs As ADODB.Recordset
+        If LPack = 3 Then
+            rs = OpenWithParameters(cn, sSql & " Order By Invdate,Invno", ReportFromDate, EndDate, ReportFromDate, EndDate)
+        Else
+            rs = OpenWithParameters(cn, sSql & " Order By Invdate,Invno", ReportFromDate, EndDate)
+        End If
 
         With myform.MSHFlexGrid1
             If pmsUseFastMode = True Then .Redraw = False

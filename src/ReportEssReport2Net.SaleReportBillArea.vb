@@ -10,7 +10,6 @@ Partial Public Class ReportEssReport2Net
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim cmd As New ADODB.Command
         Dim rs As New ADODB.Recordset
         Dim sel, sql, marks, areaname As String, lastarea As String = ""
         Dim codes() As String = Split(P_TAREA, ",")
@@ -53,17 +52,15 @@ Partial Public Class ReportEssReport2Net
         If P_RTYPE <> 2 Then sql = sql & IIf(sql = "", "", " Union All ") & Replace(sel, "{T}", "Transferout")
         sql = sql & " Order By Areaname,Invdate,Invno"
 
-        cmd.ActiveConnection = cn
-        cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
-        cmd.CommandText = sql
+        Dim vals As New List(Of Object)
         For p = 1 To IIf(P_RTYPE = 1, 2, 1)
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt1))
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt2))
+            vals.Add(cdt1)
+            vals.Add(cdt2)
             For i = 0 To UBound(codes)
-                cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDouble, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(codes(i))))
+                vals.Add(Val(codes(i)))
             Next
         Next
-        rs.Open(cmd, , 3, -1)
+        rs = OpenWithParameters(cn, sql, vals.ToArray())
 
         With myform.MSHFlexGrid1
             While Not rs.EOF
