@@ -19,7 +19,7 @@ Partial Public Class ReportEssReport2Net
         myform.label3.text = ""
         myform.text = ""
         Dim f1df As Recordset
-        Dim YearFrom, cmd3, str1, str2, str3, str4, str5, str6, str7, str8, str9, str10, str11, str12, frm_caption, str13, str14, str15, str16 As String
+        Dim YearFrom As Object, cmd3, str1, str2, str3, str4, str5, str6, str7, str8, str9, str10, str11, str12, frm_caption, str13, str14, str15, str16 As String
         Dim skip As Integer
         Dim counter3, counter2 As Integer
         counter2 = 0

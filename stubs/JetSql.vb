@@ -202,6 +202,7 @@ Namespace ADODB
                         Case "date" : If NextChar(sql, j) = "("c AndAlso NextChar(sql, sql.IndexOf("("c, j) + 1) = ")"c Then word = "JetDate"
                         Case "delete"
                             If NextChar(sql, j) = "*"c Then j = sql.IndexOf("*"c, j) + 1
+                        Case "group" : If j < n AndAlso sql(j) = "."c Then word = "[group]" ' the table [group] named bare
                     End Select
                     sb.Append(word)
                     i = j
