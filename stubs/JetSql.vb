@@ -217,7 +217,7 @@ Namespace ADODB
             ' So too for a list of quoted numbers: Val(x) in ('1','2').
             jet = Regex.Replace(jet, "(\bVal\s*\([^()']*\)\s*in\s*\()((\s*,?\s*'-?\d+(\.\d+)?')+\s*\))", Function(m) m.Groups(1).Value & m.Groups(2).Value.Replace("'", ""), RegexOptions.IgnoreCase)
             ' Jet compares text without case, so UCase(x) = 'Text' or UCase(x) in ('Text', ...) matches too.
-            jet = Regex.Replace(jet, "(\bUCase\s*\([^()]*\))(\s*(=|<>|in\b))", "$1 COLLATE NOCASE$2", RegexOptions.IgnoreCase)
+            jet = Regex.Replace(jet, "(\bUCase\s*\([^()]*\))(\s*(=|<>|in\b))", "$1 COLLATE NOCASE $2", RegexOptions.IgnoreCase)
             Return SortUnion(jet)
         End Function
 
