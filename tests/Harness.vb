@@ -22,6 +22,16 @@ Public Class ReportWindow
         Return MSHFlexGrid1.TextMatrix(row, col)
     End Function
 
+    ''' <summary>The texts of a row's first count cells (all of them when count is left out).</summary>
+    Public Function RowCells(ByVal row As Integer, Optional ByVal count As Integer = -1) As String()
+        If count < 0 Then count = MSHFlexGrid1.Cols
+        Dim cells(count - 1) As String
+        For c As Integer = 0 To count - 1
+            cells(c) = Cell(row, c)
+        Next
+        Return cells
+    End Function
+
     ''' <summary>The row whose cell in column col holds text, or -1.</summary>
     Public Function FindRow(ByVal col As Integer, ByVal text As String) As Integer
         For r As Integer = 0 To MSHFlexGrid1.Rows - 1

@@ -14,14 +14,6 @@ Public Class SalesReportsTests
     End Function
 
     ''' <summary>The cells of a grid row from column 0, as many as expected.</summary>
-    Private Shared Function Cells(ByVal win As ReportWindow, ByVal row As Integer, ByVal count As Integer) As String()
-        Dim r(count - 1) As String
-        For c As Integer = 0 To count - 1
-            r(c) = win.Cell(row, c)
-        Next
-        Return r
-    End Function
-
     <Fact>
     Public Sub HqtrProductSaleReportSumsSalesTransfersAndCreditsPerHqtr()
         ' The report's "pno1<>null" keeps no row (in Jet 4 as in SQLite), so its product list is only the 0
@@ -50,7 +42,7 @@ Public Class SalesReportsTests
                    Assert.Equal("TABS", win.Cell(r - 1, 1))
                    ' sale 20 + transfer 30 at 5; free 2 (worth 10), rpl 1; disc 10; tax 4.5 + 7.5; credit 3 for 15;
                    ' net qty 50 + 2 + 1 - 3; 50 in cases of 12; gross 94.5 + 157.5
-                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "10.00", "250.00", "10.00", "240.00", "12.00", "3.00", "0.00", "15.00", "50.00", "4-2", "252.00"}, Cells(win, r, 16))
+                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "10.00", "250.00", "10.00", "240.00", "12.00", "3.00", "0.00", "15.00", "50.00", "4-2", "252.00"}, win.RowCells(r, 16))
                    Assert.Equal("TOTAL :", Trim(win.Cell(r + 1, 1)))
                    Assert.Equal("0-2", win.Cell(r + 1, 14))
                    Dim grand As Integer = win.FindRow(1, "GRAND TOTAL :")
@@ -63,7 +55,7 @@ Public Class SalesReportsTests
                    AnswerSelection()
                    Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    r = win.FindRow(1, "BORIVALI")
-                   Assert.Equal({"0", "PARACIP", "10", "0", "0", "0.00", "50.00"}, Cells(win, r + 2, 7))
+                   Assert.Equal({"0", "PARACIP", "10", "0", "0", "0.00", "50.00"}, win.RowCells(r + 2, 7))
                    grand = win.FindRow(1, "GRAND TOTAL :")
                    Assert.Equal("60", win.Cell(grand, 2))
                    Assert.Equal("304.50", win.Cell(grand, 15))
@@ -73,7 +65,7 @@ Public Class SalesReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(2, 1)
                    Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Original27032021(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "250.00", "10.00", "240.00", "3.00", "15.00", "50.00", "4-2"}, Cells(win, win.FindRow(1, "PARACIP"), 12))
+                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "250.00", "10.00", "240.00", "3.00", "15.00", "50.00", "4-2"}, win.RowCells(win.FindRow(1, "PARACIP"), 12))
                End Sub)
     End Sub
 
@@ -103,10 +95,10 @@ Public Class SalesReportsTests
                    Assert.Equal("CITY:MUMBAI", win.Cell(r, 3))
                    Assert.Equal("STATE:MAHARASHTRA", win.Cell(r + 1, 3))
                    ' Bought at 10, sold at 8: 10 x 10 against 10 x 8. ZINCOVIT sold at 25 (bought at 20) is no loss.
-                   Assert.Equal({"SL-S1", "10/05/24", "PARACIP", "B1", "10.00", "8.00", "10+1+0", "100.00", "80.00", "-20.00", "-20.00"}, Cells(win, win.FindRow(0, "SL-S1"), 11))
-                   Assert.Equal({"TO-T1", "12/05/24", "ZINCOVIT", "Z1", "20.00", "15.00", "6+0+2", "120.00", "90.00", "-30.00", "-25.00"}, Cells(win, win.FindRow(0, "TO-T1"), 11))
+                   Assert.Equal({"SL-S1", "10/05/24", "PARACIP", "B1", "10.00", "8.00", "10+1+0", "100.00", "80.00", "-20.00", "-20.00"}, win.RowCells(win.FindRow(0, "SL-S1"), 11))
+                   Assert.Equal({"TO-T1", "12/05/24", "ZINCOVIT", "Z1", "20.00", "15.00", "6+0+2", "120.00", "90.00", "-30.00", "-25.00"}, win.RowCells(win.FindRow(0, "TO-T1"), 11))
                    Dim grand As Integer = win.FindRow(2, "GRAND TOTAL :")
-                   Assert.Equal({"16+1+2", "220.00", "170.00", "-50.00", "-22.73"}, Cells(win, grand, 11).Skip(6).ToArray())
+                   Assert.Equal({"16+1+2", "220.00", "170.00", "-50.00", "-22.73"}, win.RowCells(grand, 11).Skip(6).ToArray())
                    ' The selection rejected: no report.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
@@ -149,13 +141,13 @@ Public Class SalesReportsTests
                    Assert.Equal("IGST 5%", win.Cell(0, 8))
                    Assert.True(win.FindRow(1, "MEDI DISTRIBUTORS") > 0)
                    ' 12 units (10 + 2 free) taxed at 5% of 10 each; closing stock 12 less the 4 sold.
-                   Assert.Equal({"1", "PARACIP", "B1", "3004", "12", "10.00", "100.00", "5", "6.00", "6.00", "106.00", "8", "80.00"}, Cells(win, win.FindRow(1, "PARACIP"), 13))
-                   Assert.Equal({"2", "ZINCOVIT", "Z1", "3004", "5", "20.00", "100.00", "5", "5.00", "5.00", "105.00", "5", "100.00"}, Cells(win, win.FindRow(1, "ZINCOVIT"), 13))
+                   Assert.Equal({"1", "PARACIP", "B1", "3004", "12", "10.00", "100.00", "5", "6.00", "6.00", "106.00", "8", "80.00"}, win.RowCells(win.FindRow(1, "PARACIP"), 13))
+                   Assert.Equal({"2", "ZINCOVIT", "Z1", "3004", "5", "20.00", "100.00", "5", "5.00", "5.00", "105.00", "5", "100.00"}, win.RowCells(win.FindRow(1, "ZINCOVIT"), 13))
                    Dim total As Integer = win.FindRow(1, "Total:2")
-                   Assert.Equal({"17", "", "200.00", "", "11.00", "11.00", "211.00"}, Cells(win, total, 11).Skip(4).ToArray())
+                   Assert.Equal({"17", "", "200.00", "", "11.00", "11.00", "211.00"}, win.RowCells(total, 11).Skip(4).ToArray())
                    ' The sale of batch B1 after the bill, valued at the purchase rate (first option ticked).
                    Dim s As Integer = win.FindRow(0, "S1")
-                   Assert.Equal({"S1", "15/05/24", "ALPHA MEDICALS", "4", "40.00", "8", "80.00"}, Cells(win, s, 7))
+                   Assert.Equal({"S1", "15/05/24", "ALPHA MEDICALS", "4", "40.00", "8", "80.00"}, win.RowCells(s, 7))
                    Assert.Equal("Total:", win.Cell(s + 1, 1))
                    ' Fast mode and no option ticked: the sales found in one query, valued at their own amount.
                    win = New ReportWindow
@@ -163,7 +155,7 @@ Public Class SalesReportsTests
                    AnswerSelection(1, 1)
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().MR_BillWisePurSale_Fast_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"S1", "15/05/24", "ALPHA MEDICALS", "4", "60.00", "8", "80.00"}, Cells(win, win.FindRow(0, "S1"), 7))
+                   Assert.Equal({"S1", "15/05/24", "ALPHA MEDICALS", "4", "60.00", "8", "80.00"}, win.RowCells(win.FindRow(0, "S1"), 7))
                    ' No bill ticked: the program says so and stops.
                    Dim told As Boolean = False
                    AnswerDates(#5/1/2024#, #5/31/2024#)
@@ -208,25 +200,25 @@ Public Class SalesReportsTests
                    Dim result = New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main(win, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(1, result("1"))
                    Assert.Equal("SALE OUTSTANDING REPORT|PMS|5", DispRecord(1, 0))
-                   Assert.Equal({"PARTY/COMPANY NAME", "Apr-24-SALE", "Apr-24-PAID", "Apr-24-DUES", "May-24-SALE", "May-24-PAID", "May-24-DUES", "TOTAL"}, Cells(win, 0, 8))
+                   Assert.Equal({"PARTY/COMPANY NAME", "Apr-24-SALE", "Apr-24-PAID", "Apr-24-DUES", "May-24-SALE", "May-24-PAID", "May-24-DUES", "TOTAL"}, win.RowCells(0, 8))
                    Assert.Equal("CIPLA LTD", win.Cell(2, 0))
                    ' S3 is paid in full and left out.
-                   Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, Cells(win, 3, 8))
-                   Assert.Equal({"BETA PHARMA", "0", "0", "0", "200", "50", "150", "150.00"}, Cells(win, 4, 8))
-                   Assert.Equal({"500", "100", "400", "500", "50", "450", "850.00"}, Cells(win, win.FindRow(0, "C Total :"), 8).Skip(1).ToArray())
+                   Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, win.RowCells(3, 8))
+                   Assert.Equal({"BETA PHARMA", "0", "0", "0", "200", "50", "150", "150.00"}, win.RowCells(4, 8))
+                   Assert.Equal({"500", "100", "400", "500", "50", "450", "850.00"}, win.RowCells(win.FindRow(0, "C Total :"), 8).Skip(1).ToArray())
                    ' Nothing ticked: every company, dues only.
                    win = New ReportWindow
                    AnswerDates(#4/1/2024#, #5/31/2024#)
                    AnswerSelection()
                    Call New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main_Fast(win, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"PARTY/COMPANY NAME", "Apr-24-DUES", "May-24-DUES", "TOTAL"}, Cells(win, 0, 4))
-                   Assert.Equal({"C Total : ", "400", "450", "850.00"}, Cells(win, win.FindRow(0, "C Total :"), 4))
+                   Assert.Equal({"PARTY/COMPANY NAME", "Apr-24-DUES", "May-24-DUES", "TOTAL"}, win.RowCells(0, 4))
+                   Assert.Equal({"C Total : ", "400", "450", "850.00"}, win.RowCells(win.FindRow(0, "C Total :"), 4))
                    ' The 16 March 2018 version.
                    win = New ReportWindow
                    AnswerDates(#4/1/2024#, #5/31/2024#)
                    AnswerSelection(2, 1, 3, 2)
                    Call New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main_g160318(win, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, Cells(win, win.FindRow(0, "ALPHA MEDICALS"), 8))
+                   Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, win.RowCells(win.FindRow(0, "ALPHA MEDICALS"), 8))
                    Assert.Equal("850.00", win.Cell(win.FindRow(0, "C Total-"), 7))
                End Sub)
     End Sub
@@ -253,13 +245,13 @@ Public Class SalesReportsTests
                    Assert.Equal("Sale And TransferOut Detail From : 01/05/24 To 31/05/24", win.Label3.Text)
                    Dim r As Integer = win.FindRow(3, "SL-S1")
                    ' 10 x 5 - 2 = 48 plus tax 2.40; 4 x 20 = 80 plus tax 4
-                   Assert.Equal({"ALPHA MEDICALS", "MAIN ROAD, ", "TIN4", "SL-S1", "10/05/24", "PARACIP", "1", "10", "48.00", "2.40", "50.40"}, Cells(win, r, 11))
-                   Assert.Equal({"ZINCOVIT", "2", "4", "80.00", "4.00", "84.00"}, Cells(win, r + 1, 11).Skip(5).ToArray())
-                   Assert.Equal({"INV TOTAL : ", "", "", "", "", "14", "128.00", "6.40", "134.40", "1.00", "10.00", "0.40", "143.80"}, Cells(win, r + 2, 15).Skip(2).ToArray())
+                   Assert.Equal({"ALPHA MEDICALS", "MAIN ROAD, ", "TIN4", "SL-S1", "10/05/24", "PARACIP", "1", "10", "48.00", "2.40", "50.40"}, win.RowCells(r, 11))
+                   Assert.Equal({"ZINCOVIT", "2", "4", "80.00", "4.00", "84.00"}, win.RowCells(r + 1, 11).Skip(5).ToArray())
+                   Assert.Equal({"INV TOTAL : ", "", "", "", "", "14", "128.00", "6.40", "134.40", "1.00", "10.00", "0.40", "143.80"}, win.RowCells(r + 2, 15).Skip(2).ToArray())
                    ' A one-line invoice carries its own bill figures.
-                   Assert.Equal({"BETA PHARMA", "STATION ROAD, ", "", "TO-T1", "12/05/24", "PARACIP", "1", "6", "30.00", "1.50", "31.50", "0.00", "0.00", "0.50", "32.00"}, Cells(win, r + 3, 15))
+                   Assert.Equal({"BETA PHARMA", "STATION ROAD, ", "", "TO-T1", "12/05/24", "PARACIP", "1", "6", "30.00", "1.50", "31.50", "0.00", "0.00", "0.50", "32.00"}, win.RowCells(r + 3, 15))
                    Dim grand As Integer = win.FindRow(2, "GRAND TOTAL :")
-                   Assert.Equal({"20", "158.00", "7.90", "165.90", "1.00", "10.00", "0.90", "175.80"}, Cells(win, grand, 15).Skip(7).ToArray())
+                   Assert.Equal({"20", "158.00", "7.90", "165.90", "1.00", "10.00", "0.90", "175.80"}, win.RowCells(grand, 15).Skip(7).ToArray())
                    ' The selection rejected: no report.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
@@ -291,10 +283,10 @@ Public Class SalesReportsTests
                    AnswerSelection(1, 3, 2, 1, 2, 2)
                    Call New ReportEssReport2Net().as_invoiceprintreport_200911_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("Invoice Print Report (All) From: 01/05/24 To: 31/05/24", win.Label3.Text)
-                   Assert.Equal({"NO", "DATE", "PARTY NAME", "GROSS", "PRINTED"}, Cells(win, 0, 5))
-                   Assert.Equal({"SALE-7", "10/05/24", "ALPHA MEDICALS", "143.80", "1"}, Cells(win, 1, 5))
-                   Assert.Equal({"SALE-8", "11/05/24", "BETA PHARMA", "50.00", "0"}, Cells(win, 2, 5))
-                   Assert.Equal({"TOUT-3", "12/05/24", "BETA PHARMA", "32.00", "0"}, Cells(win, 3, 5))
+                   Assert.Equal({"NO", "DATE", "PARTY NAME", "GROSS", "PRINTED"}, win.RowCells(0, 5))
+                   Assert.Equal({"SALE-7", "10/05/24", "ALPHA MEDICALS", "143.80", "1"}, win.RowCells(1, 5))
+                   Assert.Equal({"SALE-8", "11/05/24", "BETA PHARMA", "50.00", "0"}, win.RowCells(2, 5))
+                   Assert.Equal({"TOUT-3", "12/05/24", "BETA PHARMA", "32.00", "0"}, win.RowCells(3, 5))
                    Assert.Equal("Total: 3", win.Cell(5, 0))
                End Sub)
     End Sub
@@ -321,14 +313,14 @@ Public Class SalesReportsTests
                    Dim result = New ReportEssReport2Net().SK_SaleReportCompHqrPartySuMMary_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(1, result("1"))
                    Assert.Equal("HQtr/Party Wise Sale Report|PMS|5", DispRecord(1, 0))
-                   Assert.Equal({"HQtr / PARTY NAME", "CIPLA LTD", "SUN PHARMA", "TOTAL"}, Cells(win, 0, 4))
+                   Assert.Equal({"HQtr / PARTY NAME", "CIPLA LTD", "SUN PHARMA", "TOTAL"}, win.RowCells(0, 4))
                    Dim r As Integer = win.FindRow(0, "ANDHERI")
                    ' 10 x 5 - 2 of CIPLA and 4 x 20 of SUN sold to ALPHA
-                   Assert.Equal({"ALPHA MEDICALS", "48.00", "80.00", "128.00"}, Cells(win, r + 1, 4))
+                   Assert.Equal({"ALPHA MEDICALS", "48.00", "80.00", "128.00"}, win.RowCells(r + 1, 4))
                    r = win.FindRow(0, "BORIVALI")
                    ' 6 x 5 transferred and 1 x 20 sold to BETA
-                   Assert.Equal({"BETA PHARMA", "30.00", "20.00", "50.00"}, Cells(win, r + 1, 4))
-                   Assert.Equal({"G TOTAL : ", "78.00", "100.00", "178.00"}, Cells(win, win.FindRow(0, "G TOTAL :"), 4))
+                   Assert.Equal({"BETA PHARMA", "30.00", "20.00", "50.00"}, win.RowCells(r + 1, 4))
+                   Assert.Equal({"G TOTAL : ", "78.00", "100.00", "178.00"}, win.RowCells(win.FindRow(0, "G TOTAL :"), 4))
                    ' The selection rejected: no report.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
