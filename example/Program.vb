@@ -40,6 +40,7 @@ Module Program
         End If
         Dim constring As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & dbfile
         NorneNor.SK_ModGlobal.G_con.Open(constring)
+        NorneNor.Module1.AdoConnectionString = constring
 
         Dim window As New ReportWindow
         window.Show()

@@ -293,9 +293,10 @@ Public Class StockReportsTests
 
                    ' The 01/08/2018 variant has its own body, reading the host's AdoConnectionString.
                    Module1.AdoConnectionString = db.ConnectionString
+                   Dim win2 As New ReportWindow
                    AnswerDates(#5/1/2024#, #5/31/2024#)
-                   Call New ReportEssReport2Net().Sk_ShortageSurplusProductwise_g01082018(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"TOTAL : ", "13", "110.00", "4", "20.00", "9", "90.00"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(4, c)).ToArray())
+                   Call New ReportEssReport2Net().Sk_ShortageSurplusProductwise_g01082018(win2, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"TOTAL : ", "13", "110.00", "4", "20.00", "9", "90.00"}, Enumerable.Range(0, 7).Select(Function(c) win2.Cell(4, c)).ToArray())
                End Sub)
     End Sub
 
