@@ -399,9 +399,9 @@ CREATE TABLE packreturndetail (
 CREATE TABLE parameter (
   batchprintname TEXT,
   billseriessize TEXT,
-  CENTRALTAXNAME REAL,
+  CENTRALTAXNAME TEXT,
   decimalupto INTEGER,
-  LOCALTAXNAME REAL,
+  LOCALTAXNAME TEXT,
   outstandingage1 REAL,
   outstandingage2 REAL,
   outstandingage3 REAL,

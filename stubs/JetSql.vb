@@ -14,7 +14,7 @@
 ' What the translation changes, outside quoted text and [names]: #date# literals; & and a + next
 ' to quoted text (string joins) to ||; / to a division that keeps decimals as Jet's does;
 ' "delete * from" to "delete from"; "t.* as x" to "t.*"; "double-quoted text" to 'text';
-' True/False; IsNull(, Right( and Date() (SQLite keywords) to the functions below; a UNION sorted by
+' True/False; x <> Null to x IS NOT NULL (as Jet reads it); IsNull(, Right( and Date() (SQLite keywords) to the functions below; a UNION sorted by
 ' output column names is sorted from outside (see SortUnion). The rest goes to SQLite as it is. Text compares by case in SQLite: declare text columns COLLATE NOCASE for
 ' Jet's comparisons without case.
 Imports System.Collections.Generic
@@ -113,6 +113,13 @@ Namespace ADODB
                 Return DBNull.Value
             End Try
             If TypeOf v Is Long AndAlso CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue Then Return CInt(v)
+            If TypeOf v Is Single Then ' Mono.Data.Sqlite reads a REAL column as a Single: read it whole
+                Try
+                    Return rd.GetDouble(i)
+                Catch ex As InvalidCastException
+                    Return Val(rd.GetString(i)) ' text in that column, as a UNION's '0' As Amount
+                End Try
+            End If
             If TypeOf v Is String AndAlso StoredDate.IsMatch(CStr(v)) Then Return ToDate(v)
             Return v
         End Function
@@ -203,6 +210,11 @@ Namespace ADODB
                         Case "delete"
                             If NextChar(sql, j) = "*"c Then j = sql.IndexOf("*"c, j) + 1
                         Case "group" : If j < n AndAlso sql(j) = "."c Then word = "[group]" ' the table [group] named bare
+                        Case "null" ' Jet reads x <> Null as x Is Not Null
+                            If sb.ToString().TrimEnd().EndsWith("<>") Then
+                                sb.Length = sb.ToString().TrimEnd().Length - 2
+                                word = " IS NOT NULL"
+                            End If
                     End Select
                     sb.Append(word)
                     i = j
@@ -214,6 +226,8 @@ Namespace ADODB
             Loop
             ' Jet compares Val(...) or Len(...) with a quoted number as numbers; SQLite puts every number below any text.
             Dim jet = Regex.Replace(sb.ToString(), "(\b(?:Val|Len)\s*\((?>[^()']+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\)\s*(<>|>=|<=|=|<|>)\s*)'(-?\d+(\.\d+)?)'", "$1$3", RegexOptions.IgnoreCase)
+            ' And Format(...), text, compared with a bare number: as numbers.
+            jet = Regex.Replace(jet, "\b(Format\s*\((?>[^()']+|'[^']*'|\((?<d>)|\)(?<-d>))*(?(d)(?!))\))(\s*(<>|>=|<=|=|<|>)\s*-?\d+(\.\d+)?\b)", "(0+$1)$2", RegexOptions.IgnoreCase)
             ' So too for a list of quoted numbers: Val(x) in ('1','2').
             jet = Regex.Replace(jet, "(\bVal\s*\([^()']*\)\s*in\s*\()((\s*,?\s*'-?\d+(\.\d+)?')+\s*\))", Function(m) m.Groups(1).Value & m.Groups(2).Value.Replace("'", ""), RegexOptions.IgnoreCase)
             ' Jet compares text without case, so UCase(x) = 'Text' or UCase(x) in ('Text', ...) matches too.

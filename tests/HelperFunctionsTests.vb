@@ -353,7 +353,7 @@ Public Class HelperFunctionsTests
     End Sub
 
     <Fact>
-    Public Sub CombinedSalesmanReportLeavesTheGridAsGivenSinceItsBillFilterIsNeverTrue()
+    Public Sub CombinedSalesmanReportListsTheLoadBillsBillsAndProducts()
         Dim db As New TestDb
         ' Bill S1 of salesman 3 belongs to company order 5 (dated 10/05-12/05).
         db.Exec("insert into party(pcode, pname) values(3, 'RAMESH');" &
@@ -370,11 +370,11 @@ Public Class HelperFunctionsTests
                    grid.Rows = 1
                    grid.TextMatrix(0, 0) = "SALESMAN"
                    Call New ReportEssReport2Net().Sk_SalesmanSaleReportCombined_250310(db.ConnectionString, grid, "5", "05/01/2024", "05/31/2024", 1, Nothing, 1)
-                   ' Every section sits under the first query, whose WHERE is iif((count)<>null, count, 0) > 0:
-                   ' a comparison with Null is Null in Jet, so iif takes 0 and no bill is found.
-                   Assert.Equal(1, grid.Rows)
-                   Assert.Equal("SALESMAN", grid.TextMatrix(0, 0))
-                   Assert.Equal("", grid.TextMatrix(0, 2))
+                   ' The bill (its WHERE is iif((count)<>null, count, 0) > 0, Jet's Is Not Null), the ordered
+                   ' product not all delivered, and the sales detail with cases and weight.
+                   Assert.Equal("S1|11/05/24|ALPHA MEDICALS|MAIN ROAD|PUNE|110.00|0.00|0.00|110.00|1|6.00", String.Join("|", Enumerable.Range(0, 11).Select(Function(c) grid.TextMatrix(5, c))))
+                   Assert.Equal("AMOXY 250|20|12|||8", String.Join("|", Enumerable.Range(0, 6).Select(Function(c) grid.TextMatrix(26, c))))
+                   Assert.Equal("AMOXY 250|12.00|10|2|0|12|1|6|110.00", String.Join("|", Enumerable.Range(0, 9).Select(Function(c) grid.TextMatrix(30, c))))
                End Sub)
     End Sub
 

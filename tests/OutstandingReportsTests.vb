@@ -181,7 +181,8 @@ Public Class OutstandingReportsTests
                 "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('1', '2024-04-01 00:00:00', '2024-05-01 00:00:00', 4, 3650, 0, 0);" &
                 "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('2', '2024-04-21 00:00:00', '2024-05-21 00:00:00', 4, 730, 0, 0);" &
                 "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('3', '2024-05-15 00:00:00', '2024-06-15 00:00:00', 4, 999, 0, 0);" &
-                "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('4', '2024-04-11 00:00:00', '2024-05-11 00:00:00', 9, 1825, 0, 0);")
+                "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('4', '2024-04-11 00:00:00', '2024-05-11 00:00:00', 9, 1825, 0, 0);" &
+                "insert into openingbalance(no1, date, duedate, dramount, paid, pcode) values('1', '2024-03-31 00:00:00', '2024-05-21 00:00:00', 365, 0, 9);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -216,7 +217,9 @@ Public Class OutstandingReportsTests
                    Assert.Equal("36.00", win2.Cell(win2.FindRow(2, "Intrest Amt On 31/05/24"), 10))
                    Assert.Equal("38.40", win2.Cell(win2.FindRow(2, "PARTY TOTAL : 2"), 10))
                    Assert.Equal("10.00", win2.Cell(win2.FindRow(0, "4"), 10))
-                   Assert.Equal("48.40", win2.Cell(win2.FindRow(2, "GRAND TOTAL : 3"), 10))
+                   ' BETA's opening balance due 21/05 (its query takes duedate<>null, Jet's Is Not Null): 365 at 10% for 10 days.
+                   Assert.Equal("1.00", win2.Cell(win2.FindRow(0, "O-DIST-1"), 10))
+                   Assert.Equal("49.40", win2.Cell(win2.FindRow(2, "GRAND TOTAL : 4"), 10))
                End Sub)
     End Sub
 

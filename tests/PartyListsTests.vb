@@ -8,7 +8,7 @@ Public Class PartyListsTests
     Private Shared Function PartyDb() As TestDb
         Dim db As New TestDb
         db.Exec("insert into company(yearfrom, yearto, prefix) values('2024-04-01 00:00:00', '2025-03-31 00:00:00', 'X');" &
-                "insert into parameter(billseriessize) values('5');" &
+                "insert into parameter(billseriessize, localtaxname, centraltaxname) values('5', 'VAT NO', 'CST NO');" &
                 "insert into state(stateno, statename) values(1, 'MAHARASHTRA');" &
                 "insert into area(areano, areaname, stateno) values(1, 'WEST', 1);" &
                 "insert into district(districtno, districtname, areano) values(1, 'PUNE', 1);" &
@@ -87,6 +87,7 @@ Public Class PartyListsTests
                    Assert.Equal({"11", "GAMMA BANK"}, {win.Cell(3, 0), win.Cell(3, 1)})
                    Assert.Equal({"12", "AXIS BANK"}, {win.Cell(4, 0), win.Cell(4, 1)})
                    Assert.Equal("TOTAL : 4", win.Cell(6, 1))
+                   Assert.Equal({"VAT NO", "CST NO"}, {win.Cell(0, 11), win.Cell(0, 12)}) ' captions: the parameter's tax names
 
                    ' The date dialog cancelled: nothing is run.
                    Answer(Of FrmDateDialog)(Sub(f) f.cmdCancel.PerformClick())
@@ -111,6 +112,7 @@ Public Class PartyListsTests
                    Assert.Equal({"11", "GAMMA BANK", "FORT,", "MUMBAI"}, Enumerable.Range(0, 4).Select(Function(c) win.Cell(6, c)).ToArray())
                    Assert.Equal("TOTAL : 2", win.Cell(7, 1))
                    Assert.Equal(-1, win.FindRow(1, "ALPHA MEDICALS"))
+                   Assert.Equal({"VAT NO", "CST NO"}, {win.Cell(0, 12), win.Cell(0, 13)}) ' captions: the parameter's tax names
 
                    ' The selection rejected: nothing is run.
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())

@@ -102,7 +102,7 @@ Public Class PurchaseReportsTests
         Dim db As TestDb = NewDb()
         AddCreditNotes(db)
         db.Exec("insert into party(pcode, pname, accounttype) values(30, 'ZETA LTD', 5);" &
-                "insert into product(pno1, pno, pname, company, noofcase, weight) values(103, 'Z3', 'ZINC TABS', 30, 0, 0);" &
+                "insert into product(pno1, pno, pname, company, noofcase, weight) values(103, 'Z3', 'ZINC TABS', 30, 4, 0.2);" &
                 "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('2', 103, 6, 0, 60, 'F', 12, 10, 9, 7.2);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
@@ -123,7 +123,8 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().AS_CompWiseCreditNoteRegister_INVGroup_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#, False, False, "4,9", "", False, False, "101,102,103", "", "20,30")
                    Assert.Equal("PARACETAMOL-101|CDT-2|12/05/24|BETA LABS|4|40.00|4.80", Row(win, 5, 0, 2, 3, 4, 5, 7, 11))
                    Assert.Equal("COMPANY TOTAL : 2|14|1|140.00|16.80", Row(win, 6, 0, 5, 6, 7, 11))
-                   Assert.Equal("ZINC TABS-103|CDT-2|6|60.00|9.00|7.20|6.00", Row(win, 10, 0, 2, 5, 7, 10, 11, 12))
+                   ' ZINC TABS: 6 in cases of 4, weighing 6 x 0.2 (a Double, as Jet gives it).
+                   Assert.Equal("ZINC TABS-103|CDT-2|6|60.00|9.00|7.20|6.00|1-2|1.2", Row(win, 10, 0, 2, 5, 7, 10, 11, 12, 13, 14))
                    Assert.Equal("GRAND TOTAL : 3|20|200.00|24.00|6.00", Row(win, 12, 0, 5, 7, 11, 12))
                End Sub)
     End Sub
@@ -143,7 +144,9 @@ Public Class PurchaseReportsTests
                 "insert into saledetail(invno, pno1, quantity, freequantity) values('11', 102, 12, 0);" &
                 "insert into saledetail(invno, pno1, quantity, freequantity) values('12', 101, 12, 1);" &
                 "insert into saledetail(invno, pno1, quantity, freequantity) values('12', 102, 6, 0);" &
-                "insert into saledetail(invno, pno1, quantity, freequantity) values('13', 101, 7, 0);")
+                "insert into saledetail(invno, pno1, quantity, freequantity) values('13', 101, 7, 0);" &
+                "insert into sale(invno, invdate, pcode) values('14', '2024-05-07 00:00:00', 4);" &
+                "insert into saledetail(invno, pno1, quantity, freequantity) values('14', 101, 10, 1);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    ' Sales (type 1) of the two products, one row per product heading (G_PROD 1).
@@ -153,6 +156,7 @@ Public Class PurchaseReportsTests
                    Assert.Equal("PARACETAMOL", win.Cell(3, 2))
                    Assert.Equal("SALE-11|ALPHA PHARMA|10+1|7 + 0", Row(win, 4, 0, 2, 4, 5))
                    Assert.Equal("SALE-12|BETA LABS|10+1|12 + 1", Row(win, 5, 0, 2, 4, 5))
+                   ' Sale 14 keeps the scheme (10 + 1: format(10/1,'###0.00') equals 10, as numbers in Jet).
                    Assert.Equal("", win.Cell(6, 0))
                End Sub)
     End Sub

@@ -383,6 +383,9 @@ Public Class SalesReports2Tests
                 "insert into CompanyOrderbilldetails(invno, sno, type) values('2', '7', 'SALE');" &
                 "insert into sale(type, invno, invdate, pcode, salespersonno, gross, total) values('S', '1', '2024-05-03 00:00:00', 4, 30, 100, 100);" &
                 "insert into saledetail(invno, pno1, quantity, amount) values('1', 1, 10, 100);" &
+                "insert into CompanyOrderbilldetails(invno, sno, type) values('3', '4', 'SALE');" &
+                "insert into sale(type, invno, invdate, pcode, salespersonno, gross, total) values('S', '3', '2024-05-04 00:00:00', 9, 30, 45.5, 45.5);" &
+                "insert into saledetail(invno, pno1, quantity, amount) values('3', 1, 5, 45.5);" &
                 "insert into sale(type, invno, invdate, pcode, salespersonno, gross, total) values('S', '2', '2024-05-06 00:00:00', 9, 31, 70, 70);" &
                 "insert into saledetail(invno, pno1, quantity, amount) values('2', 1, 7, 70);")
         Ui.Run(Sub()
@@ -399,9 +402,10 @@ Public Class SalesReports2Tests
                    Assert.Equal("SalesMan Summary From : 01/05/24 To 31/05/24 [ RAMESH ]", win.Label3.Text)
                    Assert.Equal("INVOICE NO", win.Cell(0, 0))
                    Assert.Equal("WEIGHT", win.Cell(0, 10))
-                   ' The combined report's bill filter is iif((count)<>null, count, 0) > 0, which is never
-                   ' true (a comparison with Null is Null, in Jet as in SQLite): no bill rows follow.
-                   Assert.Equal(1, win.MSHFlexGrid1.Rows)
+                   ' The load bill's two sale bills (found by iif((count)<>null, ...) > 0: Jet's Is Not Null).
+                   Assert.Equal({"S-1", "03/05/24", "ALPHA MEDICALS", "", "PUNE", "100.00", "0.00", "0.00", "100.00", "1", "0.00"}, win.RowCells(5))
+                   Assert.Equal({"S-3", "04/05/24", "BETA PHARMA", "", "NASIK", "45.50"}, win.RowCells(6, 6))
+                   Assert.Equal({"NO OF BILLS", "", "", "", "", "2"}, win.RowCells(9, 6))
 
                    ' Without LOAD WISE SELECTION nothing is reported and the stack stays as it was.
                    AnswerDates(#5/1/2024#, #5/31/2024#)

@@ -16,18 +16,17 @@ Public Class SalesReportsTests
     ''' <summary>The cells of a grid row from column 0, as many as expected.</summary>
     <Fact>
     Public Sub HqtrProductSaleReportSumsSalesTransfersAndCreditsPerHqtr()
-        ' The report's "pno1<>null" keeps no row (in Jet 4 as in SQLite), so its product list is only the 0
-        ' it starts from: the product sold here is number 0.
+        ' The report lists the products sold in the period ("pno1<>null": Jet's Is Not Null).
         Dim db As TestDb = NewDb()
-        db.Exec("insert into product(pno1, pname, groupname, saleable, noofcase) values(0, 'PARACIP', 'TABS', 1, 12);" &
+        db.Exec("insert into product(pno1, pname, groupname, saleable, noofcase) values(7, 'PARACIP', 'TABS', 1, 12);" &
                 "insert into sale(invno, invdate, pcode) values('S1', '2024-05-10 00:00:00', 4);" &
-                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('S1', 0, 20, 2, 0, 5, 10, 4.5, 94.5);" &
+                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('S1', 7, 20, 2, 0, 5, 10, 4.5, 94.5);" &
                 "insert into transferout(invno, invdate, pcode) values('T1', '2024-05-12 00:00:00', 4);" &
-                "insert into transferoutdetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('T1', 0, 30, 0, 1, 5, 0, 7.5, 157.5);" &
+                "insert into transferoutdetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('T1', 7, 30, 0, 1, 5, 0, 7.5, 157.5);" &
                 "insert into sale(invno, invdate, pcode) values('S2', '2024-05-20 00:00:00', 9);" &
-                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('S2', 0, 10, 0, 0, 5, 0, 2.5, 52.5);" &
+                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('S2', 7, 10, 0, 0, 5, 0, 2.5, 52.5);" &
                 "insert into credit(creditno, creditdate, pcode) values('C1', '2024-05-15 00:00:00', 4);" &
-                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, discount, status) values('C1', 0, 3, 0, 15, 0, 'S');")
+                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, discount, status) values('C1', 7, 3, 0, 15, 0, 'S');")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -42,7 +41,7 @@ Public Class SalesReportsTests
                    Assert.Equal("TABS", win.Cell(r - 1, 1))
                    ' sale 20 + transfer 30 at 5; free 2 (worth 10), rpl 1; disc 10; tax 4.5 + 7.5; credit 3 for 15;
                    ' net qty 50 + 2 + 1 - 3; 50 in cases of 12; gross 94.5 + 157.5
-                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "10.00", "250.00", "10.00", "240.00", "12.00", "3.00", "0.00", "15.00", "50.00", "4-2", "252.00"}, win.RowCells(r, 16))
+                   Assert.Equal({"7", "PARACIP", "50", "2", "1", "10.00", "250.00", "10.00", "240.00", "12.00", "3.00", "0.00", "15.00", "50.00", "4-2", "252.00"}, win.RowCells(r, 16))
                    Assert.Equal("TOTAL :", Trim(win.Cell(r + 1, 1)))
                    Assert.Equal("0-2", win.Cell(r + 1, 14))
                    Dim grand As Integer = win.FindRow(1, "GRAND TOTAL :")
@@ -55,7 +54,7 @@ Public Class SalesReportsTests
                    AnswerSelection()
                    Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    r = win.FindRow(1, "BORIVALI")
-                   Assert.Equal({"0", "PARACIP", "10", "0", "0", "0.00", "50.00"}, win.RowCells(r + 2, 7))
+                   Assert.Equal({"7", "PARACIP", "10", "0", "0", "0.00", "50.00"}, win.RowCells(r + 2, 7))
                    grand = win.FindRow(1, "GRAND TOTAL :")
                    Assert.Equal("60", win.Cell(grand, 2))
                    Assert.Equal("304.50", win.Cell(grand, 15))
@@ -65,7 +64,7 @@ Public Class SalesReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(2, 1)
                    Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Original27032021(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"0", "PARACIP", "50", "2", "1", "250.00", "10.00", "240.00", "3.00", "15.00", "50.00", "4-2"}, win.RowCells(win.FindRow(1, "PARACIP"), 12))
+                   Assert.Equal({"7", "PARACIP", "50", "2", "1", "250.00", "10.00", "240.00", "3.00", "15.00", "50.00", "4-2"}, win.RowCells(win.FindRow(1, "PARACIP"), 12))
                End Sub)
     End Sub
 
