@@ -106,20 +106,20 @@ Partial Public Class ReportEssReport2Net
                 ' date and invoice number provides.
                 mSql1 = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno , Sale.Invno As Invno,Sale.Type As Type ,Sale.Invdate As Invdate,Product.Pname As Product,Product.Pno1 As Pno,Saledetail.Quantity As Qty,Saledetail.rate As Rate ," & _
                     " Saledetail.discount As discount, Saledetail.Tax As Tax , Sale.Cashdiscount As Cdisc , Sale.Frieght As Frieght , Sale.Roundedoff As Roundedoff , Sale.Gross As Gross From Sale,Saledetail,Product,Party" & _
-                    " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & cdt1 & "# And #" & cdt2 & "#" & _
+                    " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & _
                     " Order By Sale.Invdate, sale.invno"
             ElseIf P_RTYPE = "Transferout" Then
                 mSql1 = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno, Transferout.Invno As Invno ,Transferout.Type As Type,Transferout.Invdate As Invdate,Product.Pname As Product,Product.Pno1 As Pno,Transferoutdetail.Quantity As Qty,Transferoutdetail.rate As Rate ," & _
                      " Transferoutdetail.discount As discount, Transferoutdetail.Tax As Tax , Transferout.Cashdiscount As Cdisc , Transferout.Frieght As Frieght , Transferout.Roundedoff As Roundedoff , Transferout.Gross As Gross From Transferout,Transferoutdetail,Product,Party" & _
-                     " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & cdt1 & "# And #" & cdt2 & "#" & _
+                     " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & _
                      " Order By Transferout.Invdate, Transferout.Invno"
             ElseIf P_RTYPE = "Both" Then
                 mSql = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno , Sale.Invno As Invno ,Sale.Type As Type ,Sale.Invdate As Invdate,Product.Pname As Product,Product.Pno1 As Pno,Saledetail.Quantity As Qty,Saledetail.rate As Rate ," & _
                             " Saledetail.discount As discount, Saledetail.Tax As Tax ,Sale.Cashdiscount As Cdisc , Sale.Frieght As Frieght , Sale.Roundedoff As Roundedoff , Sale.Gross As Gross From Sale,Saledetail,Product,Party" & _
-                            " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & cdt1 & "# And #" & cdt2 & "#"
+                            " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                 mSql2 = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno, Transferout.Invno As Invno ,Transferout.Type As Type ,Transferout.Invdate As Invdate,Product.Pname As Product,Product.Pno1 As Pno,Transferoutdetail.Quantity As Qty,Transferoutdetail.rate As Rate ," & _
                         " Transferoutdetail.discount As discount, Transferoutdetail.Tax As Tax ,Transferout.Cashdiscount As Cdisc , Transferout.Frieght As Frieght , Transferout.Roundedoff As Roundedoff , Transferout.Gross As Gross From Transferout,Transferoutdetail,Product,Party" & _
-                        " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & cdt1 & "# And #" & cdt2 & "#"
+                        " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                 ' The closing Order By applies to the whole union and names the shared aliases,
                 ' because a Union can carry only one Order By. Union keeps only distinct rows
                 ' across both queries.

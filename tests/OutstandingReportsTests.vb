@@ -231,7 +231,11 @@ Public Class OutstandingReportsTests
                 "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('11', '2024-04-01 00:00:00', '2024-05-01 00:00:00', 20, 3650, 0, 0);" &
                 "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('12', '2024-04-21 00:00:00', '2024-05-21 00:00:00', 20, 730, 0, 0);" &
                 "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('13', '2024-04-25 00:00:00', '2024-05-25 00:00:00', 21, 500, 0, 0);" &
-                "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('14', '2024-05-15 00:00:00', '2024-06-15 00:00:00', 20, 999, 0, 0);")
+                "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('14', '2024-05-15 00:00:00', '2024-06-15 00:00:00', 20, 999, 0, 0);" &
+                "insert into party(pcode, pname, city, accounttype, interestrate) values(22, 'ZYDUS LTD', 'PUNE', 2, 12);" &
+                "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('15', '2024-04-01 00:00:00', '2024-05-01 00:00:00', 22, 1000, 0, 0);" &
+                "insert into adjustvalue(fromno, tono, totype, type, amount) values('V1', '15', 'PURCHASE', 4, 1000);" &
+                "insert into voucher(mno, mdate) values('V1', '2024-04-20 00:00:00');")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -256,7 +260,9 @@ Public Class OutstandingReportsTests
                    Assert.Equal("4380.00", win.Cell(7, 5))
                    Assert.Equal("38.40", win.Cell(7, 7))
                    Assert.Equal("4418.40", win.Cell(7, 8))
-                   Assert.Equal("4418.40", win.Cell(win.FindRow(2, "GRAND TOTAL : 2"), 8))
+                   ' ZYDUS LTD paid bill 15 on 20/04, before its due date of 01/05: no interest.
+                   Assert.Equal("0.00", win.Cell(win.FindRow(0, "15"), 7))
+                   Assert.Equal("5418.40", win.Cell(win.FindRow(2, "GRAND TOTAL : 3"), 8))
                    Assert.Equal(-1, win.FindRow(0, "14"))
                    ' The selection rejected: no report, Nothing returned.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
@@ -269,7 +275,8 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().NK_interest_PURCHASE_Main_g240318(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("COMPANY WISE DUE DATE INTEREST", DispRecord(1, 0))
                    Assert.Equal("3686.00", win3.Cell(5, 8))
-                   Assert.Equal("4418.40", win3.Cell(win3.FindRow(2, "G TOTAL: 2"), 8))
+                   Assert.Equal("5418.40", win3.Cell(win3.FindRow(2, "G TOTAL: 3"), 8))
+                   Assert.Equal("0.00", win3.Cell(win3.FindRow(0, "15"), 7))
                End Sub)
     End Sub
 

@@ -290,7 +290,11 @@ Public Class PurchaseReportsTests
                 "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 101, 10, 100, 5, 11.4);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 102, 3, 90, 0, 10.8);" &
                 "insert into transferin(type, sno, sdate, invno, invdate, pcode, cashdiscountamount, frieght, roundedoff, gross) values('T', '1', '2024-05-15 00:00:00', 'C3', '2024-05-14 00:00:00', 9, 0, 0, 0, 56);" &
-                "insert into transferindetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 103, 4, 50, 0, 6);")
+                "insert into transferindetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 103, 4, 50, 0, 6);" &
+                "insert into purchase(type, sno, sdate, invno, invdate, pcode, gross) values('P', '2', '2024-04-20 00:00:00', 'A0', '2024-04-20 00:00:00', 4, 100);" &
+                "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('2', 101, 10, 100, 0, 0);" &
+                "insert into transferin(type, sno, sdate, invno, invdate, pcode, gross) values('T', '2', '2024-04-20 00:00:00', 'C0', '2024-04-20 00:00:00', 9, 50);" &
+                "insert into transferindetail(sno, pno1, qtybilled, total, discountamount, tax) values('2', 103, 4, 50, 0, 0);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -305,18 +309,23 @@ Public Class PurchaseReportsTests
                    Assert.Equal("102|3|90.00|10.80|100.80", Row(win, win.FindRow(7, "COUGH SYRUP"), 8, 9, 10, 11, 12))
                    Assert.Equal("INV TOTAL : |13|185.00|22.20|207.20|2.00|3.00|0.20|210.00", Row(win, 3, 2, 9, 10, 11, 12, 13, 14, 15, 16))
                    Assert.Equal(-1, win.FindRow(3, "T-1"))
+                   ' The period is read month first: the bills of 20 April are not in 1-31 May.
+                   Assert.Equal(-1, win.FindRow(3, "P-2"))
                    ' The 22 March 2018 version, nothing ticked: purchases and transfers in.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection()
                    Call New ReportEssReport2Net().SK_PartyPurchTranSferInReport_Main_g220318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("BETA LABS|T-1|ZINC TABS|4|50.00|6.00|56.00|56.00", Row(win, 4, 0, 3, 7, 9, 10, 11, 12, 16))
                    Assert.Equal("GRAND TOTAL|17|235.00|28.20|263.20|266.00", Row(win, 6, 2, 9, 10, 11, 12, 16))
+                   Assert.Equal(-1, win.FindRow(3, "P-2"))
+                   Assert.Equal(-1, win.FindRow(3, "T-2"))
                    ' The 21 March 2018 version, TRANSFER IN ticked.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(1, 2)
                    Call New ReportEssReport2Net().SK_PartyPurchTranSferInReport_Main_210318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("BETA LABS|T-1|C3|ZINC TABS|4|50.00|6.00|56.00|56.00", Row(win, 1, 0, 3, 4, 7, 9, 10, 11, 12, 16))
                    Assert.Equal(-1, win.FindRow(3, "P-1"))
+                   Assert.Equal(-1, win.FindRow(3, "T-2"))
                End Sub)
     End Sub
 

@@ -302,6 +302,11 @@ Public Class SalesReports2Tests
                    Assert.Equal("113.00", win.Cell(10, 9))
                    Assert.Equal("135.00", win.Cell(10, 13))
 
+                   ' The alternative body, which no entry calls, called directly: only the period's groups get columns.
+                   Call New ReportEssReport2Net().SK_DailySaleTransferReport_g(win, db.ConnectionString, "05/03/2024", "05/04/2024", #5/3/2024#, #5/4/2024#, 1, "OP")
+                   Assert.Equal("SYRUP(Q)", win.Cell(0, 4))
+                   Assert.Equal("TABLET(Q)", win.Cell(0, 6))
+
                    ' Rejecting the type choice gives no report.
                    AnswerDates(#5/3/2024#, #5/4/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())

@@ -232,7 +232,11 @@ Public Class SalesReportsTests
                 "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S1', 1, 10, 5, 2, 2.4);" &
                 "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S1', 2, 4, 20, 0, 4);" &
                 "insert into transferout(invno, Type, invdate, pcode, Cashdiscount, frieght, Roundedoff, gross) values('T1', 'TO', '2024-05-12 00:00:00', 9, 0, 0, 0.5, 32);" &
-                "insert into transferoutdetail(invno, pno1, quantity, rate, discount, Tax) values('T1', 1, 6, 5, 0, 1.5);")
+                "insert into transferoutdetail(invno, pno1, quantity, rate, discount, Tax) values('T1', 1, 6, 5, 0, 1.5);" &
+                "insert into sale(invno, Type, invdate, pcode, gross) values('S0', 'SL', '2024-04-20 00:00:00', 4, 50);" &
+                "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S0', 1, 10, 5, 0, 0);" &
+                "insert into transferout(invno, Type, invdate, pcode, gross) values('T0', 'TO', '2024-04-20 00:00:00', 9, 50);" &
+                "insert into transferoutdetail(invno, pno1, quantity, rate, discount, Tax) values('T0', 1, 10, 5, 0, 0);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -251,6 +255,9 @@ Public Class SalesReportsTests
                    Assert.Equal({"BETA PHARMA", "STATION ROAD, ", "", "TO-T1", "12/05/24", "PARACIP", "1", "6", "30.00", "1.50", "31.50", "0.00", "0.00", "0.50", "32.00"}, win.RowCells(r + 3, 15))
                    Dim grand As Integer = win.FindRow(2, "GRAND TOTAL :")
                    Assert.Equal({"20", "158.00", "7.90", "165.90", "1.00", "10.00", "0.90", "175.80"}, win.RowCells(grand, 15).Skip(7).ToArray())
+                   ' The period is read month first: the bills of 20 April are not in 1-31 May.
+                   Assert.Equal(-1, win.FindRow(3, "SL-S0"))
+                   Assert.Equal(-1, win.FindRow(3, "TO-T0"))
                    ' The selection rejected: no report.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
