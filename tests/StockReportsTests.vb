@@ -178,7 +178,14 @@ Public Class StockReportsTests
                 "insert into credit(creditno, creditdate) values('CR1', '2024-05-15 00:00:00');" &
                 "insert into creditdetail(creditno, pno1, quantity, status) values('CR1', 2, 3, 'B');" &
                 "insert into debit(creditno, creditdate) values('DB1', '2024-05-20 00:00:00');" &
-                "insert into debitdetail(creditno, pno1, quantity, status) values('DB1', 1, 5, 'B');")
+                "insert into debitdetail(creditno, pno1, quantity, status) values('DB1', 1, 5, 'B');" &
+                "insert into transferin(sno, sdate) values('TI1', '2024-04-25 00:00:00');" &
+                "insert into transferin(sno, sdate) values('TI2', '2024-05-14 00:00:00');" &
+                "insert into transferindetail(sno, pno1, qtybilled, qtyfree, qtyrepl) values('TI1', 2, 7, 0, 0);" &
+                "insert into transferindetail(sno, pno1, qtybilled, qtyfree, qtyrepl) values('TI2', 3, 2, 0, 0);" &
+                "insert into transferout(invno, invdate) values('T0', '2024-04-28 00:00:00');" &
+                "insert into transferoutdetail(invno, pno1, quantity, freequantity, repqty) values('T0', 2, 1, 0, 0);" &
+                "insert into product(pno1, pname, groupname, company, pack1, pack2, producttype) values(4, 'INSULIN', 'VIALS', 60, 1, 1, 'G');")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -203,7 +210,23 @@ Public Class StockReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().Sk_GroupProductDetailReport_main_g170318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("GODOWN WISE GROUP DETAIL", DispRecord(1, 0))
-                   Assert.Equal({"TOTAL", "152", "140"}, {win.Cell(4, 0), win.Cell(4, 1), win.Cell(4, 6)})
+                   Assert.Equal({"TOTAL", "152", "140"}, {win.Cell(5, 0), win.Cell(5, 1), win.Cell(5, 6)})
+
+                   ' TRANSFEROUT only: transfers in count as purchases. A group without any (TABLETS, VIALS) shows 0, not the group before's.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 2)
+                   Call New ReportEssReport2Net().Sk_GroupProductDetailReport_main_g170318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"SYRUP", "46", "2", "3", "9", "0", "42"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(1, c)).ToArray())
+                   Assert.Equal({"TABLETS", "100", "0", "0", "0", "5", "95"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(2, c)).ToArray())
+                   Assert.Equal({"VIALS", "0", "0", "0", "0", "0", "0"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(3, c)).ToArray())
+
+                   ' Neither type ticked: both. SYRUP 40 + 7 in - 1 out before, + 6 + 2 in, + 3 credited, - 4 - 9 out = 44.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().Sk_GroupProductDetailReport_main_g170318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"SYRUP", "46", "8", "3", "13", "0", "44"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(1, c)).ToArray())
+                   Assert.Equal({"TABLETS", "112", "20", "0", "32", "5", "95"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(2, c)).ToArray())
+                   Assert.Equal({"VIALS", "0", "0", "0", "0", "0", "0"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(3, c)).ToArray())
                End Sub)
     End Sub
 
