@@ -77,8 +77,8 @@ Partial Public Class ReportEssReport2Net
 
         k = 0
         y = 1
-        ' Rows 1 through Rows-2 are scanned, and a row counts as chosen when column 1 holds 1.
-        While y < (Sk_FrmCusparty.MSHFlexGrid2.Rows - 1)
+        ' Rows 1 through Rows-1 are scanned, and a row counts as chosen when column 1 holds 1.
+        While y <= (Sk_FrmCusparty.MSHFlexGrid2.Rows - 1)
             If Val(Sk_FrmCusparty.MSHFlexGrid2.TextMatrix(y, 1)) = 1 Then
                 RsSupplierName = Nothing
                 RsSupplierName = New ADODB.Recordset

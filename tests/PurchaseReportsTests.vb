@@ -252,7 +252,9 @@ Public Class PurchaseReportsTests
                 "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('1', 101, 10, 1, 0, 100, 5, 12);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('2', 101, 20, 2, 1, 200, 10, 24);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('2', 102, 3, 0, 0, 90, 0, 10.8);" &
-                "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('3', 102, 7, 0, 0, 700, 0, 84);")
+                "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('3', 102, 7, 0, 0, 700, 0, 84);" &
+                "insert into purchase(type, sno, sdate, pcode) values('P', '4', '2024-05-22 00:00:00', 12);" &
+                "insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, total, discountamount, tax) values('4', 102, 2, 0, 0, 60, 0, 7.2);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -265,6 +267,12 @@ Public Class PurchaseReportsTests
                    Assert.Equal("102|COUGH SYRUP|3|0.00|0.00|90.00|0.00|10.80|100.80", Row(win, 1, 0, 1, 2, 3, 4, 5, 6, 7, 8))
                    Assert.Equal("101|PARACETAMOL|30|3.00|1.00|300.00|15.00|36.00|321.00", Row(win, 2, 0, 1, 2, 3, 4, 5, 6, 7, 8))
                    Assert.Equal("GRAND TOTAL : |390.00|15.00|46.80|421.80", Row(win, 4, 1, 5, 6, 7, 8))
+                   ' ALPHA PHARMA and GAMMA DRUGS, the last supplier of the list: GAMMA's bill 4 is counted too.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 1, 2, 3)
+                   Call New ReportEssReport2Net().PurchaseReportProductBySupplier_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("102|COUGH SYRUP|5|0.00|0.00|150.00|0.00|18.00|168.00", Row(win, 1, 0, 1, 2, 3, 4, 5, 6, 7, 8))
+                   Assert.Equal("GRAND TOTAL : |450.00|15.00|54.00|489.00", Row(win, 4, 1, 5, 6, 7, 8))
                    ' No supplier ticked: a message, and no report.
                    Dim told As Boolean = False
                    AnswerDates(#5/1/2024#, #5/31/2024#)
