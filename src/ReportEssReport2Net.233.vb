@@ -10,8 +10,8 @@ Partial Public Class ReportEssReport2Net
         ' with both ends included by the BETWEEN filters. For every party, closing balance =
         ' opening balance at cdt1 + debits - credits. Debits fill column 5 and credits fill column
         ' 6. Example: opening 500, debits 200, credits 800 gives 500 + 200 - 800 = -100, shown as
-        ' "100.00 Cr.". stype 1 lists every party; stype 2 lists only those whose closing balance
-        ' is below zero. With On Error Resume Next, every failing statement is skipped and the
+        ' "100.00 Cr.". stype 0 lists every party, 1 those whose closing balance is above zero and
+        ' 2 those below zero. With On Error Resume Next, every failing statement is skipped and the
         ' next one runs. A query or field read that fails leaves its amount out, and the variables
         ' keep whatever they held before.
         On Error Resume Next
@@ -670,9 +670,9 @@ Partial Public Class ReportEssReport2Net
                     wrec = Nothing
                 End If
                 ' Only rows actually written add to the district subtotals dramount, cramount and
-                ' vatvalue, and only they advance i and Rows. An stype other than 1 or 2 writes no
-                ' party rows, yet the district and grand total rows still appear.
-                If stype = 1 Then
+                ' vatvalue, and only they advance i and Rows. stype 0 (All) writes every party, 1
+                ' (Only Dr) a debit balance and 2 (Only Cr) a credit balance.
+                If stype = 0 Or (stype = 1 And disamt > 0) Then
                     myform.MSHFlexGrid1.set_TextMatrix(i, 0, LTrim(RTrim(Str(srec.Fields("pcode").Value))))
                     myform.MSHFlexGrid1.set_TextMatrix(i, 1, LTrim(RTrim(srec.Fields("pname").Value)))
                     textmsg = ""

@@ -445,6 +445,19 @@ Public Class OutstandingReportsTests
                    Assert.Equal("100.00 Cr.", win3.Cell(win3.FindRow(1, "ALPHA MEDICALS"), 7))
                    Assert.Equal("150.00 Dr.", win3.Cell(win3.FindRow(1, "GAMMA STORES"), 7))
                    Assert.Equal("50.00 Dr.", win3.Cell(win3.FindRow(1, "TOTAL :"), 7))
+                   ' All lists every party of the HQtr; Only Dr only the debit balances.
+                   AnswerDates(#4/1/2024#, #4/30/2024#)
+                   AnswerSelection(1, 2, 2, 1)
+                   Dim win4 As New ReportWindow
+                   Call New ReportEssReport2Net().TrailBalanceHqtr_Main(win4, db.ConnectionString, False, #4/1/2024#, #4/30/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("100.00 Cr.", win4.Cell(win4.FindRow(1, "ALPHA MEDICALS"), 7))
+                   Assert.Equal("150.00 Dr.", win4.Cell(win4.FindRow(1, "GAMMA STORES"), 7))
+                   AnswerDates(#4/1/2024#, #4/30/2024#)
+                   AnswerSelection(1, 2, 2, 2)
+                   Dim win5 As New ReportWindow
+                   Call New ReportEssReport2Net().TrailBalanceHqtr_Main(win5, db.ConnectionString, False, #4/1/2024#, #4/30/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(-1, win5.FindRow(1, "ALPHA MEDICALS"))
+                   Assert.Equal("150.00 Dr.", win5.Cell(win5.FindRow(1, "GAMMA STORES"), 7))
                End Sub)
     End Sub
 
