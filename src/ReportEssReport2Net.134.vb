@@ -65,6 +65,7 @@ Partial Public Class ReportEssReport2Net
                 grandcTotal = 0
                 grandAsum = 0
                 kpj = 0
+                jLstBRow2 = 0
             ElseIf sText1 = "GRAND TOTAL" Then
                 ' adnCol counts every kept row of the report, so a report with no kept rows loses
                 ' its grand total.

@@ -133,6 +133,7 @@ Public Class OutstandingReportsTests
                 "insert into party(pcode, pname, accounttype, partydistrict, dropening, cropening) values(4, 'ALPHA MEDICALS', 1, 10, 1000, 0);" &
                 "insert into party(pcode, pname, accounttype, partydistrict, dropening, cropening) values(5, 'GAMMA STORES', 1, 10, 0, 200);" &
                 "insert into party(pcode, pname, accounttype, partydistrict, dropening, cropening) values(9, 'BETA PHARMA', 1, 20, 300, 0);" &
+                "insert into party(pcode, pname, accounttype, partydistrict, dropening, cropening) values(11, 'DELTA DRUGS', 1, 20, 0, 0);" &
                 "insert into sale(invno, invdate, pcode, gross) values('1', '2024-04-15 00:00:00', 4, 500);" &
                 "insert into sale(invno, invdate, pcode, gross) values('2', '2024-05-10 00:00:00', 4, 400);" &
                 "insert into sale(invno, invdate, pcode, gross) values('3', '2024-05-12 00:00:00', 5, 100);" &
@@ -170,6 +171,13 @@ Public Class OutstandingReportsTests
                    Assert.Equal("Head Qtr Outstandings SuMMary", DispRecord(1, 0))
                    Assert.Equal("PUNE", win3.Cell(1, 0))
                    Assert.Equal("1450.00 DR", win3.Cell(1, 4))
+                   ' The detail keeps each head quarter's heading above its parties, after a TOTAL row too.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 2, 3, 1)
+                   Dim win4 As New ReportWindow
+                   Call New ReportEssReport2Net().SK_HeadQtrOutstandings_NOV2009_main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(win4.FindRow(0, "BETA PHARMA") - 1, win4.FindRow(0, "NASIK"))
+                   Assert.Equal(win4.FindRow(0, "ALPHA MEDICALS") - 1, win4.FindRow(0, "PUNE"))
                End Sub)
     End Sub
 
