@@ -197,7 +197,7 @@ Partial Public Class ReportEssReport2Net
 
                                             rs5.Open(locsql, cn3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If rs5.RecordCount > 0 Then rs5.MoveFirst()
-                                            ttlinvamt = ttlinvamt + Format(LTrim(RTrim(Str(rs5.Fields("date").Value))), "dd/MM/yy")
+                                            ttlinvamt = ttlinvamt + Format(rs5.Fields("date").Value, "dd/MM/yy")
 
                                         ElseIf rsAdjust.Fields("totype").Value = "Distribution" Then
                                             inls = inls + "D" + LTrim(RTrim(rsAdjust.Fields("fromno").Value))
@@ -206,7 +206,7 @@ Partial Public Class ReportEssReport2Net
 
                                             rs5.Open(locsql, cn3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If rs5.RecordCount > 0 Then rs5.MoveFirst()
-                                            ttlinvamt = ttlinvamt + Format(LTrim(RTrim(Str(rs5.Fields("invdate").Value))), "dd/MM/yy")
+                                            ttlinvamt = ttlinvamt + Format(rs5.Fields("invdate").Value, "dd/MM/yy")
                                         Else
                                             inls = inls + LTrim(RTrim(rsAdjust.Fields("fromno").Value))
                                         End If
@@ -229,7 +229,7 @@ Partial Public Class ReportEssReport2Net
 
                                             rs5.Open(locsql, cn3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If rs5.RecordCount > 0 Then rs5.MoveFirst()
-                                            ttlinvamt = ttlinvamt + Format(LTrim(RTrim(Str(rs5.Fields("date").Value))), "dd/MM/yy")
+                                            ttlinvamt = ttlinvamt + Format(rs5.Fields("date").Value, "dd/MM/yy")
                                         ElseIf rsAdjust.Fields("totype").Value = "Distribution" Then
                                             inls = inls + "D" + LTrim(RTrim(rsAdjust.Fields("tono").Value))
                                             If rs5.State = 1 Then rs5.Close()
@@ -237,7 +237,7 @@ Partial Public Class ReportEssReport2Net
 
                                             rs5.Open(locsql, cn3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If rs5.RecordCount > 0 Then
-                                                ttlinvamt = ttlinvamt + Format(LTrim(RTrim(Str(rs5.Fields("invdate").Value))), "dd/MM/yy")
+                                                ttlinvamt = ttlinvamt + Format(rs5.Fields("invdate").Value, "dd/MM/yy")
                                             End If
                                         Else
                                             inls = inls + LTrim(RTrim(rsAdjust.Fields("tono").Value))

@@ -29,12 +29,14 @@ Public Class OutstandingReportsTests
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M1', '2024-05-10 00:00:00', 50, 0, 100, 0);" &
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M2', '2024-05-12 00:00:00', 4, 250, 0, 250);" &
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M2', '2024-05-12 00:00:00', 51, 0, 250, 0);" &
-                "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M3', '2024-05-15 00:00:00', 5, 75, 0, 0);" &
+                "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M3', '2024-05-15 00:00:00', 5, 75, 0, 75);" &
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M3', '2024-05-15 00:00:00', 50, 0, 75, 0);" &
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M4', '2024-05-20 00:00:00', 9, 60, 0, 0);" &
                 "insert into moneydetail(mno, mdate, pcode, cramount, dramount, paid) values('M4', '2024-05-20 00:00:00', 50, 0, 60, 0);" &
                 "insert into adjustvalue(tono, fromno, totype, type, amount, orderby) values('M2', '7', 'Distribution', 11, 250, '1');" &
-                "insert into sale(invno, invdate, pcode) values('7', '2024-04-20 00:00:00', 4);")
+                "insert into adjustvalue(tono, fromno, totype, type, amount, orderby) values('8', 'M3', 'Distribution', 15, 75, '1');" &
+                "insert into sale(invno, invdate, pcode) values('7', '2024-04-20 00:00:00', 4);" &
+                "insert into sale(invno, invdate, pcode) values('8', '2024-04-25 00:00:00', 5);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -53,12 +55,15 @@ Public Class OutstandingReportsTests
                    Assert.Equal("Chq.", win.Cell(5, 4))
                    Assert.Equal("123456", win.Cell(5, 5))
                    Assert.Equal("D7", win.Cell(5, 7))
+                   Assert.Equal("20/04/24", win.Cell(5, 8))
                    Assert.Equal("250.00", win.Cell(5, 9))
                    Assert.Equal("STATE BANK", win.Cell(5, 11))
                    Assert.Equal("Total : 2", win.Cell(6, 1))
                    Assert.Equal("350.00", win.Cell(6, 3))
                    Assert.Equal("SATARA", win.Cell(7, 1))
                    Assert.Equal("75.00", win.Cell(8, 3))
+                   Assert.Equal("D8", win.Cell(8, 7))
+                   Assert.Equal("25/04/24", win.Cell(8, 8))
                    Assert.Equal("Area Total", win.Cell(9, 1))
                    Assert.Equal("425.00", win.Cell(9, 3))
                    Assert.Equal(-1, win.FindRow(1, "WEST"))
