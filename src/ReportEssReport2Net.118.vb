@@ -352,7 +352,7 @@ Partial Public Class ReportEssReport2Net
 
                             ' The stack entry is written before the report runs, so it holds these
                             ' criteria even if the report call fails.
-                            Call AS_CurrencyTransaction_151011(myform, constring, Sk4, Sk18, reportDate1, reportDate2, ReportFromDate, EndDate, LoginOperator, RptMenuPath, RptLegend)
+                            Call AS_CurrencyTransaction_151011(myform, constring, Sk4, Sk18, reportDate1, reportDate2, ReportFromDate, EndDate, prec, ccode, LoginOperator, RptMenuPath, RptLegend)
 
                             myform.Show()
 

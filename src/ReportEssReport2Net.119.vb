@@ -3,7 +3,7 @@ Option Explicit On
 
 Partial Public Class ReportEssReport2Net
 
-    Private Sub AS_CurrencyTransaction_151011(ByVal myform As Object, ByVal constring As String, ByVal InvType As String, ByVal pcode As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
+    Private Sub AS_CurrencyTransaction_151011(ByVal myform As Object, ByVal constring As String, ByVal InvType As String, ByVal pcode As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal Bytype As Boolean, ByVal Byparty As Boolean, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
 
         On Error Resume Next
         Dim Obj1 As New clsPmsErrorLog
@@ -13,7 +13,6 @@ Partial Public Class ReportEssReport2Net
         Dim rsInv As New ADODB.Recordset
         Dim rsdocword As New ADODB.Recordset
         Dim RetVal As Integer
-        Dim Byparty, Bytype As Boolean
         Dim Str1, Str2, Str3, Str4, Str5, Str6, PartyTitle, StrGroupTitle, conDocWord, strsql As String
         Dim ArrDetail() As Object
         Dim GsaleDoc, GTinDoc, GToutDoc, GpurchDoc, sng_Str As String

@@ -14,6 +14,8 @@ Partial Public Class ReportEssReport2Net
         Dim ERR As New clsPmsErrorLog
         Dim mycon As New ADODB.Connection
         mycon.Open(constring)
+        ReportFromDate = cdt1
+        EndDate = cdt2
         Dim Fsql, mtitle, mysqlstring, myPnameStr, mypnamezerostr, SSql2, createtablesql As String
 
 

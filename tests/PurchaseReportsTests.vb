@@ -67,10 +67,10 @@ Public Class PurchaseReportsTests
     Public Sub PartyWiseCreditNoteRegisterListsEachPartysReturnsByStatus()
         Dim db As TestDb = NewDb()
         AddCreditNotes(db)
+        db.Exec("insert into credit(creditno, creditdate, pcode) values('3', '2024-06-05 00:00:00', 9);" &
+                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('3', 102, 2, 0, 20, 'F', 12, 10, 0, 2.4);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
-                   ' The host has set the report period (the bodies read it).
-                   ReportFromDate = #5/1/2024# : EndDate = #5/31/2024#
                    AnswerSelection()
                    AnswerSelection()
                    Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#)
@@ -88,6 +88,12 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#, True)
                    Assert.Equal("PARACETAMOL-101|CDT-2|12/05/24|BETA LABS|4|40.00|10.00|4.80", Row(win, 10, 0, 2, 3, 4, 5, 7, 9, 11))
                    Assert.Equal("GRAND TOTAL : 3|19|190.00|22.80", Row(win, 12, 0, 5, 7, 11))
+                   ' Called for June: June's note only.
+                   AnswerSelection()
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win, db.ConnectionString, #6/1/2024#, #6/30/2024#)
+                   Assert.Equal("BETA LABS", win.Cell(2, 0))
+                   Assert.Equal("COUGH SYRUP-102|C2|2||20.00", Row(win, 4, 0, 1, 2, 3, 4))
                    ' The selection rejected: no register.
                    Dim win2 As New ReportWindow
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
