@@ -467,10 +467,12 @@ Public Class ReplacementReportsTests
     Public Sub ReplacementStockLedgerCarriesOpeningThroughInsAndOutsToClosing()
         Dim db As TestDb = NewDb()
         AddReplacements(db)
-        ' an April replace-in of AMOXY 250 gives the opening: 6 at 5.00
+        ' an April replace-in of AMOXY 250, 6 at 5.00, and replace-out, 1 + 1 free at 5.00, give the opening: 4 at 20.00
         db.Exec("update product set pack1 = 1, pack2 = 10;" &
                 "insert into replacein(creditno, creditdate, pcode) values('4', '2024-04-20 00:00:00', 4);" &
-                "insert into replaceindetail(creditno, pno1, quantity, quantityfree, rate1) values('4', 1, 6, 0, 5);")
+                "insert into replaceindetail(creditno, pno1, quantity, quantityfree, rate1) values('4', 1, 6, 0, 5);" &
+                "insert into replaceout(invno, invdate, pcode) values('20', '2024-04-25 00:00:00', 4);" &
+                "insert into replaceoutdetail(invno, pno1, quantity, freequantity, rate) values('20', 1, 1, 1, 5);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -479,21 +481,21 @@ Public Class ReplacementReportsTests
                    Dim result = New ReportEssReport2Net().NK_ReplacementStockLedger_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(1, result("1"))
                    Assert.Equal("REPLACEMENT STOCK LEDGER|PMS|5", DispRecord(1, 0))
-                   ' in: 10 + 2 free at 5.00; out: the SQL sums quantity + quantity + free = 8 + 8 + 1, valued (8 + 1) x 5.00
-                   Assert.Equal({"AMOXY 250", "1x10", "6", "30.00", "12", "60.00", "17", "45.00", "1", "45.00"}, win.RowCells(1))
-                   Assert.Equal({"TOTAL-1", "", "6.00", "30.00", "12.00", "60.00", "17.00", "45.00", "1.00", "45.00"}, win.RowCells(3))
-                   ' _main_Fast, nothing ticked: both products; PARACET 500 in 3 x 10.00 + 6 x 12.00, out 4 + 4 at 12.00
+                   ' in: 10 + 2 free at 5.00; out: 8 + 1 free at 5.00
+                   Assert.Equal({"AMOXY 250", "1x10", "4", "20.00", "12", "60.00", "9", "45.00", "7", "35.00"}, win.RowCells(1))
+                   Assert.Equal({"TOTAL-1", "", "4.00", "20.00", "12.00", "60.00", "9.00", "45.00", "7.00", "35.00"}, win.RowCells(3))
+                   ' _main_Fast, nothing ticked: both products; PARACET 500 in 3 x 10.00 + 6 x 12.00, out 4 at 12.00
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection()
                    Call New ReportEssReport2Net().NK_ReplacementStockLedger_main_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"PARACET 500", "1x10", "0", "0.00", "9", "102.00", "8", "48.00", "1", "54.00"}, win.RowCells(2))
-                   Assert.Equal({"TOTAL-2", "", "6.00", "30.00", "21.00", "162.00", "25.00", "93.00", "2.00", "99.00"}, win.RowCells(4))
+                   Assert.Equal({"PARACET 500", "1x10", "0", "0.00", "9", "102.00", "4", "48.00", "5", "54.00"}, win.RowCells(2))
+                   Assert.Equal({"TOTAL-2", "", "4.00", "20.00", "21.00", "162.00", "13.00", "93.00", "12.00", "89.00"}, win.RowCells(4))
                    ' _main_g160318 with weight (0.2 a piece) and cases (5 a case)
                    db.Exec("update product set Weight = 0.2, noofcase = 5 where pno1 = 1;")
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(1, 1, 2, 1, 2, 2)
                    Call New ReportEssReport2Net().NK_ReplacementStockLedger_main_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
-                   Assert.Equal({"AMOXY 250", "1x10", "0.2", "6", "30.00", "1.2", "1-1", "12", "60.00", "2.4", "2-2", "17", "45.00", "3.4", "3-2", "1", "45.00", "0.2", "0-1"}, win.RowCells(1))
+                   Assert.Equal({"AMOXY 250", "1x10", "0.2", "4", "20.00", "0.8", "0-4", "12", "60.00", "2.4", "2-2", "9", "45.00", "1.8", "1-4", "7", "35.00", "1.4", "1-2"}, win.RowCells(1))
                End Sub)
     End Sub
 End Class
