@@ -52,12 +52,12 @@ Partial Public Class ReportEssReport2Net
             rs_year.Close()
 
             ' A return of 5 from the date dialog ends the report with nothing stored or built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
 
 
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         DispStdate = Format(ReportFromDate, "MM/dd/yyyy")
@@ -90,7 +90,7 @@ Partial Public Class ReportEssReport2Net
             GoTo Lineprint
         End If
 
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then cn.Close() : Exit Function
 
         Dim i As Object
         Dim fpyc1 As Integer
@@ -134,7 +134,7 @@ Partial Public Class ReportEssReport2Net
         If SK_FrmCusparty.Check1.Checked = True Then
             h_select = True
         End If
-        If H_fpy = "" Then Exit Function
+        If H_fpy = "" Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
 
         SK_FrmCusparty.Close()
 
@@ -161,6 +161,8 @@ Partial Public Class ReportEssReport2Net
         retval11.Add("2", DispRecord)
         Return retval11
 Lineprint:
+        SK_FrmCusparty.Close()
+        If cn.State = 1 Then cn.Close()
         Exit Function
     End Function
 #End Region
