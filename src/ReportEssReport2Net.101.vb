@@ -158,10 +158,10 @@ Partial Public Class ReportEssReport2Net
         "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & sql2 & " ) " & orderby
 
         Else
-            ' UNION drops rows that match in every selected column. The tbltype column differs
-            ' between the halves, so only identical lines within one half merge.
+            ' UNION ALL keeps every row of both halves, including identical lines within one
+            ' half. The tbltype column tells the halves apart.
             sql = _
-        "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & sql1 & " union " & sql2 & " ) " & orderby
+        "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & sql1 & " union all " & sql2 & " ) " & orderby
         End If
 
         Dim cmd As New ADODB.Command
@@ -460,7 +460,7 @@ Partial Public Class ReportEssReport2Net
             If grp Then
                 '----------------------Party--------------------
                 If PSrNo > 1 Then
-                    If PSrNo > 1 Then
+                    If scheY > 1 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         I = myform.MSHFlexGrid1.Rows - 1
                         myform.MSHFlexGrid1.set_TextMatrix(I, 4, "Party Total: " & PSrNo)
