@@ -60,8 +60,8 @@ Partial Public Class ReportEssReport2Net
         Todate = Format(EndDate, "MM/dd/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
-        If Not IsDate(ReportFromDate) Then Exit Sub
-        If Not IsDate(EndDate) Then Exit Sub
+        If Not IsDate(ReportFromDate) Then conn.Close() : Exit Sub
+        If Not IsDate(EndDate) Then conn.Close() : Exit Sub
 
         ' Dates go into # literals as MM/dd/yyyy so day and month are not read by locale; Between
         ' includes both ends.
@@ -77,10 +77,11 @@ Partial Public Class ReportEssReport2Net
         With Sk_ModCusparty.SK_FrmCusparty
             ' When the reject box is ticked, no register is run.
             If .cbCheckReject.Checked Then
-
+                .Close()
+                conn.Close()
             Else
 
-                If .MSHFlexGrid1.Rows = -1 Then Exit Sub
+                If .MSHFlexGrid1.Rows = -1 Then .Close() : conn.Close() : Exit Sub
 
                 Dim FlagCheck As Integer = 3
                 Dim DetailFlag As Boolean = False
@@ -128,7 +129,7 @@ Partial Public Class ReportEssReport2Net
                 End If
 
                 ' With no party codes at all, the routine ends without running the register.
-                If PartyCode = "" Then Exit Sub
+                If PartyCode = "" Then .Close() : conn.Close() : Exit Sub
                 .Close()
 
                 ' The register gets the connection string, not this connection, which is closed
