@@ -123,7 +123,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf rptFrom = 2 Then
                 dbSql3 = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & dbSql2 & " ) " & tmpStr1
             Else
-                dbSql3 = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & dbSql1 & " union " & dbSql2 & " ) " & tmpStr1
+                dbSql3 = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & dbSql1 & " union all " & dbSql2 & " ) " & tmpStr1
             End If
 
             Dim rs1 As ADODB.Recordset
@@ -476,7 +476,7 @@ Partial Public Class ReportEssReport2Net
 
                 If grp = True Then
                     If PartyBillCount > 1 Then
-                        If PartyBillCount > 1 Then
+                        If tmpPartyCount > 1 Then
                             .Rows = .Rows + 1
                             lstRow = .Rows - 1
                             .TextMatrix(lstRow, 4) = "Party Total: " & PartyBillCount
