@@ -86,12 +86,14 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 ends the run, returning Nothing with no history entry.
             If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = CDate("12:00:00 AM") Or Not IsDate(EndDate) Or EndDate = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -123,6 +125,8 @@ Partial Public Class ReportEssReport2Net
         ' If the selection form is rejected, this jumps to the end, so nothing is returned and
         ' nothing is recorded.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             GoTo jj1
         End If
 
@@ -138,6 +142,8 @@ Partial Public Class ReportEssReport2Net
 
         ' A single row means the company grid has only its header and no companies.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
 
