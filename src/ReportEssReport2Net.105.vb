@@ -125,6 +125,9 @@ Partial Public Class ReportEssReport2Net
                             If pmsUseFastMode = True Then
                                 .MSHFlexGrid1.Redraw = True
                             End If
+                            If rsparty.State = 1 Then rsparty.Close()
+                            pmsCloseProcess(pmsProgressStatusVar)
+                            SQLConn.Close()
                             Exit Sub
                         End If
                     End If
@@ -137,7 +140,7 @@ Partial Public Class ReportEssReport2Net
                         S = S + 1
                         .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                         .MSHFlexGrid1.Row = S : .MSHFlexGrid1.Col = 1 : .MSHFlexGrid1.CellBackColor = Color.Yellow 'Yellow
-                        .MSHFlexGrid1.set_TextMatrix(S, 1, rsreport.Fields("PNAME").Value)
+                        .MSHFlexGrid1.set_TextMatrix(S, 1, rsparty.Fields("PNAME").Value)
                     End If
                     Do While rsreport.EOF = False
                         p_TotInward = 0 : r = 0 : S = S + 1
