@@ -61,6 +61,7 @@ Partial Public Class ReportEssReport2Net
             rs.Close()
             ' A dialog result of 5 ends the function before any report runs.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If mycn.State = 1 Then mycn.Close()
                 Exit Function
             End If
 
@@ -69,6 +70,7 @@ Partial Public Class ReportEssReport2Net
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If mycn.State = 1 Then mycn.Close()
                     Exit Function
                 End If
             End If
@@ -107,6 +109,8 @@ Partial Public Class ReportEssReport2Net
 
         ' If the user rejects the picker, nothing is recorded and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            If mycn.State = 1 Then mycn.Close()
         Else
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
@@ -187,6 +191,8 @@ Partial Public Class ReportEssReport2Net
             ' An empty party list, meaning the grid had only its header row, ends the function
             ' without recording anything.
             If selpartycodes = "" Then
+                SK_FrmCusparty.Close()
+                If mycn.State = 1 Then mycn.Close()
                 Exit Function
             End If
 
