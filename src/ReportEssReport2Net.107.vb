@@ -422,7 +422,7 @@ Partial Public Class ReportEssReport2Net
             End If
             If grp Then
                 If VfinlPCnt > 1 Then
-                    If VfinlPCnt > 1 Then
+                    If StatusCnt > 1 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         rowno = myform.MSHFlexGrid1.Rows - 1
                         myform.MSHFlexGrid1.TextMatrix(rowno, 4) = "Party Total: " & VfinlPCnt
