@@ -85,10 +85,12 @@ Partial Public Class ReportEssReport2Net
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then
+            If cn.State = 1 Then cn.Close()
             Exit Sub
         End If
 
         If Not IsDate(EndDate) Then
+            If cn.State = 1 Then cn.Close()
             Exit Sub
         End If
 
@@ -122,10 +124,14 @@ Partial Public Class ReportEssReport2Net
             "", 0, 0, 0, 0, 0, 0, 0, False,
             "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            If cn.State = 1 Then cn.Close()
         Else
 
-            If SK_FrmCusparty.MSHFlexGrid1.rows = -1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.rows = -1 Then
+                If cn.State = 1 Then cn.Close()
+                Exit Sub
+            End If
             Dim pcode As String
             Dim les As Integer
 
@@ -215,6 +221,8 @@ Partial Public Class ReportEssReport2Net
 
             If pcode = "" Then
                 ' An empty party list means there is nothing to report.
+                SK_FrmCusparty.Close()
+                If cn.State = 1 Then cn.Close()
                 Exit Sub
             End If
 
