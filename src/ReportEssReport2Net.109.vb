@@ -111,7 +111,7 @@ Partial Public Class ReportEssReport2Net
                      " replaceindetail.taxtype, replaceindetail.taxamount,replaceindetail.[STATUS], replaceindetail.amount" & _
                      " FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail" & _
                      " ON [product].[pno1] = replaceindetail.pno1) RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode)" & _
-                     " ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and replacein.pcode in (" & PartyCode & ") AND replaceindetail.[STATUS] IN(" & STATUSS & ")"
+                     " ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and replacein.pcode in (" & PartyCode & ") AND replaceindetail.[STATUS] IN(" & STATUSS & ")"
 
             Dim grouping As String
             If grp Then
@@ -476,7 +476,7 @@ Partial Public Class ReportEssReport2Net
 
                 If grp Then
                     If CNT2 > 1 Then
-                        If CNT2 > 1 Then
+                        If CNT3 > 1 Then
                             .Rows += 1
                             intRows = .Rows - 1
 
