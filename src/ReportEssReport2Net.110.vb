@@ -27,10 +27,10 @@ Partial Public Class ReportEssReport2Net
                 EndDate = cddt2
             End If
             rs.Close()
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
             End If
         End If
         ' Month-first text inside # is the Jet/Access date literal form, read as US order whatever
@@ -92,9 +92,9 @@ Partial Public Class ReportEssReport2Net
         Dim TotalFixQty As Double
         Do While rs1.EOF = False
             If OrderNumberString = "" Then
-                OrderNumberString = rs1.Fields("invno").Value
+                OrderNumberString = "'" & Replace(CStr(rs1.Fields("invno").Value), "'", "''") & "'"
             Else
-                OrderNumberString = OrderNumberString & "," & rs1.Fields("invno").Value
+                OrderNumberString = OrderNumberString & ",'" & Replace(CStr(rs1.Fields("invno").Value), "'", "''") & "'"
             End If
 
             myform.MSHFlexGrid1.set_TextMatrix(Index, 0, rs1.Fields("invno").Value)
