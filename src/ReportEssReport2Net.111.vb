@@ -56,11 +56,11 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 leaves the function before anything is added to the navigation
             ' history, so the caller gets Nothing.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn22.Close() : Exit Function
         Else
 
             If IsDate(ReportFromDate) = False Or ReportFromDate = CDate("12:00:00 AM") Or IsDate(EndDate) = False Or EndDate = CDate("12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn22.Close() : Exit Function
             End If
         End If
 
