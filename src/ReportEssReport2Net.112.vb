@@ -143,7 +143,10 @@ Partial Public Class ReportEssReport2Net
         End If
         ' With no out rows in the range, the sub stops after the "In Report" heading. It then
         ' shows no in rows, no balance lines and no progress dialog, and writes no user log entry.
-        If outorderno = "" Then Exit Sub
+        If outorderno = "" Then
+            cn.Close()
+            Exit Sub
+        End If
         inPlaceholders = ""
         ' Builds one "?" per distinct out order and appends a parameter in the same pass, so marks
         ' and values stay paired. Example: detail rows for orders 5, 5, 7 give "?,?" with values 5
@@ -174,6 +177,10 @@ Partial Public Class ReportEssReport2Net
             If Val(k) = 1 Then
                 pid = pmsSetProcess("Please Wait !!! Preparing Report.....", strTitle)
             ElseIf pmsProcessStatus(pid, "") Then
+                rsout.Close()
+                rsout = Nothing
+                pmsCloseProcess(pid)
+                cn.Close()
                 Exit Sub
             End If
 
@@ -230,6 +237,7 @@ Partial Public Class ReportEssReport2Net
                 rsout = Nothing
             End If
         End If
+        cn.Close()
 
     End Sub
 
