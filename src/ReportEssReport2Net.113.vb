@@ -59,12 +59,14 @@ Partial Public Class ReportEssReport2Net
             ' In the company-year branch this dialog always appears, even when both dates were
             ' given. A return of 5 ends the report with no result.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                RecAdoPrint.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog only appears when a date is unset.
             If Not (IsDate(ReportFromDate)) Or ReportFromDate = "12:00:00 AM" Or Not (IsDate(EndDate)) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    RecAdoPrint.Close()
                     Exit Function
                 End If
             End If
@@ -95,6 +97,10 @@ Partial Public Class ReportEssReport2Net
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            SK_FrmCusparty.Close()
+            If RecAdoPrint.State = 1 Then
+                RecAdoPrint.Close()
+            End If
             Exit Function
 
         Else
@@ -202,11 +208,13 @@ Partial Public Class ReportEssReport2Net
             End If
             myrs1.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                RecAdoPrint.Close()
                 Exit Function
             End If
         Else
             If Not (IsDate(ReportFromDate)) Or ReportFromDate = "12:00:00 AM" Or Not (IsDate(EndDate)) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    RecAdoPrint.Close()
                     Exit Function
                 End If
             End If
@@ -233,6 +241,10 @@ Partial Public Class ReportEssReport2Net
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            SK_FrmCusparty.Close()
+            If RecAdoPrint.State = 1 Then
+                RecAdoPrint.Close()
+            End If
             Exit Function
 
         Else
