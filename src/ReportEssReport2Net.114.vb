@@ -172,6 +172,8 @@ Partial Public Class ReportEssReport2Net
             If Val(I) = 1 Then
                 mymainbar = pmsSetProcess("Please Wait !!! Preparing Report.....", mycaption2)
             ElseIf pmsProcessStatus(mymainbar, "") = True Then
+                pmsCloseProcess(mymainbar)
+                dbCollection.Close()
                 Exit Sub
             End If
             mycaption3 = "Gathering Information....."
@@ -183,21 +185,23 @@ Partial Public Class ReportEssReport2Net
             While Not rsprod.EOF
                 currentprod = rsprod.Fields("pname").Value
                 If strprod = "" Then
-                    strprod = rsprod.Fields("invno").Value
+                    strprod = "'" & rsprod.Fields("invno").Value & "'"
                 Else
-                    strprod = strprod & "," & rsprod.Fields("invno").Value
+                    strprod = strprod & ",'" & rsprod.Fields("invno").Value & "'"
                 End If
                 If currentprod <> previousprod Then
                     myform.MSHFlexGrid1.set_TextMatrix(srow, 2, rsprod.Fields("pname").Value)
                     myform.MSHFlexGrid1.set_TextMatrix(srow, 4, 0)
-                    myform.MSHFlexGrid1.set_TextMatrix(srow, 5, rsprod.Fields("FixQty").Value)
-                    myform.MSHFlexGrid1.set_TextMatrix(srow, 7, Format(rsprod.Fields("FixRate").Value, "########0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(srow, 5, 0)
+                    myform.MSHFlexGrid1.set_TextMatrix(srow, 7, 0)
                     listt.Add(srow.ToString + ",4," + rsprod.Fields("pname").Value)
                     Scount = Scount + 1
                     srow = srow + 1
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                 End If
                 myform.MSHFlexGrid1.set_TextMatrix(srow - 1, 4, Convert.ToDouble(myform.MSHFlexGrid1.get_TextMatrix(srow - 1, 4)) + rsprod.Fields("quantity").Value)
+                myform.MSHFlexGrid1.set_TextMatrix(srow - 1, 5, Convert.ToDouble(myform.MSHFlexGrid1.get_TextMatrix(srow - 1, 5)) + rsprod.Fields("FixQty").Value)
+                myform.MSHFlexGrid1.set_TextMatrix(srow - 1, 7, Format(Convert.ToDouble(myform.MSHFlexGrid1.get_TextMatrix(srow - 1, 7)) + rsprod.Fields("FixRate").Value, "########0.00"))
                 tQty = tQty + rsprod.Fields("FixQty").Value
                 tAmt = tAmt + rsprod.Fields("FixRate").Value
 
@@ -267,11 +271,11 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.topRow = srow
 
             For Each listt2Item In listt1
-                Dim s2 As String() = listt2Item.Split(",")
+                Dim s2 As String() = listt2Item.Split(New Char() {","c}, 3)
                 Dim inQty As Double = myform.MSHFlexGrid1.get_TextMatrix(s2(0), s2(1))
-                For Each Dtrow As DataRow In dtbl2.Select("inProd='" & s2(2) & "'")
+                For Each Dtrow As DataRow In dtbl2.Select("inProd='" & s2(2).Replace("'", "''") & "'")
                     For Each listtItem In listt
-                        Dim s As String() = listtItem.Split(",")
+                        Dim s As String() = listtItem.Split(New Char() {","c}, 3)
                         If Dtrow("outProd") = s(2) Then
                             Dim rtnqty As Double = Dtrow("outqty") / Dtrow("inqty") * inQty
                             rtnqty = Format(rtnqty, "0.0000")
@@ -356,15 +360,17 @@ Partial Public Class ReportEssReport2Net
                         If setcolors Then
                             myform.MSHFlexGrid1.Redraw = True
                         End If
+                        pmsCloseProcess(mymainbar)
+                        dbCollection.Close()
                         Exit Sub
                     End If
                 End If
                 mycaption3 = "Gathering Information....."
 
                 If strprod = "" Then
-                    strprod = rsprod.Fields("invno").Value
+                    strprod = "'" & rsprod.Fields("invno").Value & "'"
                 Else
-                    strprod = strprod & "," & rsprod.Fields("invno").Value
+                    strprod = strprod & ",'" & rsprod.Fields("invno").Value & "'"
                 End If
 
                 myform.MSHFlexGrid1.set_TextMatrix(srow, 0, rsprod.Fields("invno").Value)
@@ -494,6 +500,7 @@ Partial Public Class ReportEssReport2Net
         End If
 
         WriteUserlog(myform.Text(), Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        dbCollection.Close()
     End Sub
 
 
