@@ -61,7 +61,7 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_TextMatrix(0, 5, "Fix Qty")
         myform.MSHFlexGrid1.set_ColWidth(5, 1000)
         myform.MSHFlexGrid1.set_ColAlignment(5, 7)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(5, 5)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(5, 7)
 
         myform.MSHFlexGrid1.set_TextMatrix(0, 6, "Fix Amt")
         myform.MSHFlexGrid1.set_ColWidth(6, 1500)
@@ -133,6 +133,10 @@ Partial Public Class ReportEssReport2Net
                     If Not pmsUseFastMode OrElse Val(cnt1) Mod 25 = 0 Then
                         If pmsProcessStatus(processId, "") Then
                             If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = True
+                            Call pmsCloseProcess(processId)
+                            If rs1.State = 1 Then rs1.Close()
+                            If recopen.State = 1 Then recopen.Close()
+                            If dbConnection.State = 1 Then dbConnection.Close()
                             Exit Sub
                         End If
                     End If
@@ -140,9 +144,9 @@ Partial Public Class ReportEssReport2Net
                 processMsg = "Gathering Information....."
 
                 If invno = "" Then
-                    invno = rs1.Fields("invno").Value
+                    invno = "'" & rs1.Fields("invno").Value & "'"
                 Else
-                    invno = invno & "," & rs1.Fields("invno").Value
+                    invno = invno & ",'" & rs1.Fields("invno").Value & "'"
                 End If
 
                 myform.MSHFlexGrid1.set_TextMatrix(sno, 0, rs1.Fields("invno").Value)
@@ -214,6 +218,7 @@ Partial Public Class ReportEssReport2Net
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                 rs1.MoveNext()
             End While
+            If rs1.State = 1 Then rs1.Close()
 
             Call pmsCloseProcess(processId)
 
@@ -270,6 +275,7 @@ Partial Public Class ReportEssReport2Net
                 recopen = Nothing
             End If
         End If
+        If dbConnection.State = 1 Then dbConnection.Close()
 
         If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = True
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
