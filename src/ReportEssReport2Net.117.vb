@@ -85,8 +85,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Month-first text is needed because these values go inside # date literals in the queries
         ' below.
-        RplInOutRegU_Date1 = Format(ReportFromDate, "MM/dd/yyyy")
-        RplInOutRegU_Date2 = Format(EndDate, "MM/dd/yyyy")
+        RplInOutRegU_Date1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        RplInOutRegU_Date2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' Only parties with accounttype 1 are offered for selection.
@@ -100,10 +100,12 @@ Partial Public Class ReportEssReport2Net
 
         ' When the reject box is checked, no report is built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnt.Close()
         Else
             ' A single row means only the header is present, so there are no parties to choose
             ' from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cnt.Close()
                 Exit Sub
             End If
 
@@ -246,10 +248,10 @@ Partial Public Class ReportEssReport2Net
 
                 Do While rs.EOF = False
                     If cpcode = "" Then
-                        cpcode = rs.Fields("invno").Value
+                        cpcode = "'" & rs.Fields("invno").Value & "'"
 
                     Else
-                        cpcode = cpcode & "," & rs.Fields("invno").Value
+                        cpcode = cpcode & ",'" & rs.Fields("invno").Value & "'"
                     End If
 
                     myform.MSHFlexGrid1.set_TextMatrix(irow, 0, rs.Fields("invno").Value)
@@ -444,8 +446,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(irow, 2, "Total Balance Amt. : " & _
             Format(GrandTotAmt - TotAmt1, "########0.00"))
 
-            ' The connection is closed only on this path; it is left open if the method exits
-            ' earlier.
+            ' The connection is closed here once the report has been built.
             If cnt.State = 1 Then
                 cnt.Close()
             End If
