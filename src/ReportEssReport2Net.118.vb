@@ -86,11 +86,11 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 ends the function and returns Nothing. The grid was already
             ' emptied above.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then GoTo CloseCn
         Else
 
             If IsDate(ReportFromDate) = False Or ReportFromDate = CDate("12:00:00 AM") Or IsDate(EndDate) = False Or EndDate = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo CloseCn
             End If
         End If
 
@@ -181,7 +181,7 @@ Partial Public Class ReportEssReport2Net
 
                     ' One row means only the header row, so there is nothing to pick and the
                     ' function returns Nothing.
-                    If .MSHFlexGrid1.Rows = 1 Then Exit Function
+                    If .MSHFlexGrid1.Rows = 1 Then GoTo CloseCn
 
                     For i = 1 To .MSHFlexGrid1.Rows - 1
                         ' Column 1 holds 1 for ticked rows.
@@ -269,7 +269,7 @@ Partial Public Class ReportEssReport2Net
 
                         If .cbCheckReject.Checked = True Then
 
-                            Exit Function
+                            GoTo CloseCn
 
                         Else
 
@@ -278,7 +278,7 @@ Partial Public Class ReportEssReport2Net
                             xno = 0
 
                             ' The party picker uses the same header-only rule as the type picker.
-                            If .MSHFlexGrid1.Rows = 1 Then Exit Function
+                            If .MSHFlexGrid1.Rows = 1 Then GoTo CloseCn
 
                             For i = 1 To .MSHFlexGrid1.Rows - 1
                                 If .MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
@@ -316,7 +316,7 @@ Partial Public Class ReportEssReport2Net
 
                             ' An empty party list ends the function before the stack or the report
                             ' is touched.
-                            If Sk18 = "" Then Exit Function
+                            If Sk18 = "" Then GoTo CloseCn
 
                             .Close()
 
@@ -370,6 +370,8 @@ Partial Public Class ReportEssReport2Net
             End With
         End With
 
+CloseCn:
+        If Cn.State = 1 Then Cn.Close()
     End Function
 
 End Class
