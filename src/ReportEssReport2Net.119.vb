@@ -448,6 +448,9 @@ Partial Public Class ReportEssReport2Net
                     If Val(cntr) = 1 Then
                         RetVal = pmsSetProcess("Please Wait !!! Preparing Report.....", StrReportTitle)
                     ElseIf pmsProcessStatus(RetVal, "") Then
+                        Call pmsCloseProcess(RetVal)
+                        rsInv.Close()
+                        MyCon.Close()
                         Exit Sub
                     End If
                     StrProcess = "Gathering Information....."
