@@ -82,6 +82,10 @@ Partial Public Class ReportEssReport2Net
                 xitemno = pmsSetProcess("Please Wait !!! Preparing Report.....", xtitle)
             Else
                 If pmsProcessStatus(xitemno, "") Then
+                    xrs.Close()
+                    xproddb.Close()
+                    pmsCloseProcess(xitemno)
+                    myform.Show()
                     Exit Sub
                 End If
             End If
