@@ -155,7 +155,7 @@ Partial Public Class ReportEssReport2Net
                 .set_ColAlignment(8, 7)
                 .set_TextMatrix(0, 9, "500")
                 .set_ColWidth(9, 900)
-                .set_ColAlignment(8, 7)
+                .set_ColAlignment(9, 7)
                 .set_TextMatrix(0, 10, "100")
                 .set_ColWidth(10, 800)
                 .set_ColAlignment(10, 7)
@@ -430,7 +430,14 @@ Partial Public Class ReportEssReport2Net
                 srecord = 0
                 If tempint > 0 Then
                     While rsT.EOF = False
-                        If pmsProcessStatus(slevel, "") Then Exit Sub
+                        If pmsProcessStatus(slevel, "") Then
+                            rsT.Close()
+                            pmsCloseProcess(slevel)
+                            If (Conn.State = ObjectStateEnum.adStateOpen) Then
+                                Conn.Close()
+                            End If
+                            Exit Sub
+                        End If
 
                         srecord = srecord + 1
                         Dim DetailArr() As String
