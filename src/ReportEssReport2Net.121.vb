@@ -55,11 +55,13 @@ Partial Public Class ReportEssReport2Net
             ' A result of 5 from the date dialog ends the function without a report, and the
             ' function returns Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else 'Universal report_date is used
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -87,6 +89,7 @@ Partial Public Class ReportEssReport2Net
 
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
 
+            cn.Close()
             Exit Function
 
         Else
@@ -105,6 +108,7 @@ Partial Public Class ReportEssReport2Net
             countmatrix = 0
             ' One row is only the header, so there are no companies to choose from.
             If Sk_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Column 1 holds the tick "1" and column 3 the company code. The codes are joined with
@@ -132,6 +136,7 @@ Partial Public Class ReportEssReport2Net
                 Next
             End If
             If companyCodes = "" Then
+                cn.Close()
                 Exit Function
             End If
 
