@@ -58,6 +58,7 @@ Partial Public Class ReportEssReport2Net
 		If rs9.RecordCount > 0 Then
 			rs9.MoveFirst()
 		Else
+			cn.Close()
 			Exit Sub
 		End If
 		Do While rs9.EOF = False
@@ -106,6 +107,7 @@ Partial Public Class ReportEssReport2Net
 		If rs2.RecordCount > 0 Then
 			rs2.MoveFirst()
 		Else
+			cn.Close()
 			Exit Sub
 		End If
 		If pmsUseFastMode Then
@@ -124,6 +126,8 @@ Partial Public Class ReportEssReport2Net
 						If pmsUseFastMode Then
 							myform.MSHFlexGrid1.Redraw = True
 						End If
+						SK_ModGlobal.pmsCloseProcess(ProcHwnd)
+						cn.Close()
 						Exit Sub
 					End If
 				End If
@@ -166,9 +170,9 @@ Partial Public Class ReportEssReport2Net
 					
 					''''''''''''''' FOR SALE ''''''''''''''''''''
 					
-					sql = "SELECT IIF(ISNULL(SUM(sale.gross))=FALSE,SUM(sale.gross),0) AS GROSS, IIF(ISNULL(SUM(sale.paid))=FALSE,SUM(sale.paid),0) AS PAID,IIF(ISNULL(SUM(sale.gross-sale.paid))=FALSE,SUM(sale.gross-sale.paid),0) AS DUEAMT from ((sale INNER JOIN saledetail ON sale.invno=saledetail.invno)LEFT JOIN product ON product.pno1=saledetail.pno1) where FORMAT(SALE.INVDATE,'MMm-yy')='" & Invdate & "' and sale.pcode= " & pcode & " AND PRODUCT.COMPANY IN (" & Company & ") AND SALE.GROSS > SALE.PAID And (Sale.Cancel Is Null Or Sale.Cancel <> 'Y')"
+					sql = "SELECT IIF(ISNULL(SUM(sale.gross))=FALSE,SUM(sale.gross),0) AS GROSS, IIF(ISNULL(SUM(sale.paid))=FALSE,SUM(sale.paid),0) AS PAID,IIF(ISNULL(SUM(sale.gross-sale.paid))=FALSE,SUM(sale.gross-sale.paid),0) AS DUEAMT from ((sale INNER JOIN saledetail ON sale.invno=saledetail.invno)LEFT JOIN product ON product.pno1=saledetail.pno1) where FORMAT(SALE.INVDATE,'MMm-yy')='" & Invdate & "' and sale.pcode= " & pcode & " AND PRODUCT.COMPANY IN (" & Company & ") AND SALE.GROSS > SALE.PAID And (Sale.Cancel Is Null Or Sale.Cancel <> 'Y') and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
 					
-					sql1 = "SELECT IIF(ISNULL(SUM(transferout.gross))=FALSE,SUM(transferout.gross),0) AS GROSS, IIF(ISNULL(SUM(transferout.paid))=FALSE,SUM(transferout.paid),0) AS PAID,IIF(ISNULL(SUM(transferout.gross-transferout.paid))=FALSE,SUM(transferout.gross-transferout.paid),0) AS DUEAMT from ((transferout INNER JOIN transferoutdetail ON transferout.invno=transferoutdetail.invno)LEFT JOIN product ON product.pno1=transferoutdetail.pno1) where FORMAT(transferout.INVDATE,'MMM-yy')='" & Invdate & "' and transferout.pcode= " & pcode & " AND PRODUCT.COMPANY IN (" & Company & ") AND TRANSFEROUT.GROSS > TRANSFEROUT.PAID"
+					sql1 = "SELECT IIF(ISNULL(SUM(transferout.gross))=FALSE,SUM(transferout.gross),0) AS GROSS, IIF(ISNULL(SUM(transferout.paid))=FALSE,SUM(transferout.paid),0) AS PAID,IIF(ISNULL(SUM(transferout.gross-transferout.paid))=FALSE,SUM(transferout.gross-transferout.paid),0) AS DUEAMT from ((transferout INNER JOIN transferoutdetail ON transferout.invno=transferoutdetail.invno)LEFT JOIN product ON product.pno1=transferoutdetail.pno1) where FORMAT(transferout.INVDATE,'MMM-yy')='" & Invdate & "' and transferout.pcode= " & pcode & " AND PRODUCT.COMPANY IN (" & Company & ") AND TRANSFEROUT.GROSS > TRANSFEROUT.PAID and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
 					
 					
 					If qtype = 1 Then
