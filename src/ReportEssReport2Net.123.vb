@@ -58,8 +58,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The dates go into #...# literals in the SQL in month-first order, whatever the machine's
         ' locale.
-        s1 = Format(ReportFromDate, "MM/dd/yyyy")
-        s2 = Format(EndDate, "MM/dd/yyyy")
+        s1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        s2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         Dim S As Object
@@ -186,6 +186,9 @@ A1:
 
         End If
 A2:
+        If cnn.State = 1 Then
+            cnn.Close()
+        End If
     End Sub
 
 
