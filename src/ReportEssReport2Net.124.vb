@@ -35,6 +35,8 @@ Partial Public Class ReportEssReport2Net
         If rs.RecordCount > 0 Then
             rs.MoveFirst()
         Else
+            rs.Close()
+            cn.Close()
             Exit Sub
         End If
         Do While Not rs.EOF
@@ -87,6 +89,9 @@ Partial Public Class ReportEssReport2Net
         If rss.RecordCount > 0 Then
             rss.MoveFirst()
         Else
+            rss.Close()
+            rs.Close()
+            cn.Close()
             Exit Sub
         End If
         S1C = rss.RecordCount
