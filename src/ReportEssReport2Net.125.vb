@@ -197,6 +197,7 @@ Partial Public Class ReportEssReport2Net
         Return retval11
 
 CancelLoop:    'Code to handle the escape out way
+        cn.Close()
 
         Return retval
 
