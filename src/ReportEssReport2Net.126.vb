@@ -170,6 +170,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(rowcnt, 0, RSSTATE.Fields("STATENAME").Value)
+            inirowcnt = rowcnt + 1
             ' The state number filters the party query below.
             positionatreno = RSSTATE.Fields("STATENO").Value
 
@@ -801,7 +802,7 @@ Partial Public Class ReportEssReport2Net
                                     End If
                                     rowcnt = rowcnt + 1
 
-                                    myform.MSHFlexGrid1.set_TextMatrix(rowcnt, 3, CDate(Format(REFREJ2, "dd/MM/yy")))
+                                    myform.MSHFlexGrid1.set_TextMatrix(rowcnt, 3, Format(REFREJ2, "dd/MM/yy"))
 
                                     REFREJ = rsoldmjournal.Fields("mno").Value
 
