@@ -52,10 +52,10 @@ Partial Public Class ReportEssReport2Net
                 EndDate = cddt2
             End If
             rsComp.Close()
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then GoTo ExitPro
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or (IsDate(EndDate) = False Or EndDate = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then GoTo ExitPro
             End If
         End If
 
@@ -175,6 +175,7 @@ Partial Public Class ReportEssReport2Net
 
 
 ExitPro:
+        cn.Close()
         Exit Function
     End Function
 
