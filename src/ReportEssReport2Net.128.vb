@@ -87,6 +87,9 @@ Partial Public Class ReportEssReport2Net
             Do While Not RsRep.EOF
                 If letterformat = 0 Then
                     If pmsProcessStatus(Cnt, "") Then
+                        RsRep.Close()
+                        Lor.Close()
+                        pmsCloseProcess(Cnt)
                         Exit Sub
                     End If
                 End If
