@@ -66,11 +66,11 @@ Partial Public Class ReportEssReport2Net
             End If
             rsIndia3.Close()
             ' A dialog result of 5 ends the method before any report or stack entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then myconn.Close() : Exit Function
         Else
             'CHECK THE DATE RANGE
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then myconn.Close() : Exit Function
             End If
 
         End If
@@ -96,10 +96,11 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(byitmgrp, 1, bypartygrp, bycustyp, bycuscode, 1, myconn, 1, "", "", dbstr204, 0, cbleng, clmw, dbstr203, 1, myconn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cctrlrp3, "", "", False)
         ' Rejection or empty grids end here with Nothing returned. Rows = 1 means only the header
         ' row.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = -1 OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 OrElse SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            If myconn.State = 1 Then myconn.Close()
+            Exit Function
+        End If
         ' currino becomes 5 when at least one party is ticked. Otherwise it stays 0 and every
         ' listed party goes into the filter.
         currino = 0
