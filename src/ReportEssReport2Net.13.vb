@@ -48,11 +48,13 @@ Partial Public Class ReportEssReport2Net
             ' A dialog result of 5 ends the run before anything is pushed on the stack, so the
             ' caller gets Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mycn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mycn.Close()
                     Exit Function
                 End If
             End If
