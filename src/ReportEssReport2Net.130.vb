@@ -91,7 +91,13 @@ Partial Public Class ReportEssReport2Net
                     If Val(ProcessId) = 1 Then
                         ProcessHandler = pmsSetProcess("Please Wait !!! Preparing Report.....", DisplayMsg)
                     Else
-                        If pmsProcessStatus(ProcessHandler, "") = True Then Exit Sub
+                        If pmsProcessStatus(ProcessHandler, "") = True Then
+                            If (oRs.State = ADODB.ObjectStateEnum.adStateOpen) Then oRs.Close()
+                            oRs = Nothing
+                            oCn.Close()
+                            Call pmsCloseProcess(ProcessHandler)
+                            Exit Sub
+                        End If
                     End If
                     DisplayMsg = "Gathering Information....."
 
