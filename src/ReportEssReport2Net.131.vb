@@ -65,15 +65,15 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        frdate = Format(ReportFromDate, "MM/dd/yyyy")
-        todate = Format(EndDate, "MM/dd/yyyy")
+        frdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todate = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate
 
         ' The dialog can leave the dates unusable; the report is then dropped.
-        If Not IsDate(ReportFromDate) Then Exit Sub
-        If Not IsDate(EndDate) Then Exit Sub
+        If Not IsDate(ReportFromDate) Then x.Close() : Exit Sub
+        If Not IsDate(EndDate) Then x.Close() : Exit Sub
 
 
         Dim tmp
@@ -98,11 +98,12 @@ Partial Public Class ReportEssReport2Net
         ' A ticked reject box, or empty type and party grids, ends the report before any query is
         ' built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            x.Close()
             Exit Sub
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then x.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then x.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then x.Close() : Exit Sub
 
 
         Dim bsp
