@@ -32,9 +32,9 @@ Partial Public Class ReportEssReport2Net
         End If
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         If Val(P_Rt1) = 1 Then myform.Text = "|| HQtr Outstandings [Detail/Summary] (Special Report) ||"
-        myform.Label3.Text = "HQtr Outstandings Summary From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        If Val(P_Rt1) = 1 Then myform.Label3.Text = "HQtr Outstandings Summary From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         If Val(P_Rt1) = 2 Then myform.Text = "|| HQtr Outstandings [Detail/Summary] (Special Report) ||"
-        myform.Label3.Text = "HQtr Outstandings Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        If Val(P_Rt1) = 2 Then myform.Label3.Text = "HQtr Outstandings Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         Dim RowHd As String
         Dim Rowno As Integer
         Rowno = 1
@@ -215,7 +215,7 @@ Partial Public Class ReportEssReport2Net
                         "Where [MJournal].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ") " & _
                         " GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city, party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
 
-        dqry = Str1 & " UNION " & QRYDOT & " UNION " & qrytransfer & " UNION " & QRYPT & " UNION " & qrytransferout & " UNION " & QRYPCREDIT & " UNION " & QRYPDEBIT & " UNION " & qrypmoney & " UNION " & QRYpvoucher & " UNION " & QRYpjournal & " UNION " & QRYpmjournal & " UNION " & QRYDOTD & " UNION " & qryptransferd & " UNION " & QRYPTD & " UNION " & qrytransferoutd & " UNION " & QRYPCREDITD & " UNION " & QRYPDEBITD & " UNION " & qrypmoneyd & " UNION " & qrypvoucherd & " UNION " & qrypjournald & " UNION " & qrypmjournald & ""
+        dqry = Str1 & " UNION ALL " & QRYDOT & " UNION ALL " & qrytransfer & " UNION ALL " & QRYPT & " UNION ALL " & qrytransferout & " UNION ALL " & QRYPCREDIT & " UNION ALL " & QRYPDEBIT & " UNION ALL " & qrypmoney & " UNION ALL " & QRYpvoucher & " UNION ALL " & QRYpjournal & " UNION ALL " & QRYpmjournal & " UNION ALL " & QRYDOTD & " UNION ALL " & qryptransferd & " UNION ALL " & QRYPTD & " UNION ALL " & qrytransferoutd & " UNION ALL " & QRYPCREDITD & " UNION ALL " & QRYPDEBITD & " UNION ALL " & qrypmoneyd & " UNION ALL " & qrypvoucherd & " UNION ALL " & qrypjournald & " UNION ALL " & qrypmjournald & ""
 
         If Val(P_Rt1) = 1 Then
             myform.MSHFlexGrid1.Clear()
@@ -326,6 +326,11 @@ Partial Public Class ReportEssReport2Net
                     PRcount = pmsSetProcess("Please Wait !!! Preparing Report.....", totsForm)
                 Else
                     If pmsProcessStatus(PRcount, "") Then
+                        dr.Close()
+                        pmsCloseProcess(PRcount)
+                        If cn.State = 1 Then
+                            cn.Close()
+                        End If
                         Exit Sub
                     End If
                 End If
@@ -370,8 +375,8 @@ Partial Public Class ReportEssReport2Net
                                         myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotr), "########0.00"))
                                     Else
                                         cltotr = 0 - Val(cltotr)
+                                        myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                                     End If
-                                    myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                                 Else
                                     myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                                 End If
@@ -383,8 +388,8 @@ Partial Public Class ReportEssReport2Net
                                             myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotd), "########0.00") & "}")
                                         Else
                                             cltotd = 0 - Val(cltotd)
+                                            myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                                         End If
-                                        myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                                     Else
                                         myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                                     End If
@@ -547,8 +552,8 @@ Partial Public Class ReportEssReport2Net
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotr), "########0.00"))
                             Else
                                 cltotr = 0 - Val(cltotr)
+                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                         End If
@@ -560,8 +565,8 @@ Partial Public Class ReportEssReport2Net
                                     myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotd), "########0.00") & "}")
                                 Else
                                     cltotd = 0 - Val(cltotd)
+                                    myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                                 End If
-                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                             End If
@@ -613,8 +618,8 @@ Partial Public Class ReportEssReport2Net
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotr), "########0.00"))
                             Else
                                 cltotr = 0 - Val(cltotr)
+                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                         End If
@@ -626,8 +631,8 @@ Partial Public Class ReportEssReport2Net
                                     myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotd), "########0.00") & "}")
                                 Else
                                     cltotd = 0 - Val(cltotd)
+                                    myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                                 End If
-                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                             End If
@@ -681,8 +686,8 @@ Partial Public Class ReportEssReport2Net
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotr), "########0.00"))
                             Else
                                 cltotr = 0 - Val(cltotr)
+                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotr), "########0.00") & "}")
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                         End If
@@ -694,8 +699,8 @@ Partial Public Class ReportEssReport2Net
                                     myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "{" & Format(Val(cltotd), "########0.00") & "}")
                                 Else
                                     cltotd = 0 - Val(cltotd)
+                                    myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                                 End If
-                                myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, Format(Val(cltotd), "########0.00"))
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(HQpos, Rptrno + 4, "")
                             End If
