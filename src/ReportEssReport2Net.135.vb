@@ -141,7 +141,7 @@ Partial Public Class ReportEssReport2Net
 			SqlU = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1," & " party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2," & " party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'" & "dd/MM/yy') As Cdate," & " Sum(Voucherdetail.dramount) AS Dramount, Sum(Voucherdetail.cramount) AS Cramount" & " FROM ([Voucher] INNER JOIN Voucherdetail ON Voucher.mno = Voucherdetail.mno)" & " INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno)" & " ON Voucherdetail.pcode = party.pcode" & " Where [Voucher].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ") " & " GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city," & " party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
 			SqlV = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1," & " party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2," & " party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'" & "dd/MM/yy') As Cdate," & " Sum(Journaldetail.dramount) AS Dramount, Sum(Journaldetail.cramount) AS Cramount" & " FROM ([Journal] INNER JOIN Journaldetail ON Journal.mno = Journaldetail.mno)" & " INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno)" & " ON Journaldetail.pcode = party.pcode" & " Where [Journal].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ") " & " GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city," & " party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
 			SqlW = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1," & " party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2," & " party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'" & "dd/MM/yy') As Cdate," & " Sum(MJournaldetail.dramount) AS Dramount, Sum(MJournaldetail.cramount) AS Cramount" & " FROM ([MJournal] INNER JOIN MJournaldetail ON MJournal.mno = MJournaldetail.mno)" & " INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno)" & " ON MJournaldetail.pcode = party.pcode" & " Where [MJournal].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ") " & " GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city," & " party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
-			SqlX = "" & SqlA & " UNION " & SqlG & " UNION " & SqlC & " UNION " & SqlE & " UNION " & SqlF & " UNION " & SqlH & " UNION " & sqlI & " UNION " & SqlJ & " UNION " & SqlK & " UNION " & SqlL & " UNION " & SqlM & " UNION " & SqlN & " UNION " & SqlO & " UNION " & SqlP & " UNION " & SqlQ & " UNION " & SqlR & " UNION " & SqlS & " UNION " & SqlT & " UNION " & SqlU & " UNION " & SqlV & " UNION " & SqlW & ""
+			SqlX = "" & SqlA & " UNION ALL " & SqlG & " UNION ALL " & SqlC & " UNION ALL " & SqlE & " UNION ALL " & SqlF & " UNION ALL " & SqlH & " UNION ALL " & sqlI & " UNION ALL " & SqlJ & " UNION ALL " & SqlK & " UNION ALL " & SqlL & " UNION ALL " & SqlM & " UNION ALL " & SqlN & " UNION ALL " & SqlO & " UNION ALL " & SqlP & " UNION ALL " & SqlQ & " UNION ALL " & SqlR & " UNION ALL " & SqlS & " UNION ALL " & SqlT & " UNION ALL " & SqlU & " UNION ALL " & SqlV & " UNION ALL " & SqlW & ""
 			
 			
 			If Val(P_Rt1) = 1 Then
@@ -298,8 +298,8 @@ Partial Public Class ReportEssReport2Net
 											.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc), "########0.00"))
 										Else
 											CBalPerc = 0 - Val(CBalPerc)
+											.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 										End If
-										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 									Else
 										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 									End If
@@ -311,8 +311,8 @@ Partial Public Class ReportEssReport2Net
 												.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc1), "########0.00") & "}")
 											Else
 												CBalPerc1 = 0 - Val(CBalPerc1)
+												.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 											End If
-											.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 										Else
 											.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 										End If
@@ -492,8 +492,8 @@ Partial Public Class ReportEssReport2Net
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc), "########0.00"))
 								Else
 									CBalPerc = 0 - Val(CBalPerc)
+									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 								End If
-								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 							Else
 								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 							End If
@@ -505,8 +505,8 @@ Partial Public Class ReportEssReport2Net
 										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc1), "########0.00") & "}")
 									Else
 										CBalPerc1 = 0 - Val(CBalPerc1)
+										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 									End If
-									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 								Else
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 								End If
@@ -568,8 +568,8 @@ Partial Public Class ReportEssReport2Net
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc), "########0.00"))
 								Else
 									CBalPerc = 0 - Val(CBalPerc)
+									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 								End If
-								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 							Else
 								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 							End If
@@ -581,8 +581,8 @@ Partial Public Class ReportEssReport2Net
 										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc1), "########0.00") & "}")
 									Else
 										CBalPerc1 = 0 - Val(CBalPerc1)
+										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 									End If
-									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 								Else
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 								End If
@@ -643,8 +643,8 @@ Partial Public Class ReportEssReport2Net
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc), "########0.00"))
 								Else
 									CBalPerc = 0 - Val(CBalPerc)
+									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 								End If
-								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc), "########0.00") & "}")
 							Else
 								.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 							End If
@@ -656,8 +656,8 @@ Partial Public Class ReportEssReport2Net
 										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "{" & Format(Val(CBalPerc1), "########0.00") & "}")
 									Else
 										CBalPerc1 = 0 - Val(CBalPerc1)
+										.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 									End If
-									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, Format(Val(CBalPerc1), "########0.00"))
 								Else
 									.MSHFlexGrid1.set_TextMatrix(CCnt, CLRecCount + 4, "")
 								End If
