@@ -47,10 +47,10 @@ Partial Public Class ReportEssReport2Net
             RsCompany.Close()
 
             ' A dialog result of 5 ends the report before any output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
         Else
             If IsDate(ReportFromDate) = False Or CDate(ReportFromDate) = "12:00:00 AM" Or (IsDate(EndDate) = False Or CDate(EndDate) = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
             End If
         End If
         datefrom = Format(ReportFromDate, "MM/dd/yyyy")
@@ -63,7 +63,7 @@ Partial Public Class ReportEssReport2Net
 
         criteria = "|SL|Purchase,TransferIn"
         Call Sk_LoadCusparty(criteria, 1, "Select Type", "1000", 1, 1, CN, 0, "", "", "select party.pname,party.pcode from party where accounttype=2 ORDER BY pname", 0, "SUPPLIER", "2500,1000", 1, 1, CN, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Supplier Wise Report", "", "", False)
-        If Sk_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If Sk_FrmCusparty.cbCheckReject.Checked = True Then CN.Close() : Exit Function
 
         If Sk_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
 
@@ -97,6 +97,7 @@ Partial Public Class ReportEssReport2Net
 
         If k = 0 Then
             MsgBox("Supplier Not Selected...!!!")
+            CN.Close()
             Exit Function
         End If
 
@@ -104,6 +105,7 @@ Partial Public Class ReportEssReport2Net
         ' ticked.
         If Sk_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And Sk_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0 Then
             MsgBox("Not Selected...!!!")
+            CN.Close()
             Exit Function
         End If
 
