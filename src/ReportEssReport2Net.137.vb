@@ -119,6 +119,9 @@ Partial Public Class ReportEssReport2Net
                 myprocess = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", vvstr)
             Else
                 If SK_ModGlobal.pmsProcessStatus(myprocess, "") = True Then
+                    myrecset.Close()
+                    myconn.Close()
+                    SK_ModGlobal.pmsCloseProcess(myprocess)
                     Exit Sub
                 End If
             End If
@@ -156,8 +159,8 @@ Partial Public Class ReportEssReport2Net
 
 
 
-        ' The total row, the closing of the progress window and the log entry happen only if some
-        ' total is above zero.
+        ' The total row and the log entry happen only if some total is above zero. The progress
+        ' window is closed whenever records were read.
         If dblGrdTotal1 > 0 Or dblGrdTotal2 > 0 Or dblGrdTotal3 > 0 Or dblGrdTotal4 > 0 Then
             ' lgl already points at the trailing blank row, so this leaves that row as a gap above
             ' the total.
@@ -189,6 +192,8 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             ' Only the first 200 characters of the heading are logged.
             WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, loginoperator)
+        ElseIf lgl > 1 Then
+            SK_ModGlobal.pmsCloseProcess(myprocess)
         End If
         myconn.Close()
         myrecset = Nothing
