@@ -40,20 +40,20 @@ Partial Public Class ReportEssReport2Net
                 EndDate = cddt2
             End If
             rs.Close()
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
             End If
         End If
         ' Month-first format, fixed regardless of locale.
-        SDate = Format$(ReportFromDate, "MM/dd/yyyy")
-        EDate = Format$(EndDate, "MM/dd/yyyy")
+        SDate = Format$(ReportFromDate, "MM\/dd\/yyyy")
+        EDate = Format$(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate
-        If Not IsDate(ReportFromDate) Then Exit Function
-        If Not IsDate(EndDate) Then Exit Function
+        If Not IsDate(ReportFromDate) Then conn.Close() : Exit Function
+        If Not IsDate(EndDate) Then conn.Close() : Exit Function
 
         If conn.State = 1 Then conn.Close()
 
