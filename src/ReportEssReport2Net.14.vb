@@ -213,6 +213,9 @@ Partial Public Class ReportEssReport2Net
                 ' A True status ends the sub at once, so neither the total row nor the user log is
                 ' written.
                 If pmsProcessStatus(procid, "") Then
+                    RsAtds.Close()
+                    Call pmsCloseProcess(procid)
+                    cn.Close()
                     Exit Sub
                 End If
             End If
