@@ -52,11 +52,13 @@ Partial Public Class ReportEssReport2Net
             rsddt.Close()
             ' A dialog result of 5 leaves before anything is pushed or the grid filled.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                scon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    scon.Close()
                     Exit Function
                 End If
             End If
