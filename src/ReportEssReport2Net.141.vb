@@ -94,7 +94,12 @@ Partial Public Class ReportEssReport2Net
                     Else
                         ' When this returns True, the report stops here, with no totals row and no
                         ' user log entry.
-                        If pmsProcessStatus(processId, "") = True Then Exit Sub
+                        If pmsProcessStatus(processId, "") = True Then
+                            If ess_rs2.State = 1 Then ess_rs2.Close()
+                            Call pmsCloseProcess(processId)
+                            ess_MainCon.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     statusText = "Gathering Information....."
