@@ -95,6 +95,7 @@ Partial Public Class ReportEssReport2Net
             .Label3.Text = "Shortage / Surplus Report (Product wise) from: " & ReportFromDate & " To: " & EndDate
             .Text = "Shortage / Surplus Report (Product wise)"
         End With
+        If Cn.State = 1 Then Cn.Close()
         Cn = New ADODB.Connection
         Rs1 = New ADODB.Recordset
         Rs = New ADODB.Recordset
@@ -160,12 +161,17 @@ Partial Public Class ReportEssReport2Net
                 cnt = bg
                 ReportTitle1 = "Shortage Surplus Product Wise From : " & Format(ReportFromDate, "dd/MM/yy") & " To " & Format(EndDate, "dd/MM/yy")
                 ' The progress window is created on the first record only; later records poll it.
-                ' A True status ends the Sub at once, before the recordsets, the connection and
-                ' the progress window below are closed.
+                ' A True status closes the recordset, the connection and the progress window,
+                ' then ends the Sub.
                 If Val(cnt) = 1 Then
                     n = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportTitle1)
                 Else
-                    If pmsProcessStatus(n, "") Then Exit Sub
+                    If pmsProcessStatus(n, "") Then
+                        Rs.Close()
+                        Cn.Close()
+                        Call pmsCloseProcess(n)
+                        Exit Sub
+                    End If
                 End If
 
                 Classi = "Gathering Information....."
