@@ -46,6 +46,7 @@ Partial Public Class ReportEssReport2Net
             ' A return of 5 from the date dialog ends the run before any selection or report.
             RetVal = Sk_CallDateDialog(constring, 0)
             If RetVal = 5 Then
+                rstemp.Close()
                 Exit Function
             End If
 
@@ -53,6 +54,7 @@ Partial Public Class ReportEssReport2Net
             If IsDate(ReportFromDate) = False Or ReportFromDate = CDate("12:00:00 AM") Or IsDate(EndDate) = False Or EndDate = CDate("12:00:00 AM") Then
                 RetVal = Sk_CallDateDialog(constring, 0)
                 If RetVal = 5 Then
+                    rstemp.Close()
                     Exit Function
                 End If
             End If
@@ -64,8 +66,8 @@ Partial Public Class ReportEssReport2Net
         tdt1 = Format(EndDate, "MM/dd/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
-        If IsDate(ReportFromDate) = False Then Exit Function
-        If IsDate(EndDate) = False Then Exit Function
+        If IsDate(ReportFromDate) = False Then rstemp.Close() : Exit Function
+        If IsDate(EndDate) = False Then rstemp.Close() : Exit Function
         Dim selstr As String
         Dim otherparam As String
         Dim selitem As String
@@ -77,10 +79,10 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(selstr, 1, "", otherparam, ProductType, 1, rstemp, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, selitem, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
         Else
             ' A grid with only its header row offers no types to choose from.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : rstemp.Close() : Exit Function
             Dim totcount As String
             Dim i As Integer
             totcount = "0"
@@ -150,6 +152,7 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Every early exit, including a ticked reject box, returns Nothing and leaves the form
         ' unshown.
+        rstemp.Close()
         Exit Function
     End Function
 
