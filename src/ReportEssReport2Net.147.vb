@@ -36,18 +36,18 @@ Partial Public Class ReportEssReport2Net
             End If
             rs2.Close()
             ' A return of 5 from the date dialog ends the report with no output.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn11.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn11.Close() : Exit Function
             End If
         End If
         ' These MM/dd/yyyy strings are passed to the report, while titles show dd/MM/yyyy.
         rdt1 = Format(ReportFromDate, "MM/dd/yyyy")
         rdt2 = Format(EndDate, "MM/dd/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
-        If IsDate(ReportFromDate) = False Then Exit Function
-        If IsDate(EndDate) = False Then Exit Function
+        If IsDate(ReportFromDate) = False Then cn11.Close() : Exit Function
+        If IsDate(EndDate) = False Then cn11.Close() : Exit Function
         Dim rrtmode As String = Nothing
         REpType = "Purchase,TransferIn"
         REpmode = "3600" 'Supplier
@@ -57,9 +57,11 @@ Partial Public Class ReportEssReport2Net
         With Sk_ModCusparty.SK_FrmCusparty
             ' When reject is ticked nothing is run and the function returns Nothing.
             If .cbCheckReject.Checked = True Then
+                .Close()
+                cn11.Close()
             Else
                 ' A grid holding only its header row offers no choice, so nothing is run.
-                If .MSHFlexGrid1.Rows = 1 Then Exit Function
+                If .MSHFlexGrid1.Rows = 1 Then .Close() : cn11.Close() : Exit Function
                 Dim CUstomerSelectedCount As String = "0"
                 For i = 1 To .MSHFlexGrid1.Rows - 1
                     If Val(.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
