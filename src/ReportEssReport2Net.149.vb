@@ -54,6 +54,7 @@ Partial Public Class ReportEssReport2Net
 
                 ' A dialog result of 5 ends the run before any report is built.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -63,6 +64,7 @@ Partial Public Class ReportEssReport2Net
                 If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
 
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        cn.Close()
                         Exit Function
                     End If
 
@@ -104,6 +106,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A rejected selection ends the run with no report and no history entry.
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn.Close()
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
                     Exit Function
