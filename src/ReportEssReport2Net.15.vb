@@ -44,11 +44,13 @@ Partial Public Class ReportEssReport2Net
             rd.Close()
             ' Ignore from the date dialog means the user backed out, so no report is run.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = DialogResult.Ignore Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = DialogResult.Ignore Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -88,7 +90,8 @@ Partial Public Class ReportEssReport2Net
 
         ' A reject leaves the function with nothing shown and nothing pushed.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
 
             Dim TotSel As Integer
@@ -97,6 +100,8 @@ Partial Public Class ReportEssReport2Net
 
             ' A single row is only the header, so there are no groups to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -168,12 +173,16 @@ Partial Public Class ReportEssReport2Net
 
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    SK_FrmCusparty.Close()
+                    cn.Close()
                     Exit Function
                 End If
 
                 TotSel = 0
 
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    SK_FrmCusparty.Close()
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -247,7 +256,7 @@ Partial Public Class ReportEssReport2Net
                 DispRecord(DispStack, 5) = CStr(ReportFromDate)
                 DispRecord(DispStack, 6) = CStr(EndDate)
                 DispRecord(DispStack, 7) = STR_SalesMan
-                DispRecord(DispStack, 8) = STR_SalesMan
+                DispRecord(DispStack, 8) = STR_Hqtr
 
                 Call MR_PartyListGroupDetail_org26112019(myform, constring, dd1, dd2, ReportFromDate, EndDate, STR_SalesMan, STR_Hqtr, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
