@@ -58,11 +58,13 @@ Partial Public Class ReportEssReport2Net
 
             ' A result of 5 ends the function with no report and no dictionary returned.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             If IsDate(Module1.ReportFromDate) = False Or Module1.ReportFromDate = "12:00:00 AM" Or IsDate(Module1.EndDate) = False Or Module1.EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -117,10 +119,12 @@ Partial Public Class ReportEssReport2Net
         xcaption = "Select Group Type / Account Wise Report "
         Sk_ModCusparty.Sk_LoadCusparty(grpsql, 0, grpstrSql1, grpdtwidth1, grpfrmwidth1, 1, con, 0, _
             "", "", grstrsql, 0, grstrSql1, grdtwidth1, grfrmwidth1, 1, con, grmstrFrm1 _
-            , 1, PtrstrSql1, dtwidth1, grfrmwidth1, 2, Nothing, "", 0, "", "", "", 0, Nothing, "" _
+            , 1, PtrstrSql1, dtwidth1, frmwidth1, 2, Nothing, "", 0, "", "", "", 0, Nothing, "" _
             , 0, 0, 0, 0, 0, 0, 0, False, xcaption, "", "", False)
         ' Rejecting the picker produces no report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            con.Close()
             Exit Function
         End If
         Dim str1 As String
@@ -132,6 +136,8 @@ Partial Public Class ReportEssReport2Net
         ok = 0
         ' One row is just the header, so there is nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            con.Close()
             Exit Function
         End If
         ' Column 1 holds 1 for a ticked row and column 3 holds its code. For example, codes 7 and
@@ -161,6 +167,8 @@ Partial Public Class ReportEssReport2Net
         ok = 0
         ' Accounts follow the same rules as groups.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            con.Close()
             Exit Function
         End If
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -200,10 +208,12 @@ Partial Public Class ReportEssReport2Net
         ' An empty list means there is nothing to report. The picker is closed before leaving.
         If str1 = "" Then
             SK_FrmCusparty.Close()
+            con.Close()
             Exit Function
         End If
         If str2 = "" Then
             SK_FrmCusparty.Close()
+            con.Close()
             Exit Function
         End If
         SK_FrmCusparty.Close()
