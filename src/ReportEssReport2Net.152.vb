@@ -99,7 +99,12 @@ Partial Public Class ReportEssReport2Net
                     If Val(TotRec2) = 1 Then
                         ProcTitle = pmsSetProcess("Please Wait !!! Preparing Report.....", titlestr)
                     Else
-                        If pmsProcessStatus(ProcTitle, "") Then Exit Sub
+                        If pmsProcessStatus(ProcTitle, "") Then
+                            rcds.Close()
+                            pmscon.Close()
+                            pmsCloseProcess(ProcTitle)
+                            Exit Sub
+                        End If
                     End If
 
                     flgMRec = "Gathering Information....."
