@@ -122,12 +122,15 @@ Partial Public Class ReportEssReport2Net
                     If Val(V_CurPos) = 1 Then
                         bytProcType = pmsSetProcess("Please Wait !!! Preparing Report.....", titleData)
                     Else
-                        If pmsProcessStatus(bytProcType, "") Then Exit Sub
+                        If pmsProcessStatus(bytProcType, "") Then
+                            If rstSource.State = 1 Then rstSource.Close()
+                            If cn.State = 1 Then cn.Close()
+                            pmsCloseProcess(bytProcType)
+                            Exit Sub
+                        End If
                     End If
 
                     p_ProcessMsg1 = "Gathering Information....."
-
-                    pmsCloseProcess(bytProcType)
 
 
                     If GNAME = "" Or GNAME <> IIf(IsDBNull(rstSource.Fields("groupname").Value), "BLANK", rstSource.Fields("groupname").Value) Then
@@ -187,6 +190,7 @@ Partial Public Class ReportEssReport2Net
                     End If
 
                 Loop
+                pmsCloseProcess(bytProcType)
 
             End If
 
