@@ -81,11 +81,11 @@ Partial Public Class ReportEssReport2Net
 
             ' The date dialog is shown even when dates were supplied, so the user can still change
             ' them.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then GoTo a1
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = CDate("12:00:00 AM") Or (Not IsDate(EndDate) Or EndDate = CDate("12:00:00 AM")) Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo a1
             End If
         End If
         fdate = Format(ReportFromDate, "MM/dd/yyyy")
@@ -125,9 +125,9 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(Parties, 1, tmpstr, tmp4, tmpGroupAccno, 1, con, 0, "", "", parameter1, 1, selectparty, tipamt, tpamt, 2, con, query, 0, Parties2, tmp5, tpamt2, 1, con, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportTitle, "", "", False)
         ' Exits with no stack entry and no report when the dialog is rejected or the date-type
         ' grid has only its header row.
-        If SK_FrmCusparty.cbCheckReject.Checked Then GoTo a1
+        If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : GoTo a1
 
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo a1
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : GoTo a1
         Dim count As Integer
         count = 1
         Dim x As Boolean
@@ -242,6 +242,7 @@ Partial Public Class ReportEssReport2Net
         Return retval11
 
 a1:
+        If con.State = 1 Then con.Close()
         Exit Function
 
     End Function
