@@ -93,10 +93,10 @@ Partial Public Class ReportEssReport2Net
             End If
             rs_tmp.Close()
             ' A dialog result of 5 ends the report before anything is printed or recorded.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' Month-first text, so 5 March 2024 becomes "03/05/2024" whatever the regional settings
@@ -157,6 +157,7 @@ Partial Public Class ReportEssReport2Net
         ' The report needs at least one row ticked in the form's grid.
         If AS_CheckItemIsSelectedInGrid_040611(myform.mshflexgrid1) = False Then
             MsgBox("Please select item.", vbInformation)
+            cn.Close()
             Exit Function
         End If
 
@@ -166,10 +167,11 @@ Partial Public Class ReportEssReport2Net
         ' When cbCheckReject is ticked nothing is printed or recorded, and the function returns no
         ' value.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
             ' A dialog grid holding only one row leaves nothing to choose from.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
             k = 0
             bln_PrintInvoices = False
 
@@ -207,7 +209,7 @@ Partial Public Class ReportEssReport2Net
             If invoiceprinted = "" Then
 
                 SK_FrmCusparty.Close()
-
+                cn.Close()
                 Exit Function
             End If
 
