@@ -481,7 +481,10 @@ Partial Public Class ReportEssReport2Net
 
         ' No recognised kind in FromTbl, including an empty FromTbl, which Split turns into one
         ' empty name. The grid then keeps only its header rows and the form is not shown.
-        If strsql = "" Then Exit Sub
+        If strsql = "" Then
+            If conn.State = ADODB.ObjectStateEnum.adStateOpen Then conn.Close()
+            Exit Sub
+        End If
         Dim Str As String = ""
         Str = ""
         ' Every row in the combined query takes its column names from the first SELECT only, so
@@ -571,14 +574,16 @@ Partial Public Class ReportEssReport2Net
         ' happens with fdtrow.
         Dim rws() As String = Split(fdrow, ",")
         Dim rws1() As String = Split(fdtrow, ",")
-        For v = LBound(rws) To UBound(rws)
-            myform.MSHFlexGrid1.Row = rws(v)
-            myform.MSHFlexGrid1.Col = 0
-            ' Cell formatting applies only to the current cell, so only column 0 of each marked
-            ' row is styled.
-            myform.MSHFlexGrid1.CellFontItalic = True
-            myform.MSHFlexGrid1.CellFontBold = True
-        Next
+        If fdrow <> "" Then
+            For v = LBound(rws) To UBound(rws)
+                myform.MSHFlexGrid1.Row = rws(v)
+                myform.MSHFlexGrid1.Col = 0
+                ' Cell formatting applies only to the current cell, so only column 0 of each marked
+                ' row is styled.
+                myform.MSHFlexGrid1.CellFontItalic = True
+                myform.MSHFlexGrid1.CellFontBold = True
+            Next
+        End If
         v = 0
         For v = LBound(rws1) To UBound(rws1)
             myform.MSHFlexGrid1.Row = rws1(v)
