@@ -315,9 +315,13 @@ Partial Public Class ReportEssReport2Net
                 If (Val(totpages) = 1) Then
                     showprocessid = pmsSetProcess("Please Wait !!! Preparing Report.....", topHeading)
                 Else
-                    ' A True result ends the sub at once. The final TOTAL, GRAND TOTAL, user-log
-                    ' entry and closing steps below are then never reached.
+                    ' A True result ends the sub at once. The final TOTAL, GRAND TOTAL and user-log
+                    ' entry below are then never reached.
                     If pmsProcessStatus(showprocessid, "") Then
+                        Call pmsCloseProcess(showprocessid)
+                        If rs.State = 1 Then rs.Close()
+                        If rs1.State = 1 Then rs1.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -332,7 +336,7 @@ Partial Public Class ReportEssReport2Net
             ' follows the same rule.
             myform.MSHFlexGrid1.set_TextMatrix(l, 2, IIf((IsDBNull(rs1("address1").Value.ToString) Or rs1("address1").Value.ToString = ""), "", rs1("address1").Value.ToString & ",") & IIf((IsDBNull(rs1("address2").Value.ToString) Or rs1("address2").Value.ToString = ""), "", rs1("address2").Value.ToString & ",") & IIf((IsDBNull(rs1("address3").Value.ToString) Or rs1("address3").Value.ToString = ""), "", rs1("address3").Value.ToString))
             myform.MSHFlexGrid1.set_TextMatrix(l, 3, rs1("city").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(l, 4, rs1("partydistrict").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(l, 4, rs1("districtname").Value)
             myform.MSHFlexGrid1.set_TextMatrix(l, 5, rs1("state").Value)
             myform.MSHFlexGrid1.set_TextMatrix(l, 6, rs1("contactperson").Value)
             myform.MSHFlexGrid1.set_TextMatrix(l, 7, IIf((IsDBNull(rs1("phone1").Value.ToString) Or rs1("phone1").Value.ToString = ""), "", rs1("phone1").Value.ToString & ",") & IIf((IsDBNull(rs1("phone2").Value.ToString) Or rs1("phone2").Value.ToString = ""), "", rs1("phone2").Value.ToString & ",") & IIf((IsDBNull(rs1("phone3").Value.ToString) Or rs1("phone3").Value.ToString = ""), "", rs1("phone3").Value.ToString))
@@ -355,7 +359,7 @@ Partial Public Class ReportEssReport2Net
 
 
             myform.MSHFlexGrid1.set_TextMatrix(l, 21, rs1("statecode").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(l, 22, rs1("state").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(l, 22, rs1("statename").Value)
             myform.MSHFlexGrid1.set_TextMatrix(l, 23, rs1("pancardno").Value)
             myform.MSHFlexGrid1.set_TextMatrix(l, 24, rs1("Aadhaarno").Value)
             ' Only partytype values 0 to 4 have a label. Any other value leaves column 25 empty.
@@ -405,7 +409,7 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         ' Rows is raised first so that row l + 1 exists. This leaves row l blank between the last
         ' data row and the GRAND TOTAL line.
-        myform.MSHFlexGrid1.set_TextMatrix(l + 1, 1, "GRAND TOTAL : " & CStr(Val(l - 1)))
+        myform.MSHFlexGrid1.set_TextMatrix(l + 1, 1, "GRAND TOTAL : " & CStr(Val(tqty)))
 
         myform.MSHFlexGrid1.Row = l + 1
         myform.MSHFlexGrid1.col = 1
