@@ -58,8 +58,8 @@ Partial Public Class ReportEssReport2Net
         cddt2 = EndDate
 
         ' The dialog may leave the dates invalid; the report is not built then.
-        If Not IsDate(ReportFromDate) Then Exit Sub
-        If Not IsDate(EndDate) Then Exit Sub
+        If Not IsDate(ReportFromDate) Then Cn.Close() : Exit Sub
+        If Not IsDate(EndDate) Then Cn.Close() : Exit Sub
 
         Dim gnvar As String
         Dim gncaption As String
@@ -86,12 +86,13 @@ Partial Public Class ReportEssReport2Net
         ' When the reject box is checked, nothing is built and the selection form is left open.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            Cn.Close()
             Exit Sub
 
         End If
 
         ' A grid with only one row has no print options to read.
-        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Cn.Close() : Exit Sub
 
         Sls = 0
         Loopflg = False
@@ -142,6 +143,7 @@ Partial Public Class ReportEssReport2Net
         If Selitems1 = "" Then
 
             SK_FrmCusparty.Close()
+            Cn.Close()
             Exit Sub
 
         End If
