@@ -268,6 +268,7 @@ Partial Public Class ReportEssReport2Net
         ' When no entry in FromTbl matched a branch there is no query. The grid keeps only its
         ' header and blank row, and the form is neither relabelled nor shown.
         If SQL0 = "" Then
+            mconn.Close()
             Exit Sub
         End If
         Dim SQL As String = ""
@@ -354,12 +355,14 @@ Partial Public Class ReportEssReport2Net
         Myarr1 = Split(mainlevelrows, ",")
         ' Styling needs Row and Col set on each cell, so it runs after all rows exist and uses the
         ' indexes collected above. Totals become bold italic, and headings bold on yellow.
-        For j = LBound(myarr) To UBound(myarr)
-            myform.mshflexgrid1.Row = myarr(j)
-            myform.mshflexgrid1.Col = 0
-            myform.mshflexgrid1.CellFontItalic = True
-            myform.mshflexgrid1.CellFontBold = True
-        Next j
+        If chilelevelrows <> "" Then
+            For j = LBound(myarr) To UBound(myarr)
+                myform.mshflexgrid1.Row = myarr(j)
+                myform.mshflexgrid1.Col = 0
+                myform.mshflexgrid1.CellFontItalic = True
+                myform.mshflexgrid1.CellFontBold = True
+            Next j
+        End If
         j = 0
         For j = LBound(Myarr1) To UBound(Myarr1)
             myform.mshflexgrid1.Row = Myarr1(j)
