@@ -38,10 +38,10 @@ Partial Public Class ReportEssReport2Net
             End If
             RsComp.Close()
             ' A result of 5 from the date dialog ends the report with no output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
             End If
         End If
         Dim Ourstr2 As String
@@ -51,8 +51,8 @@ Partial Public Class ReportEssReport2Net
         Ourstr2 = Format(EndDate, "MM/dd/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
-        If IsDate(ReportFromDate) = False Then Exit Function
-        If IsDate(EndDate) = False Then Exit Function
+        If IsDate(ReportFromDate) = False Then Cn.Close() : Exit Function
+        If IsDate(EndDate) = False Then Cn.Close() : Exit Function
         Dim cusstring As String
         Dim Ourstr As String
         Dim sparty2 As String
@@ -63,6 +63,7 @@ Partial Public Class ReportEssReport2Net
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Cn.Close()
                 Exit Function
 
             End If
@@ -71,6 +72,7 @@ Partial Public Class ReportEssReport2Net
         Dim P As Integer
         P = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Cn.Close()
             Exit Function
 
         End If
@@ -105,7 +107,7 @@ Partial Public Class ReportEssReport2Net
         End If
         SK_FrmCusparty.Close()
 
-        If sparty2 = "" Then Exit Function
+        If sparty2 = "" Then Cn.Close() : Exit Function
 
         ' DispStack is passed ByVal, so this increment reaches the caller only through retval11.
         DispStack = DispStack + 1
@@ -122,6 +124,7 @@ Partial Public Class ReportEssReport2Net
         ' This stays at the Date default unless the year was read from company.
         DispRecord(DispStack, 9) = CStr(FromDateFromDB)
         If sparty2 = "" Then
+            Cn.Close()
             Exit Function
 
         End If
