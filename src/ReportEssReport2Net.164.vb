@@ -52,11 +52,13 @@ Partial Public Class ReportEssReport2Net
             f1df.Close()
             ' A dialog result of 5 ends the function before any selection or report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbcomp_YEAR.Close()
                 Exit Function
             End If
         Else
             If  IsDate(ReportFromDate) = False Or  ReportFromDate = "12:00:00 AM" Or  IsDate(EndDate) = False Or  EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbcomp_YEAR.Close()
                     Exit Function
                 End If
             End If
@@ -85,12 +87,14 @@ Partial Public Class ReportEssReport2Net
         frm_caption = "Select Invoice Type Company HQtr Wise Report"
         Call Sk_LoadCusparty(str11, 0, str12, str5, str7, 1, dbcomp_YEAR, 0, "", "", str1, 0, str2, str3, str4, 1, dbcomp_YEAR, str6, 1, str8, str9, str10, 1, dbcomp_YEAR, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, frm_caption, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbcomp_YEAR.Close()
             Exit Function
         End If
 
         counter3 = 0
         ' One row is the header alone, so there is nothing to choose and no report is run.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            dbcomp_YEAR.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -118,6 +122,7 @@ Partial Public Class ReportEssReport2Net
         End If
         counter3 = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            dbcomp_YEAR.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
