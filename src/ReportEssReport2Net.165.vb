@@ -40,6 +40,8 @@ Partial Public Class ReportEssReport2Net
             End If
             JK_ShowProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", myform, 0, 0, "")
             If JK_ReSetProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+                JK_CloseProgressbar()
+                cn.Close()
                 Exit Sub
             Else : End If
         End With
@@ -194,9 +196,12 @@ Partial Public Class ReportEssReport2Net
 
             While Not rs1.EOF
                 If JK_ReSetProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+                    JK_CloseProgressbar()
+                    rs1.Close()
+                    cn.Close()
                     Exit Sub
                 Else : End If
-                If rs1.Fields("district").Value <> "" Then
+                If Not IsDBNull(rs1.Fields("district").Value) AndAlso rs1.Fields("district").Value <> "" Then
                     p_pname = rs1.Fields("district").Value
                 Else
                     p_pname = "BLANK HQR"
@@ -242,7 +247,7 @@ Partial Public Class ReportEssReport2Net
 
                     Next
                 End If
-                If rs1.Fields("district").Value <> "" Then
+                If Not IsDBNull(rs1.Fields("district").Value) AndAlso rs1.Fields("district").Value <> "" Then
                     L_uname = rs1.Fields("district").Value
                 Else
                     L_uname = "BLANK HQR"
@@ -286,6 +291,9 @@ Partial Public Class ReportEssReport2Net
                 rs1.MoveNext()
             End While
             If JK_ReSetProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+                JK_CloseProgressbar()
+                rs1.Close()
+                cn.Close()
                 Exit Sub
             Else : End If
             If k > 1 Then
