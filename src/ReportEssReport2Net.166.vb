@@ -52,11 +52,13 @@ Partial Public Class ReportEssReport2Net
             ' Here the date dialog is always shown. In the other branch it is shown only when a
             ' date is unset. A result of 5 abandons the report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -98,6 +100,7 @@ Partial Public Class ReportEssReport2Net
 
         SK_ModCusparty.Sk_LoadCusparty(sql2, 0L, FlxName2, Flxwidth2, Flxlock2, 1L, cn, 0L, "", "", sql3, 0L, FlxName3, Flxwidth3, Flxlock3, 1L, cn, FlxHead, 1L, FlxName1, Flxwidth1, Flxlock1, 1L, cn, "", 0L, "", "", "", 0L, Nothing, "", 0L, 0L, 0L, 0L, 0L, 0L, 0L, False, CaptionFlxHQtr, "", "", False)
         If SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -105,6 +108,7 @@ Partial Public Class ReportEssReport2Net
 
         ' One row means only the header is present, so there is nothing to choose.
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         Dim i
@@ -139,6 +143,7 @@ Partial Public Class ReportEssReport2Net
         CountSelComp = 0
 
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         For i = 1 To SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
