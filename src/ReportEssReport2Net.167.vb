@@ -57,12 +57,14 @@ Partial Public Class ReportEssReport2Net
             End If
             rsCompany.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                DBCon.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    DBCon.Close()
                     Exit Function
                 End If
             End If
@@ -81,11 +83,12 @@ Partial Public Class ReportEssReport2Net
 
         ' When the reject box is ticked, no history is added and no report runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            DBCon.Close()
         Else
             XL = 0
             ' Row 0 is the header, so one row means no party had orders in the range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                DBCon.Close()
                 Exit Function
             End If
 
@@ -114,7 +117,7 @@ Partial Public Class ReportEssReport2Net
                     End With
                 Next
             End If
-            SK_FrmCusparty.Close() : If SelectedPCode = "" Then Exit Function
+            SK_FrmCusparty.Close() : If SelectedPCode = "" Then DBCon.Close() : Exit Function
 
             '_________________________________________________________________________________________
 
