@@ -94,7 +94,7 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_ColAlignment(c0, 1)
 
 
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(1, 1)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(c0, 1)
 
         c0 = c0 + 1
         c0 = 0
@@ -119,6 +119,9 @@ Partial Public Class ReportEssReport2Net
                     P = pmsSetProcess("Please Wait !!! Preparing Report.....", cstr1)
                 Else
                     If pmsProcessStatus(P, "") Then
+                        Call pmsCloseProcess(P)
+                        rssub.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -162,7 +165,7 @@ Partial Public Class ReportEssReport2Net
                     myform.MSHFlexGrid1.CellFontBold = True
                     myform.MSHFlexGrid1.CellBackColor = Color.Yellow
                     myform.MSHFlexGrid1.set_TextMatrix(r0, 1, rssub.Fields("pname").Value)
-                    myform.MSHFlexGrid1.set_ColAlignment(r0, 7)
+                    myform.MSHFlexGrid1.CellAlignment = 7
 
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                     r0 = r0 + 1
