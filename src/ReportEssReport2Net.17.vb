@@ -288,6 +288,16 @@ Partial Public Class ReportEssReport2Net
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                     cnt = cnt + 1
                 End If
+                If discnt > 1 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
+                    myform.MSHFlexGrid1.Row = cnt
+                    myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    cnt = cnt + 1
+                End If
+                distotal = distotal + discnt
+                discnt = 0
                 gcnt = gcnt + groupsum
                 groupsum = 0
                 myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, rsfetch.Fields("groupname").Value)
@@ -339,9 +349,13 @@ Partial Public Class ReportEssReport2Net
                 If Val(totrecord) = 1 Then
                     ps = pmsSetProcess("Please Wait !!! Preparing Report.....", prevdistrict)
                 Else
-                    ' If this returns True, the method ends at once. Showing the form, the user
-                    ' log and closing the connection below are then skipped.
+                    ' If this returns True, the method ends at once. Showing the form and the
+                    ' user log below are then skipped.
                     If pmsProcessStatus(ps, "") Then
+                        rsfetch.Close()
+                        rs.Close()
+                        pmsCloseProcess(ps)
+                        dsname.Close()
                         Exit Sub
                     End If
                 End If
@@ -363,7 +377,7 @@ Partial Public Class ReportEssReport2Net
                                IIf(IsDBNull(rsfetch.Fields("address3").Value.ToString) Or _
                                rsfetch.Fields("address3").Value.ToString = "", "", rsfetch.Fields("address3").Value.ToString))
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 3, rsfetch.Fields("city").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, 4, rsfetch.Fields("partydistrict").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(cnt, 4, rsfetch.Fields("districtname").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 5, rsfetch.Fields("state").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 6, rsfetch.Fields("contactperson").Value)
             ' Phone numbers are joined by the same rule as the address parts.
@@ -388,7 +402,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 19, rsfetch.Fields("prefby").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 20, rsfetch.Fields("billingon").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 21, rsfetch.Fields("statecode").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, 22, rsfetch.Fields("state").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(cnt, 22, rsfetch.Fields("statename").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 23, rsfetch.Fields("pancardno").Value)
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 24, rsfetch.Fields("Aadhaarno").Value)
 
@@ -439,7 +453,7 @@ Partial Public Class ReportEssReport2Net
             cnt = cnt + 1
         End If
 
-        distotal = distotal + 1
+        distotal = distotal + discnt
 
         If discnt > 1 Then
             myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
