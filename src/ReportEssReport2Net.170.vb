@@ -124,7 +124,12 @@ Partial Public Class ReportEssReport2Net
                     If Val(TmpFile1) = 1 Then
                         ID = pmsSetProcess("Please Wait !!! Preparing Report.....", Label1Text)
                     Else
-                        If pmsProcessStatus(ID, "") Then Exit Sub
+                        If pmsProcessStatus(ID, "") Then
+                            pmsCloseProcess(ID)
+                            rs.Close()
+                            con1.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     strr = "Gathering Information....."
