@@ -231,7 +231,7 @@ Partial Public Class ReportEssReport2Net
                 .Row = 3
             Else
                 .Col = 0
-                .Row = 2
+                .Row = 1
             End If
         End With
         mcon.Close()
