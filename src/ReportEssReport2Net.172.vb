@@ -96,7 +96,12 @@ Partial Public Class ReportEssReport2Net
                 If Val(lngRowCounter) = 1 Then
                     i = pmsSetProcess("Please Wait !!! Preparing Report.....", mTitle)
                 Else
-                    If pmsProcessStatus(i, "") = True Then Exit Sub
+                    If pmsProcessStatus(i, "") = True Then
+                        pmsCloseProcess(i)
+                        rsRecord.Close()
+                        mcn.Close()
+                        Exit Sub
+                    End If
                 End If
                 m2Pname = "Gathering Information....."
                 If grp = True Then
