@@ -84,10 +84,10 @@ Partial Public Class ReportEssReport2Net
 
             Sk_LoadCusparty(mystr1, 1, mystr2, mystr3, mystr4, 2, cn, 0, "", "", mystr5, 0, mystr6, mystr7, mystr8, 1, cn, mystr9, 0, mystr10, mystr11, mystr12, 1, cn, mystr13, 1, mystr14, mystr15, mystr16, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
-                Exit Sub
+                GoTo skjskj
             End If
             ' A single row is the header alone, so there is nothing to report on.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo skjskj
             Dim gSelectProductWise As Boolean = False
 
             Dim gstock As String
@@ -191,9 +191,9 @@ Partial Public Class ReportEssReport2Net
                     End If
                 Next
             End If
-            ' The list is empty only when the company grid has no data rows. In that case the
-            ' report is skipped.
-            If gstock = "" Then GoTo skjskj
+            ' A list is empty only when the company or product grid has no data rows. In that
+            ' case the report is skipped.
+            If gstock = "" Or gstock2 = "" Then GoTo skjskj
 
             If SK_FrmCusparty.MSHFlexGrid4.TextMatrix(1, 1) = 1 Then
                 gSelectProductWise = True
@@ -211,6 +211,7 @@ Partial Public Class ReportEssReport2Net
             End If
             SK_FrmCusparty.Close()
 skjskj:
+            If cn.State = 1 Then cn.Close()
         End With
     End Sub
 
