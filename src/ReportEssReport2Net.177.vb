@@ -93,6 +93,10 @@ Partial Public Class ReportEssReport2Net
                         p = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
                     Else
                         If pmsProcessStatus(p, "") Then
+                            pmsCloseProcess(p)
+                            If rsc.State = 1 Then rsc.Close()
+                            cn.Close()
+                            rsc = Nothing
                             Exit Sub
                         End If
                     End If
