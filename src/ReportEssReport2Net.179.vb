@@ -124,6 +124,9 @@ Partial Public Class ReportEssReport2Net
 					Process_initiate = pmsSetProcess("Please Wait !!! Preparing Report.....", Titles)
 				Else
 					If pmsProcessStatus(Process_initiate, "") Then
+						rs.Close()
+						ent.Close()
+						pmsCloseProcess(Process_initiate)
 						Exit Sub
 					End If
 				End If
