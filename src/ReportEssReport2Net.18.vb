@@ -263,6 +263,15 @@ Partial Public Class ReportEssReport2Net
                 ' Clearing the previous salesman name forces a fresh salesman header under each
                 ' new group, even when the same salesman continues.
                 msrnameblnk = ""
+                If Totalcount1 > 1 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(s2, 1, "TOTAL : " & Val(Totalcount1))
+                    myform.MSHFlexGrid1.Row = s2 : myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    s2 = s2 + 1
+                End If
+                grandtotal = grandtotal + Totalcount1
+                Totalcount1 = 0
 
                 ' A TOTAL line is written only when the block has more than one party. A block
                 ' with a single party gets no subtotal line, but its count still goes into the
@@ -320,7 +329,9 @@ Partial Public Class ReportEssReport2Net
                 Else
                     If pmsProcessStatus(progressval, "") Then
                         ' A True status ends the method at once. The grid keeps the rows written
-                        ' so far, and the closing, logging and show steps below do not run.
+                        ' so far, and the logging and show steps below do not run.
+                        pmsCloseProcess(progressval)
+                        con.Close()
                         Exit Sub
                     End If
                 End If
@@ -353,7 +364,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(s2, 19, xsr.Fields("prefby").Value)
             myform.MSHFlexGrid1.set_TextMatrix(s2, 20, xsr.Fields("billingon").Value)
             myform.MSHFlexGrid1.set_TextMatrix(s2, 21, xsr.Fields("statecode").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(s2, 22, xsr.Fields("state").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(s2, 22, xsr.Fields("statename").Value)
             myform.MSHFlexGrid1.set_TextMatrix(s2, 23, xsr.Fields("pancardno").Value)
             myform.MSHFlexGrid1.set_TextMatrix(s2, 24, xsr.Fields("Aadhaarno").Value)
             ' Party type codes 0 to 4 map to fixed labels. Any other code leaves the cell empty.
