@@ -69,6 +69,9 @@ Partial Public Class ReportEssReport2Net
 					bproname = pmsSetProcess("Please Wait !!! Preparing Report.....", Stitle)
 				Else
 					If pmsProcessStatus(bproname, "") Then
+						RS.Close()
+						cn.Close()
+						pmsCloseProcess(bproname)
 						Exit Sub
 					End If
 				End If
