@@ -162,12 +162,17 @@ Partial Public Class ReportEssReport2Net
                     Msg1 = rowcntr
                     Msg = "Bill Wise Report For Not Having LR No From :" & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' The progress window opens on the first record. On later records, a True
-                    ' result from pmsProcessStatus leaves the sub at once, before the totals, the
-                    ' user log and pmsCloseProcess.
+                    ' result from pmsProcessStatus closes the recordset, the connection and the
+                    ' progress window and leaves the sub, before the totals and the user log.
                     If Val(Msg1) = 1 Then
                         integRet = pmsSetProcess("Please Wait !!! Preparing Report.....", Msg)
                     Else
-                        If pmsProcessStatus(integRet, "") = True Then Exit Sub
+                        If pmsProcessStatus(integRet, "") = True Then
+                            RecordSet.Close()
+                            ADOCon.Close()
+                            pmsCloseProcess(integRet)
+                            Exit Sub
+                        End If
                     End If
                     Msg = "Gathering Information....."
                     Dim tmpinvno As String, pajekey As String
@@ -195,15 +200,17 @@ Partial Public Class ReportEssReport2Net
                     If IsDBNull(RecordSet.Fields("gross").Value) = False Then .MSHFlexGrid1.set_TextMatrix(ctr, 11, Format(RecordSet.Fields("gross").Value, "########0.00"))
                     ' The key is pcode, a bar, then the invoice date as yyyyMMdd, so two invoices
                     ' for one party on one day share a single balance.
-                    pajekey = CStr(RecordSet.Fields("pcode").Value) & "|" & Format(CDate(RecordSet.Fields("Invdate").Value), "yyyyMMdd")
                     Dim curstock As Double
-                    If dctBalances.TryGetValue(pajekey, curstock) = False Then
-                        curstock = ReturnBalance(CInt(RecordSet.Fields("pcode").Value), CDate(RecordSet.Fields("Invdate").Value), constring)
-                        dctBalances.Add(pajekey, curstock)
+                    If IsDBNull(RecordSet.Fields("pcode").Value) = False Then
+                        pajekey = CStr(RecordSet.Fields("pcode").Value) & "|" & Format(CDate(RecordSet.Fields("Invdate").Value), "yyyyMMdd")
+                        If dctBalances.TryGetValue(pajekey, curstock) = False Then
+                            curstock = ReturnBalance(CInt(RecordSet.Fields("pcode").Value), CDate(RecordSet.Fields("Invdate").Value), constring)
+                            dctBalances.Add(pajekey, curstock)
+                        End If
+                        ' The balance is the one ReturnBalance gives for the party at that invoice
+                        ' date, not at cdt2.
+                        .MSHFlexGrid1.set_TextMatrix(ctr, 12, Format(curstock, "########0.00"))
                     End If
-                    ' The balance is the one ReturnBalance gives for the party at that invoice
-                    ' date, not at cdt2.
-                    .MSHFlexGrid1.set_TextMatrix(ctr, 12, Format(curstock, "########0.00"))
                     .MSHFlexGrid1.set_TextMatrix(ctr, 13, RecordSet.Fields("phone1").Value & "," & RecordSet.Fields("phone2").Value & "," & RecordSet.Fields("phone3").Value)
 
                     ' Gross is summed from the formatted cell, so each invoice adds its value
