@@ -56,9 +56,11 @@ Partial Public Class ReportEssReport2Net
         ' With On Error Resume Next, a failed lookup or dialog ends here rather than running the
         ' report with no dates.
         If Not IsDate(ReportFromDate) Then
+            mycon.Close()
             Exit Sub
         End If
         If Not IsDate(EndDate) Then
+            mycon.Close()
             Exit Sub
         End If
 
@@ -70,6 +72,7 @@ Partial Public Class ReportEssReport2Net
 
         ' A ticked reject box means the user cancelled the range choice.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mycon.Close()
             Exit Sub
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
