@@ -48,11 +48,13 @@ Partial Public Class ReportEssReport2Net
             rs.Close()
             ' A return of 5 from the date dialog ends the report without a result.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                tcn.Close()
                 Exit Function
             End If
         Else
             If IsDate(Module1.ReportFromDate) = False Or Module1.ReportFromDate = "12:00:00 AM" Or IsDate(Module1.EndDate) = False Or Module1.EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    tcn.Close()
                     Exit Function
                 End If
             End If
@@ -73,7 +75,7 @@ Partial Public Class ReportEssReport2Net
         rc2 = "3000"
         Sk_LoadCusparty(sSql, 1, rc1, rc2, rc14, 1, tcn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : tcn.Close() : Exit Function
 
         ' And binds tighter than Or. Both ticked or neither ticked gives rt2 = 3, which covers
         ' both invoice types.
@@ -128,7 +130,7 @@ Partial Public Class ReportEssReport2Net
         ' Here rc10 and rc11 are column widths for grids 3 and 4. They are overwritten below with
         ' the chosen codes.
         Sk_LoadCusparty(sSql, 1, rc1, rc2, rc14, 2, tcn, 0, "", "", rc3, 1, rc4, rc7, rc15, 2, tcn, rc12, 0, rc5, rc10, rc8, 1, tcn, rc13, 0, rc6, rc11, rc9, 1, tcn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / Customer / Party Wise", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : tcn.Close() : Exit Function
 
         ' The first ticked row wins. When none is ticked, rt1 and rt3 stay 0.
         If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
@@ -148,6 +150,8 @@ Partial Public Class ReportEssReport2Net
         rt4 = 0
         ' A single row is only the header, so no customer had invoices in the period.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            tcn.Close()
             Exit Function
         Else
             ' Column 3 holds pcode. The ticked codes are joined with commas, for example "A,B".
@@ -179,6 +183,8 @@ Partial Public Class ReportEssReport2Net
         rc11 = ""
         rt4 = 0
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            tcn.Close()
             Exit Function
         Else
             For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
