@@ -186,7 +186,7 @@ Partial Public Class ReportEssReport2Net
                  " product.company IN(" & P_TPROD2 & ")" & _
                          " AND transferout.PCODE IN(" & P_TPROD1 & ")" & _
                         " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
-                QUERY = Qry1 & " UNION " & Qry2
+                QUERY = Qry1 & " UNION ALL " & Qry2
                 RSQUERY = "SELECT  PRODUCT,PNAME,PACK1,PACK2,groupname,SUM(AMT1) AS AMT,SUM(DIS1) AS DIS, " & _
                 "SUM(QTY1) AS QTY, SUM(NCOUNT1) AS NCOUNT " & _
                  "FROM (" & QUERY & ") GROUP BY PRODUCT,PNAME,PACK1,PACK2,groupname " & SORTING & ""
@@ -208,7 +208,13 @@ Partial Public Class ReportEssReport2Net
                         Case 1
                             L_ProgressId = pmsSetProcess("Please Wait !!! Preparing Report.....", l_process)
                         Case Else
-                            If pmsProcessStatus(L_ProgressId, "") = True Then Exit Sub
+                            If pmsProcessStatus(L_ProgressId, "") = True Then
+                                RsReport.Close()
+                                RsReport = Nothing
+                                CN.Close()
+                                Call pmsCloseProcess(L_ProgressId)
+                                Exit Sub
+                            End If
                     End Select
                     l_mess = "Gathering Information....."
                     If OTYPE = 2 Then
