@@ -67,8 +67,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' The queries put these strings inside # date literals, so they must be month first.
-        NdDateFrm = Format(ReportFromDate, "MM/dd/yyyy")
-        NdDateTo = Format(EndDate, "MM/dd/yyyy")
+        NdDateFrm = Format(ReportFromDate, "MM\/dd\/yyyy")
+        NdDateTo = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate
@@ -84,6 +84,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(QueryS, 1, QueryW, ColWidth1, SelCol1, 1, DB1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         'END OF LOADING
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            DB1.Close()
             Exit Sub
         End If
         ' Row 1 is SALE and row 2 is TRANSFEROUT. Ticking both or neither gives 3, which reads
@@ -154,6 +155,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(QueryS, 1, QueryW, ColWidth1, SelCol1, 2, DB1, 0, "", "", QueryS2, 1, QueryO1, ColWidth2, SelCol2, 2, DB1, QueryR1, 0, QueryO2, ColWidth3, SelCol3, 1, DB1, QueryR2, 0, QueryW2, ColWidth4, SelCol4, 1, DB1, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         'End of loading
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            DB1.Close()
             Exit Sub
         End If
         ' If no row is ticked, the choice stays 0.
@@ -177,6 +179,7 @@ Partial Public Class ReportEssReport2Net
         ' A grid with only its header row means there are no customers in the range, so no report
         ' is made.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            DB1.Close()
             Exit Sub
         End If
         ' Column 1 holds the tick and column 3 holds the code. Ticked codes are joined with
@@ -209,6 +212,7 @@ Partial Public Class ReportEssReport2Net
         ' Same rules as the customer grid: if there are no companies, no report is made, and if
         ' none are ticked, all are used.
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            DB1.Close()
             Exit Sub
         End If
         For grp = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
