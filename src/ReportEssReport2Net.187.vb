@@ -187,7 +187,7 @@ Partial Public Class ReportEssReport2Net
                    "WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") " + _
                    "GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
 
-            SQLU = SQL1 & " UNION " & SQL2
+            SQLU = SQL1 & " UNION ALL " & SQL2
             SQL1 = "SELECT  PRODUCT,PNAME,PACK1,PACK2,groupname,SUM(AMT1) AS AMT,SUM(DIS1) AS DIS, SUM(QTY1) AS QTY, SUM(NCOUNT1) AS NCOUNT FROM (" & SQLU & ") GROUP BY PRODUCT,PNAME,PACK1,PACK2,groupname " & SearchOrder & ""
         End If
 
