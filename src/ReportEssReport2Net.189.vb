@@ -120,14 +120,14 @@ Partial Public Class ReportEssReport2Net
         If groupType = 1 Then
             'Sort by Saletype, state then salesman        wise
             FirstGroup = "Select saletype as FirstGroup,StateName as SecondGroup,SMName as ThirdGroup,MName as FourthGroup "
-            mCondition1 = " Order by saletype,statename,smname,monthno,yearno"
+            mCondition1 = " Order by saletype,statename,smname,yearno,monthno"
             FirstGroupTtl = "Sale Type"
             SecondGroupTtl = "State"
             ThirdGroupTtl = "Salesman"
         ElseIf groupType = 2 Then
             'Sort by Saletype then state then Month wise
             FirstGroup = "Select saletype as FirstGroup,StateName as SecondGroup,MName as ThirdGroup ,SMName as FourthGroup"
-            mCondition1 = " Order by saletype,statename,monthno,yearno,smname"
+            mCondition1 = " Order by saletype,statename,yearno,monthno,smname"
             FirstGroupTtl = "Sale Type"
             SecondGroupTtl = "State"
             ThirdGroupTtl = "Month"
@@ -274,6 +274,7 @@ Partial Public Class ReportEssReport2Net
                         myform.MSHFlexGrid1.set_TextMatrix(mcol1, myform.MSHFlexGrid1.get_Cols - 1, Format(abc, "#######0.00"))
                         For i = 0 To myform.MSHFlexGrid1.get_Cols - 1
                             myform.MSHFlexGrid1.Col = i
+                            myform.MSHFlexGrid1.Row = mcol1
                             myform.MSHFlexGrid1.CellFontItalic = True
                         Next i
 
