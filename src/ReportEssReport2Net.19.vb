@@ -45,12 +45,14 @@ Partial Public Class ReportEssReport2Net
         ' A checked cbCheckReject ends the function without running any report. Each dialog below
         ' repeats this check.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mcmd.Close()
             Exit Function
         End If
         group = 0
 
         ' A single row is only the header, so there is nothing to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            mcmd.Close()
             Exit Function
         End If
 
@@ -122,10 +124,12 @@ Partial Public Class ReportEssReport2Net
             Call Sk_LoadCusparty(SQLStmt, 1, fields, newline, mpic, 1, mcmd, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rstitle, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mcmd.Close()
                 Exit Function
             End If
             group = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                mcmd.Close()
                 Exit Function
             End If
 
@@ -173,11 +177,13 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mcmd.Close()
                 Exit Function
             End If
             group = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                mcmd.Close()
                 Exit Function
             End If
 
@@ -228,6 +234,7 @@ Partial Public Class ReportEssReport2Net
         End If
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mcmd.Close()
             Exit Function
         End If
 
