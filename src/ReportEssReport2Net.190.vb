@@ -106,14 +106,14 @@ Partial Public Class ReportEssReport2Net
 
 			If groupType = 1 Then
 				tFirst = "Select saletype as FirstGroup,StateName as SecondGroup,SMName as ThirdGroup,MName as FourthGroup "
-				tThird = " Order by saletype,statename,smname,monthno,yearno"
+				tThird = " Order by saletype,statename,smname,yearno,monthno"
 
 				tFirstShow = "Sale Type"
 				tSecondShow = "State"
 				tThirdShow = "Salesman"
 			ElseIf groupType = 2 Then
 				tFirst = "Select saletype as FirstGroup,StateName as SecondGroup,MName as ThirdGroup ,SMName as FourthGroup"
-				tThird = " Order by saletype,statename,monthno,yearno,smname"
+				tThird = " Order by saletype,statename,yearno,monthno,smname"
 				tFirstShow = "Sale Type"
 				tSecondShow = "State"
 				tThirdShow = "Month"
