@@ -50,10 +50,10 @@ Partial Public Class ReportEssReport2Net
             End If
             rs.Close()
             ' A dialog result of 5 ends the function with no report and no history.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then myadodb.Close() : Exit Function
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then myadodb.Close() : Exit Function
             End If
         End If
         ' These strings use month-first order for the SQL text, while the Date values are kept for
@@ -72,6 +72,7 @@ Partial Public Class ReportEssReport2Net
 
         ' When the reject box is checked, no report runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            myadodb.Close()
         Else
             ' Flg is 3 when rows 1 and 2 of the type grid are both ticked or both unticked, 1 when
             ' only row 1 is ticked, and 2 when only row 2 is ticked.
