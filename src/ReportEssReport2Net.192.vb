@@ -322,8 +322,8 @@ Partial Public Class ReportEssReport2Net
             Dim DtTs1 As String
             Dim DtTs2 As String
 
-            ' The day loop goes back and forth between this text and CDate. The text must read
-            ' back as the same date under the current culture.
+            ' The day loop goes back and forth between this text and a Date. The text is read
+            ' back with the same dd/MM/yyyy pattern.
             DtTs1 = Format$(cdt1, "dd/MM/yyyy")
             DtTs2 = Format$(cdt2, "dd/MM/yyyy")
 
@@ -333,12 +333,14 @@ Partial Public Class ReportEssReport2Net
 
             ' Both end dates are included. The loop runs once per calendar day, even on days with
             ' no invoices.
-            Do While Not CDate(DtTs1) > CDate(DtTs2)
+            Do While Not SK_ParseDayText(DtTs1) > SK_ParseDayText(DtTs2)
                 ' When this returns True, the method returns at once. The grid is left as far as
-                ' it was built, and the later steps are skipped: showing the form, writing the
-                ' user log and closing the connection.
+                ' it was built, and the later steps are skipped: showing the form and writing the
+                ' user log.
                 If pmsUseFastMode = False AndAlso JK_Modprogress.JK_ReSetProgressbar(("Sales Man/Group Wise Report "), "Preparing...") Then
                     If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                    JK_Modprogress.JK_CloseProgressbar()
+                    cnSql.Close()
                     Exit Sub
                 End If
                 ' Day totals start again here. cCsDis, cOthAdj, cRound, cGross, cGrpTotal2 and
@@ -364,7 +366,7 @@ Partial Public Class ReportEssReport2Net
                                  "Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                                  "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks " & _
                                  "From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
-                                 "Where Sale.invdate between #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# " & _
+                                 "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
                                  "Order By Sale.Invdate,Len(Sale.Invno),Sale.Invno"
                     Else
                         ' Sorting by Len(Invno) and then Invno puts numeric invoice numbers in
@@ -386,7 +388,7 @@ Partial Public Class ReportEssReport2Net
                              "Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                              "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks " & _
                          "From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
-                         "Where Transferout.invdate between #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# " & _
+                         "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
                          "Order By Transferout.Invdate,Len(Transferout.Invno),Transferout.Invno"
                     Else
                         sstr = "Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno ," & _
@@ -403,27 +405,27 @@ Partial Public Class ReportEssReport2Net
                         ' A UNION can only be sorted by its output columns, so the length is
                         ' selected as LInv. Sorting by Type first mixes sale and transfer rows by
                         ' type, not by source.
-                        sstr = "Select " & cInvPrefix & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType, " & _
+                        sstr = "Select " & cInvPrefix & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType,1 As Src, " & _
                                                              "Party.Pname As Party,Party.City As City," & _
                                                              "Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                                                              "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks " & _
                                                              "From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
-                                                             "Where Sale.invdate between #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# " & _
-                                                             "Union Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType, " & _
+                                                             "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
+                                                             "Union Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType,2 As Src, " & _
                                                              "Party.Pname As Party,Party.City As City,Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                                                              "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks " & _
                                                              "From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
-                                                             "Where Transferout.invdate between #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(CDate(DtTs1), "MM/dd/yyyy") & "# " & _
+                                                             "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
                                                              "Order By Type,Linv,Invno"
                     Else
-                        ' UNION also drops any sale row and transfer row that match in every
-                        ' selected column.
-                        sstr = "Select " & cInvPrefix & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType, " & _
+                        ' The Src column keeps a sale row and a transfer row apart even when every
+                        ' other selected column matches.
+                        sstr = "Select " & cInvPrefix & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType,1 As Src, " & _
                                      "Party.Pname As Party,Party.City As City," & _
                                      "Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                                      "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks " & _
                                      "From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
-                                     "Where Format(Sale.invdate,'dd/MM/yyyy') = '" & DtTs1 & "' Union Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType, " & _
+                                     "Where Format(Sale.invdate,'dd/MM/yyyy') = '" & DtTs1 & "' Union Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType,2 As Src, " & _
                                      "Party.Pname As Party,Party.City As City,Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                                      "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks " & _
                                      "From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
@@ -443,6 +445,8 @@ Partial Public Class ReportEssReport2Net
                     Do While Not rs2.EOF
                         If pmsUseFastMode = False And JK_Modprogress.JK_ReSetProgressbar(("SalesMan Group Wise Report "), "Preparing...") Then
                             If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                            JK_Modprogress.JK_CloseProgressbar()
+                            cnSql.Close()
                             Exit Sub
                         End If
                         ' cline works as a flag, so the yellow date header is written once, before
@@ -450,7 +454,7 @@ Partial Public Class ReportEssReport2Net
                         If cline = 0 Then
                             iDay = .MSHFlexGrid1.Rows
                             .MSHFlexGrid1.Rows = iDay + 1
-                            .MSHFlexGrid1.set_TextMatrix(iDay, 0, "DATE : " & Format$(Convert.ToDateTime(DtTs1), "dd/MM/yy"))
+                            .MSHFlexGrid1.set_TextMatrix(iDay, 0, "DATE : " & Format$(SK_ParseDayText(DtTs1), "dd/MM/yy"))
                             .MSHFlexGrid1.Row = iDay : .MSHFlexGrid1.Col = 0
                             .MSHFlexGrid1.CellBackColor = Color.Yellow
                             cline = 5
@@ -490,6 +494,8 @@ Partial Public Class ReportEssReport2Net
                         For cGrpCtr = LBound(cGrp) To UBound(cGrp) Step 1
                             If pmsUseFastMode = False And JK_Modprogress.JK_ReSetProgressbar(("SalesMan Group Wise Report "), "Preparing...") Then
                                 If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                                JK_Modprogress.JK_CloseProgressbar()
+                                cnSql.Close()
                                 Exit Sub
                             End If
                             If P_RTYPE = 1 Then 'sale
@@ -574,7 +580,7 @@ Partial Public Class ReportEssReport2Net
                                 End If
                             ElseIf P_RTYPE = 3 Then ''both
 
-                                'ADD TO BOTH SEPERATE AND SUM UP
+                                'ADD TO BOTH SEPERATE AND PICK BY SOURCE
 
                                 If pmsUseFastMode Then
                                     ' Both dictionaries are looked up with the same key.
@@ -588,8 +594,8 @@ Partial Public Class ReportEssReport2Net
                                         cSQty = 0 : cSGrpAmt = 0 : cSGrpCD = 0
                                     End If
                                     cSGrpNet = Val(cSGrpAmt) - Val(cSGrpCD)
-                                    ' A missing transfer entry adds zero, so sale-only invoices
-                                    ' keep their sale figures.
+                                    ' A missing transfer entry gives zeros, like a missing sale
+                                    ' entry.
                                     If pmsVNSRD.Exists(pmsKeynewrptsearchdict) Then
                                         pmsValnewrptsearchdict = pmsVNSRD(pmsKeynewrptsearchdict)
                                         cTQty = pmsValnewrptsearchdict(0)
@@ -647,10 +653,10 @@ Partial Public Class ReportEssReport2Net
 
                                 End If
 
-                                ' In type 3, each group cell adds the sale and transfer detail
-                                ' sums that share this invoice number and type.
-                                cQty = Val(cSQty) + Val(cTQty)
-                                cGrpNet = Val(cSGrpNet) + Val(cTGrpNet)
+                                ' In type 3, each group cell takes the detail sums from the
+                                ' source of this row, sale or transfer.
+                                cQty = If(Val(rs2.Fields("Src").Value) = 1, Val(cSQty), Val(cTQty))
+                                cGrpNet = If(Val(rs2.Fields("Src").Value) = 1, Val(cSGrpNet), Val(cTGrpNet))
 
                             End If
                             ' The quantity is written unformatted. The amount beside it uses two
@@ -698,6 +704,8 @@ Partial Public Class ReportEssReport2Net
                     If Val(bTotalSaleBill) > 1 Then
                         If pmsUseFastMode = False AndAlso JK_Modprogress.JK_ReSetProgressbar(("SalesMan Group Wise Report "), "Preparing...") Then
                             If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                            JK_Modprogress.JK_CloseProgressbar()
+                            cnSql.Close()
                             Exit Sub
                         End If
                         iDay = .MSHFlexGrid1.Rows
@@ -747,15 +755,17 @@ Partial Public Class ReportEssReport2Net
                     If rs2.State = 1 Then rs2.Close()
                     rs2 = Nothing
                 End If
-                ' The Date result is stored back as text in the current culture's format, not as
-                ' dd/MM/yyyy. CDate reads it back under the same culture for the loop test.
-                DtTs1 = DateAdd("d", 1, CDate(DtTs1))
+                ' The next day is stored back as dd/MM/yyyy text, the same form the queries and
+                ' the loop test read.
+                DtTs1 = Format$(DateAdd("d", 1, SK_ParseDayText(DtTs1)), "dd/MM/yyyy")
             Loop
             ' The grand total row appears only when more than one day had invoices. It uses the
             ' range accumulators, not the day ones.
             If Val(iTotalBn) > 1 Then
                 If pmsUseFastMode = False AndAlso JK_Modprogress.JK_ReSetProgressbar(("SalesMan Group Wise Report "), "Preparing...") Then
                     If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                    JK_Modprogress.JK_CloseProgressbar()
+                    cnSql.Close()
                     Exit Sub
                 End If
                 iDay = .MSHFlexGrid1.Rows
@@ -829,4 +839,8 @@ Partial Public Class ReportEssReport2Net
             System.GC.Collect()
         End With
     End Sub
+
+    Private Shared Function SK_ParseDayText(ByVal dayText As String) As Date
+        Return Date.ParseExact(dayText, "dd/MM/yyyy", System.Globalization.CultureInfo.CurrentCulture)
+    End Function
 End Class
