@@ -70,12 +70,14 @@ Partial Public Class ReportEssReport2Net
             ' In this branch the date dialog is always shown. A return of 5 ends the function
             ' without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Mconn.Close()
                 Exit Function
             End If
         Else
             ' With the shared report dates, the dialog appears only when either date is missing.
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Mconn.Close()
                     Exit Function
                 End If
             End If
@@ -142,6 +144,7 @@ TryAgain1:
 
         ' A checked cbCheckReject ends the function without a report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Mconn.Close()
             Exit Function
         End If
 
@@ -152,6 +155,7 @@ TryAgain1:
         Dim cokh As Integer = 0
         ' A grid with only its header row has no salespeople to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Mconn.Close()
             Exit Function
         End If
         ' Column 3 holds the pcode. The pcodes are joined without quotes, as in "12,40", because
@@ -177,6 +181,7 @@ TryAgain1:
                 SK_FrmCusparty.Close()
                 GoTo TryAgain1
             Else
+                Mconn.Close()
                 Exit Function
             End If
         End If
@@ -274,7 +279,7 @@ TryAgain1:
             tmpDataTable.Dispose()
 
 
-            s1 = "select distinct transferoutdetail.pno1 as Pno1 from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno) where Transferout.invdate between  # " & y1 & "# and # " & y2 & "# and transferout.salespersonno in (" & SalesPersonPcodes & ") and transferoutdetail.pno1 in(" & salepart1 & ") and transferoutdetail.pno1 not in(" & SalePart3 & ")"
+            s1 = "select distinct transferoutdetail.pno1 as Pno1 from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno) where Transferout.invdate between  # " & y1 & "# and # " & y2 & "# and transferout.salespersonno in (" & SalesPersonPcodes & ") and transferoutdetail.pno1 in(" & salepart1 & ") " & If(SalePart3 <> "", " and transferoutdetail.pno1 not in(" & SalePart3 & ")", "")
             tmpDataTable.Clear()
 
             Using odbcAdpt As New OleDb.OleDbDataAdapter(s1, New OleDb.OleDbConnection(constring.ToString))
@@ -287,8 +292,8 @@ TryAgain1:
 
 
             ' A NOT IN with an empty list is not valid SQL, so each exclusion is added only when
-            ' its list is non-empty. When SalePart3 and RoadPart56 are both empty, s1 is left
-            ' unchanged from the transfer query.
+            ' its list is non-empty. When SalePart3 and RoadPart56 are both empty, no exclusion
+            ' is added.
             If SalePart3 <> "" And RoadPart56 <> "" Then
                 s1 = "select distinct companyorderdetail.pno1 as pnO1 from (companyorder left join companyorderdetail on companyorder.sno=companyorderdetail.sno) where companyorder.salespersonno in (" & SalesPersonPcodes & ") and companyorder.[date] between # " & y1 & "# and # " & y2 & "# and companyorderdetail.pno1 in(" & salepart1 & ") and companyorderdetail.pno1 not in(" & SalePart3 & ") and companyorderdetail.pno1 not in(" & RoadPart56 & ")"
             Else
@@ -298,6 +303,8 @@ TryAgain1:
                 Else
                     If RoadPart56 <> "" Then
                         s1 = "select distinct companyorderdetail.pno1 as pnO1 from (companyorder left join companyorderdetail on companyorder.sno=companyorderdetail.sno) where companyorder.salespersonno in (" & SalesPersonPcodes & ") and companyorder.[date] between # " & y1 & "# and # " & y2 & "# and companyorderdetail.pno1 in(" & salepart1 & ") and companyorderdetail.pno1 not in(" & RoadPart56 & ") "
+                    Else
+                        s1 = "select distinct companyorderdetail.pno1 as pnO1 from (companyorder left join companyorderdetail on companyorder.sno=companyorderdetail.sno) where companyorder.salespersonno in (" & SalesPersonPcodes & ") and companyorder.[date] between # " & y1 & "# and # " & y2 & "# and companyorderdetail.pno1 in(" & salepart1 & ") "
                     End If
                 End If
             End If
@@ -311,7 +318,7 @@ TryAgain1:
             COPart44 = salepart.ToString
             tmpDataTable.Dispose()
             ' These branches cover every non-empty mix of the three earlier lists, so no NOT IN
-            ' gets an empty list. When all three are empty, s1 keeps the previous query.
+            ' gets an empty list. When all three are empty, no exclusion is added.
             If COPart44 <> "" And SalePart3 <> "" And RoadPart56 <> "" Then
                 s1 = "SELECT distinct OrderIndetail.pno1 AS pnO1 FROM (OrderIndetail LEFT JOIN OrderIn ON OrderIn.sno=OrderIndetail.sno)  where OrderIn.salespersonno in (" & SalesPersonPcodes & ") and OrderIn.[date] between # " & y1 & "# and # " & y2 & "# and Orderindetail.pno1 in(" & salepart1 & ") and Orderindetail.pno1 not in(" & SalePart3 & ") and Orderindetail.pno1 not in(" & RoadPart56 & ") and Orderindetail.pno1 not in(" & COPart44 & ")"
             Else
@@ -332,6 +339,8 @@ TryAgain1:
                                 Else
                                     If COPart44 <> "" Then
                                         s1 = "SELECT distinct OrderIndetail.pno1 AS pnO1 FROM (OrderIndetail LEFT JOIN OrderIn ON OrderIn.sno=OrderIndetail.sno)  where OrderIn.salespersonno in (" & SalesPersonPcodes & ") and OrderIn.[date] between # " & y1 & "# and # " & y2 & "# and Orderindetail.pno1 in(" & salepart1 & ") and Orderindetail.pno1 not in(" & COPart44 & ") "
+                                    Else
+                                        s1 = "SELECT distinct OrderIndetail.pno1 AS pnO1 FROM (OrderIndetail LEFT JOIN OrderIn ON OrderIn.sno=OrderIndetail.sno)  where OrderIn.salespersonno in (" & SalesPersonPcodes & ") and OrderIn.[date] between # " & y1 & "# and # " & y2 & "# and Orderindetail.pno1 in(" & salepart1 & ") "
                                     End If
                                 End If
                             End If
@@ -387,6 +396,7 @@ TryAgain1:
                 Sk_LoadCusparty(s1, 1, Head3, ColWidths, ColTypes, 1, Mconn, 0, "", "", "", 0, "", "", "", 0, Nothing, skip3, 1, Headers3, Width3, HEADER2, 2, Mconn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, letterhead, "", "", False)
                 ' A checked cbCheckReject here also ends the function without a report.
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    Mconn.Close()
                     Exit Function
                 End If
 
@@ -396,7 +406,7 @@ TryAgain1:
                 ' example, 10+2+1 units at rate 5 give qwe22 = 13 and qwe55 = 65.
                 Dim SaleQuery As String = "select saledetail.pno1 as pno1,product.Pname as Prod, sum(quantity+freequantity+repqty) as qwe22,sum((quantity+freequantity+repqty) * saledetail.rate) AS qwe55,saledetail.mrp as MSale2,0 as coqwe22,0 as coqwe55,0 as coMSale2,0 as ordqwe22,0 as ordqwe55,0 as ordMSale2,Product.NoofCase from (saledetail left join sale on saledetail.invno = sale.invno)left join Product on saledetail.pno1 = product.pno1 where Sale.invdate between  # " & y1 & "# and # " & y2 & "# and sale.salespersonno in (" & SalesPersonPcodes & ") and saledetail.pno1 in(" & SalePart3 & ") group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
-                Head1 = "select transferoutdetail.pno1 as Pno1,product.Pname as Prod, sum(quantity+freequantity+repqty) as qwe22,sum((quantity+freequantity+repqty) * transferoutdetail.rate) AS qwe55,transferoutdetail.mrp as MSale2,Product.NoofCase from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno)left join Product on transferoutdetail.pno1 = product.pno1 where Transferout.invdate between  # " & y1 & "# and # " & y2 & "# and transferout.salespersonno in (" & SalesPersonPcodes & ") and transferoutdetail.pno1 in(" & RoadPart56 & ") group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
+                Head1 = "select transferoutdetail.pno1 as Pno1,product.Pname as Prod, sum(quantity+freequantity+repqty) as qwe22,sum((quantity+freequantity+repqty) * transferoutdetail.rate) AS qwe55,transferoutdetail.mrp as MSale2,0 as coqwe22,0 as coqwe55,0 as coMSale2,0 as ordqwe22,0 as ordqwe55,0 as ordMSale2,Product.NoofCase from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno)left join Product on transferoutdetail.pno1 = product.pno1 where Transferout.invdate between  # " & y1 & "# and # " & y2 & "# and transferout.salespersonno in (" & SalesPersonPcodes & ") and transferoutdetail.pno1 in(" & RoadPart56 & ") group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
 
                 s1and = "SELECT OrderIndetail.pno1 AS pnO1, product.pname AS prod,0 as qwe22,0 as qwe55,0 as MSale2,0 as coqwe22,0 as coqwe55,0 as coMSale2, sum(OrderIndetail.quantity+OrderIndetail.free) AS ordqwe22, sum((OrderIndetail.quantity+OrderIndetail.free)* OrderIndetail.rate) AS ordqwe55, OrderIndetail.mrp as ordMsale2, product.noofcase AS noofcase FROM (OrderIndetail LEFT JOIN OrderIn ON OrderIn.sno=OrderIndetail.sno) LEFT JOIN product ON product.pno1=OrderIndetail.pno1 where OrderIn.salespersonno in (" & SalesPersonPcodes & ") and OrderIn.[date] between # " & y1 & "# and # " & y2 & "# and OrderIndetail.pno1 in(" & ReOrderPart1 & ") group by OrderIndetail.pno1,product.pname,OrderIndetail.mrp,product.noofcase"
 
@@ -405,10 +415,9 @@ TryAgain1:
 
                 Dim s2and99 As String = "select companyorderdetail.pno1 as pnO1,product.pname as prod,0 as qwe22,0 as qwe55,0 as MSale2,sum(companyorderdetail.quantity+companyorderdetail.free) as coqwe22, sum((companyorderdetail.quantity+companyorderdetail.free)*companyorderdetail.rate) as coqwe55,companyorderdetail.mrp as comsale2,0 as ordqwe22,0 as ordqwe55,0 as ordMSale2,product.noofcase as noofcase from (companyorder left join companyorderdetail on companyorder.sno=companyorderdetail.sno)left join product on product.pno1=companyorderdetail.pno1 where companyorder.salespersonno in (" & SalesPersonPcodes & ") and companyorder.[date] between # " & y1 & "# and # " & y2 & "#  group by companyorderdetail.pno1,product.pname,companyorderdetail.mrp,product.noofcase"
 
-                ' Both halves of this test are the same. It holds when neither Sale (row 1) nor
-                ' Transferout (row 2) is ticked; then all four sources are used and InvTypeFlag is
-                ' 3. Row 1 is tested before row 2, so ticking both gives InvTypeFlag 1.
-                If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
+                ' When neither or both of Sale (row 1) and Transferout (row 2) are ticked, all four
+                ' sources are used and InvTypeFlag is 3.
+                If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
 
                     If CheckFlag = 1 And ODFlag = 0 Then
                         ' This branch returns only product numbers and names for the selected
