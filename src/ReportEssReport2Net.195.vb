@@ -89,11 +89,13 @@ Partial Public Class ReportEssReport2Net
             rsdate.Close()
             ' A return of 5 from the date dialog ends the report with nothing returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM") Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -107,9 +109,11 @@ Partial Public Class ReportEssReport2Net
         cddt2 = EndDate
         ' Checked again because the dialog may have changed or cleared the dates.
         If Not IsDate(ReportFromDate) Then
+            cn.Close()
             Exit Function
         End If
         If Not IsDate(EndDate) Then
+            cn.Close()
             Exit Function
         End If
         ' Only parties with accounttype 30 and status 'Continue' are offered as salesmen. The name
@@ -140,7 +144,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(myString1, 0, myString2, myString4, myString5, 2, cn, 0, "", "Use Ready Stock", myString6, 1, myString7, myString8, myString9, 2, cn, myString10, 1, myString12, myString13, myString14, 1, cn, myString11, 1, myString12, myString13, myString14, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, CusPartyLegend, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn.Close()
 
         Else
 
@@ -148,6 +152,7 @@ Partial Public Class ReportEssReport2Net
             Counter1 = 0
             ' A single row is the header alone, so there are no salesmen to report on.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For q = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -178,6 +183,7 @@ Partial Public Class ReportEssReport2Net
 
 
             If SalesMan_Nos = "" Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -236,6 +242,7 @@ Partial Public Class ReportEssReport2Net
                                 "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, _
                                 False, CusPartyLegend, "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -265,30 +272,27 @@ Partial Public Class ReportEssReport2Net
                              " group by companyorderdetail.pno1,product.pname,product.mrp,product.noofcase"
                 End If
 
-                ' The Mid calls swap the first two fields of the date text and join them with
-                ' dashes. For example, "05/04/2024" becomes "04-05-2024". This only gives
-                ' month-day-year when the date text has the dd/MM/yyyy layout with two-digit
-                ' fields.
+                ' The range uses the month-first fromdate and todate text built above.
                 myString1 = "select saledetail.pno1 as pno1,product.Pname as Prod, " & _
                       "sum(quantity+freequantity+repqty) as qwe2," & _
                       "sum((quantity+freequantity+repqty) * saledetail.rate) AS qwe5," & _
                       "saledetail.mrp as MSale,Product.NoofCase " & _
                       "from (saledetail left join sale on saledetail.invno = sale.invno)left join Product " & _
-                      "on saledetail.pno1 = product.pno1 where (invdate between #" & Mid((ReportFromDate), 4, 2) & "-" & Mid((ReportFromDate), 1, 2) & "-" & Mid((ReportFromDate), 7, 4) & "# and #" & Mid((EndDate), 4, 2) & "-" & Mid((EndDate), 1, 2) & "-" & Mid((EndDate), 7, 4) & "# and sale.salespersonno in (" & SalesMan_Nos & ")) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
+                      "on saledetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and sale.salespersonno in (" & SalesMan_Nos & ")) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
                 myString23 = "select transferoutdetail.pno1 as Pno1,product.Pname as Prod, " & _
                       "sum(quantity+freequantity+repqty) as qwe2," & _
                       "sum((quantity+freequantity+repqty) * transferoutdetail.rate) AS qwe5," & _
                       "transferoutdetail.mrp as MSale,Product.NoofCase " & _
                       "from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno)left join Product " & _
-                      "on transferoutdetail.pno1 = product.pno1 where (invdate between #" & Mid((ReportFromDate), 4, 2) & "-" & Mid((ReportFromDate), 1, 2) & "-" & Mid((ReportFromDate), 7, 4) & "# and #" & Mid((EndDate), 4, 2) & "-" & Mid((EndDate), 1, 2) & "-" & Mid((EndDate), 7, 4) & "# and transferout.salespersonno in (" & SalesMan_Nos & ")) group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
+                      "on transferoutdetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and transferout.salespersonno in (" & SalesMan_Nos & ")) group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
 
 
-                ' If neither Sale nor Transferout is ticked, both sources are combined.
+                ' If neither or both of Sale and Transferout are ticked, both sources are combined.
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And _
                     SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 _
-                    Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And _
-                    SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
+                    Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And _
+                    SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
                     ' With OptAll 1 and Optcom 0, the list is every product number seen in orders,
                     ' company orders, sales and transfers for these salesmen. It has no date
                     ' filter, and UNION drops repeats. Otherwise it uses the date-bounded totals.
@@ -308,16 +312,15 @@ Partial Public Class ReportEssReport2Net
                                 "on transferoutdetail.pno1 = product.pno1 where transferout.salespersonno in(" & SalesMan_Nos & ") " & _
                                 " order by prod,pno1"
                     Else
-                        ' UNION also merges identical total rows from sales and transfers.
-                        myString17 = myString1 & " Union " & myString23 & "  order by Prod "
+                        ' UNION ALL keeps every total row from sales and transfers.
+                        myString17 = myString1 & " Union All " & myString23 & "  order by Prod "
                     End If
                     ' ss1 tells the per-salesman run which source was picked: 1 is sale, 2 is
                     ' transfer, 3 is both, and 0 is the temp-table path.
                     ss1 = 3
                 Else
 
-                    ' Sale ticked gives ss1 = 1. Because this test comes first, ticking both Sale
-                    ' and Transferout also takes this branch.
+                    ' Sale ticked alone gives ss1 = 1.
                     If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
 
                         If OptAll = 1 And Optcom = 0 Then
