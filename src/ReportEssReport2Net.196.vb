@@ -172,6 +172,8 @@ Partial Public Class ReportEssReport2Net
 					ProcessNo = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", TTitle)
 				Else
 					If SK_ModGlobal.pmsProcessStatus(ProcessNo, "") Then
+						SK_ModGlobal.pmsCloseProcess(ProcessNo)
+						cn.Close()
 						Exit Sub
 					End If
 				End If
@@ -185,6 +187,7 @@ Partial Public Class ReportEssReport2Net
 				End If
 				CBStock = 0
 				'*********START STOCK
+				If (rs4.State = 1) Then rs4.Close()
 				rs4 = Nothing
 				rs4 = New ADODB.Recordset
 				rs4.Open("select " & selectrate & " as Rate from stock where pno1 = " & LTrim(Str(cno)) & " order by entdate desc", cn, 3, -1)
@@ -194,13 +197,14 @@ Partial Public Class ReportEssReport2Net
 					CBStock = 0
 				End If
 				'**********END
-				SaleQtyFull = "select distinct Mrp as M_Val from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+				SaleQtyFull = "select distinct Mrp as M_Val from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
 				
-				RetQtyFull = "select distinct Mrp as M_Val  from transferoutdetail where ((invno in (select transferout.invno from transferout where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+				RetQtyFull = "select distinct Mrp as M_Val  from transferoutdetail where ((invno in (select transferout.invno from transferout where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+				If (rs3.State = 1) Then rs3.Close()
 				rs3 = Nothing
 				rs3 = New ADODB.Recordset
 				If hhsale = "" Then
-					issueSql = "select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+					issueSql = "select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
 					rs3.Open(issueSql, cn, 3, -1)
 				Else
 					issueSql = ""
@@ -209,10 +213,11 @@ Partial Public Class ReportEssReport2Net
 				End If
 				
 				pqr5 = 0
+				If (rs.State = 1) Then rs.Close()
 				rs = Nothing
 				rs = New ADODB.Recordset
 				If hhsale = "" Then
-					rs.Open("select sum(quantity*rate) as qwe51 from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
+					rs.Open("select sum(quantity*rate) as qwe51 from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
 				Else
 					rs.Open("select sum(quantity*rate) as qwe51 from saledetail where (invno in (select temp.dstring from temp) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
 				End If
@@ -398,9 +403,9 @@ Partial Public Class ReportEssReport2Net
 			myform.mshflexgrid1.set_ColAlignmentFixed(6, 7)
 			
 			firstcolval(8) = "BALANCE"
-			myform.mshflexgrid1.set_ColWidth(8, 1500)
-			myform.mshflexgrid1.set_ColAlignment(8, 7)
-			myform.mshflexgrid1.set_ColAlignmentFixed(8, 7)
+			myform.mshflexgrid1.set_ColWidth(7, 1500)
+			myform.mshflexgrid1.set_ColAlignment(7, 7)
+			myform.mshflexgrid1.set_ColAlignmentFixed(7, 7)
 			
 			firstcolval(9) = "DEFAULT"
 			myform.mshflexgrid1.set_ColWidth(8, 1500)
@@ -536,7 +541,7 @@ Partial Public Class ReportEssReport2Net
 						End If
 					End If
 					If Not IsDBNull(rs6.Fields("isqty").Value) Then
-						ComPart = IsDBNull(rs6.Fields("isqty").Value)
+						ComPart = rs6.Fields("isqty").Value
 					Else
 						ComPart = 0
 					End If
@@ -554,7 +559,7 @@ Partial Public Class ReportEssReport2Net
 						End If
 					End If
 					If Not IsDBNull(rs8.Fields("isqty").Value) Then
-						ComPart2 = IsDBNull(rs8.Fields("isqty").Value)
+						ComPart2 = rs8.Fields("isqty").Value
 					Else
 						ComPart2 = 0
 					End If
@@ -598,7 +603,7 @@ Partial Public Class ReportEssReport2Net
 					End If
 					
 					'****LAST STOCK
-					P_S = "select stock.mrp as mrp from stock where stock.pno1 in(" & cno & ")"
+					P_S = "select stock.mrp as mrp from stock where stock.pno1 in(" & cno & ") order by entdate desc"
 					rs7 = Nothing
 					rs7 = New ADODB.Recordset
 					rs7.Open(P_S, cn, 3, -1)
@@ -724,15 +729,15 @@ Partial Public Class ReportEssReport2Net
 				If hhsale = "" Then
 					rs3 = Nothing
 					rs3 = New ADODB.Recordset
-					rs3.Open("select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
+					rs3.Open("select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
 					If qtype = 3 Then
 						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+salesreturndetail.quantityfree) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
-								"  where ((invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
+								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
 						StSql2 = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((toutreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
-								"  where ((invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
+								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
 						rssaleordreport = Nothing
 						rssaleordreport = New ADODB.Recordset
@@ -740,7 +745,7 @@ Partial Public Class ReportEssReport2Net
 					ElseIf qtype = 1 Then
 						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+salesreturndetail.quantityfree) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
-								"  where ((invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & "))))) ORDER BY PARTY.PNAME"
+								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & "))))) ORDER BY PARTY.PNAME"
 						
 						rssaleordreport = Nothing
 						rssaleordreport = New ADODB.Recordset
@@ -748,7 +753,7 @@ Partial Public Class ReportEssReport2Net
 					ElseIf qtype = 2 Then
 						StSql = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1)left join transferout on toutreturndetail.creditno = transferout.invno) left join Party on transferout.pcode = party.pcode " & _
-								"  where ((transferout.invno in (select transferout.invno from transferout where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
+								"  where ((transferout.invno in (select transferout.invno from transferout where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
 						rssaleordreport = Nothing
 						rssaleordreport = New ADODB.Recordset
@@ -810,6 +815,17 @@ Partial Public Class ReportEssReport2Net
 						SECTEXT2 = ""
 						SRQty = rssaleordreport.Fields("qty").Value
 						If Q_ucase = 1 Then
+							Dim cmd7 As New ADODB.Command
+							cmd7.ActiveConnection = cn
+							cmd7.CommandText = "select product.noofcase from product where product.pno1 = ?"
+							cmd7.Parameters.Append(cmd7.CreateParameter("p0", ADODB.DataTypeEnum.adDouble, ADODB.ParameterDirectionEnum.adParamInput, 0, rssaleordreport.Fields("pno1").Value))
+							rs7 = New ADODB.Recordset
+							rs7.Open(cmd7, Type.Missing, ADODB.CursorTypeEnum.adOpenStatic)
+							NoOfCase = rs7.Fields("noofcase").Value
+							rs7.Close()
+							If NoOfCase = 0 Then
+								NoOfCase = 1
+							End If
 							SECTEXT2 = CaseConvFull(NoOfCase, SRQty, 0)
 						Else
 							SECTEXT2 = SRQty
