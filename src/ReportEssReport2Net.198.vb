@@ -71,11 +71,11 @@ Partial Public Class ReportEssReport2Net
             rsCompany.Close()
             callDialogResult = Sk_CallDateDialog(constring, 0)
             ' A dialog result of 5 means the user abandoned the date selection.
-            If callDialogResult = 5 Then Exit Function
+            If callDialogResult = 5 Then GoTo Lab1
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 callDialogResult = Sk_CallDateDialog(constring, 0)
-                If callDialogResult = 5 Then Exit Function
+                If callDialogResult = 5 Then GoTo Lab1
             End If
         End If
 
@@ -83,8 +83,8 @@ Partial Public Class ReportEssReport2Net
         Dim rp_fromdate, rp_todate As String
         ' The dates go inside # # delimiters as MM/dd/yyyy so the database reads them month-first
         ' whatever the machine's locale is.
-        rp_fromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        rp_todate = Format(EndDate, "MM/dd/yyyy")
+        rp_fromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        rp_todate = Format(EndDate, "MM\/dd\/yyyy")
         ' cddt1 and cddt2 are ByVal, so these assignments affect only the local copies.
         cddt1 = ReportFromDate
         cddt2 = EndDate
@@ -250,11 +250,13 @@ Partial Public Class ReportEssReport2Net
                         If SK_FrmCusparty.cbCheckReject.Checked = True Then
                             ' Cancelling here or getting an empty grid leaves without running the
                             ' report or returning a value.
-                            Exit Function
+                            If rsinvodet.State = 1 Then rsinvodet.Close()
+                            GoTo Lab1
                         Else
 
                             If (SK_FrmCusparty.MSHFlexGrid1.Rows) = 1 Then
-                                Exit Function
+                                If rsinvodet.State = 1 Then rsinvodet.Close()
+                                GoTo Lab1
                             Else
                                 wordyes = 0
                                 For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
