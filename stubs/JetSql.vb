@@ -15,7 +15,7 @@
 ' to quoted text (string joins) to ||; / to a division that keeps decimals as Jet's does;
 ' "delete * from" to "delete from"; "t.* as x" to "t.*"; "double-quoted text" to 'text';
 ' True/False; x <> Null to x IS NOT NULL (as Jet reads it); IsNull(, Right( and Date() (SQLite keywords) to the functions below; a UNION sorted by
-' output column names is sorted from outside (see SortUnion). The rest goes to SQLite as it is. Text compares by case in SQLite: declare text columns COLLATE NOCASE for
+' output column names is sorted from outside (see SortUnion); a UNION subquery beside a RIGHT JOIN is kept whole (see KeepUnionWhole). The rest goes to SQLite as it is. Text compares by case in SQLite: declare text columns COLLATE NOCASE for
 ' Jet's comparisons without case.
 Imports System.Collections.Generic
 Imports System.Globalization
@@ -232,7 +232,34 @@ Namespace ADODB
             jet = Regex.Replace(jet, "(\bVal\s*\([^()']*\)\s*in\s*\()((\s*,?\s*'-?\d+(\.\d+)?')+\s*\))", Function(m) m.Groups(1).Value & m.Groups(2).Value.Replace("'", ""), RegexOptions.IgnoreCase)
             ' Jet compares text without case, so UCase(x) = 'Text' or UCase(x) in ('Text', ...) matches too.
             jet = Regex.Replace(jet, "(\bUCase\s*\([^()]*\))(\s*(=|<>|in\b))", "$1 COLLATE NOCASE $2", RegexOptions.IgnoreCase)
-            Return SortUnion(jet)
+            Return KeepUnionWhole(SortUnion(jet))
+        End Function
+
+        ' SQLite 3.40 flattens a (... UNION ...) subquery whose parts hold a bracketed RIGHT JOIN into
+        ' its outer query and loses a part's WHERE; Jet keeps every part's rows as its WHERE gives them.
+        ' LIMIT -1 OFFSET 0 (no limit) keeps SQLite from flattening such a subquery.
+        Private Function KeepUnionWhole(sql As String) As String
+            If Not Regex.IsMatch(sql, "\bright\s+(outer\s+)?join\b", RegexOptions.IgnoreCase) Then Return sql
+            Dim unions As New Stack(Of Boolean), ends As New List(Of Integer), quote = ChrW(0)
+            For i = 0 To sql.Length - 1
+                Dim c = sql(i)
+                If quote <> ChrW(0) Then
+                    If c = quote Then quote = ChrW(0)
+                ElseIf c = "'"c OrElse c = "["c Then
+                    quote = If(c = "["c, "]"c, c)
+                ElseIf c = "("c Then
+                    unions.Push(False)
+                ElseIf c = ")"c AndAlso unions.Count > 0 Then
+                    If unions.Pop() Then ends.Add(i)
+                ElseIf unions.Count > 0 AndAlso (i = 0 OrElse Not Char.IsLetterOrDigit(sql(i - 1))) AndAlso UnionOrOrder.Match(sql, i).Value.ToLowerInvariant() = "union" Then
+                    unions.Pop()
+                    unions.Push(True)
+                End If
+            Next
+            For k = ends.Count - 1 To 0 Step -1
+                sql = sql.Insert(ends(k), " LIMIT -1 OFFSET 0")
+            Next
+            Return sql
         End Function
 
         ' Jet sorts a UNION by the names of its output columns; SQLite takes a bare name there only
