@@ -115,11 +115,11 @@ Partial Public Class ReportEssReport2Net
             qrystring = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno,transferIn.Sno As Sno , transferin.Type As Type,transferIn.Invno As Invno , transferIn.Sdate As Sdate,transferIn.Invdate As Invdate,Product.Pname As Product,Product.Pno1 As Pno,transferIndetail.qtybilled As Qty,transferIndetail.total As Amount , transferIndetail.discountamount As discount, transferIndetail.Tax As Tax , transferIn.Cashdiscountamount As Cdisc , transferIn.Frieght As Frieght , transferIn.Roundedoff As Roundedoff , transferIn.Gross As Gross From transferIn,transferIndetail,Product,Party Where transferIn.Sno = transferIndetail.Sno And transferIn.Pcode = Party.Pcode And transferIndetail.Pno1 = Product.Pno1 And transferIn.Sdate between #" & p_Dt1 & "# And #" & p_Dt2 & "# Order By transferIn.sdate , val(transferIn.sno)"
         ElseIf P_RTYPE = "Both" Then
             Dim qry1, qry2 As String
-            ' Sno is wrapped in val() so both halves of the Union sort numerically. Union, unlike
-            ' Union All, drops rows that are identical in every column.
+            ' Sno is wrapped in val() so both halves of the Union sort numerically. Union All keeps
+            ' rows that are identical in every column.
             qry1 = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno,val(Purchase.Sno) As Sno , Purchase.Type As Type,Purchase.Invno As Invno , Purchase.Sdate As Sdate,Purchase.Invdate As Invdate,Product.Pname As Product , Product.Pno1 As Pno,Purchasedetail.qtybilled As Qty,Purchasedetail.total As Amount , Purchasedetail.discountamount As discount, Purchasedetail.Tax As Tax ,Purchase.Cashdiscountamount As Cdisc , Purchase.Frieght As Frieght , Purchase.Roundedoff As Roundedoff , Purchase.Gross As Gross From Purchase,Purchasedetail,Product,Party Where Purchase.Sno = Purchasedetail.Sno And Purchase.Pcode = Party.Pcode And Purchasedetail.Pno1 = Product.Pno1 And Purchase.Sdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
             qry2 = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno,val(transferIn.Sno) As Sno , transferin.Type As Type,transferIn.Invno As Invno , transferIn.Sdate As Sdate,transferIn.Invdate As Invdate,Product.Pname As Product ,Product.Pno1 As Pno,transferIndetail.qtybilled As Qty,transferIndetail.total As Amount , transferIndetail.discountamount As discount, transferIndetail.Tax As Tax , transferIn.Cashdiscountamount As Cdisc , transferIn.Frieght As Frieght , transferIn.Roundedoff As Roundedoff , transferIn.Gross As Gross From transferIn,transferIndetail,Product,Party Where transferIn.Sno = transferIndetail.Sno And transferIn.Pcode = Party.Pcode And transferIndetail.Pno1 = Product.Pno1 And transferIn.Sdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
-            qrystring = qry1 & " Union " & qry2 & " Order By sdate , sno"
+            qrystring = qry1 & " Union All " & qry2 & " Order By sdate , sno"
         End If
         rs1 = Nothing
         rs1 = New ADODB.Recordset
@@ -145,8 +145,11 @@ Partial Public Class ReportEssReport2Net
                     p_ind = pmsSetProcess("Please Wait !!! Preparing Report.....", P_Seq_String)
                 Else
                     If pmsProcessStatus(p_ind, "") = True Then
-                        ' Cancelling returns at once with the rows built so far. The log,
-                        ' progress-close and connection-close steps at the end do not run.
+                        ' Cancelling closes the recordset, the connection and the progress
+                        ' window and returns with the rows built so far. The log is not written.
+                        rs1.Close()
+                        cn.Close()
+                        pmsCloseProcess(p_ind)
                         Exit Sub
                     End If
                 End If

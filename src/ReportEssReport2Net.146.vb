@@ -126,9 +126,9 @@ Partial Public Class ReportEssReport2Net
                 strspcf = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno,val(Purchase.Sno) As Sno , Purchase.Type As Type,Purchase.Invno As Invno , Purchase.Sdate As Sdate,Purchase.Invdate As Invdate,Product.Pname As Product , Product.Pno1 As Pno,Purchasedetail.qtybilled As Qty,Purchasedetail.total As Amount , Purchasedetail.discountamount As discount, Purchasedetail.Tax As Tax ,Purchase.Cashdiscountamount As Cdisc , Purchase.Frieght As Frieght , Purchase.Roundedoff As Roundedoff , Purchase.Gross As Gross From Purchase,Purchasedetail,Product,Party Where Purchase.Sno = Purchasedetail.Sno And Purchase.Pcode = Party.Pcode And Purchasedetail.Pno1 = Product.Pno1 And Purchase.Sdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                 strstcf = "Select Party.pname As Party , Party.Address1 As Add1,Party.Address2 As Add2,Party.bstno As tinno,val(transferIn.Sno) As Sno , transferin.Type As Type,transferIn.Invno As Invno , transferIn.Sdate As Sdate,transferIn.Invdate As Invdate,Product.Pname As Product ,Product.Pno1 As Pno,transferIndetail.qtybilled As Qty,transferIndetail.total As Amount , transferIndetail.discountamount As discount, transferIndetail.Tax As Tax , transferIn.Cashdiscountamount As Cdisc , transferIn.Frieght As Frieght , transferIn.Roundedoff As Roundedoff , transferIn.Gross As Gross From transferIn,transferIndetail,Product,Party Where transferIn.Sno = transferIndetail.Sno And transferIn.Pcode = Party.Pcode And transferIndetail.Pno1 = Product.Pno1 And transferIn.Sdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                 ' Purchase and transfer-in documents can share an Sno. The Type prefix added to
-                ' the key later keeps them apart. Union drops rows that are identical in every
-                ' selected column.
-                strsql = strspcf & " Union " & strstcf & " Order By sdate , sno"
+                ' the key later keeps them apart. Union All keeps rows that are identical in
+                ' every selected column.
+                strsql = strspcf & " Union All " & strstcf & " Order By sdate , sno"
             End If
             If lrsPrint.State = 1 Then lrsPrint.Close()
             ' A static cursor is used so RecordCount returns the real row count for the check

@@ -103,7 +103,7 @@ Partial Public Class ReportEssReport2Net
 
                 ' Order By comes after the whole union and names the aliases, so rows from both
                 ' sources sort together.
-                sSql = sSql1 & " Union " & sSql2 & " Order By sdate , sno"
+                sSql = sSql1 & " Union All " & sSql2 & " Order By sdate , sno"
 
             End If
 

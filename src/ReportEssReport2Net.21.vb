@@ -290,7 +290,7 @@ Partial Public Class ReportEssReport2Net
                 If Val(TotalItems) = 1 Then
                     st = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Title)
                 Else
-                    If SK_ModGlobal.pmsProcessStatus(st, "") = True Then Exit Sub
+                    If SK_ModGlobal.pmsProcessStatus(st, "") = True Then SK_ModGlobal.pmsCloseProcess(st) : cn1.Close() : Exit Sub
                 End If
 
                 s = "Gathering Information....."
@@ -326,7 +326,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 19, rsParty.Fields("prefby").Value)
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 20, rsParty.Fields("billingon").Value)
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 21, rsParty.Fields("statecode").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 22, rsParty.Fields("state").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 22, rsParty.Fields("statename").Value)
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 23, rsParty.Fields("pancardno").Value.ToString)
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 24, rsParty.Fields("Aadhaarno").Value.ToString)
             ' Party type 0 to 4 maps to a label. Any other value leaves the cell blank.

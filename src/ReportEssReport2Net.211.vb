@@ -126,7 +126,7 @@ Partial Public Class ReportEssReport2Net
             sql = "SELECT TRANSFEROUT.invno AS INVNO,TRANSFEROUT.invdate AS INVDATE,TRANSFEROUT.duedate AS DUEDATE,TRANSFEROUT.gross AS GROSS,TRANSFEROUT.paid AS PAID,party.pname,party.address1,party.city,party.interestrate AS INTRATE FROM (TRANSFEROUT LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE  PARTY.PCODE IN(" & P_TPROD1 & ")AND TRANSFEROUT.DUEDATE between # " & P_Dt1 & "# and # " & P_Dt2 & "# and transferout.invoicetype<>1 "
         ElseIf qtype = 3 Then
             sql = "SELECT sale.invno AS INVNO,sale.invdate AS INVDATE,SALE.duedate AS DUEDATE,sale.gross AS GROSS,sale.paid AS PAID,party.pname,party.address1,party.city,party.interestrate AS INTRATE FROM (salE LEFT JOIN party ON party.pcode=sale.pcode) WHERE  PARTY.PCODE IN(" & P_TPROD1 & ") AND SALE.DUEDATE between # " & P_Dt1 & "# and # " & P_Dt2 & "# and sale.invoicetype<>1   "
-            sql = sql & " UNION SELECT TRANSFEROUT.invno AS INVNO,TRANSFEROUT.invdate AS INVDATE,TRANSFEROUT.duedate AS DUEDATE,TRANSFEROUT.gross AS GROSS,TRANSFEROUT.paid AS PAID,party.pname,party.address1,party.city,party.interestrate AS INTRATE FROM (TRANSFEROUT LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE  PARTY.PCODE IN(" & P_TPROD1 & ")AND TRANSFEROUT.DUEDATE between # " & P_Dt1 & "# and # " & P_Dt2 & "# and transferout.invoicetype<>1 "
+            sql = sql & " UNION ALL SELECT TRANSFEROUT.invno AS INVNO,TRANSFEROUT.invdate AS INVDATE,TRANSFEROUT.duedate AS DUEDATE,TRANSFEROUT.gross AS GROSS,TRANSFEROUT.paid AS PAID,party.pname,party.address1,party.city,party.interestrate AS INTRATE FROM (TRANSFEROUT LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE  PARTY.PCODE IN(" & P_TPROD1 & ")AND TRANSFEROUT.DUEDATE between # " & P_Dt1 & "# and # " & P_Dt2 & "# and transferout.invoicetype<>1 "
         End If
 
         If sw_jrl = 1 Then
@@ -145,6 +145,8 @@ Partial Public Class ReportEssReport2Net
             If Val(nno) = 1 Then
                 ps = pmsSetProcess("Please Wait !!! Preparing Report.....", MsgString)
             ElseIf pmsProcessStatus(ps, "") Then
+                pmsCloseProcess(ps)
+                Cn.Close()
                 Exit Sub
             End If
             pgstr = "Gathering Information....."

@@ -100,7 +100,7 @@ Partial Public Class ReportEssReport2Net
             & " FROM PURCHASE LEFT JOIN party ON party.pcode=PURCHASE.pcode" _
             & " WHERE PURCHASE.invoicetype<>1 AND purchase.duedate BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             lalert = lalert _
-             & " UNION " _
+             & " UNION ALL " _
              & "SELECT TRANSFERIN.SNO AS INVNO,TRANSFERIN.Sdate AS INVDATE,TRANSFERIN.duedate AS DUEDATE,TRANSFERIN.gross AS GROSS,TRANSFERIN.paid AS PAID,party.pname,party.address1,party.city," _
              & "party.interestrate AS INTRATE FROM (TRANSFERIN LEFT JOIN party ON party.pcode=TRANSFERIN.pcode) WHERE " _
              & " PARTY.PCODE IN(" & P_TPROD1 & ")AND TRANSFERIN.DUEDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferIN.invoicetype<>1 ORDER BY PNAME,INVDATE,invno"
@@ -121,7 +121,7 @@ Partial Public Class ReportEssReport2Net
                 If Val(ldays_between) = 1 Then
                     lret = pmsSetProcess("Please Wait !!! Preparing Report.....", mline)
                 Else
-                    If pmsProcessStatus(lret, "") Then Exit Sub
+                    If pmsProcessStatus(lret, "") Then pmsCloseProcess(lret) : cn.Close() : Exit Sub
                 End If
                 msg_string = "Gathering Information....."
 

@@ -111,7 +111,7 @@ Partial Public Class ReportEssReport2Net
                   "party.pname, party.address1, party.city, party.interestrate AS INTRATE " & _
                   "FROM PURCHASE LEFT JOIN party ON party.pcode=PURCHASE.pcode WHERE PURCHASE.invoicetype<>1 AND purchase.duedate BETWEEN # " _
                    & p_Dt1 & "# and # " & p_Dt2 & "# "
-            AS1 = AS1 & " UNION SELECT TRANSFERIN.SNO AS INVNO," _
+            AS1 = AS1 & " UNION ALL SELECT TRANSFERIN.SNO AS INVNO," _
                 & "TRANSFERIN.Sdate AS INVDATE,TRANSFERIN.duedate AS DUEDATE," _
                 & "TRANSFERIN.gross AS GROSS,TRANSFERIN.paid AS PAID," _
                  & "party.pname,party.address1,party.city,party.interestrate AS INTRATE" _

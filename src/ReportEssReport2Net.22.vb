@@ -398,7 +398,7 @@ Partial Public Class ReportEssReport2Net
                 If Val(IBall) = 1 Then
                     PMStatusID = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
                 Else
-                    If pmsProcessStatus(PMStatusID, "") Then Exit Sub
+                    If pmsProcessStatus(PMStatusID, "") Then pmsCloseProcess(PMStatusID) : con.Close() : Exit Sub
                 End If
                 Process = "Gathering Information....."
 
@@ -435,7 +435,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 19, (rs_PARTY.Fields("prefby").Value).ToString)
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 20, (rs_PARTY.Fields("billingon").Value).ToString)
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 21, (rs_PARTY.Fields("statecode").Value).ToString)
-            myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 22, (rs_PARTY.Fields("state").Value).ToString)
+            myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 22, (rs_PARTY.Fields("statename").Value).ToString)
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 23, (rs_PARTY.Fields("pancardno").Value).ToString)
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 24, (rs_PARTY.Fields("Aadhaarno").Value).ToString)
             ' Party type codes 0 to 4 are shown by name. Any other value leaves the column blank.

@@ -147,6 +147,8 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If JK_Modprogress.JK_ReSetProgressbar("Product wise Loss Report...Preparing... ", "Plz Wait...", 0, 0, "", -1) = True Then
+                cn.Close()
+                JK_Modprogress.JK_CloseProgressbar()
                 Exit Sub
             End If
             If GTYPE = 1 Then
@@ -199,19 +201,25 @@ Partial Public Class ReportEssReport2Net
                 str2 = str2 & "FROM ((((((Transferout LEFT JOIN Transferoutdetail On TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO) LEFT JOIN PARTY AS SPARTY ON TRANSFEROUT.PCODE=SPARTY.PCODE) LEFT JOIN Product On PRODUCT.PNO1=TRANSFEROUTDETAIL.PNO1) LEFT JOIN Stock On STOCK.PNO1=TRANSFEROUTDETAIL.PNO1) LEFT JOIN PARTY On PARTY.PCODE=PRODUCT.COMPANY) LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE) LEFT JOIN STATEMASTER AS STMASTER ON SPARTY.STATECODE=STMASTER.STATECODE Where Transferoutdetail.Batchno = Stock.Batchno"
                 str2 = str2 & " And Transferout.Invdate between # " & p_Dt1 & "# And # " & p_Dt2 & "# And PRODUCT.COMPANY In(" & p_tprod1 & ")"
 
-                strSql = dr1 & " Union " & str2 & " Order By " & Tgroup & " Invdate,Invno"
+                strSql = dr1 & " Union All " & str2 & " Order By " & Tgroup & " Invdate,Invno"
             End If
             Rs = Nothing
             Rs = New ADODB.Recordset
             Rs.Open(strSql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             tprevrec = Rs.RecordCount
             If JK_Modprogress.JK_ReSetProgressbar("Product wise Loss Report...Preparing... ", "Plz Wait...", 0, 0, "", -1) = True Then
+                Rs.Close()
+                cn.Close()
+                JK_Modprogress.JK_CloseProgressbar()
                 Exit Sub
             Else
                 If tprevrec > 0 Then
                     totrec = Rs.RecordCount
                     Do While Rs.EOF <> True
                         If JK_Modprogress.JK_ReSetProgressbar("Product wise Loss Report...Preparing... ", "Plz Wait...", 0, 0, "", -1) = True Then
+                            Rs.Close()
+                            cn.Close()
+                            JK_Modprogress.JK_CloseProgressbar()
                             Exit Sub
                         End If
                         If GTYPE = 1 Then
@@ -465,6 +473,9 @@ Partial Public Class ReportEssReport2Net
                             l = l + 1
                         End If
                         If JK_Modprogress.JK_ReSetProgressbar("Product wise Loss Report...Preparing... ", "Plz Wait...", 0, 0, "", -1) = True Then
+                            Rs.Close()
+                            cn.Close()
+                            JK_Modprogress.JK_CloseProgressbar()
                             Exit Sub
                         End If
                         Rs.MoveNext()

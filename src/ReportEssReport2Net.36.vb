@@ -138,7 +138,7 @@ Partial Public Class ReportEssReport2Net
                         " LEFT JOIN Stock On STOCK.PNO1=TRANSFEROUTDETAIL.PNO1)" & _
                         " LEFT JOIN PARTY On PARTY.PCODE=PRODUCT.COMPANY" & _
                         " Where Transferoutdetail.Batchno = Stock.Batchno And Transferout.Invdate between # " & p_Dt1 & "# And # " & p_Dt2 & "# And PRODUCT.COMPANY In(" & p_tprod1 & ")"
-                SQLs1 = SQLs1 & " Union " & SQLs2 & " Order By " & tcomp & " Invdate,Invno"
+                SQLs1 = SQLs1 & " Union All " & SQLs2 & " Order By " & tcomp & " Invdate,Invno"
             End If
             j = Nothing
             j = New Recordset
@@ -154,7 +154,12 @@ Partial Public Class ReportEssReport2Net
                         If Val(tcnt) = 1 Then
                             tt = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", LocalMsg)
                         Else
-                            If SK_ModGlobal.pmsProcessStatus(tt, "") Then Exit Sub
+                            If SK_ModGlobal.pmsProcessStatus(tt, "") Then
+                                j.Close()
+                                Cons.Close()
+                                Call SK_ModGlobal.pmsCloseProcess(tt)
+                                Exit Sub
+                            End If
                         End If
                         tstr = "Gathering Information....."
                     End If

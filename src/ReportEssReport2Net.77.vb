@@ -87,10 +87,10 @@ Partial Public Class ReportEssReport2Net
                             " Transferoutdetail.Rate <> Stock.TradeRate And" & _
                             " Transferoutdetail.Rate <> Stock.Instrate And" & _
                             " Transferout.Invdate between #" & p_Dt1 & "#" & " And #" & p_Dt2 & "#"
-                    ' UNION without ALL drops identical rows, so two identical detail lines
-                    ' collapse into one. The final ORDER BY applies to the whole union and must
-                    ' use the column aliases. Both SELECTs must keep the same column order.
-                    qsql = tsql & " Union " & psql & " Order By Invdate,Type ,Invno"
+                    ' UNION ALL keeps every row, so two identical detail lines both count. The
+                    ' final ORDER BY applies to the whole union and must use the column aliases.
+                    ' Both SELECTs must keep the same column order.
+                    qsql = tsql & " Union All " & psql & " Order By Invdate,Type ,Invno"
             End Select
 
             ' Setting Rows to 1 drops rows from an earlier run and keeps only the header row.
@@ -173,6 +173,9 @@ Partial Public Class ReportEssReport2Net
                         jj = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", TitleBarInformation)
                     Else
                         If SK_ModGlobal.pmsProcessStatus(jj, "") Then
+                            SK_ModGlobal.pmsCloseProcess(jj)
+                            rstr.Close()
+                            cnn.Close()
                             Exit Sub
                         End If
                     End If
