@@ -67,11 +67,13 @@ Partial Public Class ReportEssReport2Net
 
             ' A return of 5 ends the report before anything is built.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                MyConn.Close()
                 Exit Sub
             End If
         Else
             If Not IsDate(Module1.ReportFromDate) Or Module1.ReportFromDate = "12:00:00 AM" Or Not IsDate(Module1.EndDate) Or Module1.EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    MyConn.Close()
                     Exit Sub
                 End If
             End If
@@ -94,9 +96,11 @@ Partial Public Class ReportEssReport2Net
 
         ' When cbCheckReject is ticked, no grid is built.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            MyConn.Close()
         Else
             ' A single row is only the heading row, so there are no parties to report on.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                MyConn.Close()
                 Exit Sub
             End If
 

@@ -148,9 +148,14 @@ Partial Public Class ReportEssReport2Net
                     If Val(mLineNo) = 1 Then
                         mI = pmsSetProcess("Please Wait !!! Preparing Report.....", mIStr)
                     Else
-                        ' A True status ends the method at once. The grid keeps the rows built so
-                        ' far, and none of the closing steps below run.
-                        If pmsProcessStatus(mI, "") = True Then Exit Sub
+                        ' A True status closes the recordset, the connection and the progress
+                        ' display and ends the method. The grid keeps the rows built so far.
+                        If pmsProcessStatus(mI, "") = True Then
+                            rSale.Close()
+                            mCnt.Close()
+                            pmsCloseProcess(mI)
+                            Exit Sub
+                        End If
                     End If
                     Input1 = "Gathering Information....."
                     ' Each detail row first appends a grid row; mK is the index of that new row. A

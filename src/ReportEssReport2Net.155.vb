@@ -178,11 +178,17 @@ Partial Public Class ReportEssReport2Net
 
                 ReportTitle = "Party Birth Date && Important Date Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                 ' The progress window opens on the first record. When a later status check returns
-                ' True, the method exits at once and skips the display and logging below.
+                ' True, the method closes the recordset, the connection and the progress window
+                ' and exits, skipping the display and logging below.
                 If Val(asIndex) = 1 Then
                     processKey = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportTitle)
                 Else
-                    If pmsProcessStatus(processKey, "") Then Exit Sub
+                    If pmsProcessStatus(processKey, "") Then
+                        asRecordset.Close()
+                        asConnection.Close()
+                        pmsCloseProcess(processKey)
+                        Exit Sub
+                    End If
                 End If
 
                 ReportFilters = "Gathering Information....."

@@ -141,7 +141,12 @@ Partial Public Class ReportEssReport2Net
                         If Val(rowno) = 1 Then
                             lngProcessID1 = pmsSetProcess("Please Wait !!! Preparing Report.....", strCurrTaskStatus)
                         Else
-                            If pmsProcessStatus(lngProcessID1, "") = True Then Exit Sub
+                            If pmsProcessStatus(lngProcessID1, "") = True Then
+                                rs.Close()
+                                myconn.Close()
+                                pmsCloseProcess(lngProcessID1)
+                                Exit Sub
+                            End If
                         End If
 
                         InCoupon = "Gathering Information....."

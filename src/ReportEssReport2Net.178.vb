@@ -121,12 +121,18 @@ Partial Public Class ReportEssReport2Net
 
                         FrmCaption = "Pending Purchase Order (SuMMary) From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                         ' AbsolutePosition starts at 1. The first row opens the progress window
-                        ' and later rows poll it. A True result ends the report at once, with no
+                        ' and later rows poll it. A True result closes the recordset, the
+                        ' connection and the progress window and ends the report, with no
                         ' totals row and no log entry.
                         If Val(srow) = 1 Then
                             Pbarid = pmsSetProcess("Please Wait !!! Preparing Report.....", FrmCaption)
                         Else
-                            If pmsProcessStatus(Pbarid, "") = True Then Exit Sub
+                            If pmsProcessStatus(Pbarid, "") = True Then
+                                rsTmp.Close()
+                                cn.Close()
+                                pmsCloseProcess((Pbarid))
+                                Exit Sub
+                            End If
                         End If
 
                         StatusMsg = "Gathering Information....."

@@ -310,7 +310,8 @@ Partial Public Class ReportEssReport2Net
             PrevAcctype = Rs1.Fields("groupname").Value
             ' Progress is shown only when letterformat is 0. The first record (AbsolutePosition 1)
             ' starts the progress display, and each later record polls it. A true poll result ends
-            ' the Sub at once: rows written so far stay, and the closing steps below do not run.
+            ' the Sub after closing the recordset, the connection and the progress display: rows
+            ' written so far stay, and the user log below is not written.
             If letterformat = 0 Then
                 PB = Rs1.AbsolutePosition
                 LC = PB
@@ -319,7 +320,7 @@ Partial Public Class ReportEssReport2Net
                     PrevQty = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportTitle2)
                 Else
 
-                    If pmsProcessStatus(PrevQty, "") Then : Exit Sub : End If
+                    If pmsProcessStatus(PrevQty, "") Then : Rs1.Close() : MyConn.Close() : pmsCloseProcess(PrevQty) : Exit Sub : End If
                 End If
                 ProcessLabel = "Gathering Information....."
             End If

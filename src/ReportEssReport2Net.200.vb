@@ -130,11 +130,13 @@ Partial Public Class ReportEssReport2Net
             ' A return of 5 ends the report with no drill-down entry. The function then returns
             ' Nothing, not retval11.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                concheck.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    concheck.Close()
                     Exit Function
                 End If
             End If
@@ -186,6 +188,8 @@ Partial Public Class ReportEssReport2Net
 
         Call Sk_LoadCusparty(ParamName, 1, DOC, ReadyOnly, CplInsigns, 1, concheck, 0, "", "SHOW CASES", DQ, 0, CITY, PnameList, pnolist, 1, concheck, ParamName2, 1, DOC2, ReadyOnly2, CplInsigns2, 1, concheck, DQ2, 0, "Group,Code", "1200,800", "1,1", 1, concheck, "", 0, 0, 0, 0, 0, 0, 0, False, param2, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            concheck.Close()
             Exit Function
         End If
         ' A single row is only the header, meaning no selection list, so no report is run.
@@ -229,6 +233,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         If GroupPnoList = "" Then
+            SK_FrmCusparty.Close()
+            concheck.Close()
             Exit Function
         End If
 
@@ -417,11 +423,13 @@ Partial Public Class ReportEssReport2Net
             End If
             retrec.Close()
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                concheck.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    concheck.Close()
                     Exit Function
                 End If
             End If
@@ -453,6 +461,8 @@ Partial Public Class ReportEssReport2Net
         zList = "1"
         Call Sk_LoadCusparty(Param1, 1, DQ1, MasterSubCodelist, zList, 2, concheck, 0, "", "", HeadList3, 1, OrdList, MasterSubCodelist, zList, 2, concheck, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, HeadList, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            concheck.Close()
             Exit Function
         End If
 

@@ -55,6 +55,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A return of 5 from the date dialog ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                MainConnection.Close()
                 Exit Function
             End If
 
@@ -63,6 +64,7 @@ Partial Public Class ReportEssReport2Net
             If IsDate(Module1.ReportFromDate) = False Or Module1.ReportFromDate = "12:00:00 AM" Or (IsDate(Module1.EndDate) = False Or Module1.EndDate = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    MainConnection.Close()
                     Exit Function
 
                 End If
@@ -151,7 +153,8 @@ Partial Public Class ReportEssReport2Net
 
         ' When the user rejects the form, no report runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            MainConnection.Close()
         Else
 
             ' This collects row numbers of the checked types, not type names, e.g. rows 1 and 3
@@ -227,6 +230,8 @@ Partial Public Class ReportEssReport2Net
 
             If SS1 = "" Then
                 MsgBox("Select Party First" & " !!!")
+                SK_FrmCusparty.Close()
+                MainConnection.Close()
                 Exit Function
             End If
 

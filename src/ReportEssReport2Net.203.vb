@@ -335,9 +335,9 @@ Partial Public Class ReportEssReport2Net
                     Do While Not rsv.EOF
 
                         ' Only the voucher loop drives the progress window. The first voucher row
-                        ' (AbsolutePosition 1) opens it, and each later row polls it. Leaving
-                        ' through Exit Sub skips the user log, pmsCloseProcess and the recordset
-                        ' and connection closes further down.
+                        ' (AbsolutePosition 1) opens it, and each later row polls it. Cancelling
+                        ' closes the recordsets, the connection and the progress window and
+                        ' leaves through Exit Sub, skipping the user log further down.
                         lval = rsv.AbsolutePosition
 
                         repcount = lval
@@ -346,7 +346,14 @@ Partial Public Class ReportEssReport2Net
                         If Val(repcount) = 1 Then
                             j11 = pmsSetProcess("Please Wait !!! Preparing Report.....", sl)
                         Else
-                            If pmsProcessStatus(j11, "") = True Then Exit Sub
+                            If pmsProcessStatus(j11, "") = True Then
+                                rsm.Close()
+                                rsv.Close()
+                                rsj.Close()
+                                K_Conn.Close()
+                                Call pmsCloseProcess(j11)
+                                Exit Sub
+                            End If
                         End If
 
                         ss_sql = "Gathering Information....."

@@ -53,12 +53,14 @@ Partial Public Class ReportEssReport2Net
             Rsf.Close()
             ' A dialog result of 5 ends the function before any query is built.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' With the shared report date, the dialog is shown only when either date is missing.
             If IsDate(ReportFromDate) = False Or CDate(ReportFromDate) = "12:00:00 AM" Or IsDate(EndDate) = False Or CDate(EndDate) = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,8 @@ Partial Public Class ReportEssReport2Net
 
         ' When the reject box is ticked, no report is built and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
             ' A single row means the list has only its header and no types to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function

@@ -116,10 +116,14 @@ Partial Public Class ReportEssReport2Net
                     If Val(mRecno) = 1 Then
                         myStatus = pmsSetProcess("Please Wait !!! Preparing Report.....", MyTime)
                     Else
-                        ' A True result ends the method here. The recordset and connection are
-                        ' not closed, the user log is not written and the progress display is
-                        ' not closed.
-                        If pmsProcessStatus(myStatus, "") Then Exit Sub
+                        ' A True result closes the recordset, the connection and the progress
+                        ' display and ends the method here. The user log is not written.
+                        If pmsProcessStatus(myStatus, "") Then
+                            rs_CostMast.Close()
+                            cnt.Close()
+                            Call pmsCloseProcess(myStatus)
+                            Exit Sub
+                        End If
                     End If
 
                     payname = "Gathering Information....."

@@ -46,12 +46,14 @@ Partial Public Class ReportEssReport2Net
             RSyear.Close()
             ' DISPLAY DIALOGUE BOXES
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn_pms.Close()
                 Return Nothing
             End If
         Else
             ' DISPLAY DIALOGUE BOXES
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn_pms.Close()
                     Return Nothing
                 End If
             End If
@@ -84,9 +86,13 @@ Partial Public Class ReportEssReport2Net
         Sk_ModCusparty.Sk_LoadCusparty(tsql, 0, sfld, fldw, tleft, 1, cn_pms, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, head, "", "", False)
         ' When cbCheckReject is ticked nothing runs, and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn_pms.Close()
           Else
             ' One row means only the header row, so there is no group to report.
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn_pms.Close()
                 Return Nothing
             End If
             Dim k As Integer

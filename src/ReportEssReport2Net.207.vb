@@ -123,7 +123,12 @@ Partial Public Class ReportEssReport2Net
 					If Val(convar) = 1 Then
 						Me_i = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", savebreakname1)
 					Else
-						If SK_ModGlobal.pmsProcessStatus(Me_i, "") Then Exit Sub
+						If SK_ModGlobal.pmsProcessStatus(Me_i, "") Then
+							rs_cnt22.Close()
+							con.Close()
+							SK_ModGlobal.pmsCloseProcess(Me_i)
+							Exit Sub
+						End If
 					End If
 					vmessage1 = "Gathering Information....."
 

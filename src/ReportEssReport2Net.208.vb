@@ -84,7 +84,7 @@ Partial Public Class ReportEssReport2Net
         ' When the selection is rejected, no branch runs and the function returns without a
         ' result.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            con.Close()
 
         ElseIf Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             Exit Function
@@ -105,6 +105,7 @@ Partial Public Class ReportEssReport2Net
             Dim PartyList As String
             ' A single row is just the header, so there are no parties to choose.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                con.Close()
                 Exit Function
             Else
                 ' Column 1 holds the tick flag and column 3 the party code; ticked codes are

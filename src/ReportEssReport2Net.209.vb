@@ -99,7 +99,12 @@ Partial Public Class ReportEssReport2Net
                     If Val(l) = 1 Then
                         i = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
                     Else
-                        If pmsProcessStatus(i, "") Then Exit Sub
+                        If pmsProcessStatus(i, "") Then
+                            MRS.Close()
+                            m.Close()
+                            pmsCloseProcess(i)
+                            Exit Sub
+                        End If
                     End If
                     wmsg = "Gathering Information....."
                     TRNSF = MRS.Fields("PNAME").Value

@@ -54,11 +54,13 @@ Partial Public Class ReportEssReport2Net
             rsCompany.Close()
             ' A dialog result of 5 ends the report without output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                objEssReportBuss.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = CDate("12:00:00 AM") Or (Not IsDate(EndDate) Or EndDate = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    objEssReportBuss.Close()
                     Exit Function
                 End If
             End If
@@ -91,6 +93,7 @@ Partial Public Class ReportEssReport2Net
         ' Reject on the picker ends the step with nothing recorded on the stack.
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
 
+            objEssReportBuss.Close()
             Exit Function
 
         Else
@@ -109,7 +112,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A single row is only the header, so no parties exist and the function returns
             ' Nothing.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then objEssReportBuss.Close() : Exit Function
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If (SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1) Then
                     If NOPart = "" Then
@@ -145,7 +148,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf SK_FrmCusparty.MSHFlexGrid3.TextMatrix(2, 1) = 1 Then
                 substringd = 2
             End If
-            If NOPart = "" Then Exit Function
+            If NOPart = "" Then objEssReportBuss.Close() : Exit Function
             ' DispStack is ByVal, so the new depth reaches the caller only through retval11.
             ' DispRecord is an array, so the rows written here are visible to the caller.
             DispStack = DispStack + 1

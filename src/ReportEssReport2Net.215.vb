@@ -297,9 +297,11 @@ executive:
         Exit Sub
 
 Jumpwhere:
+        cn.Close()
         Exit Sub
 
 JumpWherercv:
+        cn.Close()
         Exit Sub
 
     End Sub

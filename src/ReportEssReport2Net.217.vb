@@ -55,12 +55,14 @@ Partial Public Class ReportEssReport2Net
             ' On this branch the date dialog is always shown; a result of 5 ends the report before
             ' the grid is filled.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cndb.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog opens only when a date is missing or unset.
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cndb.Close()
                     Exit Function
                 End If
             End If
@@ -82,7 +84,7 @@ Partial Public Class ReportEssReport2Net
 
         myform.Show()
         JK_ShowProgressbar("EMI Listing Report ", "Preparing...", myform)
-        If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...") = True Then Exit Function
+        If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...") = True Then JK_CloseProgressbar() : cndb.Close() : Exit Function
 
 
 
@@ -124,6 +126,8 @@ Partial Public Class ReportEssReport2Net
         ' this loop runs over a row.
         While (I <= myform.MSHFlexGrid1.Rows - 1)
             If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...") = True Then
+                JK_CloseProgressbar()
+                cndb.Close()
                 Exit Function
             End If
             j = 0

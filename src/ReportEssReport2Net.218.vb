@@ -55,6 +55,7 @@ Partial Public Class ReportEssReport2Net
             End If
             Rsdatecheck.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Conn.Close()
                 Exit Function
             End If
         Else
@@ -62,6 +63,7 @@ Partial Public Class ReportEssReport2Net
             ' range is missing.
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Conn.Close()
                     Exit Function
                 End If
             End If
@@ -94,9 +96,11 @@ Partial Public Class ReportEssReport2Net
         ' Rejecting the dialog, or getting only the header row back, ends the report before
         ' anything is pushed onto the redisplay stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Conn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Conn.Close()
             Exit Function
         End If
         ' Column 1 holds the tick and column 2 the district name. Apostrophes are doubled so that
@@ -159,10 +163,12 @@ Partial Public Class ReportEssReport2Net
                                   1, Conn, 0, "", "Detail", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", _
                                   0, 0, 0, 0, 0, 0, 0, False, REportTitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Conn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Conn.Close()
             Exit Function
         End If
         ' Column 3 of the party grid holds pcode, because the tick occupies column 1. The result

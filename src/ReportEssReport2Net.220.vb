@@ -92,6 +92,8 @@ Partial Public Class ReportEssReport2Net
         Rs.Open(sqlstr, bCn, 3)
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...",
               0, 0, "", -1) = True Then
+            JK_CloseProgressbar()
+            bCn.Close()
             Exit Sub
         End If
         Dim newname, newname1, newname2 As Object
@@ -108,6 +110,8 @@ Partial Public Class ReportEssReport2Net
         While Not Rs.EOF
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...",
                   0, 0, "", -1) = True Then
+                JK_CloseProgressbar()
+                bCn.Close()
                 Exit Sub
             End If
             i = 0

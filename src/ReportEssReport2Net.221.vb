@@ -87,6 +87,8 @@ Partial Public Class ReportEssReport2Net
 
 
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+            JK_CloseProgressbar()
+            tcon.Close()
             Exit Sub
         End If
 
@@ -115,6 +117,8 @@ Partial Public Class ReportEssReport2Net
         While Not rsmrreg.EOF
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+                JK_CloseProgressbar()
+                tcon.Close()
                 Exit Sub
             End If
 
@@ -286,6 +290,8 @@ Partial Public Class ReportEssReport2Net
 
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+                JK_CloseProgressbar()
+                tcon.Close()
                 Exit Sub
             End If
 

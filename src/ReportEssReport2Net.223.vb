@@ -99,6 +99,8 @@ Partial Public Class ReportEssReport2Net
         rsemi1 = New ADODB.Recordset
         rsemi1.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+            JK_Modprogress.JK_CloseProgressbar()
+            oconn.Close()
             Exit Sub
         End If
         str = "select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT,sum(TOTEMIAMT1) AS TOTEMIAMT,SUM(TOTPAID1) AS TOTPAID, SUM(TOTADJAMT1) AS TOTADJAMT, SUM(TOTDUEAMT1) AS TOTDUEAMT " & _
@@ -115,6 +117,8 @@ Partial Public Class ReportEssReport2Net
         rsemi = New ADODB.Recordset
         rsemi.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+            JK_Modprogress.JK_CloseProgressbar()
+            oconn.Close()
             Exit Sub
         End If
         tempdistrict = ""
@@ -126,6 +130,8 @@ Partial Public Class ReportEssReport2Net
         j = 2
         While Not rsemi.EOF
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+                JK_Modprogress.JK_CloseProgressbar()
+                oconn.Close()
                 Exit Sub
             End If
             tempdistno = rsemi.Fields("DISTRICTNAME").Value
@@ -196,6 +202,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
+                JK_Modprogress.JK_CloseProgressbar()
+                oconn.Close()
                 Exit Sub
             End If
             cnt = cnt + 1

@@ -33,10 +33,10 @@ Partial Public Class ReportEssReport2Net
             rsDteRange.Close()
             ' A dialog result of 5 ends the report before the party selection and grid are
             ' touched.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
             End If
         End If
 
@@ -55,10 +55,11 @@ Partial Public Class ReportEssReport2Net
         Dim Exclude As Integer
         Dim numstr As String
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            CN.Close()
             Exit Function
         End If
         ' A single row means only the header is present, so there are no parties to choose from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then CN.Close() : Exit Function
         ' Rows with 1 in column 1 are the ticked ones. Their column 3 codes are joined with
         ' commas, for example "12,15,20".
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -84,6 +85,7 @@ Partial Public Class ReportEssReport2Net
             Next i
         End If
         If numstr = "" Then
+            CN.Close()
             Exit Function
         End If
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, CSng(myform.Label3.Font.size), FontStyle.Bold)
@@ -267,5 +269,6 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_TextMatrix(xaxis, 9, Format(gtotal, "########0.00"))
         xaxis = myform.MSHFlexGrid1.rows
         myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
+        CN.Close()
     End Function
 End Class

@@ -50,11 +50,11 @@ Public Function SK_StatReportDatewise_main(ByVal myform As Object, ByVal constri
         End If
         sRs.Close()
         ' A dialog result of 5 leaves before the report is built or the stack is pushed.
-        If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+        If Sk_CallDateDialog(constring, 0) = 5 Then mycon.Close() : Exit Function
     Else
         ' With the universal report date, the dialog appears only when a date is missing.
         If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then mycon.Close() : Exit Function
         End If
     End If
     fdt = Format(ReportFromDate, "MM/dd/yyyy")

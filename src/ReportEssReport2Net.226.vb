@@ -268,7 +268,7 @@ Partial Public Class ReportEssReport2Net
 			' open processing form
 			h1 = pmsSetProcess("Please Wait !!! Preparing Report.....", Title)
 		Else
-			If pmsProcessStatus(h1, "") Then Exit Sub
+			If pmsProcessStatus(h1, "") Then pmsCloseProcess(h1) : con.Close() : Exit Sub
 		End If
 		
 		h2 = "Gathering Information....."

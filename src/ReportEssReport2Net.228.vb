@@ -120,11 +120,13 @@ Partial Public Class ReportEssReport2Net
             End If
             rscompd.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                DbTest.Close()
                 Return Nothing
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or (IsDate(EndDate) = False Or EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    DbTest.Close()
                     Return Nothing
                 End If
             End If
@@ -157,6 +159,7 @@ Partial Public Class ReportEssReport2Net
         CleardateTitle = "Select Invoice Type Transacted Clearing Date"
         Sk_LoadCusparty(sqlstr, 1, selectnotto, selectto, DispAccNo, 1, DbTest, 0, "", "", Cleardatein, 1, selectnotto, selectto, DispAccNo, 2, DbTest, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CleardateTitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            DbTest.Close()
             Exit Function
         End If
 

@@ -320,12 +320,14 @@ Partial Public Class ReportEssReport2Net
                         mrepname = "Bank Clear Date From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
                         ' On later rows, if pmsProcessStatus returns True the sub leaves at once.
-                        ' The grid stays as filled so far, and the process close, user log and
-                        ' connection close below are not reached. This check runs only in the
+                        ' The grid stays as filled so far; the process window and connection are
+                        ' closed, and the user log below is not reached. This check runs only in the
                         ' money receipt loop.
                         If Val(p_mrp) = 1 Then
                             M_Process = pmsSetProcess("Please Wait !!! Preparing Report.....", mrepname)
                         ElseIf pmsProcessStatus(M_Process, "") Then
+                            pmsCloseProcess(M_Process)
+                            Mod_cn.Close()
                             Exit Sub
                         End If
 

@@ -74,6 +74,7 @@ Partial Public Class ReportEssReport2Net
             ' A dialog result of 5 ends the run before anything is written to temp or to the
             ' history.
             If dvals = 5 Then
+                cnn.Close()
                 Exit Function
             End If
         Else
@@ -82,6 +83,7 @@ Partial Public Class ReportEssReport2Net
                 Dim dvals As Object
                 dvals = Sk_CallDateDialog(constring, 0)
                 If dvals = 5 Then
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -119,10 +121,11 @@ Partial Public Class ReportEssReport2Net
         Call Sk_LoadCusparty(str, 0, , wWidth, , 1, cnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, wTitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cnn.Close()
         Else
             ' A grid with only its header row has no districts to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cnn.Close()
                 Exit Function
             End If
 
@@ -183,6 +186,7 @@ Partial Public Class ReportEssReport2Net
             If chk = 0 Then
                 MsgBox("Pls Select HQtr...!!! ")
 
+                cnn.Close()
                 Exit Function
             End If
 

@@ -175,6 +175,8 @@ Partial Public Class ReportEssReport2Net
                 iRetBarNo = pmsSetProcess("Please Wait !!! Preparing Report.....", mydstring)
             Else
                 If pmsProcessStatus(iRetBarNo, "") Then
+                    pmsCloseProcess(iRetBarNo)
+                    cn.Close()
                     Exit Sub
                 End If
             End If

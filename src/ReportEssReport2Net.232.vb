@@ -55,10 +55,10 @@ Partial Public Class ReportEssReport2Net
             End If
             rs11.Close()
             ' If the date dialog returns 5, the report ends here without running.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con1.Close() : Exit Function
         Else
             If Not (IsDate(ReportFromDate)) Or ReportFromDate = "12:00:00 AM" Or Not (IsDate(EndDate)) Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con1.Close() : Exit Function
             End If
         End If
 
@@ -103,6 +103,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A single row is only the header, so there are no headquarters to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con1.Close()
                 Exit Function
             End If
 
@@ -195,6 +196,7 @@ Partial Public Class ReportEssReport2Net
                 Return retval11
             End If
         End If
+        If con1.State = 1 Then con1.Close()
 
     End Function
 

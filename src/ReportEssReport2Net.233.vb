@@ -186,6 +186,9 @@ Partial Public Class ReportEssReport2Net
                 Process = pmsSetProcess("Please Wait !!! Preparing Report.....", subhead)
             Else
                 If pmsProcessStatus(Process, "") Then
+                    brec.Close()
+                    pmsCloseProcess(Process)
+                    cn.Close()
                     Exit Sub
                 End If
             End If

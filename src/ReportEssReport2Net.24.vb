@@ -218,7 +218,7 @@ Partial Public Class ReportEssReport2Net
             If (Val((lcnt)) = 1) Then
                 flag = pmsSetProcess(("Please Wait !!! Preparing Report....."), (hu))
             Else
-                If (pmsProcessStatus((flag), (""))) Then Exit Sub
+                If (pmsProcessStatus((flag), (""))) Then rs.Close() : pmsCloseProcess(flag) : strConnection.Close() : Exit Sub
             End If
             msg = ("Gathering Information.....")
             myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)

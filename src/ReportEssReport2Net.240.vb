@@ -281,10 +281,10 @@ Partial Public Class ReportEssReport2Net
 
 
             ' A dialog result of 5 ends the report with no return value.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then TCon.Close() : Exit Function
         Else
             If (IsDate(ReportFromDate) = False) Or (ReportFromDate = "12:00:00 AM") Or (IsDate(EndDate) = False) Or (EndDate = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then TCon.Close() : Exit Function
             End If
         End If
 
@@ -325,13 +325,13 @@ Partial Public Class ReportEssReport2Net
         subhead = "Select Product Wise Report"
         Sk_LoadCusparty(sql1, 0, docname, comm, colwidth, 1, TCon, 0, "", "INCLUDE ALL TRANSACTION", colalign, 1, formula, col, record, 1, TCon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, subhead, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then TCon.Close() : Exit Function
 
         reccount = 0
         reccount1 = 0
         slctproducts = ""
         ' One row means the grid has only its header, so there are no products to choose.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then TCon.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Ticked rows have 1 in column 1. Their column 3 values are joined into a comma
             ' list.

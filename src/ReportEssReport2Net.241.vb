@@ -94,12 +94,14 @@ Partial Public Class ReportEssReport2Net
 
         ' A rejected dialog ends here without running the report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            DocConnection.Close()
             Exit Sub
         End If
         Dim cnt0, a1 As Integer
         cnt0 = 0
         ' Only the header row means there are no products to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            DocConnection.Close()
             Exit Sub
         End If
         For a1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1

@@ -98,10 +98,10 @@ Partial Public Class ReportEssReport2Net
             Rs_ReportDateFromCompany.Close()
             ' The date dialog still runs after the defaults are set. A result of 5 ends the report
             ' without output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         Else
             If (Not IsDate(ReportFromDate)) Or (ReportFromDate = "12:00:00 AM") Or (Not IsDate(EndDate)) Or (EndDate = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
             End If
         End If
 
@@ -148,10 +148,11 @@ Partial Public Class ReportEssReport2Net
         ' the two INCLUDE options in the order of othersql.
         Sk_LoadCusparty(sql2, 1, caption2, caption2width, captionrequired2, 2, con, 0, "", "", othersql, 1, othercaption, otherwidth, othercolformat, 1, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Other, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         End If
         ' A grid holding only its header row means nothing was chosen.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then con.Close() : Exit Function
         blnInvGrpReport = True
         blnIsSuppWiseReport = False
         blnIncTaxDetail = False
@@ -257,9 +258,10 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(sql2, 0, caption2, caption2width, captionrequired2, 1, con, 0, "", "Only Price Difference", othersql, 0, othercaption, otherwidth, othercolformat, 1, con, captionrequiredother, 1, captionrequired, captionwidth2, grpsql, 1, con, grpColCaption, 1, seccaption, secWidth, Seccolformat, 1, con, "", 0, 0, 0, 0, 0, 0, 0, False, Other, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then con.Close() : Exit Function
         Dim blnOnlyPriceDiff As Boolean
         ' The "Only Price Difference" choice selects the INVGroup report routines. Otherwise the
         ' WithoutINVGroup routines run.

@@ -57,12 +57,12 @@ Partial Public Class ReportEssReport2Net
             rs.Close()
 
             ' A dialog result of 5 ends without filling the grid or returning the dictionary.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
 
         Else
             If (IsDate(ReportFromDate) = False) Or (ReportFromDate = "12:00:00 AM") = True Or (IsDate(EndDate) = False) Or (EndDate = "12:00:00 AM") = True Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
             End If
         End If
@@ -86,6 +86,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(ss2, 1, strFieldSelection, strsortorder, strreporttype, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' If the reject box is checked, the function stops and no report is produced.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then '18/10/2006    Opening of Reject Stock Report
+            cn.Close()
             Exit Function
         End If
 

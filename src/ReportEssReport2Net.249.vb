@@ -271,5 +271,7 @@ Partial Public Class ReportEssReport2Net
         GC.Collect()
         Return (0)
 Bye:
+        JK_CloseProgressbar()
+        oCn.Close()
     End Function
 End Class

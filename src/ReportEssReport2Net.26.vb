@@ -206,6 +206,9 @@ Partial Public Class ReportEssReport2Net
                 prgProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", strTemp3)
             Else
                 If pmsProcessStatus(prgProcess, "") Then
+                    rs.Close()
+                    pmsCloseProcess(prgProcess)
+                    rpcn.Close()
                     Exit Sub
                 End If
             End If

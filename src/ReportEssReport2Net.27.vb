@@ -46,10 +46,10 @@ Partial Public Class ReportEssReport2Net
 
             apcrs6.Close()
             ' A dialog result of 5 ends the function without building the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then pccn.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then pccn.Close() : Exit Function
             End If
         End If
         ' Dates are passed on as month-first text, e.g. 1 April 2024 becomes "04/01/2024".
@@ -67,6 +67,7 @@ Partial Public Class ReportEssReport2Net
         '---------------------------------- Accept / Reject Cusparty code Start
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' A rejected selection ends here, so nothing is pushed on the display stack.
+            pccn.Close()
             Exit Function
         End If
 

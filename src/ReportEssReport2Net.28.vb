@@ -48,7 +48,7 @@ Partial Public Class ReportEssReport2Net
             Rsdt.Open(srch_Str, RsConn, 3, -1)
             t = 0
             While Rsdt.EOF = False
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 If PartyCodeStr = "" Then
                     PartyCodeStr = Rsdt.Fields("pcode").Value
                 Else
@@ -61,7 +61,7 @@ Partial Public Class ReportEssReport2Net
             x = Rsdt.RecordCount
 
             If P_RTYPE = 3 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
 
                 ' Type 3 joins purchases and transfers with UNION ALL and no ORDER BY, so the row
                 ' order follows the provider. GROSS and INV_AMT come back as text with no group
@@ -71,12 +71,12 @@ Partial Public Class ReportEssReport2Net
                 srch_Str = srch_Str & " UNION ALL SELECT TRANSFERIN.type +'-'+ TRANSFERIN.sno AS SNO,FORMAT(TRANSFERIN.sdate,'dd/MM/yy') as [DATE],TRANSFERIN.invno AS [INV NO], FORMAT(TRANSFERIN.invdate,'dd/MM/yy') AS [INV DATE],PARTY.PNAME AS COMPANY,FORMAT(TRANSFERIN.gross,'#########0.00') AS GROSS,FORMAT(TRANSFERIN.invamt,'#########0.00') AS INV_AMT, iif(TRANSFERIN.InvoiceType=1,'Cash','Credit') as [Inv Type], sum((TRANSFERINdetail.qtybilled+TRANSFERINdetail.qtyfree+TRANSFERINdetail.qtyrepl)* Mrp) as MrpVal,TRANSFERIN.type FROM (TRANSFERIN LEFT JOIN party ON party.pcode=TRANSFERIN.pcode)left join TRANSFERINdetail on TRANSFERIN.sno=TRANSFERINdetail.sno WHERE TRANSFERIN.SDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  group by TRANSFERIN.type ,TRANSFERIN.sno ,TRANSFERIN.sdate,TRANSFERIN.invno ,TRANSFERIN.invdate ,Party.Pname,TRANSFERIN.gross,TRANSFERIN.invamt,  TRANSFERIN.InvoiceType,TRANSFERIN.type"
 
             ElseIf P_RTYPE = 1 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 srch_Str = "SELECT purchase.type +'-'+ purchase.sno AS SNO,FORMAT(purchase.sdate,'dd/MM/yy') as [DATE],purchase.invno AS [INV NO],FORMAT(purchase.invdate,'dd/MM/yy') AS [INV DATE], PARTY.PNAME AS COMPANY,FORMAT(purchase.gross,'#########0.00') AS GROSS,FORMAT(purchase.invamt,'#########0.00') AS INV_AMT, iif(purchase.InvoiceType=1,'Cash','Credit') as [INV TYPE], sum((purchasedetail.qtybilled+purchasedetail.qtyfree+purchasedetail.qtyrepl)* Mrp) as MrpVal,purchase.type  FROM ((purchase LEFT JOIN party ON party.pcode=purchase.pcode)left join purchasedetail on purchase.sno=purchasedetail.sno) WHERE PURCHASE.SDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by purchase.type ,purchase.sno ,purchase.sdate,purchase.invno ,purchase.invdate ,Party.Pname,purchase.gross,purchase.invamt,  purchase.InvoiceType,purchase.type ORDER BY PURCHASE.sdate,PURCHASE.SNO"
 
 
             ElseIf P_RTYPE = 2 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 srch_Str = "SELECT TRANSFERIN.type +'-'+ TRANSFERIN.sno AS SNO,FORMAT(TRANSFERIN.sdate,'dd/MM/yy') as [DATE],TRANSFERIN.invno AS [INV NO], FORMAT(TRANSFERIN.invdate,'dd/MM/yy') AS [INV DATE],PARTY.PNAME AS COMPANY,FORMAT(TRANSFERIN.gross,'#########0.00') AS GROSS,FORMAT(TRANSFERIN.invamt,'#########0.00') AS INV_AMT, iif(TRANSFERIN.InvoiceType=1,'Cash','Credit') as [INV TYPE], sum((TRANSFERINdetail.qtybilled+TRANSFERINdetail.qtyfree+TRANSFERINdetail.qtyrepl)* Mrp) as MrpVal,TRANSFERIN.type FROM (TRANSFERIN LEFT JOIN party ON party.pcode=TRANSFERIN.pcode)left join TRANSFERINdetail on TRANSFERIN.sno=TRANSFERINdetail.sno WHERE TRANSFERIN.SDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  group by TRANSFERIN.type ,TRANSFERIN.sno ,TRANSFERIN.sdate,TRANSFERIN.invno ,TRANSFERIN.invdate ,Party.Pname,TRANSFERIN.gross,TRANSFERIN.invamt,  TRANSFERIN.InvoiceType,TRANSFERIN.type ORDER BY TRANSFERIN.sdate,TRANSFERIN.SNO"
 
             End If
@@ -181,7 +181,7 @@ Partial Public Class ReportEssReport2Net
             .MSHFlexGrid1.fixedrows = 1
 
             If P_RTYPE = 1 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 ' Each bill's amount per tax account is total plus excisecstamt minus
                 ' discountamount. The first half takes plans whose structure has a nonzero
                 ' gsttype. The second half takes plans with no structure row, and the outer query
@@ -200,7 +200,7 @@ Partial Public Class ReportEssReport2Net
                             "  and taxplan.account not in(select accountno from taxplanstructure)group by party.pname,purchasedetail.sno,purchase.type)" &
                             " group by pname,sno,sno2,type order by val(sno2),pname"
             ElseIf P_RTYPE = 2 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 srch_Str = "select sum(ntp) as amt,pname,sno,sno2,type from (" &
                             "select sum((Transferindetail.total+excisecstamt)-discountamount) as ntp," &
                             "party.pname, Transferin.type &'-'& Transferindetail.sno as sno,Transferin.type,Transferindetail.sno as sno2 from " &
@@ -217,7 +217,7 @@ Partial Public Class ReportEssReport2Net
                             "  and taxplan.account not in(select accountno from taxplanstructure)group by party.pname,Transferindetail.sno,Transferin.type)" &
                             " group by pname,sno,sno2,type order by val(sno2),pname"
             ElseIf P_RTYPE = 3 Then
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                 str1y = "select sum(ntp) as amt2,pname as pname2,sno as sno1,sno2 as sno3,type as type1 from (" &
                             "select sum((purchasedetail.total+excisecstamt)-discountamount) as ntp," &
                             "party.pname, purchase.type &'-'& purchasedetail.sno as sno,purchase.type,purchasedetail.sno as sno2 from " &
@@ -262,7 +262,7 @@ Partial Public Class ReportEssReport2Net
 
             i = 0
             While Rsd1.EOF = False
-                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
 
                 ind = c1
                 ind1 = 1
@@ -279,7 +279,7 @@ Partial Public Class ReportEssReport2Net
                     ' the third bill sits in grid row 3.
                     i = Rsd1.AbsolutePosition
                     While d < t
-                        If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                        If JK_Modprogress.JK_ReSetProgressbar("Purchase Report Bill Wise All", "Preparing...", 0, 0, "", -1) = True Then JK_Modprogress.JK_CloseProgressbar() : RsConn.Close() : Exit Sub
                         ' Tax amounts are placed by matching the column header text to the account
                         ' name, not by code. Two accounts with the same pname therefore land under
                         ' the first matching header as well as their own.

@@ -135,6 +135,9 @@ Partial Public Class ReportEssReport2Net
             Else
                 ' A True status ends the report early, leaving the grid partly filled.
                 If pmsProcessStatus(u, "") = True Then
+                    cr1.Close()
+                    pmsCloseProcess(u)
+                    cn.Close()
                     Exit Sub
                 End If : 'update progress bar
             End If

@@ -57,11 +57,11 @@ Partial Public Class ReportEssReport2Net
             rs.Close()
             ' In this branch the date dialog is always shown, and a result of 5 ends the function
             ' without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             ' Here the dialog appears only when a date is missing.
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -76,6 +76,7 @@ Partial Public Class ReportEssReport2Net
 
         ' A ticked reject box ends the function with nothing pushed on the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' Rows 1 and 2 of the first grid are the Sale and Transferout ticks. Both ticked or
@@ -91,6 +92,7 @@ Partial Public Class ReportEssReport2Net
             ' A single row is only the header, so with no areas listed the function returns
             ' Nothing.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             Else
                 ' Column 3 of each ticked row is joined with commas, e.g. "4,7,12".

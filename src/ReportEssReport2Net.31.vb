@@ -80,11 +80,13 @@ Partial Public Class ReportEssReport2Net
             ' A dialog result of 5 ends the method with no report run and nothing recorded on the
             ' stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM") Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -114,6 +116,8 @@ Partial Public Class ReportEssReport2Net
         Call Sk_LoadCusparty(buyer, 1, frmtitle, accstype, dispstr, 1, cn, 0, "", "", branch, 1, frmtitle, accstype, dispstr, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cusname, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         Dim seldisb As Integer
@@ -167,6 +171,8 @@ Partial Public Class ReportEssReport2Net
         cusname = "Select HQtr Invoice Wise Report "
         Sk_LoadCusparty(buyer, 0, frmtitle, accstype, dispstr, 1, cn, 0, "", "", branch, 1, itemstrname, accttype, seldisp, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cusname, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
 

@@ -173,6 +173,9 @@ Partial Public Class ReportEssReport2Net
                         If Not (pmsUseFastMode AndAlso Val(X) Mod 25 <> 0) OrElse Val(X) = Val(RowsCount) Then
                             If pmsProcessStatus(Processrow, "") Then
                                 If pmsUseFastMode Then .MSHFlexGrid1.Redraw = True
+                                Rec3.Close()
+                                conn1.Close()
+                                Call pmsCloseProcess(Processrow)
                                 Exit Sub
                             End If
                         End If

@@ -48,11 +48,13 @@ Partial Public Class ReportEssReport2Net
             rstcompany.Close()
 
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,8 @@ Partial Public Class ReportEssReport2Net
 
         Dim ii As Integer
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
 
@@ -100,6 +104,8 @@ Partial Public Class ReportEssReport2Net
         ' A single row is only the header, meaning no company was listed, so there is nothing to
         ' report.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         ' The column 3 values of the ticked rows are joined with commas. For example, ticked rows

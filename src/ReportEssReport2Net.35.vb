@@ -49,11 +49,11 @@ Partial Public Class ReportEssReport2Net
             rscompany.Close()
 
             ' A return of 5 from the date dialog ends without producing a report.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
         Else
 
             If Not (IsDate(ReportFromDate) And ReportFromDate <> "12:00:00 AM") Or Not (IsDate(EndDate) And EndDate <> "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
             End If
 
         End If
@@ -76,7 +76,7 @@ Partial Public Class ReportEssReport2Net
         Sk_ModCusparty.Sk_LoadCusparty("|SL|SALE, TRANSFEROUT", 1, "SELECT TYPE", "2000", "1", 1, Cn, 0, "", "GROUP BY COMPANY", qry4, 0, qry5, coln, colw, 1, Cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, True, hed, "", "", False)
 
         ' Rejecting the picker ends here, before anything is pushed onto the display stack.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : Cn.Close() : Exit Function
 
         ' Ticking both invoice types or neither gives 3; only the first row gives 1; only the
         ' second gives 2.
@@ -93,7 +93,7 @@ Partial Public Class ReportEssReport2Net
         Dim PartyValue As String
         CountPartyStatus = 0
         ' A grid holding only its header row means no company had sales or transfers in the range.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then SK_FrmCusparty.Close() : Cn.Close() : Exit Function
         For q = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(q, 1) = 1 Then
                 If PartyValue = "" Then

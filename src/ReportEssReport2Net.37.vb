@@ -166,6 +166,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
         End With
+        SK_FrmCusparty.Close()
+        dcnn.Close()
     End Function
 
 #End Region

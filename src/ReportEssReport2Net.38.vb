@@ -132,6 +132,9 @@ Partial Public Class ReportEssReport2Net
                     rdocmd = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessMessage)
                 Else
                     If pmsProcessStatus(rdocmd, "") = True Then
+                        rs1.Close()
+                        rdcon.Close()
+                        Call pmsCloseProcess(rdocmd)
                         Exit Sub
                     End If
                 End If

@@ -77,10 +77,12 @@ Partial Public Class ReportEssReport2Net
             rs.Close()
             ' A dialog result of 5 ends the run without recording history.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         ElseIf IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         End If
@@ -110,6 +112,8 @@ Partial Public Class ReportEssReport2Net
 
         ' Rejecting the selection ends the run before anything is pushed onto DispStack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         Dim reccount As Double = 0
@@ -118,6 +122,7 @@ Partial Public Class ReportEssReport2Net
         ' returns Nothing.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         Else
             ' A 1 in the first data row of the BATCHWISE column chooses the batchwise report; any

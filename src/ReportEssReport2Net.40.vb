@@ -436,6 +436,9 @@ Partial Public Class ReportEssReport2Net
 						If pmsUseFastMode Then
 							myform.MSHFlexGrid1.Redraw = True
 						End If
+						RSpno.Close()
+						CN.Close()
+						SK_ModGlobal.pmsCloseProcess(ppbl)
 						Exit Sub
 					End If
 				End If

@@ -71,11 +71,11 @@ Partial Public Class ReportEssReport2Net
         Dim mysubTotalDifference As Boolean
         Dim mysubTotalVATDetails As Boolean
         ' If the dialog was rejected, nothing is read and no register is built.
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Sk_ModCusparty.SK_FrmCusparty.Close() : mycon.Close() : Exit Sub
 
         Dim tempcount As Integer = 0
         ' A grid with only its header row has no products to choose from.
-        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Sk_ModCusparty.SK_FrmCusparty.Close() : mycon.Close() : Exit Sub
         ' Column 1 holds the tick (1), column 3 the name and column 2 the code, so both lists are
         ' appended in step and stay aligned by position.
         For K = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -181,7 +181,7 @@ Partial Public Class ReportEssReport2Net
         SSql2 = "SALE RETURN,BREAKAGE,EXPIRED" : ColumnField = "" : myColWidth = "3500" : mycolformat = "2" : mysqlstring = "GROUP BY INVOICE" : Fsql = "" : myColWidth = "3500" : mylockfield = "1"
         rptstring = "Select Invoice Type, Price Difference"
         Call Sk_ModCusparty.Sk_LoadCusparty(SSql2, 1, ColumnField, myColWidth, mycolformat, 1, mycon, 0, "", "Only Price Difference", mysqlstring, 1, Fsql, myColWidth, mylockfield, 1, mycon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, , , , , , , , False, rptstring)
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Sk_ModCusparty.SK_FrmCusparty.Close() : mycon.Close() : Exit Sub
         Dim Myoption As Boolean
         ' Row 1 of the reloaded grid is the invoice grouping tick, and it chooses which builder
         ' runs.

@@ -241,6 +241,9 @@ Partial Public Class ReportEssReport2Net
                             If pmsUseFastMode = True Then
                                 .MSHFlexGrid1.Redraw = True
                             End If
+                            MyRec7.Close()
+                            MyConn.Close()
+                            pmsCloseProcess(MyProcess)
                             Exit Sub
                         End If
                     End If

@@ -182,6 +182,9 @@ Partial Public Class ReportEssReport2Net
                         If pmsUseFastMode Then
                             myform1.MSHFlexGrid1.Redraw = True
                         End If
+                        rsStkRep.Close()
+                        cn.Close()
+                        pmsCloseProcess(x_process)
                         Exit Sub
                     End If
                 End If

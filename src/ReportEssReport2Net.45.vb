@@ -249,6 +249,9 @@ Partial Public Class ReportEssReport2Net
                         If pmsUseFastMode AndAlso Val(lngtmp) Mod 25 <> 0 AndAlso Val(lngtmp) <> Val(rs.RecordCount) Then GoTo ProcLoop
                         If pmsProcessStatus(ProcStr2, "") Then
                             If pmsUseFastMode Then .Redraw = True
+                            rs.Close()
+                            cn.Close()
+                            pmsCloseProcess(ProcStr2)
                             Exit Sub
                         End If
                     End If

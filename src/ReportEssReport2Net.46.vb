@@ -37,10 +37,10 @@ Partial Public Class ReportEssReport2Net
             End If
             Razor.Close()
             ' A dialog result of 5 ends the report with no entries pushed and no result returned.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         Dim cdt11 As String
@@ -78,6 +78,8 @@ Partial Public Class ReportEssReport2Net
         counter = 0
         ' A grid holding only its header row lists no supplier, so nothing runs.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then 'nothing is checked so exit
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         For loopno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1

@@ -419,6 +419,8 @@ p_Dt2 & "# ) group by pno1 order by pno1"
                             If pmsUseFastMode Then
                                 myform.MSHFlexGrid1.Redraw = True
                             End If
+                            cn.Close()
+                            Call pmsCloseProcess(printlabel)
                             Exit Sub
                         End If
                     End If

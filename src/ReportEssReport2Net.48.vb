@@ -36,6 +36,8 @@ Partial Public Class ReportEssReport2Net
         ' A checked cbCheckReject means the picker was cancelled; the function then returns
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            dbTemp.Close()
         Else
             ' Row -1 means the picker grid has no current row.
             If SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then
@@ -99,10 +101,12 @@ Partial Public Class ReportEssReport2Net
             ' here instead.
             If M_str = "" Then
                 MsgBox("No Record Found...!!!", MsgBoxStyle.Information, "Listing Party Wise Product Rate")
+                dbTemp.Close()
                 Exit Function
             End If
             If P_str = "" Then
                 MsgBox("No Record Found...!!!", MsgBoxStyle.Information, "Listing Party Wise Product Rate")
+                dbTemp.Close()
                 Exit Function
             End If
 
@@ -116,6 +120,8 @@ Partial Public Class ReportEssReport2Net
             Sk_LoadCusparty(strquery, False, strInvcol, strinvsize, strinvpos, 1, dbTemp, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strtitle, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
+                dbTemp.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then
@@ -144,6 +150,7 @@ Partial Public Class ReportEssReport2Net
             SK_FrmCusparty.Close()
             If Product = "" Then
                 MsgBox("No Record Found...!!!", MsgBoxStyle.Information, "Listing Party Wise Product Rate")
+                dbTemp.Close()
                 Exit Function
             End If
 

@@ -78,6 +78,9 @@ Partial Public Class ReportEssReport2Net
             Else
                 If pmsProcessStatus(lngReturn, "") = False Then
                 Else
+                    rsProc.Close()
+                    cnReport.Close()
+                    Call pmsCloseProcess(lngReturn)
                     Exit Sub
                 End If
             End If

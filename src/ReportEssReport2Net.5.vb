@@ -62,12 +62,14 @@ Partial Public Class ReportEssReport2Net
             ' Without UseReportDateUniv the date dialog always appears. A return of 5 ends the
             ' run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             ' With UseReportDateUniv the dialog appears only when a date is missing.
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -91,6 +93,8 @@ Partial Public Class ReportEssReport2Net
         Dim iTypeOfBill As Integer
         Dim l
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            con.Close()
         Else
             With SK_FrmCusparty
                 ' Both invoice types ticked, or neither, gives 3. Only the first row gives 1, and
@@ -118,6 +122,8 @@ Partial Public Class ReportEssReport2Net
                 ji = 0
                 ' A list with only its header row yields no report and returns Nothing.
                 If .MSHFlexGrid2.Rows = 1 Then
+                    SK_FrmCusparty.Close()
+                    con.Close()
                     Exit Function
                 End If
                 ' Builds an unquoted comma list from column 3 of the ticked rows, for example
@@ -146,6 +152,8 @@ Partial Public Class ReportEssReport2Net
                 End If
                 j = 0
                 If .MSHFlexGrid3.Rows = 1 Then
+                    SK_FrmCusparty.Close()
+                    con.Close()
                     Exit Function
                 End If
 

@@ -129,6 +129,9 @@ Partial Public Class ReportEssReport2Net
                 tcp = pmsSetProcess("Please Wait !!! Preparing Report.....", tTitle1)
             Else
                 If (pmsProcessStatus(tcp, "")) Then
+                    tRs52.Close()
+                    clog.Close()
+                    pmsCloseProcess(tcp)
                     Exit Sub
                 End If
             End If

@@ -87,11 +87,13 @@ Partial Public Class ReportEssReport2Net
             rsd.Close()
             ' A result of 5 from the date dialog ends the function without building a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(Module1.ReportFromDate) Or Module1.ReportFromDate = CDate("12:00:00 AM") Or (Not IsDate(Module1.EndDate) Or Module1.EndDate = CDate("12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -116,6 +118,8 @@ Partial Public Class ReportEssReport2Net
 
         ' If cbCheckReject is ticked, nothing more is done and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
             Dim custcount1 As Integer
             Dim addall1 As Integer
@@ -125,6 +129,8 @@ Partial Public Class ReportEssReport2Net
 
             ' A single row is only the header, so there are no groups to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -186,6 +192,8 @@ Partial Public Class ReportEssReport2Net
             Sk_LoadCusparty(qrystr, 0, colheadnames, colwidth1, query, 1, cn, 0, "No. Of Columns", "Window Print", colmethod, 1, allprefix, numcol, query, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, frmref, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -193,6 +201,8 @@ Partial Public Class ReportEssReport2Net
             custcount2 = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
 

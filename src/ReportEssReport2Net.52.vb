@@ -83,6 +83,9 @@ Partial Public Class ReportEssReport2Net
                     processid = pmsSetProcess("Please Wait !!! Preparing Report.....", processcaption)
                 Else
                     If pmsProcessStatus(processid, "") Then
+                        rsg.Close()
+                        cn.Close()
+                        pmsCloseProcess(processid)
                         Exit Sub
                     End If
 

@@ -99,6 +99,9 @@ Partial Public Class ReportEssReport2Net
                         frmProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", frmCaption)
                     Else
                         If pmsProcessStatus(frmProcess, frmCaption) = True Then
+                            Call pmsCloseProcess(frmProcess)
+                            rs1.Close()
+                            con7.Close()
                             Exit Sub
                         End If
                     End If

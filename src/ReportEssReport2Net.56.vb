@@ -61,10 +61,10 @@ Partial Public Class ReportEssReport2Net
             objRs.Close()
 
             ' A return of 5 ends the function with no report, no history entry and no log line.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then dbConnection.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = CDate("12:00:00 AM") Or Not IsDate(EndDate) Or EndDate = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then dbConnection.Close() : Exit Function
             End If
         End If
 
@@ -90,7 +90,7 @@ Partial Public Class ReportEssReport2Net
             Sk_LoadCusparty(vSQL, 1, SBreak, SAttrib, SWidth, 2, dbConnection, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, sTitle, "", "", False)
 
             ' The reject box means the user cancelled.
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then dbConnection.Close() : Exit Function
 
 
             ' The first checked row wins. If none is checked, y stays 0 and no report branch runs.
@@ -137,7 +137,7 @@ Partial Public Class ReportEssReport2Net
         sTitle = "Select Group / Party / Composition Wise"
         Sk_LoadCusparty(vSQL, 0, SBreak, SAttrib, SWidth, 1, dbConnection, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, sTitle, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then dbConnection.Close() : Exit Function
 
 
         If y = 1 Then
@@ -151,6 +151,7 @@ Partial Public Class ReportEssReport2Net
             ' A single row is only the header, so there is nothing to report on.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 
+                dbConnection.Close()
                 Exit Function
             Else
 
@@ -186,6 +187,7 @@ Partial Public Class ReportEssReport2Net
             If SGnoSelected = "" Then
                 ' Reached only when every offered value is empty.
                 MsgBox("No Selection..., Exiting..!!")
+                dbConnection.Close()
                 Exit Function
             End If
 
@@ -227,6 +229,7 @@ Partial Public Class ReportEssReport2Net
             checkrecordsorno = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dbConnection.Close()
                 Exit Function
             Else
 
@@ -257,6 +260,7 @@ Partial Public Class ReportEssReport2Net
 
             If SCnoSelected = "" Then
                 MsgBox("No Selection..., Exiting..!!")
+                dbConnection.Close()
                 Exit Function
             End If
 
@@ -292,6 +296,7 @@ Partial Public Class ReportEssReport2Net
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 
+                dbConnection.Close()
                 Exit Function
             Else
 
@@ -324,6 +329,7 @@ Partial Public Class ReportEssReport2Net
 
             If SCompositionnoSelected = "" Then
                 MsgBox("No Selection..., Exiting..!!")
+                dbConnection.Close()
                 Exit Function
             End If
 
@@ -351,6 +357,7 @@ Partial Public Class ReportEssReport2Net
             Return retval11
 
         End If
+        If dbConnection.State = 1 Then dbConnection.Close()
 
     End Function
 End Class

@@ -146,6 +146,9 @@ Partial Public Class ReportEssReport2Net
             If Val(ItemCnt) = 1 Then
                 errProcessCtrl = pmsSetProcess("Please Wait !!! Preparing Report.....", psgtitle)
             ElseIf pmsProcessStatus(errProcessCtrl, "") Then
+                Call pmsCloseProcess(errProcessCtrl)
+                rdReport.Close()
+                cnReport.Close()
                 Exit Sub
             End If
             Status = "Gathering Information....."

@@ -139,7 +139,12 @@ Partial Public Class ReportEssReport2Net
             If Val(Rec) = 1 Then
                 MyP = pmsSetProcess("Please Wait !!! Preparing Report.....", Proce)
             Else
-                If pmsProcessStatus(MyP, "") Then Exit Sub
+                If pmsProcessStatus(MyP, "") Then
+                    Call pmsCloseProcess(MyP)
+                    Rs.Close()
+                    cn.Close()
+                    Exit Sub
+                End If
             End If
             head = "Gathering Information....."
 

@@ -211,7 +211,7 @@ Partial Public Class ReportEssReport2Net
             End If
             rs5.MoveNext()
         End While
-        If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then Exit Sub
+        If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : Conn.Close() : Exit Sub
 
         If Not IsNothing(rs5) Then
             If rs5.State = 1 Then
@@ -251,7 +251,7 @@ Partial Public Class ReportEssReport2Net
                 grptotcramt = 0
                 grptotgross = 0
 
-                If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : Conn.Close() : Exit Sub
                 j = 1
                 Dim distcode As Integer
                 distcode = rs1.Fields("districtno").Value
@@ -777,7 +777,7 @@ Partial Public Class ReportEssReport2Net
                 disttotgross = 0
 
                 rs1.MoveNext()
-                If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : Conn.Close() : Exit Sub
             End While
             If Not IsNothing(rs) Then
                 If rs.State = 1 Then
@@ -786,7 +786,7 @@ Partial Public Class ReportEssReport2Net
                 rs = Nothing
             End If
 
-            If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Sale Report, HQtr Product Wise... ", "Preparing...Plz Wait...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : Conn.Close() : Exit Sub
             If grandtotqty > 0 Or grandtotfree > 0 Or grandtotrepl > 0 Or grandtotamt > 0 Or grandtotdisc > 0 Or grandtotnetamt > 0 Or grandtotcramt > 0 Or FullTotal > 0 Then
 
                 [myform].MSHFlexGrid1.Rows = [myform].MSHFlexGrid1.Rows + 2

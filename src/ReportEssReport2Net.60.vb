@@ -79,11 +79,13 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                rs.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    rs.Close()
                     Exit Function
                 End If
 
@@ -128,6 +130,7 @@ Partial Public Class ReportEssReport2Net
             rowcnt = 0
             ' A single row is only the header, which means no purchases fall in the range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                rs.Close()
                 Exit Function
             End If
             ' Column 1 is "1" on ticked rows, and column 3 holds the party code. Codes are joined
@@ -152,6 +155,7 @@ Partial Public Class ReportEssReport2Net
             End If
             If cmpcode = "" Then
                 MsgBox("No Company Selected!!, Exiting")
+                rs.Close()
                 Exit Function
             End If
 
@@ -178,11 +182,13 @@ Partial Public Class ReportEssReport2Net
                                    "", 0, Nothing, "", 0,
                                    0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                rs.Close()
                 Exit Function
             End If
             billstr = ""
             rowcnt = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                rs.Close()
                 Exit Function
             End If
             ' Bill numbers from column 2 are quoted, because sno is compared as text, e.g.

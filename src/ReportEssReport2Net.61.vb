@@ -271,6 +271,8 @@ Partial Public Class ReportEssReport2Net
 
             If SK_ModGlobal.pmsProcessStatus(et, "") Then
                 If dorlelioUseFastMode Then .MSHFlexGrid1.Redraw = True
+                Call SK_ModGlobal.pmsCloseProcess(et)
+                purconn.Close()
                 Exit Sub
             End If
 

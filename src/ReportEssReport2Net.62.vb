@@ -65,11 +65,13 @@ Partial Public Class ReportEssReport2Net
             Rs.Close()
             ' A dialog result of 5 ends the report without output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(Module1.ReportFromDate) Or Module1.ReportFromDate = "12:00:00 AM" Or (Not IsDate(Module1.EndDate) Or Module1.EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Cn.Close()
                     Exit Function
                 End If
             End If
@@ -97,6 +99,7 @@ Partial Public Class ReportEssReport2Net
 
         Sk_LoadCusparty(sqlstr1, 0, cmbh1, cmbl1, ctext, 2, Cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Cn.Close()
             Exit Function
 
         End If
@@ -106,6 +109,7 @@ Partial Public Class ReportEssReport2Net
 
         Dim mNode As Object
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Cn.Close()
             Exit Function
         End If
 
@@ -132,6 +136,7 @@ Partial Public Class ReportEssReport2Net
 
         If s2 = "" Then
             MsgBox("No Company Selected!!, Exiting")
+            Cn.Close()
             Exit Function
         End If
 
@@ -152,12 +157,14 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(sqlstr1, 0, cmbh1, cmbl1, ctext, 2, Cn, 0, "", "", cmbs1, 1, cmbh2, cmbl2, cmbr1, 2, Cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Cn.Close()
             Exit Function
         End If
 
         s3 = ""
         rowCount = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Cn.Close()
             Exit Function
         End If
 

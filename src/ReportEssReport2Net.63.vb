@@ -225,6 +225,8 @@ Partial Public Class ReportEssReport2Net
             RecCount = rs3.RecordCount
 
             If pmsProcessStatus(ProcessNo, "") Then
+                Call pmsCloseProcess(ProcessNo)
+                mycon.Close()
                 Exit Sub
             End If
 

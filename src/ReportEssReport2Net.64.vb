@@ -42,11 +42,13 @@ Partial Public Class ReportEssReport2Net
             End If
             xRs1.Close()
             If SK_CallDateDialog(constring, 0) = 5 Then
+                xcon.Close()
                 Exit Function  'when cancel is press for report data selection 
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    xcon.Close()
                     Exit Function  'when cancel is press for report data selection 
                 End If
             End If
@@ -68,6 +70,7 @@ Partial Public Class ReportEssReport2Net
         ' A ticked reject box means the user backed out of the selection form, so no report is
         ' built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            xcon.Close()
             Exit Function
         Else
             Dim InvType As Integer
@@ -85,6 +88,7 @@ Partial Public Class ReportEssReport2Net
             Dim GroupCount As Integer = 0
             ' A single row is just the header, so there are no groups to report on.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                xcon.Close()
                 Exit Function
             End If
             ' Builds a quoted, comma-separated list with single quotes doubled, e.g. A and O'B

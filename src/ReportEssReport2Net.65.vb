@@ -103,6 +103,8 @@ Partial Public Class ReportEssReport2Net
                 opStock = pmsSetProcess("Please Wait !!! Preparing Report.....", FF2)
             Else
                 If pmsProcessStatus(opStock, "") Then
+                    Call pmsCloseProcess(opStock)
+                    Cn.Close()
                     Exit Sub
                 End If
             End If

@@ -83,6 +83,7 @@ Partial Public Class ReportEssReport2Net
             J = 0
             ' One row means only the header exists, so there are no groups to report on.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                Cn.Close()
                 Exit Sub
             End If
 

@@ -37,11 +37,12 @@ Partial Public Class ReportEssReport2Net
             myagtname = "Select Invoice Type Report "
             Sk_LoadCusparty(mystring, 1, myinvtype, myinvname, myinvcode, 2, mycon1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myagtname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon1.Close()
                 Exit Function
             End If
             ' A grid with only its header row has nothing to choose, so the function leaves before
             ' running a report.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycon1.Close() : Exit Function
             ' The first ticked row wins; column 1 holds 1 when a row is ticked. If no row is
             ' ticked, Field1 stays 0, no report runs, and the stack is returned as it came in.
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
@@ -89,11 +90,12 @@ Partial Public Class ReportEssReport2Net
             myagtname = "Select Party Wise Report"
             Sk_LoadCusparty(mystring, 0, myinvtype, myinvname, myinvcode, 1, mycon1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myagtname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon1.Close()
                 Exit Function
             End If
             iCtr = 0
             ' With only the header row, there is no party to pick.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycon1.Close() : Exit Function
             ' Column 3 holds the party code. Ticked codes are joined with commas and no quotes,
             ' for example "P01,P07".
             For iCtr1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -144,12 +146,12 @@ Partial Public Class ReportEssReport2Net
                 Rs1.Close()
                 ' Returning 5 from the dialog ends the function before anything is pushed onto
                 ' DispRecord.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
             Else
                 ' With UseReportDateUniv set, the dialog appears only when a date is unset.
                 ' Otherwise the caller's dates are used without asking.
                 If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
                 End If
             End If
             ' The date strings are month first. The fifth of March becomes "03/05/" followed by
@@ -171,6 +173,7 @@ Partial Public Class ReportEssReport2Net
             Sk_LoadCusparty(mystring, 1, myinvtype, myinvname, myinvcode, 1, mycon1, 0, "", "", myinvtype1, 1, myinvname_2, myinvname1, myinvcode1, 1, mycon1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myagtname, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon1.Close()
                 Exit Function
             End If
             ' Row 1 of the second grid is the "Batch With Different Rate" option.
@@ -224,10 +227,10 @@ Partial Public Class ReportEssReport2Net
                     EndDate = cddt2
                 End If
                 Rs1.Close()
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
             Else
                 If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
                 End If
             End If
             mydt1 = Format(ReportFromDate, "MM/dd/yyyy")
@@ -240,6 +243,7 @@ Partial Public Class ReportEssReport2Net
             myagtname = "Select Invoice Type Report"
             Sk_LoadCusparty(mystring, 1, myinvtype, myinvname, myinvcode, 1, mycon1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myagtname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon1.Close()
                 Exit Function
             End If
             Dim myitem As String
@@ -286,10 +290,10 @@ Partial Public Class ReportEssReport2Net
                     EndDate = cddt2
                 End If
                 Rs1.Close()
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
             Else
                 If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
                 End If
             End If
 
@@ -311,9 +315,10 @@ Partial Public Class ReportEssReport2Net
             myagtname = "Select Invoice Type Party Wise Report"
             Sk_LoadCusparty(mystring, 1, myinvtype, myinvname, myinvcode, 1, mycon1, 1, "", "", myinvtype1, 0, myinvname1, myinvcode1, myinvname_2, 1, mycon1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myagtname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon1.Close()
                 Exit Function
             End If
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycon1.Close() : Exit Function
             Dim myitem As Integer
             ' Same grouping as the Both test above, coded as numbers: 3 when both or neither type
             ' is ticked, 1 for SALE only, 2 for TRANSFEROUT only.
@@ -330,7 +335,7 @@ Partial Public Class ReportEssReport2Net
             End If
             iCtr = 0
             ' With only the header row, there is no party to pick.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then mycon1.Close() : Exit Function
             ' The second grid lists the parties from the accounttype=2 query; column 3 holds the
             ' code.
             For iCtr1 = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -386,10 +391,10 @@ Partial Public Class ReportEssReport2Net
                     EndDate = cddt2
                 End If
                 Rs1.Close()
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
             Else
                 If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
                 End If
             End If
 

@@ -66,6 +66,7 @@ Partial Public Class ReportEssReport2Net
             ' In this branch the date dialog always opens; a result of 5 ends the report without
             ' output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
@@ -99,7 +100,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(SelDistrictSql, 1, "SELECT TYPE", "2000", "1", 1, cn, 0, "", "", Districtsql, 0, "HQtr Name, HQtr NO", "3000,2000", "1,1", 1, cn, Groupsql, 0, "Group Name, Group Name", "3000", "1", 1, cn, "Show All Credit Note", 1, "Select", "3000", "1", 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, HdrReportHdrSql, "", "", False)
 
         ' A rejected selection dialog ends the report.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
 
         ' Rows 1 and 2 of the type grid are tick flags. Both ticked or both clear gives 3, only
         ' row 1 gives 1, and only row 2 gives 2.
@@ -124,7 +125,7 @@ Partial Public Class ReportEssReport2Net
         I = 0
         J = 0
         ' A grid with only its header row has nothing to choose, so the report stops.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         ' Ticked column 3 values are joined without quotes, e.g. "A,B".
         For index = 1 To (SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(index, 1) = 1 Then
@@ -153,7 +154,7 @@ Partial Public Class ReportEssReport2Net
 
         I = 0
 
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Function
         ' Column 2 values are quoted for a SQL IN list, e.g. "'X','Y'".
         For index = 1 To (SK_FrmCusparty.MSHFlexGrid3.Rows - 1)
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(index, 1) = 1 Then
@@ -181,7 +182,7 @@ Partial Public Class ReportEssReport2Net
 
         ' The grids have already been read, since closing the form releases them.
         SK_FrmCusparty.Close()
-        If products = "" Then Exit Function
+        If products = "" Then cn.Close() : Exit Function
         ' The next stack slot holds everything needed to run the same report again. Its fields 1
         ' to 11 must keep this order.
         DispStack = DispStack + 1
@@ -203,7 +204,7 @@ Partial Public Class ReportEssReport2Net
 
 
 
-        If products = "" Then Exit Function
+        If products = "" Then cn.Close() : Exit Function
 
         SaleReportDistrictProduct_Original27032021(myform, constring, txtReportDate1, txtReportDate2, ReportFromDate, EndDate, h, ShowAll, products, fridgeinclude, AsOnFromDate, LoginOperator, RptMenuPath, RptLegend, letterformat)
 

@@ -132,7 +132,7 @@ Partial Public Class ReportEssReport2Net
                 If Val(dCount) = 1 Then
                     ppr = pmsSetProcess("Please Wait !!! Preparing Report.....", p_name)
                 Else
-                    If pmsProcessStatus(ppr, "") = True Then Exit Sub
+                    If pmsProcessStatus(ppr, "") = True Then pmsCloseProcess(ppr) : pcn.Close() : Exit Sub
                 End If
 
                 p_name = "Gathering Information....."

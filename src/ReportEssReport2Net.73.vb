@@ -202,6 +202,8 @@ Partial Public Class ReportEssReport2Net
                         puid = pmsSetProcess("Please Wait !!! Preparing Report.....", rptword)
                     Else
                         If pmsProcessStatus(puid, "") Then
+                            Call pmsCloseProcess(puid)
+                            con.Close()
                             Exit Sub
                         End If
                     End If

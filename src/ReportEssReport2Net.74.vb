@@ -278,6 +278,8 @@ Partial Public Class ReportEssReport2Net
 					retvalue = pmsSetProcess("Please Wait !!! Preparing Report.....", strmsg2)
 				Else
 					If pmsProcessStatus(retvalue, "") Then
+						Call pmsCloseProcess(retvalue)
+						db.Close()
 						Exit Sub
 					End If
 				End If

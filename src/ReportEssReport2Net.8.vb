@@ -263,6 +263,9 @@ Partial Public Class ReportEssReport2Net
                     p_iProgressNo = pmsSetProcess("Please Wait !!! Preparing Report.....", stitle)
                 Else
                     If pmsProcessStatus(p_iProgressNo, "") = True Then
+                        pmsCloseProcess(p_iProgressNo)
+                        RsDist.Close()
+                        p_CN.Close()
                         Exit Sub
                     End If
                 End If

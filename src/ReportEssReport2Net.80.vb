@@ -134,7 +134,7 @@ Partial Public Class ReportEssReport2Net
             If Val(j) = 1 Then
                 k = pmsSetProcess("Please Wait !!! Preparing Report.....", FP)
             Else
-                If pmsProcessStatus(k, "") Then Exit Sub
+                If pmsProcessStatus(k, "") Then pmsCloseProcess(k) : rs.Close() : con.Close() : Exit Sub
             End If
 
             PC = "Gathering Information....."

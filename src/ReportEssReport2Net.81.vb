@@ -112,6 +112,9 @@ Partial Public Class ReportEssReport2Net
             If Val(lCtr) = 1 Then
                 lCur = pmsSetProcess("Please Wait !!! Preparing Report.....", strTitle)
             ElseIf pmsProcessStatus(lCur, "") Then
+                pmsCloseProcess(lCur)
+                m2rs.Close()
+                mymain.Close()
                 Exit Sub
             End If
 

@@ -49,12 +49,14 @@ Partial Public Class ReportEssReport2Net
             End If
 65038:         SK_Rs.Close()
 65039:         If Sk_CallDateDialog(constring, 0) = 5 Then
+                SK_cn1.Close()
 65040:             Exit Function
             End If
         Else
 65041:         If Not IsDate(ReportFromDate) = True Or ReportFromDate = "12:00:00 AM" Or
                   Not IsDate(EndDate) = True Or EndDate = "12:00:00 AM" Then
 65043:             If Sk_CallDateDialog(constring, 0) = 5 Then
+                    SK_cn1.Close()
 65044:                 Exit Function
                 End If
             End If
@@ -87,11 +89,15 @@ Partial Public Class ReportEssReport2Net
 
 65059:     If SK_FrmCusparty.cbCheckReject.Checked = True Then
             'transaction will be rejected as reject produced
+            SK_FrmCusparty.Close()
+            SK_cn1.Close()
             Exit Function
         End If
 65060:     Dim SK_Flag As Integer
 65061:     SK_Flag = 0
 65062:     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            SK_cn1.Close()
 65063:         Exit Function
         End If
 

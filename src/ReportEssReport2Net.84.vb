@@ -72,6 +72,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 ends the function without running the report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
 
             End If
@@ -80,6 +81,7 @@ Partial Public Class ReportEssReport2Net
 
             If (Not IsDate(ReportFromDate)) Or (ReportFromDate = CDate("12:00:00 AM")) Or (Not IsDate(EndDate)) Or (EndDate = CDate("12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -103,7 +105,8 @@ Partial Public Class ReportEssReport2Net
 
         ' When the reject box is checked, nothing runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
 
             Dim x As Integer
@@ -112,6 +115,8 @@ Partial Public Class ReportEssReport2Net
 
             ' One row means only the header is present, so no report is started.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
 

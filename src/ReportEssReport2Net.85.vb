@@ -110,6 +110,9 @@ Partial Public Class ReportEssReport2Net
 
             If LetterFormat = 0 Then
                 If pmsProcessStatus(msgstr) = True Then
+                    Call pmsCloseProcess(msgstr)
+                    rs.Close()
+                    dbs.Close()
                     Exit Sub
                 End If
             End If

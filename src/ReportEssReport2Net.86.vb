@@ -51,11 +51,11 @@ Partial Public Class ReportEssReport2Net
             End If
             Rs.Close()
             ' A dialog result of 5 ends here with no report and returns Nothing.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnx.Close() : Exit Function
 
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = CDate("12:00:00 AM") Or Not IsDate(EndDate) Or EndDate = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnx.Close() : Exit Function
             End If
         End If
 
@@ -78,12 +78,12 @@ Partial Public Class ReportEssReport2Net
         Call Sk_LoadCusparty(SqlCommon, 0, fname, fieldsused, fieldwidthused, 1, cnx, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, mFormTitle, "", "", False)
 
         ' A rejected selection jumps to the end, returning Nothing with no stack entry.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then GoTo Label1
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : cnx.Close() : GoTo Label1
 
         Dim j
         cntg = 0
         ' Only the header row means there is no party to choose.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : cnx.Close() : Exit Function
         For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 is 1 for a ticked row and column 3 holds its PCODE. Ticking A1 and B2
             ' gives "A1,B2".

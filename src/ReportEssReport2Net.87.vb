@@ -346,6 +346,9 @@ Partial Public Class ReportEssReport2Net
         Do While Not myadors.EOF
             If LetterFormat = 0 Then
                 If SK_ModGlobal.pmsProcessStatus(Processid, "") = True Then
+                    SK_ModGlobal.pmsCloseProcess(Processid)
+                    myadors.Close()
+                    constt.Close()
                     Exit Sub
                 End If
             End If

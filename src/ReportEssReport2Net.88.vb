@@ -62,12 +62,14 @@ Partial Public Class ReportEssReport2Net
 
             ' A dialog result of 5 abandons the report before any party list is shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or _
             IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -94,6 +96,8 @@ Partial Public Class ReportEssReport2Net
 
         ' A ticked reject box means the user cancelled the selection.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            conn.Close()
             Exit Function
         End If
 
@@ -101,6 +105,8 @@ Partial Public Class ReportEssReport2Net
         RecChk = 0
         ' A grid with one row holds only the header, so there are no parties to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            conn.Close()
             Exit Function
         End If
         For i1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1

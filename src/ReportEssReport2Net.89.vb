@@ -111,7 +111,7 @@ Partial Public Class ReportEssReport2Net
 			If Val(NB) = 1 Then
 				ct = pmsSetProcess("Please Wait !!! Preparing Report.....", Myst)
 			Else
-				If pmsProcessStatus(ct, "") Then Exit Sub
+				If pmsProcessStatus(ct, "") Then pmsCloseProcess(ct) : rsD.Close() : cn.Close() : Exit Sub
 			End If
 			mJPGfld = "Gathering Information....."
 			'==========================

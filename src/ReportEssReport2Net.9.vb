@@ -99,11 +99,13 @@ Partial Public Class ReportEssReport2Net
             Rscompany.Close()
             ' A dialog result of 5 ends the function, and the caller gets Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Mcn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Mcn.Close()
                     Exit Function
                 End If
             End If
@@ -122,12 +124,16 @@ Partial Public Class ReportEssReport2Net
         HeaderSelect = "3500,2000"
         Call Sk_LoadCusparty(strSQL, 0, HeaderSelected, HeaderSelect, HeaderSize, 1, Mcn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            Mcn.Close()
             Exit Function
         End If
         T_area = 0
         area = ""
         ' A single row holds only the header, so there are no areas to pick from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            Mcn.Close()
             Exit Function
         End If
         For i_area = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)

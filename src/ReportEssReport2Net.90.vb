@@ -49,12 +49,14 @@ Partial Public Class ReportEssReport2Net
 
             ' Here the date dialog is always shown; a result of 5 ends the run without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             ' With universal dates, the dialog is shown only when a date is still unset.
             If (Not IsDate(ReportFromDate)) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate)) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -86,12 +88,14 @@ Partial Public Class ReportEssReport2Net
         ' A ticked Reject box means the selection was cancelled, so nothing is pushed on the stack
         ' and nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            con.Close()
         Else
             If (SK_FrmCusparty.MSHFlexGrid1.Rows = -1) Then Exit Function
 
             cnt = 0
             ' One row means only the header is present, so there are no parties to pick.
-            If (SK_FrmCusparty.MSHFlexGrid1.Rows = 1) Then Exit Function
+            If (SK_FrmCusparty.MSHFlexGrid1.Rows = 1) Then SK_FrmCusparty.Close() : con.Close() : Exit Function
 
             For j = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
 

@@ -151,7 +151,7 @@ Partial Public Class ReportEssReport2Net
 
                 prnctr = pmsSetProcess("Please Wait !!! Preparing Report.....", msg1)
             Else
-                If pmsProcessStatus(prnctr, "") = True Then Exit Sub
+                If pmsProcessStatus(prnctr, "") = True Then pmsCloseProcess(prnctr) : rs1.Close() : cn.Close() : Exit Sub
             End If
             msg2 = "Gathering Information....."
             ' The document number is trimmed of spaces on both sides before display.

@@ -91,6 +91,8 @@ Partial Public Class ReportEssReport2Net
         Sk_ModCusparty.Sk_LoadCusparty(nsql11, 0, namefld, otherrflag, otherrflag1, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A ticked reject box cancels the report.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Sk_ModCusparty.SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         Else
 
@@ -100,6 +102,8 @@ Partial Public Class ReportEssReport2Net
             Else
                 cc = 0
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    Sk_ModCusparty.SK_FrmCusparty.Close()
+                    cn.Close()
                     Exit Sub
                 Else
 

@@ -49,11 +49,13 @@ Partial Public Class ReportEssReport2Net
             ' A dialog result of 5 ends the function here, so no report is built and Nothing is
             ' returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                creportstion.Close()
                 Exit Function
             End If
         Else
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or (IsDate(EndDate) = False Or EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    creportstion.Close()
                     Exit Function
                 End If
             End If
@@ -78,12 +80,15 @@ Partial Public Class ReportEssReport2Net
         Call Sk_LoadCusparty(cusvalue1, 0, cusvalue4, cusvalue2, cusvalue3, 1, creportstion, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cusvalue5, "", "", False)
         ' When this box is ticked, the report is not built and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            creportstion.Close()
 
         Else
             anitemserial = 0
             ' A single row is only the header, so there are no parties to report on.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                creportstion.Close()
                 Exit Function
             End If
             For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1

@@ -86,6 +86,9 @@ Partial Public Class ReportEssReport2Net
                     id = pmsSetProcess("Please Wait !!! Preparing Report.....", pgnam)
                 Else
                     If pmsProcessStatus(id, "") Then
+                        pmsCloseProcess(id)
+                        Rst.Close()
+                        Cmn.Close()
                         Exit Sub
                     End If
                 End If

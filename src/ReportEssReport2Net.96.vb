@@ -42,11 +42,13 @@ Partial Public Class ReportEssReport2Net
             rs2.Close()
             ' A dialog result of 5 ends the method without a report and returns Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -78,11 +80,15 @@ Partial Public Class ReportEssReport2Net
         Call Sk_ModCusparty.Sk_LoadCusparty(sql10, 0, headerstring, colsize, colformat, 1, cn, False, "", "", "", False, "", "", "", False, Nothing, "", False, "", "", "", False, Nothing, "", False, "", "", "", False, Nothing, "", False, 0, 0, 0, 0, 0, 0, False, spcap, "", "", False)
         ' When the picker is rejected, nothing is recorded and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
         Else
             Dim chk2 As Integer = 0
             Dim jcount As Integer
             ' A single row is only the header, so no party qualified.
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
             Dim cncombo As String

@@ -110,6 +110,9 @@ Partial Public Class ReportEssReport2Net
                     F44 = pmsSetProcess("Please Wait !!! Preparing Report.....", p_rptHeading)
                 Else
                     If pmsProcessStatus(F44, "") = True Then
+                        pmsCloseProcess(F44)
+                        p_cmd.Close()
+                        p_con.Close()
                         Exit Sub
                     End If
                 End If

@@ -69,12 +69,14 @@ Partial Public Class ReportEssReport2Net
 
 			' A dialog result of 5 ends the function without a report, returning Nothing.
 			If SK_CallDateDialog(constring, 0) = 5 Then
+				cn19.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(ReportFromDate) = False Or ReportFromDate = #12:00:00 AM# Or IsDate(EndDate) = False Or EndDate = #12:00:00 AM# Then
 
 				If SK_CallDateDialog(constring, 0) = 5 Then
+					cn19.Close()
 					Exit Function
 				End If
 			End If
@@ -128,6 +130,8 @@ Partial Public Class ReportEssReport2Net
 
 		If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+			Sk_ModCusparty.SK_FrmCusparty.Close()
+			cn19.Close()
 			Exit Function
 
 		Else
@@ -144,6 +148,8 @@ Partial Public Class ReportEssReport2Net
 
 			' One row means only the header row, so there is nothing to choose from.
 			If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				Sk_ModCusparty.SK_FrmCusparty.Close()
+				cn19.Close()
 				Exit Function
 			End If
 
@@ -187,6 +193,8 @@ Partial Public Class ReportEssReport2Net
 			noxc = 0
 
 			If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+				Sk_ModCusparty.SK_FrmCusparty.Close()
+				cn19.Close()
 				Exit Function
 			End If
 

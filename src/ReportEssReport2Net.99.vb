@@ -87,7 +87,7 @@ Partial Public Class ReportEssReport2Net
                     If Val(i) = 1 Then
                         procno = pmsSetProcess("Please Wait !!! Preparing Report.....", stock1)
                     Else
-                        If pmsProcessStatus(procno, "") Then Exit Sub
+                        If pmsProcessStatus(procno, "") Then pmsCloseProcess(procno) : rs.Close() : con.Close() : Exit Sub
                     End If
                     stock5 = "Gathering Information....."
                     str2 = rs.Fields("Party").Value

@@ -118,6 +118,8 @@ Partial Public Class ReportEssReport2Net
                 ElseIf pmsUseFastMode = False OrElse rs.AbsolutePosition Mod 25 = 0 Then
                     If pmsProcessStatus(Pbar, "") Then
                         If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = True
+                        pmsCloseProcess(Pbar)
+                        cn.Close()
                         Exit Sub
                     End If
                 End If

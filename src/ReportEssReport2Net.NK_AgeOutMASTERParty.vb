@@ -70,6 +70,8 @@ Partial Public Class ReportEssReport2Net
                 If rs.AbsolutePosition = 1 Then
                     xitemno = pmsSetProcess("Please Wait !!! Preparing Report.....", "Age Outstanding Master Party Wise")
                 ElseIf pmsProcessStatus(xitemno, "") Then
+                    pmsCloseProcess(xitemno)
+                    cn.Close()
                     Exit Sub
                 End If
                 ' A new party starts with its name (and city) on a yellow row.

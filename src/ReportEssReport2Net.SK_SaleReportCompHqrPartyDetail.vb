@@ -82,6 +82,8 @@ Partial Public Class ReportEssReport2Net
                 If rs.AbsolutePosition = 1 Then
                     xitemno = pmsSetProcess("Please Wait !!! Preparing Report.....", "HQtr Wise Party [Detail] Company Sale")
                 ElseIf pmsProcessStatus(xitemno, "") Then
+                    pmsCloseProcess(xitemno)
+                    cn.Close()
                     Exit Sub
                 End If
                 hq = rs.Fields("District").Value & ""

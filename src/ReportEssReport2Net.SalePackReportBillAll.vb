@@ -31,10 +31,10 @@ Partial Public Class ReportEssReport2Net
                 EndDate = cddt2
             End If
             rsc.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         sdate = Format(CDate(ReportFromDate), "MM/dd/yyyy")
@@ -42,7 +42,7 @@ Partial Public Class ReportEssReport2Net
 
         ' Row 1 of the type grid is SALE, row 2 PACKING.
         Sk_LoadCusparty("|SL|SALE,PACKING", 1, "", "3000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         ' Both or neither ticked gives 3 (all); only SALE gives 1; only PACKING gives 2.
         If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
             LPack = 3
@@ -117,6 +117,8 @@ Partial Public Class ReportEssReport2Net
                 ElseIf pmsUseFastMode = False OrElse nbill Mod 25 = 0 OrElse nbill = rs.RecordCount Then
                     If pmsProcessStatus(xitemno, "") = True Then
                         If pmsUseFastMode = True Then .Redraw = True
+                        pmsCloseProcess(xitemno)
+                        cn.Close()
                         Exit Function
                     End If
                 End If

@@ -67,6 +67,8 @@ Partial Public Class ReportEssReport2Net
                 If rs.AbsolutePosition = 1 Then
                     xitemno = pmsSetProcess("Please Wait !!! Preparing Report.....", "Sale Report, Area Bill Wise")
                 ElseIf pmsProcessStatus(xitemno, "") Then
+                    pmsCloseProcess(xitemno)
+                    cn.Close()
                     Exit Sub
                 End If
                 ' A new area starts with its name on a yellow row.

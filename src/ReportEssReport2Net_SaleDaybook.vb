@@ -176,6 +176,7 @@ Partial Public Class ReportEssReport2Net
         '-----------------------------------------------
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbconn.Close()
             Return
         End If
 
@@ -187,6 +188,7 @@ Partial Public Class ReportEssReport2Net
 
         ' Only a header row means there are no districts to choose, so no report is built.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            dbconn.Close()
             Return
         End If
 

@@ -227,6 +227,8 @@ Partial Public Class ReportEssReport2Net
                                         Case True
                                             .Redraw = True
                                     End Select
+                                    pmsCloseProcess(pmsLoopRec)
+                                    PmsMainCon.Close()
                                     Exit Sub
                             End Select
                     End Select

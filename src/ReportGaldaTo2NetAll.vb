@@ -361,6 +361,8 @@ Partial Public Class ReportEssReport2Net
                         If pmsUseFastMode Then
                             myform.MSHFlexGrid1.Redraw = True
                         End If
+                        SK_ModGlobal.pmsCloseProcess(Pbar)
+                        sCn.Close()
                         Exit Sub
                     End If
                 End If

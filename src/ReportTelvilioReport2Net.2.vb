@@ -59,11 +59,13 @@ Partial Public Class ReportEssReport2Net
             cpy.Close()
             ' A dialog result of 5 stops here before anything is recorded or run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                myconn.Close()
                 Exit Function
             End If
         Else
             If Not (IsDate(ReportFromDate)) Or ReportFromDate = CDate("12:00:00 AM") Or Not (IsDate(EndDate)) Or EndDate = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    myconn.Close()
                     Exit Function
                 End If
             End If
@@ -122,6 +124,7 @@ Partial Public Class ReportEssReport2Net
             ProductKount = 0
             ' One row means only the header, so no head quarters are available.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                myconn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -199,6 +202,7 @@ Partial Public Class ReportEssReport2Net
 
             Return retval11
         Else
+            myconn.Close()
             Exit Function
         End If
 
