@@ -127,6 +127,10 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().AgeOutState_main_Fast(win2, db.ConnectionString, False, Today.AddDays(-60), Today, 0, DispRecord, "OP")
                    Assert.Equal("GUJARAT", win2.Cell(1, 0))
                    Assert.Equal("800.00", win2.Cell(win2.FindRow(3, "G. Total"), 10))
+                   ' The second state's name keeps its row; its first party starts on the row below.
+                   Dim stateRow As Integer = win2.FindRow(0, "MAHARASHTRA")
+                   Assert.True(stateRow > 1)
+                   Assert.Equal("Name:ALPHA MEDICALS, PUNE", win2.Cell(stateRow + 1, 0))
                End Sub)
     End Sub
 
@@ -159,7 +163,7 @@ Public Class OutstandingReportsTests
                    Assert.Equal("500.00", win.Cell(1, 2))
                    Assert.Equal("350.00", win.Cell(1, 3))
                    Assert.Equal("1450.00 DR", win.Cell(1, 4))
-                   Assert.Equal("{11.54}", win.Cell(1, 5))
+                   Assert.Equal("11.54", win.Cell(1, 5))
                    Assert.Equal(-1, win.FindRow(0, "NASIK"))
                    ' Nothing ticked: every head quarter, and a grand total.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
@@ -176,6 +180,7 @@ Public Class OutstandingReportsTests
                    Assert.Equal("Head Qtr Outstandings SuMMary", DispRecord(1, 0))
                    Assert.Equal("PUNE", win3.Cell(1, 0))
                    Assert.Equal("1450.00 DR", win3.Cell(1, 4))
+                   Assert.Equal("11.54", win3.Cell(1, 5))
                    ' The detail keeps each head quarter's heading above its parties, after a TOTAL row too.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(2, 2, 3, 1)
@@ -183,6 +188,17 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().SK_HeadQtrOutstandings_NOV2009_main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(win4.FindRow(0, "BETA PHARMA") - 1, win4.FindRow(0, "NASIK"))
                    Assert.Equal(win4.FindRow(0, "ALPHA MEDICALS") - 1, win4.FindRow(0, "PUNE"))
+                   ' Two equal credits of 30 both count: NASIK falls from 300 to 240, a decrease shown in braces.
+                   db.Exec("insert into journal(mno, mdate) values('J1', '2024-05-21 00:00:00');" &
+                           "insert into journaldetail(mno, mdate, pcode, cramount, dramount) values('J1', '2024-05-21 00:00:00', 9, 30, 0);" &
+                           "insert into money(mno, mdate) values('M2', '2024-05-26 00:00:00');" &
+                           "insert into moneydetail(mno, mdate, pcode, cramount, dramount) values('M2', '2024-05-26 00:00:00', 9, 30, 0);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 1, 3, 1)
+                   Dim win5 As New ReportWindow
+                   Call New ReportEssReport2Net().SK_HeadQtrOutstandings_NOV2009_main(win5, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("240.00 DR", win5.Cell(win5.FindRow(0, "NASIK"), 4))
+                   Assert.Equal("{20.00}", win5.Cell(win5.FindRow(0, "NASIK"), 5))
                End Sub)
     End Sub
 

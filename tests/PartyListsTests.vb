@@ -126,6 +126,21 @@ Public Class PartyListsTests
                    Assert.True(win.FindRow(1, "AXIS BANK") > 0)
                    Assert.True(win.FindRow(1, "GAMMA BANK") > 0)
                    Assert.Equal(-1, win.FindRow(1, "ALPHA MEDICALS"))
+                   ' CUSTOMERS: HQtr shows the district's name, STATE NAME the state master's, GRAND TOTAL counts the parties.
+                   db.Exec("insert into statemaster(statecode, statename) values('27', 'MAHARASHTRA'); update party set statecode = '27' where pcode = 4;")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 2)
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main_org26112019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim r As Integer = win.FindRow(1, "ALPHA MEDICALS")
+                   Assert.Equal({"PUNE", "MAHARASHTRA"}, {win.Cell(r, 4), win.Cell(r, 22)})
+                   Assert.True(win.FindRow(1, "GRAND TOTAL : 2") > 0)
+                   ' The 26/11/2019 entry, SalesMan Wise: a salesman's total stays in its own group, and STATE NAME is the state's name.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main_org26112019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("TOTAL : 2", win.Cell(win.FindRow(1, "CUSTOMERS") - 2, 1))
+                   Assert.Equal("Blank", win.Cell(win.FindRow(1, "CUSTOMERS") + 1, 1))
+                   Assert.Equal("MAHARASHTRA", win.Cell(win.FindRow(1, "ALPHA MEDICALS"), 22))
                End Sub)
     End Sub
 

@@ -197,6 +197,8 @@ Public Class PurchaseReportsTests
                    ' Returned (sale return, breakage, expiry), their total, replacements received and the balance.
                    Assert.Equal("102|COUGH SYRUP||3|0|3.00|0|3", Row(win, 3, 0, 1, 2, 3, 4, 5, 6, 7))
                    Assert.Equal("101|PARACETAMOL|6|0.00|2.00|8.00|3|5", Row(win, 4, 0, 1, 2, 3, 4, 5, 6, 7))
+                   ' the yellow heading row names the supplier
+                   Assert.Equal("ALPHA PHARMA", win.Cell(2, 1))
                    Assert.Equal(-1, win.FindRow(0, "103"))
                    ' Fast mode, no supplier ticked: every supplier.
                    AnswerDates(#5/1/2024#, #5/31/2024#)

@@ -319,6 +319,18 @@ Public Class ReplacementReportsTests
                    Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"ALPHA MEDICALS", "AMOXY 250", "BETA PHARMA", "PARACET 500"}, {win.Cell(2, 4), win.Cell(3, 4), win.Cell(4, 4), win.Cell(5, 4)})
                    Assert.Equal({"Grand Total: 2", "12", "13", "102.00", "88.00"}, {win.Cell(7, 4), win.Cell(7, 8), win.Cell(7, 10), win.Cell(7, 12), win.Cell(7, 18)})
+                   ' a second, identical PARACET line in bill 5 counts too, in both bodies
+                   db.Exec("insert into replaceindetail(creditno, pno1, batchno, quantity, quantityfree, rate1, amount, status, mrp, discountper, discount, taxtype, taxamount) values('5', 2, 'B2', 3, 0, 10, 30, 'E', 12, 0, 0, 5, 1.5);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim total As Integer = win.FindRow(2, "Grand Total: 2")
+                   Assert.Equal({"24", "27", "198.00", "150.00"}, {win.Cell(total, 8), win.Cell(total, 10), win.Cell(total, 12), win.Cell(total, 18)})
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   total = win.FindRow(2, "Grand Total: 2")
+                   Assert.Equal({"24", "27", "198.00", "150.00"}, {win.Cell(total, 8), win.Cell(total, 10), win.Cell(total, 12), win.Cell(total, 18)})
                End Sub)
     End Sub
 
@@ -460,6 +472,13 @@ Public Class ReplacementReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().FnProductionConversionReport(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
+                   ' a second AMOXY 250 line on out 21 (2, fixed 1 at 5.00): the product's row adds both lines
+                   db.Exec("insert into replaceoutdetail(invno, pno1, batchno, quantity, freequantity, rate, amount, mrp, discountper, discount, taxper, tax, FixQty, FixRate) values('21', 1, 'B3', 2, 0, 5, 10, 6, 0, 0, 0, 0, 1, 5);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().FnProductionConversionReport(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"AMOXY 250", "10", "10", "50.00"}, {win.Cell(6, 2), win.Cell(6, 4), win.Cell(6, 5), win.Cell(6, 7)})
+                   Assert.Equal({"Total : 1", "10", "50.00"}, {win.Cell(7, 2), win.Cell(7, 5), win.Cell(7, 7)})
                End Sub)
     End Sub
 

@@ -235,6 +235,29 @@ Public Class SalesReports2Tests
                    Assert.Equal("G TOTAL: 2", win.Cell(5, 0))
                    Assert.Equal("70.00", win.Cell(5, 4))
                    Assert.Equal("69.00", win.Cell(5, 6))
+
+                   ' Both types, MAX SALE QTY, PRODUCT WISE: transfers that match the sales line for line count too.
+                   db.Exec("insert into transferoutdetail(invno, pno1, quantity, amount, discount) values('5', 1, 10, 50, 2);" &
+                           "insert into transferoutdetail(invno, pno1, quantity, amount, discount) values('5', 1, 6, 30, 1);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   AnswerSelection(1, 2, 2, 1)
+                   Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("PARACETAMOL", win.Cell(1, 0))
+                   Assert.Equal("04", win.Cell(1, 2))
+                   Assert.Equal("32", win.Cell(1, 3))
+                   Assert.Equal("160.00", win.Cell(1, 4))
+                   db.Exec("delete from transferoutdetail where invno = '5' and pno1 = 1")
+                   ' A transfer line with the very figures of BETA's sale line counts as well (UNION ALL).
+                   db.Exec("insert into transferout(type, invno, invdate, pcode) values('T', '6', '2024-05-07 00:00:00', 9);" &
+                           "insert into transferoutdetail(invno, pno1, quantity, amount, discount) values('6', 1, 6, 30, 1);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   AnswerSelection(1, 3, 2, 2, 3, 2)
+                   Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("12", win.Cell(2, 3))
+                   Assert.Equal("60.00", win.Cell(2, 4))
+                   Assert.Equal("100.00", win.Cell(5, 4))
                End Sub)
     End Sub
 
@@ -488,6 +511,31 @@ Public Class SalesReports2Tests
                    Assert.Equal("90.00", win.Cell(win.FindRow(0, "PARACETAMOL"), 1))
                    Assert.Equal("18", win.Cell(win.FindRow(0, "PARACETAMOL"), 4))
                    Assert.Equal("120.00", win.Cell(win.FindRow(0, "TOTAL :"), 1))
+
+                   ' A salesman with only a transfer, Sale and Transferout both ticked: his transfer is reported.
+                   db.Exec("insert into party(pcode, pname, accounttype, status) values(32, 'MAHESH', 30, 'Continue');" &
+                           "insert into transferout(type, invno, invdate, pcode, salespersonno) values('T', '7', '2024-05-08 00:00:00', 9, 32);" &
+                           "insert into transferoutdetail(invno, pno1, quantity, freequantity, repqty, rate, mrp) values('7', 2, 4, 0, 0, 10, 12);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 1, 1, 2)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("CROCIN", win.Cell(1, 0))
+                   Assert.Equal("40.00", win.Cell(1, 1))
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 1, 1, 2)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main_Original(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("CROCIN", win.Cell(1, 0))
+                   Assert.Equal("40.00", win.Cell(1, 1))
+                   ' Market lift in cases: a return line is counted in its own product's pack (CROCIN 5 to a case).
+                   db.Exec("update product set noofcase = 5 where pno1 = 2;" &
+                           "insert into salesreturndetail(creditno, pno1, quantity, quantityfree, mrp, rate1, amount) values('1', 2, 10, 0, 12, 10, 100);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 2, 3, 1, 4, 1)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("2-0", win.Cell(win.FindRow(0, "ALPHA MEDICALS") + 1, 7))
                End Sub)
     End Sub
 

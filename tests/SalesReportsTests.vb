@@ -219,6 +219,18 @@ Public Class SalesReportsTests
                    Call New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main_g160318(win, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, win.RowCells(win.FindRow(0, "ALPHA MEDICALS"), 8))
                    Assert.Equal("850.00", win.Cell(win.FindRow(0, "C Total-"), 7))
+                   ' A period ending mid-May: T1 (12/05) is outside it and left out of BETA's May cells.
+                   win = New ReportWindow
+                   AnswerDates(#4/1/2024#, #5/10/2024#)
+                   AnswerSelection(2, 1, 3, 2)
+                   Call New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main(win, db.ConnectionString, False, #4/1/2024#, #5/10/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"ALPHA MEDICALS", "500", "100", "400", "300", "0", "300", "700.00"}, win.RowCells(3, 8))
+                   Assert.Equal({"BETA PHARMA", "0", "0", "0", "0", "0", "0", "0.00"}, win.RowCells(4, 8))
+                   win = New ReportWindow
+                   AnswerDates(#4/1/2024#, #5/10/2024#)
+                   AnswerSelection(2, 1, 3, 2)
+                   Call New ReportEssReport2Net().NK_SALEOUTSTANDING_COMPANY_MONTH_Main_g160318(win, db.ConnectionString, False, #4/1/2024#, #5/10/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("700.00", win.Cell(win.FindRow(0, "C Total-"), 7))
                End Sub)
     End Sub
 
