@@ -60,8 +60,8 @@ Partial Public Class ReportEssReport2Net
                 If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
-        DispStdate = Format(ReportFromDate, "MM/dd/yyyy")
-        DispLdate = Format(EndDate, "MM/dd/yyyy")
+        DispStdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        DispLdate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then Exit Function
@@ -69,9 +69,9 @@ Partial Public Class ReportEssReport2Net
 
 
         Dim replacein1 As String
-        replacein1 = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#"
+        replacein1 = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#"
         Dim replaceout1 As String
-        replaceout1 = "SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#"
+        replaceout1 = "SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#"
 
         Dim replace1 As String
         ' Union All keeps parties from both tables, and the outer Distinct lists a party once even

@@ -129,7 +129,7 @@ Partial Public Class ReportEssReport2Net
         " replaceindetail.taxtype, replaceindetail.taxamount, replaceindetail.amount" & _
         " FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail ON [product].[pno1] = replaceindetail.pno1)" & _
         " RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode) ON replaceindetail.creditno = replacein.creditno)" & _
-        " where replacein.creditdate between #" & VB.Format(cdt1, "MM/dd/yyyy") & "# and #" & VB.Format(cdt2, "MM/dd/yyyy") & "# and replacein.pcode in (" & partyIn & ")"
+        " where replacein.creditdate between #" & VB.Format(cdt1, "MM\/dd\/yyyy") & "# and #" & VB.Format(cdt2, "MM\/dd\/yyyy") & "# and replacein.pcode in (" & partyIn & ")"
 
         sql2 = "SELECT 'Replacement OUT' as tbltype,replaceout.invno as creditno, replaceout.invdate as creditdate, party.pname, party.city, " & _
         " [product].[pname] AS ProductName, Company.pname AS CompanyName, replaceoutdetail.batchno, " & _
@@ -138,7 +138,7 @@ Partial Public Class ReportEssReport2Net
         " replaceoutdetail.taxper AS taxtype ,replaceoutdetail.tax as taxamount,replaceoutdetail.amount" & _
         " FROM  (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceoutdetail ON [product].[pno1] = replaceoutdetail.pno1)" & _
         " RIGHT OUTER JOIN (replaceout LEFT OUTER JOIN party ON replaceout.pcode = party.pcode) ON replaceoutdetail.invno = replaceout.invno)" & _
-        " where replaceout.invdate between #" & VB.Format(cdt1, "MM/dd/yyyy") & "# and #" & VB.Format(cdt2, "MM/dd/yyyy") & "# and replaceout.pcode in (" & partyIn & ")"
+        " where replaceout.invdate between #" & VB.Format(cdt1, "MM\/dd\/yyyy") & "# and #" & VB.Format(cdt2, "MM\/dd\/yyyy") & "# and replaceout.pcode in (" & partyIn & ")"
 
         ' The loop finds party and type breaks by comparing each row with the previous one. Rows
         ' must therefore arrive grouped by party (with grp) and then by type, or the groups split

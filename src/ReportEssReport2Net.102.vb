@@ -56,8 +56,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        Startdate = Format(ReportFromDate, "MM/dd/yyyy")
-        Todate = Format(EndDate, "MM/dd/yyyy")
+        Startdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Todate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then conn.Close() : Exit Sub
@@ -65,7 +65,7 @@ Partial Public Class ReportEssReport2Net
 
         ' Dates go into # literals as MM/dd/yyyy so day and month are not read by locale; Between
         ' includes both ends.
-        tstr = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#"
+        tstr = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#"
         ' Union All repeats a party once per bill in either table, so Distinct reduces the list to
         ' one row per party.
         utstr = "Select distinct pname,pcode from (" & tstr & ") order by pname"

@@ -100,7 +100,7 @@ Partial Public Class ReportEssReport2Net
             " replaceindetail.mrp, replaceindetail.rate1 as netrate, replaceindetail.discountper , replaceindetail.discount, " & _
             " replaceindetail.taxtype, replaceindetail.taxamount, replaceindetail.amount" & _
             " FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail ON [product].[pno1] = replaceindetail.pno1)" & _
-            " RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode) ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and replacein.pcode in (" & PartyCode & ")"
+            " RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode) ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and replacein.pcode in (" & PartyCode & ")"
 
 
             dbSql2 = "SELECT 'Replacement OUT' as tbltype,replaceout.invno as creditno, replaceout.invdate as creditdate, party.pname, party.city, " & _
@@ -110,7 +110,7 @@ Partial Public Class ReportEssReport2Net
            " replaceoutdetail.taxper AS taxtype ,replaceoutdetail.tax as taxamount,replaceoutdetail.amount" & _
            " FROM  (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceoutdetail ON [product].[pno1] = replaceoutdetail.pno1) " & _
            "RIGHT OUTER JOIN (replaceout LEFT OUTER JOIN party ON replaceout.pcode = party.pcode) ON replaceoutdetail.invno = replaceout.invno)" & _
-           " where replaceout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and replaceout.pcode in (" & PartyCode & ")"
+           " where replaceout.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and replaceout.pcode in (" & PartyCode & ")"
 
 
             If grp = True Then

@@ -100,8 +100,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        ssa = Format(ReportFromDate, "MM/dd/yyyy")
-        ssaa = Format(EndDate, "MM/dd/yyyy")
+        ssa = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ssaa = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

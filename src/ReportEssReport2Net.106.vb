@@ -77,8 +77,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' MM/dd/yyyy keeps the month first for the #date# literals in the SQL below.
-        fromdate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        todate1 = Format(EndDate, "MM/dd/yyyy")
+        fromdate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todate1 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If (Not IsDate(ReportFromDate)) Then
@@ -91,7 +91,7 @@ Partial Public Class ReportEssReport2Net
 
         ' Parties come from both tables, replacein by creditdate and replaceout by invdate, and
         ' the DISTINCT wrapper removes a party found in both.
-        idealsql1 = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#"
+        idealsql1 = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#"
         idealsql = "Select distinct pname,pcode from (" & idealsql1 & ") order by pname"
 
 

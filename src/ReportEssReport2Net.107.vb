@@ -112,7 +112,7 @@ Partial Public Class ReportEssReport2Net
          " replaceindetail.mrp, replaceindetail.rate1 as netrate, replaceindetail.discountper , replaceindetail.discount, " & _
          " replaceindetail.taxtype, replaceindetail.taxamount,replaceindetail.[STATUS], replaceindetail.amount " & _
          "FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail ON [product].[pno1] = replaceindetail.pno1) RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode) ON replaceindetail.creditno = replacein.creditno) " & _
-         "where replacein.creditdate" & " between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#" & " and replacein.pcode in (" & PartyCode & ") AND replaceindetail.[STATUS] IN(" & STATUSS & ")"
+         "where replacein.creditdate" & " between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" & " and replacein.pcode in (" & PartyCode & ") AND replaceindetail.[STATUS] IN(" & STATUSS & ")"
 
         If grp = True Then
             slmn = " order by pname,STATUS,creditdate,creditno"

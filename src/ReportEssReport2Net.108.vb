@@ -80,8 +80,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        g = Format(ReportFromDate, "MM/dd/yyyy")
-        o = Format(EndDate, "MM/dd/yyyy")
+        g = Format(ReportFromDate, "MM\/dd\/yyyy")
+        o = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then
@@ -101,7 +101,7 @@ Partial Public Class ReportEssReport2Net
         ' Union All joins parties with replacement-in bills (by credit date) and replacement-out
         ' bills (by invoice date). The # literals need MM/dd/yyyy, and BETWEEN includes both end
         ' dates.
-        q = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#"
+        q = "SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#"
         ' Distinct lists a party once even if it has bills on both sides.
         q1 = "Select distinct pname,pcode from (" & q & ") order by pname"
 

@@ -68,8 +68,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        cdt1str = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        cdt2str = Format(Module1.EndDate, "MM/dd/yyyy")
+        cdt1str = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        cdt2str = Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         cddt1 = Module1.ReportFromDate
         cddt2 = Module1.EndDate

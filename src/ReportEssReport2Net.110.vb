@@ -35,8 +35,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Month-first text inside # is the Jet/Access date literal form, read as US order whatever
         ' the locale; BETWEEN includes both ends.
-        Dim GetFromDate = Format(ReportFromDate, "MM/dd/yyyy")
-        Dim GetToDate = Format(EndDate, "MM/dd/yyyy")
+        Dim GetFromDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Dim GetToDate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
 
         Dim rs1 As New ADODB.Recordset

@@ -67,8 +67,8 @@ Partial Public Class ReportEssReport2Net
         Dim cd1, cd2 As String
 
         ' Month comes before day, so 5 March 2024 gives "03/05/2024".
-        cd1 = Format$(ReportFromDate, "MM/dd/yyyy")
-        cd2 = Format$(EndDate, "MM/dd/yyyy")
+        cd1 = Format$(ReportFromDate, "MM\/dd\/yyyy")
+        cd2 = Format$(EndDate, "MM\/dd\/yyyy")
 
         '==============================added on 29.10.2013======================    
         cddt1 = ReportFromDate

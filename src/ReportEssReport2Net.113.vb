@@ -72,8 +72,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' The month comes first, then the day, each in two digits, followed by a four-digit year.
-        Vfdate = Format(ReportFromDate, "MM/dd/yyyy")
-        Vtdate = Format(EndDate, "MM/dd/yyyy")
+        Vfdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Vtdate = Format(EndDate, "MM\/dd\/yyyy")
         ' cddt1 and cddt2 are ByVal, so these assignments are not seen by the caller.
         cddt1 = ReportFromDate
         cddt2 = EndDate
@@ -219,8 +219,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
         End If
-        Vfdate = Format(ReportFromDate, "MM/dd/yyyy")
-        Vtdate = Format(EndDate, "MM/dd/yyyy")
+        Vfdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Vtdate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -81,8 +81,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The #...# literals below are Jet date literals, which are read in month/day/year order
         ' whatever the machine locale is. BETWEEN includes both end dates.
-        d1 = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        d2 = Format(Module1.EndDate, "MM/dd/yyyy")
+        d1 = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        d2 = Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         ' The dialog may have changed the dates, so they are read back from Module1 here.
         cddt1 = Module1.ReportFromDate

@@ -98,8 +98,8 @@ Partial Public Class ReportEssReport2Net
         Dim reportDate2 As String
         ' Month-first text matches the #...# date literals in the party queries, which are read in
         ' month/day order. For example, 1 March 2011 becomes 03/01/2011.
-        reportDate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        reportDate2 = Format(EndDate, "MM/dd/yyyy")
+        reportDate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        reportDate2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 
@@ -246,11 +246,11 @@ Partial Public Class ReportEssReport2Net
 
                     ' Each source table joins RsCollectionDetail on its own number column (invno
                     ' or sno) and filters on its own date column and invtype code.
-                    Sk1 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (sale INNER JOIN RsCollectionDetail ON sale.invno = RsCollectionDetail.Invno) LEFT JOIN party ON sale.pcode = party.pcode where sale.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# AND rscollectiondetail.invtype='SALE'"
-                    Sk2 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (transferin INNER JOIN RsCollectionDetail ON transferin.sno = RsCollectionDetail.Invno) LEFT JOIN party ON transferin.pcode = party.pcode where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# AND rscollectiondetail.invtype='TIN'"
-                    Sk3 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (pack INNER JOIN RsCollectionDetail ON pack.invno = RsCollectionDetail.Invno) LEFT JOIN party ON pack.pcode = party.pcode where pack.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# AND rscollectiondetail.invtype='PACK'"
-                    sk17 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (transferout INNER JOIN RsCollectionDetail ON transferout.invno = RsCollectionDetail.Invno) LEFT JOIN party ON transferout.pcode = party.pcode where transferout.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# AND rscollectiondetail.invtype='TOUT'"
-                    sk20 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (purchase INNER JOIN RsCollectionDetail ON purchase.sno = RsCollectionDetail.Invno) LEFT JOIN party ON purchase.pcode = party.pcode where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# AND rscollectiondetail.invtype='PUR'"
+                    Sk1 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (sale INNER JOIN RsCollectionDetail ON sale.invno = RsCollectionDetail.Invno) LEFT JOIN party ON sale.pcode = party.pcode where sale.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# AND rscollectiondetail.invtype='SALE'"
+                    Sk2 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (transferin INNER JOIN RsCollectionDetail ON transferin.sno = RsCollectionDetail.Invno) LEFT JOIN party ON transferin.pcode = party.pcode where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# AND rscollectiondetail.invtype='TIN'"
+                    Sk3 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (pack INNER JOIN RsCollectionDetail ON pack.invno = RsCollectionDetail.Invno) LEFT JOIN party ON pack.pcode = party.pcode where pack.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# AND rscollectiondetail.invtype='PACK'"
+                    sk17 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (transferout INNER JOIN RsCollectionDetail ON transferout.invno = RsCollectionDetail.Invno) LEFT JOIN party ON transferout.pcode = party.pcode where transferout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# AND rscollectiondetail.invtype='TOUT'"
+                    sk20 = "SELECT distinct party.pname, party.pcode, party.address1, party.city, party.phone1, party.prefby FROM (purchase INNER JOIN RsCollectionDetail ON purchase.sno = RsCollectionDetail.Invno) LEFT JOIN party ON purchase.pcode = party.pcode where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# AND rscollectiondetail.invtype='PUR'"
 
                     ' DISTINCT applies within each branch only, and UNION ALL keeps repeats. A
                     ' party with both SALE and PUR rows is listed twice.

@@ -231,40 +231,40 @@ Partial Public Class ReportEssReport2Net
             & " party.state, sale.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " _
             & " RsCollectionDetail.detailrefund,rscollectiondetail.invtype" _
             & " FROM (sale RIGHT JOIN RsCollectionDetail ON sale.invno = RsCollectionDetail.Invno) LEFT JOIN party ON sale.pcode = party.pcode" _
-            & " where RsCollectionDetail.invtype='SALE' and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+            & " where RsCollectionDetail.invtype='SALE' and sale.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
             & " and sale.pcode in (" & pcode & ")"
 
             Str2 = "SELECT " & GToutDoc & "transferout.invno as TextInvNo, transferout.invno, transferout.invdate, party.pname, transferout.address1, transferout.address2, party.city, " _
             & " party.state, transferout.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " _
             & " RsCollectionDetail.detailrefund,rscollectiondetail.invtype" _
             & " FROM (transferout RIGHT JOIN RsCollectionDetail ON transferout.invno = RsCollectionDetail.Invno) LEFT JOIN party ON transferout.pcode = party.pcode" _
-            & " where RsCollectionDetail.invtype='TOUT' and transferout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+            & " where RsCollectionDetail.invtype='TOUT' and transferout.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
             & " and transferout.pcode in (" & pcode & ")"
 
             Str3 = "SELECT " & sng_Str & "PACK.invno as TextInvNo, PACK.invno, PACK.invdate, party.pname, pack.address1, pack.address2, party.city, " _
             & " party.state, PACK.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " _
             & " RsCollectionDetail.detailrefund,rscollectiondetail.invtype" _
             & " FROM (PACK RIGHT JOIN RsCollectionDetail ON PACK.invno = RsCollectionDetail.Invno) LEFT JOIN party ON PACK.pcode = party.pcode" _
-            & " where RsCollectionDetail.invtype='PACK' and PACK.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+            & " where RsCollectionDetail.invtype='PACK' and PACK.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
             & " and PACK.pcode in (" & pcode & ")"
 
             Str4 = "SELECT " & GTinDoc & "transferin.sno as TextInvNo, transferin.sno as invno, transferin.sdate as invdate, party.pname, party.address1, party.address2, party.city, " _
             & " party.state, transferin.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " _
             & " RsCollectionDetail.detailrefund,rscollectiondetail.invtype" _
             & " FROM (transferin RIGHT JOIN RsCollectionDetail ON transferin.sno = RsCollectionDetail.INVNO) LEFT JOIN party ON transferin.pcode = party.pcode" _
-            & " where RsCollectionDetail.invtype='TIN' and transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+            & " where RsCollectionDetail.invtype='TIN' and transferin.sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
             & " and transferin.pcode in (" & pcode & ")"
 
             Str5 = "SELECT " & GpurchDoc & "purchase.sno as TextInvNo, purchase.sno as invno, purchase.sdate as invdate, party.pname, party.address1, party.address2, party.city, " _
             & " party.state, purchase.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " _
             & " RsCollectionDetail.detailrefund,rscollectiondetail.invtype" _
             & " FROM (purchase RIGHT JOIN RsCollectionDetail ON purchase.sno = RsCollectionDetail.invno)" _
-            & " LEFT JOIN party ON purchase.pcode = party.pcode where RsCollectionDetail.invtype='PUR' and purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+            & " LEFT JOIN party ON purchase.pcode = party.pcode where RsCollectionDetail.invtype='PUR' and purchase.sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
             & " and purchase.pcode in (" & pcode & ")"
 
 

@@ -245,33 +245,33 @@ Partial Public Class ReportEssReport2Net
                 ScolumnT = "SELECT " & PackCol & "sale.invno as TextInvNo, sale.invno, sale.invdate, party.pname, sale.address1, sale.address2, party.city, " & _
                           " party.state, sale.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " & _
                           " RsCollectionDetail.detailrefund,rscollectiondetail.invtype FROM (sale RIGHT JOIN RsCollectionDetail ON sale.invno = " & _
-                          "RsCollectionDetail.Invno) LEFT JOIN party ON sale.pcode = party.pcode where RsCollectionDetail.invtype='SALE' and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and " & _
-                          "#" & Format(cdt2, "MM/dd/yyyy") & "# and sale.pcode in (" & pcode & ")"
+                          "RsCollectionDetail.Invno) LEFT JOIN party ON sale.pcode = party.pcode where RsCollectionDetail.invtype='SALE' and sale.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and " & _
+                          "#" & Format(cdt2, "MM\/dd\/yyyy") & "# and sale.pcode in (" & pcode & ")"
 
                 ScolumnTin = "SELECT " & tOUTCol & "transferout.invno as TextInvNo, transferout.invno, transferout.invdate, party.pname, transferout.address1, transferout.address2, party.city, " & _
                       " party.state, transferout.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " & _
                       " RsCollectionDetail.detailrefund,rscollectiondetail.invtype FROM (transferout RIGHT JOIN RsCollectionDetail ON transferout.invno = " & _
-                      "RsCollectionDetail.Invno) LEFT JOIN party ON transferout.pcode = party.pcode where RsCollectionDetail.invtype='TOUT' and transferout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and " & _
-                      "#" & Format(cdt2, "MM/dd/yyyy") & "# and transferout.pcode in (" & pcode & ")"
+                      "RsCollectionDetail.Invno) LEFT JOIN party ON transferout.pcode = party.pcode where RsCollectionDetail.invtype='TOUT' and transferout.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and " & _
+                      "#" & Format(cdt2, "MM\/dd\/yyyy") & "# and transferout.pcode in (" & pcode & ")"
 
 
                 ScolumnPack = "SELECT " & SearchCriteria & "PACK.invno as TextInvNo, PACK.invno, PACK.invdate, party.pname, pack.address1, pack.address2, party.city, " & _
                               " party.state, PACK.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " & _
                               " RsCollectionDetail.detailrefund,rscollectiondetail.invtype FROM (PACK RIGHT JOIN RsCollectionDetail ON PACK.invno = " & _
-                              "RsCollectionDetail.Invno) LEFT JOIN party ON PACK.pcode = party.pcode where RsCollectionDetail.invtype='PACK' and PACK.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and " & _
-                              "#" & Format(cdt2, "MM/dd/yyyy") & "# and PACK.pcode in (" & pcode & ")"
+                              "RsCollectionDetail.Invno) LEFT JOIN party ON PACK.pcode = party.pcode where RsCollectionDetail.invtype='PACK' and PACK.invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and " & _
+                              "#" & Format(cdt2, "MM\/dd\/yyyy") & "# and PACK.pcode in (" & pcode & ")"
 
                 ScolumnTOut = "SELECT " & TINCol & "transferin.sno as TextInvNo, transferin.sno as invno, transferin.sdate as invdate, party.pname, party.address1, party.address2, party.city, " & _
                             " party.state, transferin.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " & _
                             " RsCollectionDetail.detailrefund,rscollectiondetail.invtype FROM (transferin RIGHT JOIN RsCollectionDetail ON transferin.sno = " & _
-                            "RsCollectionDetail.INVNO) LEFT JOIN party ON transferin.pcode = party.pcode where RsCollectionDetail.invtype='TIN' and transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and " & _
-                            "#" & Format(cdt2, "MM/dd/yyyy") & "# and transferin.pcode in (" & pcode & ")"
+                            "RsCollectionDetail.INVNO) LEFT JOIN party ON transferin.pcode = party.pcode where RsCollectionDetail.invtype='TIN' and transferin.sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and " & _
+                            "#" & Format(cdt2, "MM\/dd\/yyyy") & "# and transferin.pcode in (" & pcode & ")"
 
                 ScolumnPur = "SELECT " & purCol & "purchase.sno as TextInvNo, purchase.sno as invno, purchase.sdate as invdate, party.pname, party.address1, party.address2, party.city, " & _
                            " party.state, purchase.gross, RsCollectionDetail.Detail, RsCollectionDetail.CAmount, " & _
                            " RsCollectionDetail.detailrefund,rscollectiondetail.invtype FROM (purchase RIGHT JOIN RsCollectionDetail ON purchase.sno = " & _
-                           "RsCollectionDetail.invno) LEFT JOIN party ON purchase.pcode = party.pcode where RsCollectionDetail.invtype='PUR' and purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and " & _
-                           "#" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (" & pcode & ")"
+                           "RsCollectionDetail.invno) LEFT JOIN party ON purchase.pcode = party.pcode where RsCollectionDetail.invtype='PUR' and purchase.sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and " & _
+                           "#" & Format(cdt2, "MM\/dd\/yyyy") & "# and purchase.pcode in (" & pcode & ")"
 
                 A = Split(InvType, ":")
                 For counter = LBound(A) To UBound(A)

@@ -69,8 +69,8 @@ Partial Public Class ReportEssReport2Net
         Dim FromDate As String, Todate As String
         ' The dates are written month-first inside the # literals of the query, so 5 April 2024
         ' becomes "04/05/2024".
-        FromDate = Format(ReportFromDate, "MM/dd/yyyy") 'style for the selectstr
-        Todate = Format(EndDate, "MM/dd/yyyy") 'style for the selectstr
+        FromDate = Format(ReportFromDate, "MM\/dd\/yyyy") 'style for the selectstr
+        Todate = Format(EndDate, "MM\/dd\/yyyy") 'style for the selectstr
         ' cddt1 and cddt2 are ByVal, so these assignments are not seen by the caller.
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -119,8 +119,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' These month-first texts are what the report receives and what the stack records.
-        Startdate = Format(ReportFromDate, "MM/dd/yyyy")
-        EndDateText = Format(EndDate, "MM/dd/yyyy")
+        Startdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        EndDateText = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

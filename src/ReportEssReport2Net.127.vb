@@ -59,7 +59,7 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        s = Format(ReportFromDate, "MM/dd/yyyy") : e = Format(EndDate, "MM/dd/yyyy")
+        s = Format(ReportFromDate, "MM\/dd\/yyyy") : e = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate : cddt2 = EndDate
 

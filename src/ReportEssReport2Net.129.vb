@@ -76,8 +76,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         'Date Range Report's Wierd way
-        mins = Format(ReportFromDate, "MM/dd/yyyy")
-        mins1 = Format(EndDate, "MM/dd/yyyy")
+        mins = Format(ReportFromDate, "MM\/dd\/yyyy")
+        mins1 = Format(EndDate, "MM\/dd\/yyyy")
         ' cddt1 and cddt2 are ByVal, so these values never reach the caller.
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -60,8 +60,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        startdate = Format(ReportFromDate, "MM/dd/yyyy") 'MM/dd/yyyy
-        reportenddate = Format(EndDate, "MM/dd/yyyy")
+        startdate = Format(ReportFromDate, "MM\/dd\/yyyy") 'MM/dd/yyyy
+        reportenddate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         '******************* handle start and end dates

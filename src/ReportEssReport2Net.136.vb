@@ -53,8 +53,8 @@ Partial Public Class ReportEssReport2Net
                 If Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
             End If
         End If
-        datefrom = Format(ReportFromDate, "MM/dd/yyyy")
-        dateto = Format(EndDate, "MM/dd/yyyy")
+        datefrom = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dateto = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -101,7 +101,7 @@ Partial Public Class ReportEssReport2Net
                         "sum(tax) as qq6 " & _
                         "from purchasedetail inner join product on purchasedetail.pno1=product.pno1 " & _
                         "where sno in " & _
-                        "(select purchase.sno from purchase where sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (select dinteger from temp))" & _
+                        "(select purchase.sno from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and purchase.pcode in (select dinteger from temp))" & _
                         " group by purchasedetail.pno1, product.pname order by pname ", constring, 3, -1)
         ' On an empty result EOF is already true and the loop does not run.
         If myrecset.RecordCount > 0 Then

@@ -64,8 +64,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If 'usreportUniv
         Dim fd As String, td As String
-        fd = Format(ReportFromDate, "MM/dd/yyyy")
-        td = Format(EndDate, "MM/dd/yyyy")
+        fd = Format(ReportFromDate, "MM\/dd\/yyyy")
+        td = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' DispStack is passed by value, so the caller sees the new depth only through retval11 key

@@ -86,8 +86,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' These strings go inside #...# date literals in the SQL, which Access/Jet reads in
         ' month/day/year order.
-        strcrdate2 = Format(EndDate, "MM/dd/yyyy")
-        strcrdate1 = Format(ReportFromDate, "MM/dd/yyyy")
+        strcrdate2 = Format(EndDate, "MM\/dd\/yyyy")
+        strcrdate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -62,8 +62,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Month-first strings are passed to the report and stored with the entry alongside the
         ' dates.
-        fdt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        tdt1 = Format(EndDate, "MM/dd/yyyy")
+        fdt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        tdt1 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If IsDate(ReportFromDate) = False Then rstemp.Close() : Exit Function

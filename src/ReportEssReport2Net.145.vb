@@ -65,9 +65,9 @@ Partial Public Class ReportEssReport2Net
             ' The report receives the dates as MM/dd/yyyy, while the title uses dd/MM/yyyy. For
             ' example, 31 March 2024 becomes "03/31/2024" for the report and "31/03/2024" in the
             ' title.
-            fdt = Format(ReportFromDate, "MM/dd/yyyy")
+            fdt = Format(ReportFromDate, "MM\/dd\/yyyy")
 
-            tdt = Format(EndDate, "MM/dd/yyyy")
+            tdt = Format(EndDate, "MM\/dd\/yyyy")
 
             cddt1 = ReportFromDate
             cddt2 = EndDate

@@ -43,8 +43,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' These MM/dd/yyyy strings are passed to the report, while titles show dd/MM/yyyy.
-        rdt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        rdt2 = Format(EndDate, "MM/dd/yyyy")
+        rdt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        rdt2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
         If IsDate(ReportFromDate) = False Then cn11.Close() : Exit Function
         If IsDate(EndDate) = False Then cn11.Close() : Exit Function

@@ -74,8 +74,8 @@ Partial Public Class ReportEssReport2Net
 
             Dim cdt111 As String, cdt211 As String
             ' These MM/dd/yyyy strings go to both the report and the history entry.
-            cdt111 = Format(ReportFromDate, "MM/dd/yyyy")
-            cdt211 = Format(EndDate, "MM/dd/yyyy")
+            cdt111 = Format(ReportFromDate, "MM\/dd\/yyyy")
+            cdt211 = Format(EndDate, "MM\/dd\/yyyy")
 
             cddt1 = ReportFromDate
             cddt2 = EndDate

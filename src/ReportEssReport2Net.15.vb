@@ -59,8 +59,8 @@ Partial Public Class ReportEssReport2Net
 
         Dim dd1, dd2 As String
         ' The month comes first, so 1 April 2024 becomes "04/01/2024".
-        dd1 = Format(ReportFromDate, "MM/dd/yyyy")
-        dd2 = Format(EndDate, "MM/dd/yyyy")
+        dd1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dd2 = Format(EndDate, "MM\/dd\/yyyy")
         ' Both parameters are ByVal, so these assignments only change the local copies.
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -73,8 +73,8 @@ Partial Public Class ReportEssReport2Net
         Dim Startdate As String
         Dim EndDateText As String
         ' Month comes first, so 5 April 2011 becomes 04/05/2011 with a slash separator.
-        Startdate = VB.Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        EndDateText = VB.Format(Module1.EndDate, "MM/dd/yyyy")
+        Startdate = VB.Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        EndDateText = VB.Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         cddt1 = Module1.ReportFromDate
         cddt2 = Module1.EndDate

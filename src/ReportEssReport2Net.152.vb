@@ -72,7 +72,7 @@ Partial Public Class ReportEssReport2Net
             End If
             sSql = "SELECT [groupaccount].[groupname], [Meeting].[mdate], [party].[pname], [party].[address1],  [party].[address2], [party].[city], [party].[phone1], [party].[phone2], [party].[phone3], [Meeting].[narration], [Meeting].[Continue] " _
                     & "FROM ([Meeting] LEFT JOIN [party] ON [Meeting].[pcode] = [party].[pcode]) LEFT JOIN [groupaccount] " _
-                    & " ON [party].[accounttype] = [groupaccount].[groupaccno] where [meeting].[mdate] between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#" _
+                    & " ON [party].[accounttype] = [groupaccount].[groupaccno] where [meeting].[mdate] between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" _
                     & " and [groupaccount].[groupaccno] in (" & ACNo & ") " _
                     & " and [party].[pcode] in (" & PartyCode & ") " & pstdesc _
                     & " order by [groupaccount].[groupname], [party].[pname],[meeting].[mdate]"

@@ -83,7 +83,7 @@ Partial Public Class ReportEssReport2Net
                       " [party].[address2], [party].[city], [party].[phone1], [party].[phone2], [party].[phone3]," & _
                       " [Meeting].[narration], [Meeting].[Continue] FROM ([Meeting] LEFT JOIN [party] ON [Meeting].[pcode] =" & _
                       " [party].[pcode]) LEFT JOIN [groupaccount]  ON [party].[accounttype] = [groupaccount].[groupaccno]" & _
-                      " where [meeting].[mdate] between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#" & _
+                      " where [meeting].[mdate] between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#" & _
                       " and [groupaccount].[groupaccno] in (" & ACNo & ") " & _
                       " and [party].[pcode] in (" & PartyCode & ") " & _
                       rsCriteria2 & _

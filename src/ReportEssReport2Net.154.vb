@@ -88,8 +88,8 @@ Partial Public Class ReportEssReport2Net
                 If Sk_CallDateDialog(constring, 0) = 5 Then GoTo a1
             End If
         End If
-        fdate = Format(ReportFromDate, "MM/dd/yyyy")
-        tdate2 = Format(EndDate, "MM/dd/yyyy")
+        fdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        tdate2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

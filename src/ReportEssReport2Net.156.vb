@@ -101,8 +101,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Month-first text, so 5 March 2024 becomes "03/05/2024" whatever the regional settings
         ' are.
-        stdt = Format(ReportFromDate, "MM/dd/yyyy")
-        eddt = Format(EndDate, "MM/dd/yyyy")
+        stdt = Format(ReportFromDate, "MM\/dd\/yyyy")
+        eddt = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -112,8 +112,8 @@ Partial Public Class ReportEssReport2Net
                     strsql = "Select 1 as Nos, " & strTypeValue & strTypeDetail & "+trim(a.invno) as sl," & _
                              " format(a.invdate,'dd/mm/yy') as sdate,a.invdate as xdate,b.pname,a.gross,a.printcopy" & _
                              " from party b left outer join sale a on b.pcode=a.pcode where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     ' The statements are joined with UNION, not UNION ALL, so rows that match in
                     ' every column are merged into one. Two documents of the same kind with the
@@ -122,8 +122,8 @@ Partial Public Class ReportEssReport2Net
                     strsql = strsql & " union Select 1 as nos, " & strTypeValue & strTypeDetail & "+trim(a.invno) as sl," & _
                              " format(a.invdate,'dd/mm/yy') as sdate,a.invdate as xdate,b.pname,a.gross,a.printcopy" & _
                              " from party b left outer join sale a on b.pcode=a.pcode where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "TOUT" Then
                 If strsql = "" Then
@@ -131,15 +131,15 @@ Partial Public Class ReportEssReport2Net
                              " format(a.invdate,'dd/mm/yy') as sdate,a.invdate as xdate, b.pname," & _
                              " a.gross, a.PrintCopy FROM (transferout a LEFT OUTER JOIN party b" & _
                              " ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 2 as nos," & strTypeValue & strTypeDetail & "+trim(a.invno) as sl," & _
                              " format(a.invdate,'dd/mm/yy') as sdate,a.invdate as xdate, b.pname," & _
                              " a.gross, a.PrintCopy FROM (transferout a LEFT OUTER JOIN party b" & _
                              " ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "PACKING SLIP" Then
                 If strsql = "" Then
@@ -147,15 +147,15 @@ Partial Public Class ReportEssReport2Net
                              " format(a.invdate,'dd/mm/yy') AS sdate,a.invdate as xdate, b.pname," & _
                              " a.gross, a.PrintCopy FROM (pack a LEFT OUTER JOIN party b" & _
                              " ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 3 as nos, " & strTypeValue & strTypeDetail & "+ trim(a.invno) AS sl," & _
                              " format(a.invdate,'dd/mm/yy') AS sdate,a.invdate as xdate, b.pname," & _
                              " a.gross, a.PrintCopy FROM (pack a LEFT OUTER JOIN party b" & _
                              " ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "PURCHASE" Then
                 If strsql = "" Then
@@ -165,15 +165,15 @@ Partial Public Class ReportEssReport2Net
                              " AS sl, format(a.sdate, 'dd/MM/yy') + '::' + format(a.invdate, 'dd/MM/yy') AS sdate,a.sdate as xdate," & _
                              " b.pname, a.gross, a.PrintCopy FROM (purchase a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 4 as nos," & strTypeValue & strTypeDetail & "+trim(a.sno) + '::' + trim(a.invno)" & _
                              " AS sl, format(a.sdate, 'dd/MM/yy') + '::' + format(a.invdate, 'dd/MM/yy') AS sdate,a.sdate as xdate," & _
                              " b.pname, a.gross, a.PrintCopy FROM (purchase a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "TIN" Then
                 If strsql = "" Then
@@ -184,29 +184,29 @@ Partial Public Class ReportEssReport2Net
                              " AS sl, format(a.sdate, 'dd/MM/yy') + '::' + format(a.invdate, 'dd/MM/yy') AS sdate,a.invdate as xdate," & _
                              " b.pname, a.gross, a.PrintCopy FROM (transferin a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 5 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) + '::' + trim(a.invno)" & _
                              " AS sl, format(a.sdate, 'dd/MM/yy') + '::' + format(a.invdate, 'dd/MM/yy') AS sdate,a.invdate as xdate," & _
                              " b.pname, a.gross, a.PrintCopy FROM (transferin a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "SAMPLE" Then
                 If strsql = "" Then
                     strsql = "SELECT 6 as nos," & strTypeValue & strTypeDetail & "+trim(a.invno) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (sample a" & _
                              " LEFT OUTER JOIN party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 6 as nos," & strTypeValue & strTypeDetail & "+trim(a.invno) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (sample a" & _
                              " LEFT OUTER JOIN party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "CREDIT NOTE" Then
                 If strsql = "" Then
@@ -214,15 +214,15 @@ Partial Public Class ReportEssReport2Net
                              " a.creditdate as xdate,b.pname, a.gross, a.PrintCopy" & _
                              " FROM (credit a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode)" & _
-                             " where a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " where a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 7 as nos," & strTypeValue & strTypeDetail & "+trim(a.creditno) as sl, format(a.creditdate,'dd/mm/yy') as creditdate ," & _
                              "a.creditdate as xdate, b.pname, a.gross, a.PrintCopy" & _
                              " FROM (credit a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode)" & _
-                             " where a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " where a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "DEBIT NOTE" Then
                 If strsql = "" Then
@@ -230,15 +230,15 @@ Partial Public Class ReportEssReport2Net
                              " a.creditdate as xdate,b.pname, a.gross, a.PrintCopy" & _
                              " FROM (debit a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode)" & _
-                             " where a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " where a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 8 as nos," & strTypeValue & strTypeDetail & "+trim(a.creditno) as sl, format(a.creditdate,'dd/mm/yy') as sdate," & _
                              "a.creditdate as xdate, b.pname, a.gross, a.PrintCopy" & _
                              " FROM (debit a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode)" & _
-                             " where a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " where a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "PURCHASE CHALLAN" Then
                 If strsql = "" Then
@@ -246,85 +246,85 @@ Partial Public Class ReportEssReport2Net
                              " AS sl, format(a.sdate, 'dd/mm/yy') + '::' + format(a.invdate, 'dd/mm/yy') AS sdate,a.invdate as xdate," & _
                              " b.pname, a.gross, a.PrintCopy FROM (challan a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 13 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) + '::' + trim(a.invno)" & _
                             " AS sl, format(a.sdate, 'dd/mm/yy') + '::' + format(a.invdate, 'dd/mm/yy') AS sdate,a.invdate as xdate," & _
                             " b.pname, a.gross, a.PrintCopy FROM (challan a LEFT OUTER JOIN" & _
                             " party b ON a.pcode = b.pcode) where" & _
-                            " a.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                            Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                            " a.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                            Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "REPLACEMENT IN" Then
                 If strsql = "" Then
                     strsql = "SELECT 14 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.creditno)) as sl, format(a.creditdate,'dd/mm/yy') as sdate," & _
                              " a.creditdate as xdate,b.pname, a.gross, a.PrintCopy FROM (replacein a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 14 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.creditno)) as sl, format(a.creditdate,'dd/mm/yy') as sdate," & _
                             "a.creditdate as xdate, b.pname, a.gross, a.PrintCopy FROM (replacein a LEFT OUTER JOIN" & _
                             " party b ON a.pcode = b.pcode) where" & _
-                            " a.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                            Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                            " a.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                            Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "REPLACEMENT OUT" Then
                 If strsql = "" Then
                     strsql = "SELECT 15 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (replaceout a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 15 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (replaceout a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "QUOTATION" Then
                 If strsql = "" Then
                     strsql = "SELECT 16 as nos," & strTypeValue & strTypeDetail & "+trim(a.invno) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (quotation a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 16 as nos," & strTypeValue & strTypeDetail & "+trim(a.invno) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (quotation a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "PURCHASE ORDER" Then
                 If strsql = "" Then
                     strsql = "SELECT 17 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) as sl, format(a.[date],'dd/mm/yy') as sdate," & _
                              "a.[date] as xdate, b.pname, a.gross, a.PrintCopy FROM (companyorder a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 17 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) as sl, format(a.[date],'dd/mm/yy') as sdate," & _
                              "a.[date] as xdate, b.pname, a.gross, a.PrintCopy FROM (companyorder a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "SALE ORDER" Then
                 If strsql = "" Then
                     strsql = "SELECT 18 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) as sl, format(a.[date],'dd/mm/yy') as sdate," & _
                              "a.[date] as xdate, b.pname, a.gross, a.PrintCopy FROM (orderin a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 18 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.sno)) as sl, format(a.[date],'dd/mm/yy') as sdate," & _
                              "a.[date] as xdate, b.pname, a.gross, a.PrintCopy FROM (orderin a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "BREAKAGE" Then
                 If strsql = "" Then
@@ -333,70 +333,70 @@ Partial Public Class ReportEssReport2Net
                     strsql = "SELECT 19 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, '' AS pname, a.gross, a.PrintCopy FROM (breakage a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 19 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, '' AS pname, a.gross, a.PrintCopy FROM (breakage a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "SHORTAGE" Then
                 If strsql = "" Then
                     strsql = "SELECT 20 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, '' AS pname, a.gross, a.PrintCopy FROM (shortage a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 20 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, '' AS pname, a.gross, a.PrintCopy FROM (shortage a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "SURPLUS" Then
                 If strsql = "" Then
                     strsql = "SELECT 21 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              " a.invdate as xdate,'' AS pname, a.gross, a.PrintCopy FROM (surplus a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 21 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, '' AS pname, a.gross, a.PrintCopy FROM (surplus a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "HOLD" Then
                 If strsql = "" Then
                     strsql = "SELECT 22 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (hold " & _
                              " a LEFT OUTER JOIN party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 22 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (hold " & _
                              " a LEFT OUTER JOIN party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "RELEASE" Then
                 If strsql = "" Then
                     strsql = "SELECT 23 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                              " a.invdate as xdate,b.pname, a.gross, a.PrintCopy FROM (release a LEFT OUTER JOIN" & _
                              " party b ON a.pcode = b.pcode) where" & _
-                             " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                             " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 Else
                     strsql = strsql & " union SELECT 23 as nos," & strTypeValue & strTypeDetail & "+trim(str(a.invno)) as sl, format(a.invdate,'dd/mm/yy') as sdate," & _
                             "a.invdate as xdate, b.pname, a.gross, a.PrintCopy FROM (release a LEFT OUTER JOIN" & _
                             " party b ON a.pcode = b.pcode) where" & _
-                            " a.invdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                            Format(EndDate, "MM/dd/yyyy") & "# " & strwhr
+                            " a.invdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                            Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "MONEY RECEIPT" Then
                 If strsql = "" Then
@@ -409,16 +409,16 @@ Partial Public Class ReportEssReport2Net
                              " FROM ((party b RIGHT OUTER JOIN" & _
                              " moneydetail c ON b.pcode = c.pcode) RIGHT OUTER JOIN" & _
                              " [money] a ON c.mno = a.mno) WHERE (c.acctype = 'Cr') and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "#" & strwhr
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "#" & strwhr
                 Else
                     strsql = strsql & " union SELECT DISTINCT 9 as nos," & strTypeValue & strTypeDetail & "+trim(a.mno) AS sl, format(a.mdate,'dd/mm/yy') as sdate," & _
                              "a.mdate as xdate, b.pname,c.cramount as gross, a.PrintCopy " & _
                              " FROM ((party b RIGHT OUTER JOIN" & _
                              " moneydetail c ON b.pcode = c.pcode) RIGHT OUTER JOIN" & _
                              " [money] a ON c.mno = a.mno) WHERE (c.acctype = 'Cr') and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "#" & strwhr
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "#" & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "VOUCHER" Then
                 If strsql = "" Then
@@ -429,15 +429,15 @@ Partial Public Class ReportEssReport2Net
                              "a.mdate as xdate, b.pname, c.dramount as gross, a.PrintCopy FROM " & _
                              "  ((party b RIGHT OUTER JOIN voucherdetail c ON b.pcode = c.pcode) RIGHT OUTER JOIN" & _
                              " voucher a ON c.mno = a.mno) WHERE (c.acctype = 'Dr') and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "#" & strwhr
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "#" & strwhr
                 Else
                     strsql = strsql & " union SELECT DISTINCT 10 as nos," & strTypeValue & strTypeDetail & "+trim(a.mno) as sl, format(a.mdate,'dd/mm/yy') as sdate," & _
                              "a.mdate as xdate, b.pname, c.dramount as gross, a.PrintCopy FROM " & _
                              "  ((party b RIGHT OUTER JOIN voucherdetail c ON b.pcode = c.pcode) RIGHT OUTER JOIN" & _
                              " voucher a ON c.mno = a.mno) WHERE (c.acctype = 'Dr') and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "#" & strwhr
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "#" & strwhr
                 End If
             ElseIf UCase(strtbl(i)) = "JOURNAL" Then
                 If strsql = "" Then
@@ -449,15 +449,15 @@ Partial Public Class ReportEssReport2Net
                              "a.mdate as xdate, b.pname, first(c.dramount) as gross,a.PrintCopy FROM (journal a LEFT JOIN" & _
                              " journaldetail c ON a.mno = c.mno) LEFT JOIN" & _
                              " party b ON c.pcode = b.pcode where c.acctype='Dr' and b.accounttype in (1,2) and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
                 Else
                     strsql = strsql & " union SELECT 11 as nos," & strTypeValue & strTypeDetail & "+first(trim(a.mno)) as sl, format(a.mdate,'dd/mm/yy') as sdate," & _
                              "a.mdate as xdate, b.pname, first(c.dramount) as gross,a.PrintCopy FROM (journal a LEFT JOIN" & _
                              " journaldetail c ON a.mno = c.mno) LEFT JOIN" & _
                              " party b ON c.pcode = b.pcode where c.acctype='Dr' and b.accounttype in (1,2) and" & _
-                             " a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
+                             " a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
                 End If
             ElseIf UCase(strtbl(i)) = "MULTI VOUCHER" Then
                 If strsql = "" Then
@@ -465,15 +465,15 @@ Partial Public Class ReportEssReport2Net
                              "a.mdate as xdate, b.pname, first(c.dramount) as gross,a.PrintCopy FROM (mjournal a LEFT JOIN" & _
                              " mjournaldetail c ON a.mno = c.mno) LEFT JOIN" & _
                              " party b ON c.pcode = b.pcode where c.acctype='Dr' and b.accounttype in (1,2)" & _
-                             " and a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
+                             " and a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
                 Else
                     strsql = strsql & " union SELECT 12 as nos," & strTypeValue & strTypeDetail & "+first(trim(a.mno)) as sl, format(a.mdate,'dd/mm/yy') as sdate," & _
                              "a.mdate as xdate, b.pname, first(c.dramount) as gross,a.PrintCopy FROM (mjournal a LEFT JOIN" & _
                              " mjournaldetail c ON a.mno = c.mno) LEFT JOIN" & _
                              " party b ON c.pcode = b.pcode where c.acctype='Dr' and b.accounttype in (1,2)" & _
-                             " and a.mdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & _
-                             Format(EndDate, "MM/dd/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
+                             " and a.mdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & _
+                             Format(EndDate, "MM\/dd\/yyyy") & "# " & strwhr & " group by a.mdate , b.pname, a.PrintCopy"
                 End If
             End If
            

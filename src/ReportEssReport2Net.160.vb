@@ -51,8 +51,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        FromDateText = Format$(ReportFromDate, "MM/dd/yyyy")
-        EndDateText = Format$(EndDate, "MM/dd/yyyy")
+        FromDateText = Format$(ReportFromDate, "MM\/dd\/yyyy")
+        EndDateText = Format$(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

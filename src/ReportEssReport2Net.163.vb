@@ -47,8 +47,8 @@ Partial Public Class ReportEssReport2Net
         Dim Ourstr2 As String
         Dim Ourstr1 As String
         ' Month-first text, e.g. 1 April 2024 becomes "04/01/2024".
-        Ourstr1 = Format(ReportFromDate, "MM/dd/yyyy")
-        Ourstr2 = Format(EndDate, "MM/dd/yyyy")
+        Ourstr1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Ourstr2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If IsDate(ReportFromDate) = False Then Cn.Close() : Exit Function

@@ -65,8 +65,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Fixed month-first text, so the values do not depend on regional date settings.
-        str15 = Format(ReportFromDate, "MM/dd/yyyy")
-        str16 = Format(EndDate, "MM/dd/yyyy")
+        str15 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        str16 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

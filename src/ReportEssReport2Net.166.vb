@@ -72,8 +72,8 @@ Partial Public Class ReportEssReport2Net
         Dim FlxHead As String
         ' The dates are formatted month first, so day 5 of month 3 becomes 03/05/ followed by the
         ' year.
-        StartDate = Format(ReportFromDate, "MM/dd/yyyy")
-        EndDateText = Format(EndDate, "MM/dd/yyyy")
+        StartDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        EndDateText = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

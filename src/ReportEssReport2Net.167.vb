@@ -70,7 +70,7 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' AUTOMATIC PARAMETER INFORMATION
-        FDate = Format(ReportFromDate, "MM/dd/yyyy") : Tdate = Format(EndDate, "MM/dd/yyyy")
+        FDate = Format(ReportFromDate, "MM\/dd\/yyyy") : Tdate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
 
         '- PARTY ___________________________________________________________________________________________________

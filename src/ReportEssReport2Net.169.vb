@@ -74,8 +74,8 @@ Partial Public Class ReportEssReport2Net
        
 		Dim d1 As String
 		Dim D2 As String
-		d1 = Format(ReportFromDate, "MM/dd/yyyy")
-		D2 = Format(EndDate, "MM/dd/yyyy")
+		d1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+		D2 = Format(EndDate, "MM\/dd\/yyyy")
 		cddt1 = ReportFromDate
 		cddt2 = EndDate
 		If IsDate(ReportFromDate) = False Then
@@ -113,14 +113,14 @@ Partial Public Class ReportEssReport2Net
 		' The union adds a 'BLANK' row with code 0 whenever companyorder has any rows, even if no
 		' order falls in the range. The dates go in as # MM/dd/yyyy # literals, so the format must
 		' stay month-first.
-		AddString1 = "SELECT pname, pcode FROM (SELECT 'BLANK' AS pname, 0 AS pcode From companyorder Union SELECT DISTINCT party.pname, companyorder_1.pcode FROM  (companyorder companyorder_1 INNER JOIN party ON companyorder_1.pcode = party.pcode)  where companyorder_1.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#) order by pname"
+		AddString1 = "SELECT pname, pcode FROM (SELECT 'BLANK' AS pname, 0 AS pcode From companyorder Union SELECT DISTINCT party.pname, companyorder_1.pcode FROM  (companyorder companyorder_1 INNER JOIN party ON companyorder_1.pcode = party.pcode)  where companyorder_1.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) order by pname"
 		Msg1 = "COMPANY NAME,CODE"
 		bal1 = "3600"
 		pid = "0"
 		
         ' The outer joins keep order lines that have no matching product, so pname can come back
         ' null.
-        AddString2 = "SELECT distinct product.pname, companyorderdetail.pno1,product.noofcase FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN companyorder ON companyorderdetail.sno = companyorder.sno)  where companyorder.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# order by product.pname"
+        AddString2 = "SELECT distinct product.pname, companyorderdetail.pno1,product.noofcase FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN companyorder ON companyorderdetail.sno = companyorder.sno)  where companyorder.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# order by product.pname"
 		Msg2 = "PRODUCTS,CODE,CASES"
 		bal2 = "3600"
 		

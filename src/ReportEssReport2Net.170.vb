@@ -100,7 +100,7 @@ Partial Public Class ReportEssReport2Net
                "COUNT(companyorderdetail.pno1) AS TotalItem,  SUM(companyorderdetail.amount)  AS totalAmt " & _
                "FROM ((companyorder LEFT OUTER JOIN party ON companyorder.pcode = party.pcode) " & _
                "LEFT OUTER JOIN companyorderdetail ON companyorder.sno = companyorderdetail.sno) " & _
-               " WHERE (companyorder.[date] BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+               " WHERE (companyorder.[date] BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                " AND (companyorder.pcode IN (" & strCuspartyCode & ")) AND (companyorderdetail.pno1 IN (" & pcode & ")) GROUP BY companyorder.sno, companyorder.[date],companyorder.header,companyorder.footer,companyorder.narration, party.pname " & tmpOrder
 
             If rs.State = 1 Then rs.Close()

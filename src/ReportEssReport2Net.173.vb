@@ -50,8 +50,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
 
-            Dim cdt1c As String = Format(ReportFromDate, "MM/dd/yyyy")
-            Dim cdt2c As String = Format(EndDate, "MM/dd/yyyy")
+            Dim cdt1c As String = Format(ReportFromDate, "MM\/dd\/yyyy")
+            Dim cdt2c As String = Format(EndDate, "MM\/dd\/yyyy")
             cddt1 = ReportFromDate : cddt2 = EndDate
             ' If the dialog leaves either bound invalid, no report is built.
             If IsDate(ReportFromDate) = False Then Exit Sub
@@ -65,13 +65,13 @@ Partial Public Class ReportEssReport2Net
             ' Jet/Access date literals are written #MM/dd/yyyy#, month first whatever the locale.
             ' The Union adds a single 'BLANK' row with code 0, provided companyorder has at least
             ' one row.
-            Dim mystr5 As String = "SELECT pname, pcode FROM (SELECT 'BLANK' AS pname, 0 AS pcode From companyorder Union SELECT DISTINCT party.pname, companyorder_1.pcode FROM  (companyorder companyorder_1 INNER JOIN party ON companyorder_1.pcode = party.pcode)  where companyorder_1.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "#) order by pname"
+            Dim mystr5 As String = "SELECT pname, pcode FROM (SELECT 'BLANK' AS pname, 0 AS pcode From companyorder Union SELECT DISTINCT party.pname, companyorder_1.pcode FROM  (companyorder companyorder_1 INNER JOIN party ON companyorder_1.pcode = party.pcode)  where companyorder_1.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) order by pname"
             Dim mystr6 As String = "COMPANY NAME,CODE"
             Dim mystr7 As String = "3600"
             Dim mystr8 As String = "0"
             ' The right outer joins keep order lines that have no matching product, so pname and
             ' noofcase can be Null in those rows.
-            Dim mystr9 As String = "SELECT distinct product.pname, companyorderdetail.pno1,product.noofcase FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN companyorder ON companyorderdetail.sno = companyorder.sno)  where companyorder.[date] between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# order by product.pname"
+            Dim mystr9 As String = "SELECT distinct product.pname, companyorderdetail.pno1,product.noofcase FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN companyorder ON companyorderdetail.sno = companyorder.sno)  where companyorder.[date] between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# order by product.pname"
             Dim mystr10 As String = "PRODUCTS,CODE,CASES"
             Dim mystr11 As String = "3600"
             Dim mystr12 As String = "0"

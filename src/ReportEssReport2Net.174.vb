@@ -107,7 +107,7 @@ Partial Public Class ReportEssReport2Net
                       " FROM ((companyorder LEFT OUTER JOIN party ON companyorder.pcode = party.pcode)" &
                       " LEFT OUTER JOIN companyorderdetail ON companyorder.sno = companyorderdetail.sno) " &
                       " WHERE (companyorder.[date]" &
-                      " BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " &
+                      " BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " &
                       " AND (companyorder.pcode IN (" & strPcode & ")) AND (companyorderdetail.pno1 IN (" & pcode & "))" &
                       " GROUP BY companyorder.sno, companyorder.[date],companyorder.header,companyorder.footer,companyorder.narration, party.pname " & cGroupBy
 

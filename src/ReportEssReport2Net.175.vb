@@ -60,7 +60,7 @@ Partial Public Class ReportEssReport2Net
                     " FROM ((party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode)" & _
                     " LEFT OUTER JOIN (product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1)" & _
                     " ON companyorder.sno = companyorderdetail.sno)" & _
-                    " WHERE (companyorder.[date] BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+                    " WHERE (companyorder.[date] BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                     " AND (companyorder.pcode IN (" & xCode & "))" & _
                     " AND (companyorderdetail.pno1 IN (" & pcode & "))" & _
                     " Group by product.pname, party.pname " & ordtxt

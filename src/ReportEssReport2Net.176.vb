@@ -108,8 +108,8 @@ Partial Public Class ReportEssReport2Net
                         " FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN " & _
                         "(party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) ON companyorderdetail.sno = companyorder.sno) " & _
                         "left join stock on  companyorderdetail.pno1=stock.pno1 and companyorderdetail.batchno=stock.batchno " & _
-                        " where companyorder.[date] between #" & Format$(cdt1, "MM/dd/yyyy") & _
-                        "# and #" & Format$(cdt2, "MM/dd/yyyy") & "#" _
+                        " where companyorder.[date] between #" & Format$(cdt1, "MM\/dd\/yyyy") & _
+                        "# and #" & Format$(cdt2, "MM\/dd\/yyyy") & "#" _
                  & " and  companyorder.pcode in (" & cCode & ")" _
                  & " and companyorderdetail.pno1 in (" & pcode & ")" _
                  & " GROUP BY party.pname, companyorder.pcode, product.pname,stock.batchno, product.pno1,product.pno, product.pack1, product.pack2 " _

@@ -66,7 +66,7 @@ Partial Public Class ReportEssReport2Net
                "FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) " & _
                "RIGHT OUTER JOIN (party RIGHT OUTER JOIN companyorder ON party.pcode = " & _
                "companyorder.pcode) ON companyorderdetail.sno = companyorder.sno) " & _
-               "where companyorder.[date] between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & _
+               "where companyorder.[date] between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & _
                "# and " & _
                " companyorder.pcode in (" & cCode & ") and companyorderdetail.pno1 in (" & pcode & ") " & _
                "GROUP BY party.pname, companyorder.pcode, product.pname, product.pno1,product.pno, product.pack1, product.pack2 " & SortByDate

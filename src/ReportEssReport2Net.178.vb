@@ -90,8 +90,8 @@ Partial Public Class ReportEssReport2Net
                 ' Date literals inside # are read in month/day/year order whatever the locale.
                 ' BETWEEN includes both end dates.
                 Strsql = "SELECT party.pname, companyorder.pcode, party.city, SUM(companyorder.total) AS OrdAmt " & _
-                    "FROM companyorder LEFT JOIN party ON companyorder.pcode = party.pcode where companyorder.[date] between #" & Format(cdt1, "MM/dd/yyyy") & _
-                    "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and companyorder.pcode in (" & safeCodes & ") " & _
+                    "FROM companyorder LEFT JOIN party ON companyorder.pcode = party.pcode where companyorder.[date] between #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                    "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and companyorder.pcode in (" & safeCodes & ") " & _
                     "GROUP BY party.pname, companyorder.pcode, party.city order by party.pname"
 
                 If rsTmp.State = ObjectStateEnum.adStateOpen Then rsTmp.Close()
@@ -239,8 +239,8 @@ Partial Public Class ReportEssReport2Net
             lsql = "SELECT  " & SumFld & " AS RetVal, purchasedetail.pno1 " & _
                    "FROM  (purchase LEFT OUTER JOIN purchasedetail ON purchase.sno = purchasedetail.sno) " & _
                    "WHERE (purchasedetail.pno1 = " & PrdCode & ") AND (purchase.pcode = " & cCode & ") AND  " & _
-                   "(purchase." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & _
-                   "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+                   "(purchase." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & _
+                   "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                    "GROUP BY purchasedetail.pno1"
         ElseIf Tblname = "transferindetail" Then
             If PrdCode = 238 Then
@@ -249,8 +249,8 @@ Partial Public Class ReportEssReport2Net
             lsql = "SELECT  " & SumFld & " AS RetVal, transferindetail.pno1 " & _
                    "FROM  (transferin LEFT OUTER JOIN transferindetail ON transferin.sno = transferindetail.sno) " & _
                    "WHERE (transferindetail.pno1 = " & PrdCode & ") AND (transferin.pcode = " & cCode & ") AND  " & _
-                   "(transferin." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & _
-                   "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+                   "(transferin." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & _
+                   "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                    "GROUP BY transferindetail.pno1"
         End If
         ' Any Tblname other than the two handled leaves lsql empty. The open then fails and the
@@ -291,8 +291,8 @@ Partial Public Class ReportEssReport2Net
             lsql = "SELECT  " & SumFld & " AS RetVal, purchasedetail.pno1,purchasedetail.batchno " & _
                    "FROM  (purchase LEFT OUTER JOIN purchasedetail ON purchase.sno = purchasedetail.sno) left join stock on  purchasedetail.pno1=stock.pno1 and purchasedetail.batchno=stock.batchno  " & _
                    "WHERE (purchasedetail.pno1 = " & PrdCode & ") AND (purchasedetail.batchno = '" & Replace(btcno, "'", "''") & "') AND (purchase.pcode = " & cCode & ") AND  " & _
-                   "(purchase." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & _
-                   "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+                   "(purchase." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & _
+                   "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                    "GROUP BY purchasedetail.pno1,purchasedetail.batchno"
         ElseIf Tblname = "transferindetail" Then
             If PrdCode = 238 Then
@@ -302,8 +302,8 @@ Partial Public Class ReportEssReport2Net
             lsql = "SELECT  " & SumFld & " AS RetVal, transferindetail.pno1,transferindetail.batchno " & _
                   "FROM  (transferin LEFT OUTER JOIN transferindetail ON transferin.sno = transferindetail.sno) left join stock on  transferindetail.pno1=stock.pno1 and transferindetail.batchno=stock.batchno  " & _
                   "WHERE (transferindetail.pno1 = " & PrdCode & ") AND (transferindetail.batchno = '" & Replace(btcno, "'", "''") & "') AND (transferin.pcode = " & cCode & ") AND  " & _
-                  "(transferin." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & _
-                  "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) " & _
+                  "(transferin." & DateFld & " BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & _
+                  "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) " & _
                   "GROUP BY transferindetail.pno1,transferindetail.batchno"
 
         End If

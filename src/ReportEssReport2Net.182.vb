@@ -49,8 +49,8 @@ Partial Public Class ReportEssReport2Net
                 Call Sk_CallDateDialog(constring, 0)
             End If
         End If
-        startdate = Format(ReportFromDate, "MM/dd/yyyy")
-        enddateText = Format(EndDate, "MM/dd/yyyy")
+        startdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        enddateText = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' With On Error Resume Next, a failed lookup or dialog ends here rather than running the

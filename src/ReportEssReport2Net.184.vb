@@ -61,8 +61,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' The MM/dd/yyyy text goes inside the # # date literals of the queries below.
-        fdt1 = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        fdt2 = Format(Module1.EndDate, "MM/dd/yyyy")
+        fdt1 = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        fdt2 = Format(Module1.EndDate, "MM\/dd\/yyyy")
         ' cddt1 and cddt2 are ByVal, so the caller keeps its own values.
         cddt1 = Module1.ReportFromDate
         cddt2 = Module1.EndDate

@@ -94,8 +94,8 @@ Partial Public Class ReportEssReport2Net
         Dim STARTDATE1 As String
         Dim enddate1 As String
         ' Month-first text copies of the period, kept for the stack record and the report call.
-        STARTDATE1 = Format(ReportFromDate, "MM/dd/yyyy")
-        enddate1 = Format(EndDate, "MM/dd/yyyy")
+        STARTDATE1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        enddate1 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -58,8 +58,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' These strings use month-first order for the SQL text, while the Date values are kept for
         ' the history.
-        d1 = Format(ReportFromDate, "MM/dd/yyyy")
-        d2 = Format(EndDate, "MM/dd/yyyy")
+        d1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        d2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -366,7 +366,7 @@ Partial Public Class ReportEssReport2Net
                                  "Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                                  "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks " & _
                                  "From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
-                                 "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
+                                 "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# " & _
                                  "Order By Sale.Invdate,Len(Sale.Invno),Sale.Invno"
                     Else
                         ' Sorting by Len(Invno) and then Invno puts numeric invoice numbers in
@@ -388,7 +388,7 @@ Partial Public Class ReportEssReport2Net
                              "Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                              "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks " & _
                          "From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
-                         "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
+                         "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# " & _
                          "Order By Transferout.Invdate,Len(Transferout.Invno),Transferout.Invno"
                     Else
                         sstr = "Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno ," & _
@@ -410,12 +410,12 @@ Partial Public Class ReportEssReport2Net
                                                              "Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                                                              "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks " & _
                                                              "From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
-                                                             "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
+                                                             "Where Sale.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# " & _
                                                              "Union Select " & cInvPrefixTo & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType,2 As Src, " & _
                                                              "Party.Pname As Party,Party.City As City,Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                                                              "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks " & _
                                                              "From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
-                                                             "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM/dd/yyyy") & "# " & _
+                                                             "Where Transferout.invdate between #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# And #" & Format$(SK_ParseDayText(DtTs1), "MM\/dd\/yyyy") & "# " & _
                                                              "Order By Type,Linv,Invno"
                     Else
                         ' The Src column keeps a sale row and a transfer row apart even when every

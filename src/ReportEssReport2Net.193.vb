@@ -33,13 +33,13 @@ Partial Public Class ReportEssReport2Net
         ' The distinct group names set the pair columns. Only groups with a detail line in the
         ' range get columns, in alphabetical order.
         If P_RTYPE = 1 Then
-            SQL = "Select Distinct Product.Groupname As PGroup From Sale , Saledetail,Product Where Sale.Invno = Saledetail.Invno And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "# Order By Product.Groupname"
+            SQL = "Select Distinct Product.Groupname As PGroup From Sale , Saledetail,Product Where Sale.Invno = Saledetail.Invno And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# Order By Product.Groupname"
         ElseIf P_RTYPE = 2 Then
-            SQL = "Select Distinct Product.Groupname As PGroup From Transferout , Transferoutdetail,Product Where Transferout.Invno = Transferoutdetail.Invno And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "# Order By Product.Groupname"
+            SQL = "Select Distinct Product.Groupname As PGroup From Transferout , Transferoutdetail,Product Where Transferout.Invno = Transferoutdetail.Invno And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# Order By Product.Groupname"
         ElseIf P_RTYPE = 3 Then
             ' UNION merges the group names from both tables, so a name used in both gives only one
             ' column pair.
-            SQL = "Select Distinct Product.Groupname As PGroup From Sale , Saledetail,Product Where Sale.Invno = Saledetail.Invno And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "# Union Select Distinct Product.Groupname As PGroup From Transferout , Transferoutdetail,Product Where Transferout.Invno = Transferoutdetail.Invno And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "# Order By PGroup"
+            SQL = "Select Distinct Product.Groupname As PGroup From Sale , Saledetail,Product Where Sale.Invno = Saledetail.Invno And Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# Union Select Distinct Product.Groupname As PGroup From Transferout , Transferoutdetail,Product Where Transferout.Invno = Transferoutdetail.Invno And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# Order By PGroup"
         End If
         myform.MSHFlexGrid1.Clear()
         ' Row 0 is the header and row 1 stays blank. Every later row is added at the current Rows

@@ -83,8 +83,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' Jet date literals between # signs are read month-first, hence MM/dd/yyyy.
-        y1 = Format(ReportFromDate, "MM/dd/yyyy")
-        y2 = Format(EndDate, "MM/dd/yyyy")
+        y1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        y2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' The dates are checked again after the dialog. An invalid date ends the function.

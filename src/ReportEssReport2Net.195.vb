@@ -103,8 +103,8 @@ Partial Public Class ReportEssReport2Net
 
         ' Access date literals read month first, so the dates are fixed to that order whatever the
         ' culture. Day 5 of month 4 becomes "04/05/yyyy".
-        fromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        todate = Format(EndDate, "MM/dd/yyyy")
+        fromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' Checked again because the dialog may have changed or cleared the dates.

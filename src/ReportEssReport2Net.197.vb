@@ -136,8 +136,8 @@ Partial Public Class ReportEssReport2Net
         End If
         Dim cdt1 As String
         Dim cdt2 As String
-        cdt1 = Format(yrfromdate, "MM/dd/yyyy")
-        cdt2 = Format(cdt_2.AddDays(-1), "MM/dd/yyyy")
+        cdt1 = Format(yrfromdate, "MM\/dd\/yyyy")
+        cdt2 = Format(cdt_2.AddDays(-1), "MM\/dd\/yyyy")
         qstr2 = "select sum(companyorderdetail.quantity+companyorderdetail.free)as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & cdt1 & "# and # " & cdt2 & "#  and companyorderdetail.pno1 in(" & ppno & ")"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
@@ -205,8 +205,8 @@ Partial Public Class ReportEssReport2Net
         Dim scrno As String
         Dim selectedstr As String
         Dim k As Object
-        dt1 = Format(P_Date1, "MM/dd/yyyy")
-        dt2 = Format(P_Date2, "MM/dd/yyyy")
+        dt1 = Format(P_Date1, "MM\/dd\/yyyy")
+        dt2 = Format(P_Date2, "MM\/dd\/yyyy")
         If P_Salespersonno <> "" Then
             Qstr2 = "SELECT DISTINCT companyorder.sno  FROM companyorder INNER JOIN CompanyOrderbilldetails ON companyorder.sno = CompanyOrderbilldetails.sno Where CompanyOrder.salespersonno in (" & P_Salespersonno & ") And companyorder.date Between #" & dt1 & "# And #" & dt2 & "#  Order BY companyorder.sno"
         Else

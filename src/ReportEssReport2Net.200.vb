@@ -144,8 +144,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' The # date literals in the queries are read in month/day/year order, so this format must
         ' match.
-        FromServerDate = Format(ReportFromDate, "MM/dd/yyyy")
-        ToServerDate = Format(EndDate, "MM/dd/yyyy")
+        FromServerDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ToServerDate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         '************************************************************************
@@ -435,8 +435,8 @@ Partial Public Class ReportEssReport2Net
             End If
 
         End If
-        FromServerDate = Format(ReportFromDate, "MM/dd/yyyy")
-        ToServerDate = Format(EndDate, "MM/dd/yyyy")
+        FromServerDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ToServerDate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         Param1 = "|SL|ALL,CLEARED,NOT CLEARED"

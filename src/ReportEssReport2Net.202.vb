@@ -80,8 +80,8 @@ Partial Public Class ReportEssReport2Net
 
         ' ED holds the start date and SD the end date, both as MM/dd/yyyy, and they are passed to
         ' the report in that order.
-        ED = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        SD = Format(Module1.EndDate, "MM/dd/yyyy")
+        ED = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        SD = Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         cddt1 = Module1.ReportFromDate
         cddt2 = Module1.EndDate

@@ -69,8 +69,8 @@ Partial Public Class ReportEssReport2Net
         Dim CDate1 As String, CDate2 As String
         ' Jet date literals between # signs are read month first, so day 5 of month 3 must be
         ' written as 03/05.
-        CDate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        CDate2 = Format(EndDate, "MM/dd/yyyy")
+        CDate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        CDate2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then Exit Function

@@ -60,8 +60,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Month comes first, so day 5 of month 3 gives "03/05/" and a four-digit year.
-        DTFORM = Format(ReportFromDate, "MM/dd/yyyy")
-        DTTO = Format(EndDate, "MM/dd/yyyy")
+        DTFORM = Format(ReportFromDate, "MM\/dd\/yyyy")
+        DTTO = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
         ' end display dialogue boxes
 

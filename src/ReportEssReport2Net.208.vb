@@ -58,8 +58,8 @@ Partial Public Class ReportEssReport2Net
 
         End If
 
-        cfromdate = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        ctodate = Format(Module1.EndDate, "MM/dd/yyyy")
+        cfromdate = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        ctodate = Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         ' These are ByVal parameters, so the settled dates are copied back for local use only.
         cddt1 = Module1.ReportFromDate

@@ -170,8 +170,8 @@ Partial Public Class ReportEssReport2Net
 
                     P = 0 : instAmt = 0 : amt1 = 0 : s1 = 0 : bal1 = 0 : bal = 0 : bal = 0 : amt = 0
                     dtTo = "" : dtFrom = ""
-                    dtFrom = VB.Format$(cdt1, "MM/dd/yy")
-                    dtTo = VB.Format$(CDate(MRS.Fields("DUEDATE").Value).AddDays(-1), "MM/dd/yy")
+                    dtFrom = VB.Format$(cdt1, "MM\/dd\/yy")
+                    dtTo = VB.Format$(CDate(MRS.Fields("DUEDATE").Value).AddDays(-1), "MM\/dd\/yy")
                     If Not IsDBNull(dtTo) Then
                         If dtTo <> "" Then
                             sq = "SELECT sum(amount) as amt FROM adjustvalue inner join moneydetail on adjustvalue.fromno=moneydetail.mno WHERE ucase(totype) in ('Distribution','transferout') and tono ='" & Replace(MRS.Fields("INVNO").Value & "", "'", "''") & "' and adjustvalue.type=15 and moneydetail.acctype='Cr' and mdate between #" & dtFrom & "# and  #" & dtTo & "#"

@@ -26,7 +26,7 @@ Partial Public Class ReportEssReport2Net
         Dim Rstr As String
         ' Jet date literals between # signs are read month first, so the due date is written as
         ' MM/dd/yyyy.
-        daystart = Format(duedate, "MM/dd/yyyy")
+        daystart = Format(duedate, "MM\/dd\/yyyy")
         ' Get the payouts made against the invoice
         adoStr2 = "SELECT adjustvalue.* FROM adjustvalue WHERE ucase(totype) in ('Distribution','transferout') and tono ='" & Replace(invno, "'", "''") & "'"
         rsout = Nothing  '//ตารางการคืนเงิน

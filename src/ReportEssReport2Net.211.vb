@@ -216,8 +216,8 @@ Partial Public Class ReportEssReport2Net
                 opd_transf = 0
                 OPD_FDT = ""
                 OPD_FDT1 = ""
-                OPD_FDT1 = VB.Format(cdt1, "MM/dd/yy")
-                OPD_FDT = VB.Format((CDate(rs_Ledger.Fields("DUEDATE").Value).AddDays(-1)), "MM/dd/yyyy")
+                OPD_FDT1 = VB.Format(cdt1, "MM\/dd\/yy")
+                OPD_FDT = VB.Format((CDate(rs_Ledger.Fields("DUEDATE").Value).AddDays(-1)), "MM\/dd\/yyyy")
                 If Not IsDBNull(OPD_FDT) Then
                     If OPD_FDT <> "" Then
                         opd_DueDate = "SELECT sum(amount) as amt FROM adjustvalue inner join moneydetail on adjustvalue.fromno=moneydetail.mno WHERE ucase(totype) in ('Distribution','transferout') and tono ='" & Replace(rs_Ledger.Fields("INVNO").Value & "", "'", "''") & "' and adjustvalue.type=15 and moneydetail.acctype='Cr' and mdate between #" & OPD_FDT1 & "# and  #" & OPD_FDT & "#"

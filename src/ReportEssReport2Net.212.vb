@@ -35,7 +35,7 @@ Partial Public Class ReportEssReport2Net
         Dim myrds3 As New ADODB.Recordset
         Dim myrds4 As New ADODB.Recordset
         If Not IsDBNull(duedate) Then
-            mydue = Format(duedate, "MM/dd/yy")
+            mydue = Format(duedate, "MM\/dd\/yy")
         End If
 
         tpfile = "SELECT adjustvalue.* FROM adjustvalue WHERE ucase(totype) in ('Distribution','transferout','Opening','Journal') and tono ='" & Replace(invno, "'", "''") & "' and type=" & tp & ""

@@ -66,8 +66,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' Dates are passed on as month-first text.
-        FromDate = Format(ReportFromDate, "MM/dd/yyyy")
-        ToDate = Format(EndDate, "MM/dd/yyyy")
+        FromDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ToDate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

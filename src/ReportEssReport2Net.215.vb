@@ -40,11 +40,11 @@ Partial Public Class ReportEssReport2Net
 				If ADORs_INT.Fields("type").Value = 4 Then
 					' Only payments dated on or after the due date are picked up, so amounts paid
 					' earlier carry no interest.
-					Mainqry = "select " & Amount & " as amount ,VOUCHER.mdate as mdate " & " from VOUCHER" & " where VOUCHER.mno='" & Replace(mno, "'", "''") & "' and mdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
+					Mainqry = "select " & Amount & " as amount ,VOUCHER.mdate as mdate " & " from VOUCHER" & " where VOUCHER.mno='" & Replace(mno, "'", "''") & "' and mdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
 				ElseIf ADORs_INT.Fields("type").Value = 20 Then 
-					Mainqry = "select " & Amount & " as amount,journal.mdate as mdate" & " from journal" & " where journal.mno ='" & Replace(mno, "'", "''") & "'and mdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
+					Mainqry = "select " & Amount & " as amount,journal.mdate as mdate" & " from journal" & " where journal.mno ='" & Replace(mno, "'", "''") & "'and mdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
 				ElseIf ADORs_INT.Fields("type").Value = 11 Then 
-					Mainqry = "select " & Amount & " as amount,DEBIT.creditdate as mdate" & " from DEBIT" & " where DEBIT.creditno ='" & Replace(mno, "'", "''") & "'and creditdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
+					Mainqry = "select " & Amount & " as amount,DEBIT.creditdate as mdate" & " from DEBIT" & " where DEBIT.creditno ='" & Replace(mno, "'", "''") & "'and creditdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
 				End If
 				
 				If SQL = "" Then
@@ -193,8 +193,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' These month-first strings are what get passed on to the report.
-        fromdt = Format(ReportFromDate, "MM/dd/yyyy")
-        todt = Format(EndDate, "MM/dd/yyyy")
+        fromdt = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todt = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

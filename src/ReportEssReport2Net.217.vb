@@ -69,8 +69,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ''change Date Format to databases Format''
-        sdt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        sdt2 = Format(EndDate, "MM/dd/yyyy")
+        sdt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        sdt2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

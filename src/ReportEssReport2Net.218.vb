@@ -70,8 +70,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Access date literals between # signs are read month-first, so 5 March 2024 must be sent
         ' as 03/05/2024 whatever the machine's locale.
-        DateString = Format(ReportFromDate, "MM/dd/yyyy")
-        DateString3 = Format(EndDate, "MM/dd/yyyy")
+        DateString = Format(ReportFromDate, "MM\/dd\/yyyy")
+        DateString3 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         Dim DistrictCondtition As String = ""

@@ -26,11 +26,11 @@ Partial Public Class ReportEssReport2Net
         If Rs_Company.State = ADODB.ObjectStateEnum.adStateOpen Then Rs_Company.Close()
 
 
-        DMODulefDT = Format(sreqdate, "MM/dd/yy")
+        DMODulefDT = Format(sreqdate, "MM\/dd\/yy")
         If sreqdate < cdt1 Then
-            DMODulefDTn = Format(cdt1.AddDays(-1), "MM/dd/yy")
+            DMODulefDTn = Format(cdt1.AddDays(-1), "MM\/dd\/yy")
         Else
-            DMODulefDTn = Format(cdt1, "MM/dd/yy")
+            DMODulefDTn = Format(cdt1, "MM\/dd\/yy")
         End If
 
         JK_Modprogress.JK_ShowProgressbar("EMI Due List Interest Calculation ", "Preparing...",

@@ -27,11 +27,11 @@ Partial Public Class ReportEssReport2Net
         rsbkla.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         fdt = rsbkla.Fields("yearfrom").Value
         If rsbkla.State = 1 Then rsbkla.Close()
-        firstdt = Format(fdt, "MM/dd/yy")
+        firstdt = Format(fdt, "MM\/dd\/yy")
         If fdt < cdt1 Then
-            tilldt = Format(cdt1.AddDays(-1), "MM/dd/yy")
+            tilldt = Format(cdt1.AddDays(-1), "MM\/dd\/yy")
         Else
-            tilldt = Format(cdt1, "MM/dd/yy")
+            tilldt = Format(cdt1, "MM\/dd\/yy")
         End If
         JK_Modprogress.JK_ShowProgressbar("EMI Due List Interest Calculation ", "Preparing...", myform, 0, 0, "")
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, CSng(myform.Label3.Font.size), FontStyle.Bold)

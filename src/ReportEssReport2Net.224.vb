@@ -42,8 +42,8 @@ Partial Public Class ReportEssReport2Net
 
         ' Month-first text is needed here because these strings go into Jet date literals in the
         ' query.
-        fromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        todate = Format(EndDate, "MM/dd/yyyy")
+        fromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
         sqlst = "select partyname,pcode,mobileno from emi"
         strWidth = "4000,800,3500"

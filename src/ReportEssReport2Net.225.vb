@@ -57,8 +57,8 @@ Public Function SK_StatReportDatewise_main(ByVal myform As Object, ByVal constri
             If Sk_CallDateDialog(constring, 0) = 5 Then mycon.Close() : Exit Function
         End If
     End If
-    fdt = Format(ReportFromDate, "MM/dd/yyyy")
-    tdt = Format(EndDate, "MM/dd/yyyy")
+    fdt = Format(ReportFromDate, "MM\/dd\/yyyy")
+    tdt = Format(EndDate, "MM\/dd\/yyyy")
     cddt1 = ReportFromDate
     cddt2 = EndDate
     If Not IsDate(ReportFromDate) Then

@@ -62,8 +62,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Fixed month-first text, e.g. 26 Sep 2008 becomes "09/26/2008" regardless of locale.
-        cdt1new = Format(ReportFromDate, "MM/dd/yyyy")
-        cdt2new = Format(EndDate, "MM/dd/yyyy")
+        cdt1new = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cdt2new = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate      ''26SEP08
         cddt2 = EndDate

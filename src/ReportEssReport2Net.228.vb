@@ -136,8 +136,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The dates are passed on as month/day/year text, e.g. 5 March 2024 gives
         ' "03/05/2024".
-        fromDate = Format(ReportFromDate, "MM/dd/yyyy")
-        toDate = Format(EndDate, "MM/dd/yyyy")
+        fromDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        toDate = Format(EndDate, "MM\/dd\/yyyy")
 
         Dim ari As String
         cddt1 = ReportFromDate

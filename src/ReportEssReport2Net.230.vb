@@ -95,8 +95,8 @@ Partial Public Class ReportEssReport2Net
         wdate2 = EndDate
 
         Dim wwdate1, wwdate2 As String
-        wwdate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        wwdate2 = Format(EndDate, "MM/dd/yyyy")
+        wwdate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        wwdate2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

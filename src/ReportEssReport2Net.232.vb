@@ -64,8 +64,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The dates are fixed to MM/dd/yyyy whatever the machine's locale, and these strings are
         ' passed to the report.
-        dt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        dt2 = Format(EndDate, "MM/dd/yyyy")
+        dt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dt2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

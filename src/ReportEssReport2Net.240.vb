@@ -290,8 +290,8 @@ Partial Public Class ReportEssReport2Net
 
         Dim cdtb1, cdtb2 As String
         ' These date strings are passed on to the report and the stack in MM/dd/yyyy form.
-        cdtb1 = Format(ReportFromDate, "MM/dd/yyyy")
-        cdtb2 = Format(EndDate, "MM/dd/yyyy")
+        cdtb1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cdtb2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
 

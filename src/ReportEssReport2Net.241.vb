@@ -59,8 +59,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        dt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        dt2 = Format(EndDate, "MM/dd/yyyy")
+        dt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dt2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate : cddt2 = EndDate
 
         ' UNION drops duplicate rows, so a product with replacement movements in several tables is

@@ -107,8 +107,8 @@ Partial Public Class ReportEssReport2Net
 
         ' Jet date literals between # signs are read month first whatever the locale, so this
         ' format must stay in every query below.
-        sfromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        stodate = Format(EndDate, "MM/dd/yyyy")
+        sfromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        stodate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         If Not IsDate(ReportFromDate) Then
@@ -195,7 +195,7 @@ Partial Public Class ReportEssReport2Net
             Dim MnStr As String
             MnStr = "SELECT DISTINCT party.pname,debit.pcode" & _
                     " FROM (debit LEFT OUTER JOIN party ON debit.pcode = party.pcode)" & _
-                    " WHERE debit.creditdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#" & _
+                    " WHERE debit.creditdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#" & _
                     " ORDER BY party.pname"
             ' Each included return type widens the supplier list to parties with matching purchase
             ' or transfer-in records in the same date range.
@@ -203,14 +203,14 @@ Partial Public Class ReportEssReport2Net
                 MnStr = MnStr & vbCrLf & " Union " & _
                                 " SELECT DISTINCT party_1.pname,purchase.pcode" & _
                                 " FROM (purchase LEFT OUTER JOIN party party_1 ON purchase.pcode = party_1.pcode)" & _
-                                " WHERE purchase.invdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#" & _
+                                " WHERE purchase.invdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#" & _
                                 " ORDER BY party.pname"
             End If
             If blnIncTaxDetail = True Then
                 MnStr = MnStr & vbCrLf & " Union " & _
                                 " SELECT DISTINCT party_2.pname,transferin.pcode" & _
                                 " FROM (transferin LEFT OUTER JOIN party party_2 ON transferin.pcode = party_2.pcode)" & _
-                                " WHERE transferin.invdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#" & _
+                                " WHERE transferin.invdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#" & _
                                 " ORDER BY party.pname"
             End If
             Dim TempStr As String = ""
@@ -227,20 +227,20 @@ Partial Public Class ReportEssReport2Net
             othersql = "SELECT DISTINCT product.pname, debitdetail.pno1, debit.pcode" & _
                     " FROM ((debit LEFT OUTER JOIN debitdetail ON debit.creditno = debitdetail.creditno)" & _
                     " LEFT OUTER JOIN product ON debitdetail.pno1 = product.pno1)" & _
-                    " WHERE (debit.creditdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#)"
+                    " WHERE (debit.creditdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#)"
             If blnIsSuppWiseReport = True Then
                 othersql = othersql & vbCrLf & " Union " & _
                         "SELECT DISTINCT product_1.pname, PurReturnDetail.pno1, Purchase.Pcode" & _
                         " FROM  ((purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno)" & _
                         " LEFT OUTER JOIN product product_1 ON PurReturnDetail.pno1 = product_1.pno1)" & _
-                        " WHERE (purchase.sdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#)"
+                        " WHERE (purchase.sdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#)"
             End If
             If blnIncTaxDetail = True Then
                 othersql = othersql & vbCrLf & " Union " & _
                         "SELECT DISTINCT product_2.pname, TinReturnDetail.pno1, TransferIn.Pcode" & _
                         " FROM ((transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno)" & _
                         " INNER JOIN product product_2 ON TinReturnDetail.pno1 = product_2.pno1)" & _
-                        " WHERE (transferin.sdate BETWEEN #" & Format(ReportFromDate, "MM/dd/yyyy") & "# AND #" & Format(EndDate, "MM/dd/yyyy") & "#) ORDER BY product.pname"
+                        " WHERE (transferin.sdate BETWEEN #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# AND #" & Format(EndDate, "MM\/dd\/yyyy") & "#) ORDER BY product.pname"
             End If
             othercaption = "PRODUCT NAME,PRODUCT NO"
             otherwidth = "3600"

@@ -567,21 +567,21 @@ Partial Public Class ReportEssReport2Net
                         ' Price difference (P) is exclusive: when Check1 is ticked, str holds
                         ' only 'P' and the ticks in MSHFlexGrid3 are ignored. Otherwise str
                         ' lists the ticked codes, e.g. F and E ticked gives "'F','E'".
-                        debitwhere = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and debitdetail.pno1 in (" & cpnoIn & ") AND debitdetail.status in (" & str & ")"
+                        debitwhere = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and debitdetail.pno1 in (" & cpnoIn & ") AND debitdetail.status in (" & str & ")"
 
-                        purwhere = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and purreturndetail.pno1 in (" & cpnoIn & ") AND purreturndetail.status in (" & str & ")"
+                        purwhere = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and purreturndetail.pno1 in (" & cpnoIn & ") AND purreturndetail.status in (" & str & ")"
 
-                        tinwhere = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and tinreturndetail.pno1 in (" & cpnoIn & ") AND tinreturndetail.status in (" & str & ")"
+                        tinwhere = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and tinreturndetail.pno1 in (" & cpnoIn & ") AND tinreturndetail.status in (" & str & ")"
                     Else
 
 
                         ' With no status chosen at all, every status except P is reported, so
                         ' price differences appear only when Check1 is ticked.
-                        debitwhere = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and debitdetail.pno1 in (" & cpnoIn & ") AND debitdetail.status <>'P'"
+                        debitwhere = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and debitdetail.pno1 in (" & cpnoIn & ") AND debitdetail.status <>'P'"
 
-                        purwhere = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and purreturndetail.pno1 in (" & cpnoIn & ") AND purreturndetail.status <>'P'"
+                        purwhere = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and purreturndetail.pno1 in (" & cpnoIn & ") AND purreturndetail.status <>'P'"
 
-                        tinwhere = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & prods(intLoop) & ") and tinreturndetail.pno1 in (" & cpnoIn & ") AND tinreturndetail.status <>'P'"
+                        tinwhere = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & prods(intLoop) & ") and tinreturndetail.pno1 in (" & cpnoIn & ") AND tinreturndetail.status <>'P'"
                     End If
 
                     'Debit Note Query 

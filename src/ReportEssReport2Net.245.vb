@@ -431,13 +431,13 @@ Partial Public Class ReportEssReport2Net
                     flag2 = False
 
                     If ConstatusString <> "" Then
-                        filt1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and debit.pcode in (" & Arr(i) & ") and debitdetail.pno1 in (" & prodstring & ") AND debitdetail.status in (" & ConstatusString & ")"
-                        filt2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and purchase.pcode in (" & Arr(i) & ") and purreturndetail.pno1 in (" & prodstring & ") AND purreturndetail.status in (" & ConstatusString & ")"
-                        filt3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and transferin.pcode in (" & Arr(i) & ") and tinreturndetail.pno1 in (" & prodstring & ") AND tinreturndetail.status in (" & ConstatusString & ")"
+                        filt1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and debit.pcode in (" & Arr(i) & ") and debitdetail.pno1 in (" & prodstring & ") AND debitdetail.status in (" & ConstatusString & ")"
+                        filt2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and purchase.pcode in (" & Arr(i) & ") and purreturndetail.pno1 in (" & prodstring & ") AND purreturndetail.status in (" & ConstatusString & ")"
+                        filt3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and transferin.pcode in (" & Arr(i) & ") and tinreturndetail.pno1 in (" & prodstring & ") AND tinreturndetail.status in (" & ConstatusString & ")"
                     Else
-                        filt1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and debit.pcode in (" & Arr(i) & ") and debitdetail.pno1 in (" & prodstring & ") AND debitdetail.status <>'P'"
-                        filt2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and purchase.pcode in (" & Arr(i) & ") and purreturndetail.pno1 in (" & prodstring & ") AND purreturndetail.status <>'P'"
-                        filt3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and transferin.pcode in (" & Arr(i) & ") and tinreturndetail.pno1 in (" & prodstring & ") AND tinreturndetail.status <>'P'"
+                        filt1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and debit.pcode in (" & Arr(i) & ") and debitdetail.pno1 in (" & prodstring & ") AND debitdetail.status <>'P'"
+                        filt2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and purchase.pcode in (" & Arr(i) & ") and purreturndetail.pno1 in (" & prodstring & ") AND purreturndetail.status <>'P'"
+                        filt3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and transferin.pcode in (" & Arr(i) & ") and tinreturndetail.pno1 in (" & prodstring & ") AND tinreturndetail.status <>'P'"
                     End If
 
 

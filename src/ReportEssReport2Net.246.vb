@@ -375,22 +375,22 @@ Partial Public Class ReportEssReport2Net
                     ' The # delimiters are the Jet/Access date literal form, which reads month
                     ' before day regardless of locale. That is why these dates use MM/dd/yyyy
                     ' while the display uses dd/MM/yy.
-                    cstr1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and debitdetail.pno1 in (" & bp3 & ") AND debitdetail.status in (" & itemcond & ")"
+                    cstr1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and debitdetail.pno1 in (" & bp3 & ") AND debitdetail.status in (" & itemcond & ")"
 
                     ' Purchase returns are filtered by purchase.sdate and transfer-in returns by
                     ' transferin.sdate, not by the debit note date.
-                    bstr = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and purreturndetail.pno1 in (" & bp3 & ") AND purreturndetail.status in (" & itemcond & ")"
+                    bstr = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and purreturndetail.pno1 in (" & bp3 & ") AND purreturndetail.status in (" & itemcond & ")"
 
-                    sstr = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and tinreturndetail.pno1 in (" & bp3 & ") AND tinreturndetail.status in (" & itemcond & ")"
+                    sstr = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and tinreturndetail.pno1 in (" & bp3 & ") AND tinreturndetail.status in (" & itemcond & ")"
 
                 Else
 
                     ' When no status is selected, every status except price difference is listed.
-                    cstr1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and debitdetail.pno1 in (" & bp3 & ") AND debitdetail.status <>'P'"
+                    cstr1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and debitdetail.pno1 in (" & bp3 & ") AND debitdetail.status <>'P'"
 
-                    bstr = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and purreturndetail.pno1 in (" & bp3 & ")" & " AND purreturndetail.status <>'P'"
+                    bstr = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and purreturndetail.pno1 in (" & bp3 & ")" & " AND purreturndetail.status <>'P'"
 
-                    sstr = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and product.company in (" & pcode1(j) & ") and tinreturndetail.pno1 in (" & bp3 & ")" & " AND tinreturndetail.status <>'P'"
+                    sstr = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and product.company in (" & pcode1(j) & ") and tinreturndetail.pno1 in (" & bp3 & ")" & " AND tinreturndetail.status <>'P'"
 
                 End If
 

@@ -336,13 +336,13 @@ Partial Public Class ReportEssReport2Net
                         ' grid displays dd/MM/yy. The three WHERE clauses apply the same supplier,
                         ' product and status filters to debits, purchase returns and transfer-in
                         ' returns.
-                        strsql1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and debit.pcode in (" & arrpno(supvar) & ") and debitdetail.pno1 in (" & ImpP5 & ") AND debitdetail.status in (" & ImpP8 & ")"
-                        strsql2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and purchase.pcode in (" & arrpno(supvar) & ") and purreturndetail.pno1 in (" & ImpP5 & ") AND purreturndetail.status in (" & ImpP8 & ")"
-                        strsql3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and transferin.pcode in (" & arrpno(supvar) & ") and tinreturndetail.pno1 in (" & ImpP5 & ") AND tinreturndetail.status in (" & ImpP8 & ")"
+                        strsql1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and debit.pcode in (" & arrpno(supvar) & ") and debitdetail.pno1 in (" & ImpP5 & ") AND debitdetail.status in (" & ImpP8 & ")"
+                        strsql2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and purchase.pcode in (" & arrpno(supvar) & ") and purreturndetail.pno1 in (" & ImpP5 & ") AND purreturndetail.status in (" & ImpP8 & ")"
+                        strsql3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and transferin.pcode in (" & arrpno(supvar) & ") and tinreturndetail.pno1 in (" & ImpP5 & ") AND tinreturndetail.status in (" & ImpP8 & ")"
                     Else
-                        strsql1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and debit.pcode in (" & arrpno(supvar) & ") and debitdetail.pno1 in (" & ImpP5 & ") AND debitdetail.status <>'P'"
-                        strsql2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and purchase.pcode in (" & arrpno(supvar) & ") and purreturndetail.pno1 in (" & ImpP5 & ") AND purreturndetail.status <>'P'"
-                        strsql3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM/dd/yyyy") & "# and #" & Format(EndDate, "MM/dd/yyyy") & "# and transferin.pcode in (" & arrpno(supvar) & ") and tinreturndetail.pno1 in (" & ImpP5 & ") AND tinreturndetail.status <>'P'"
+                        strsql1 = " where debit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and debit.pcode in (" & arrpno(supvar) & ") and debitdetail.pno1 in (" & ImpP5 & ") AND debitdetail.status <>'P'"
+                        strsql2 = " where purchase.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and purchase.pcode in (" & arrpno(supvar) & ") and purreturndetail.pno1 in (" & ImpP5 & ") AND purreturndetail.status <>'P'"
+                        strsql3 = " where transferin.sdate between #" & Format(ReportFromDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and transferin.pcode in (" & arrpno(supvar) & ") and tinreturndetail.pno1 in (" & ImpP5 & ") AND tinreturndetail.status <>'P'"
                     End If
 
                     ' The outer joins keep detail lines whose product or party row is missing.

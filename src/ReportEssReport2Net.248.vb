@@ -68,8 +68,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Dates are passed on month-first, whatever UseDateInDMY holds.
-        FROMDATE = Format(ReportFromDate, "MM/dd/yyyy")
-        TODATE = Format(EndDate, "MM/dd/yyyy")
+        FROMDATE = Format(ReportFromDate, "MM\/dd\/yyyy")
+        TODATE = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate ''Set Date variables to Local variables
         cddt2 = EndDate ''ReportFromDate & EndDate variables are Global variables
 

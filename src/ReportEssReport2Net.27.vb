@@ -53,8 +53,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' Dates are passed on as month-first text, e.g. 1 April 2024 becomes "04/01/2024".
-        sdate = Format(CDate(ReportFromDate), "MM/dd/yyyy")
-        edate = Format(CDate(EndDate), "MM/dd/yyyy")
+        sdate = Format(CDate(ReportFromDate), "MM\/dd\/yyyy")
+        edate = Format(CDate(EndDate), "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -66,8 +66,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Both dates are formatted month first, then day, then year.
-        fromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        todate = Format(EndDate, "MM/dd/yyyy")
+        fromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        todate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

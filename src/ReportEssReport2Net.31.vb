@@ -93,8 +93,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' Both dates are passed on and stored as MM/dd/yyyy strings.
-        strfromdate = Format(ReportFromDate, "MM/dd/yyyy")
-        strtodate = Format(EndDate, "MM/dd/yyyy")
+        strfromdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        strtodate = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

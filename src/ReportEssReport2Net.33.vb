@@ -63,8 +63,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The #...# date literals in the query read month first, so this format must stay
         ' MM/dd/yyyy.
-        cmdt = Format(ReportFromDate, "MM/dd/yyyy")
-        cmdt1 = Format(EndDate, "MM/dd/yyyy")
+        cmdt = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cmdt1 = Format(EndDate, "MM\/dd\/yyyy")
 
         ' These parameters are ByVal, so these assignments do not reach the caller.
         cddt1 = ReportFromDate

@@ -60,8 +60,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The query below uses # date literals, which are read month first; 4 Feb 2021 becomes
         ' 02/04/2021.
-        cdate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        cdate2 = Format(EndDate, "MM/dd/yyyy")
+        cdate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cdate2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

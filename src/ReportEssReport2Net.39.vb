@@ -86,8 +86,8 @@ Partial Public Class ReportEssReport2Net
                 Exit Function
             End If
         End If
-        vbsdt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        vbsdt2 = Format(EndDate, "MM/dd/yyyy")
+        vbsdt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        vbsdt2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -132,14 +132,14 @@ Partial Public Class ReportEssReport2Net
                 ' Dates go into #...# literals in MM/dd/yy form for the Jet/Access SQL parser.
                 ' Sale returns are filtered by the sale's invoice date and transfer-out returns by
                 ' the transfer-out date, not by a date of the return itself.
-                sCriteria = " where credit.creditdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & ssx & ")  and credit.pcode in (" & PartyCode & ")"
-                sCriteria2 = " where sale.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status in (" & ssx & ")  and sale.pcode in (" & PartyCode & ")"
-                ProductCriteria3 = " where transferout.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & ssx & ")  and transferout.pcode in (" & PartyCode & ")"
+                sCriteria = " where credit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & ssx & ")  and credit.pcode in (" & PartyCode & ")"
+                sCriteria2 = " where sale.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status in (" & ssx & ")  and sale.pcode in (" & PartyCode & ")"
+                ProductCriteria3 = " where transferout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & ssx & ")  and transferout.pcode in (" & PartyCode & ")"
             Else
                 ' With nothing ticked, every status except P is included.
-                sCriteria = " where credit.creditdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
-                sCriteria2 = " where sale.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status <>'P'  and sale.pcode in (" & PartyCode & ")"
-                ProductCriteria3 = " where transferout.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P'  and transferout.pcode in (" & PartyCode & ")"
+                sCriteria = " where credit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
+                sCriteria2 = " where sale.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status <>'P'  and sale.pcode in (" & PartyCode & ")"
+                ProductCriteria3 = " where transferout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P'  and transferout.pcode in (" & PartyCode & ")"
 
             End If
 

@@ -178,13 +178,13 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If InvType1 <> "" Then
-                crdit = " where credit.creditdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & InvType1 & ")  and credit.pcode in (" & PartyCode & ")"
-                sales = " where sale.invdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status in (" & InvType1 & ")  and sale.pcode in (" & PartyCode & ")"
-                toutstr = " where transferout.invdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & InvType1 & ")  and transferout.pcode in (" & PartyCode & ")"
+                crdit = " where credit.creditdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & InvType1 & ")  and credit.pcode in (" & PartyCode & ")"
+                sales = " where sale.invdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status in (" & InvType1 & ")  and sale.pcode in (" & PartyCode & ")"
+                toutstr = " where transferout.invdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & InvType1 & ")  and transferout.pcode in (" & PartyCode & ")"
             Else
-                crdit = " where credit.creditdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
-                sales = " where sale.invdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status <>'P'  and sale.pcode in (" & PartyCode & ")"
-                toutstr = " where transferout.invdate between #" & Format(cdt1, "MM/dd/yy") & "# and #" & Format(cdt2, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P'  and transferout.pcode in (" & PartyCode & ")"
+                crdit = " where credit.creditdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
+                sales = " where sale.invdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and salesreturndetail.pno1 in (" & ProductCode & ") AND salesreturndetail.status <>'P'  and sale.pcode in (" & PartyCode & ")"
+                toutstr = " where transferout.invdate between #" & Format(cdt1, "MM\/dd\/yy") & "# and #" & Format(cdt2, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P'  and transferout.pcode in (" & PartyCode & ")"
             End If
 
             MainSqlstring = "SELECT [product].[pname],[product].[pno],[product].[pno1],party_1.pname as PartyName, 'CDT-' + creditdetail.creditno as InvNo, credit.creditdate as InvDate,creditdetail.quantity,  party.pname AS CompanyName, creditdetail.status, creditdetail.mrp, creditdetail.rate1,  creditdetail.rate2, creditdetail.taxamount , creditdetail.amount, creditdetail.discount,  creditdetail.discountper,creditdetail.quantityfree, credit.creditno as INo, credit.creditdate as IDate " & _

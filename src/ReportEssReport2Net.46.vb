@@ -46,8 +46,8 @@ Partial Public Class ReportEssReport2Net
         Dim cdt11 As String
         Dim cdt12 As String
         ' These text dates put the month first.
-        cdt11 = Format(ReportFromDate, "MM/dd/yyyy")
-        cdt12 = Format(EndDate, "MM/dd/yyyy")
+        cdt11 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cdt12 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         Dim BatchYn As Boolean

@@ -76,8 +76,8 @@ Partial Public Class ReportEssReport2Net
         End If
         ' Formatted after the dialog, so these strings hold ReportFromDate and EndDate as they
         ' stand then.
-        Dim strcdt1 As String = Format(ReportFromDate, "MM/dd/yyyy")
-        Dim strcdt2 As String = Format(EndDate, "MM/dd/yyyy")
+        Dim strcdt1 As String = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Dim strcdt2 As String = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         Dim ShowTotalAmountForDetailTicketFlag As Boolean = False

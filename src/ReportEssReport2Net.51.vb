@@ -101,8 +101,8 @@ Partial Public Class ReportEssReport2Net
 
         ' These MM/dd/yyyy strings are passed on and stored in the history as text, separate from
         ' the Date values.
-        fromcdt1 = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        tocdt2 = Format(Module1.EndDate, "MM/dd/yyyy")
+        fromcdt1 = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        tocdt2 = Format(Module1.EndDate, "MM\/dd\/yyyy")
 
         ' cddt1 and cddt2 are ByVal, so this reassignment does not reach the caller.
         cddt1 = Module1.ReportFromDate

@@ -9,8 +9,8 @@ Partial Public Class ReportEssReport2Net
         Dim SqlStr As String
 
         Dim SD1, sd2 As String
-        SD1 = Format(P_Date1, "MM/dd/yyyy")
-        sd2 = Format(P_Date2, "MM/dd/yyyy")
+        SD1 = Format(P_Date1, "MM\/dd\/yyyy")
+        sd2 = Format(P_Date2, "MM\/dd\/yyyy")
         If LTrim(RTrim(P_Salespersonno)) <> "" Then
             If P_CrtType = 0 Then
                 SqlStr = "SELECT Distinct companyorder.sno As Sno FROM companyorder INNER JOIN CompanyOrderbilldetails ON companyorder.sno = CompanyOrderbilldetails.sno Where CompanyOrder.salespersonno In (" & P_Salespersonno & ") And companyorder.date Between #" & SD1 & "# And #" & sd2 & "# Order BY companyorder.sno"

@@ -71,8 +71,8 @@ Partial Public Class ReportEssReport2Net
 
         ' Month-first text for the report queries; ReportFromDate and EndDate are also stored as
         ' CStr in slots 5 and 6.
-        SDt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        SDt2 = Format(EndDate, "MM/dd/yyyy")
+        SDt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        SDt2 = Format(EndDate, "MM\/dd\/yyyy")
         ' cddt1 and cddt2 are ByVal, so the caller does not see these values.
         cddt1 = ReportFromDate
         cddt2 = EndDate

@@ -94,8 +94,8 @@ Partial Public Class ReportEssReport2Net
 
         ' The dates go into #...# date literals in the SQL, which read month first, so 5 March
         ' 2024 becomes 03/05/2024.
-        sdt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        sdt2 = Format(EndDate, "MM/dd/yyyy")
+        sdt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        sdt2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

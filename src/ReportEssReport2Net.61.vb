@@ -732,7 +732,7 @@ Partial Public Class ReportEssReport2Net
                 Next
 
                 If sstr <> "" AndAlso sstr1 <> "" Then
-                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.pno1,saledetail.batchno,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM/dd/yyyy") & "# and saledetail.pno1 in (" & sstr & ") and saledetail.batchno in (" & sstr1 & ")"
+                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.pno1,saledetail.batchno,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM\/dd\/yyyy") & "# and saledetail.pno1 in (" & sstr & ") and saledetail.batchno in (" & sstr1 & ")"
 
                     rsFast = New ADODB.Recordset
                     rsFast.Open(qry, purconn, 3)
@@ -747,7 +747,7 @@ Partial Public Class ReportEssReport2Net
                     rsFast.Filter = filterval
                     rsdailysale11 = rsFast
                 Else
-                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM/dd/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
+                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
                     rsdailysale11 = Nothing
                     rsdailysale11 = New ADODB.Recordset
                     rsdailysale11.Open(qry, purconn, 3)

@@ -80,8 +80,8 @@ Partial Public Class ReportEssReport2Net
         Dim fsdate2 As String
 
         ' The dates are written month first because the queries put them in # # date literals.
-        fsdate1 = Format(Module1.ReportFromDate, "MM/dd/yyyy")
-        fsdate2 = Format(Module1.EndDate, "MM/dd/yyyy")
+        fsdate1 = Format(Module1.ReportFromDate, "MM\/dd\/yyyy")
+        fsdate2 = Format(Module1.EndDate, "MM\/dd\/yyyy")
         cddt1 = Module1.ReportFromDate
         cddt2 = Module1.EndDate
         c = 0

@@ -54,8 +54,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' MM/dd/yyyy text for the query, e.g. 11 May 2007 becomes "05/11/2007".
-        Dim Datefrom As String = Format(ReportFromDate, "MM/dd/yyyy") ' to modify the date format taken from 11-may-2007
-        Dim Dateto As String = Format(EndDate, "MM/dd/yyyy")
+        Dim Datefrom As String = Format(ReportFromDate, "MM\/dd\/yyyy") ' to modify the date format taken from 11-may-2007
+        Dim Dateto As String = Format(EndDate, "MM\/dd\/yyyy")
         'COMMON
         Dim rptQuerystringcommom, crtext As String
         '---------------

@@ -54,8 +54,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        SSform = Format(ReportFromDate, "MM/dd/yyyy")
-        SSto = Format(EndDate, "MM/dd/yyyy")
+        SSform = Format(ReportFromDate, "MM\/dd\/yyyy")
+        SSto = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ss = ""

@@ -156,8 +156,8 @@ Partial Public Class ReportEssReport2Net
             End If
             ' The date strings are month first. The fifth of March becomes "03/05/" followed by
             ' the four-digit year.
-            mydt1 = Format(ReportFromDate, "MM/dd/yyyy")
-            mydt2 = Format(EndDate, "MM/dd/yyyy")
+            mydt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+            mydt2 = Format(EndDate, "MM\/dd\/yyyy")
             cddt1 = ReportFromDate
             cddt2 = EndDate
             mystring = "|SL|SALE, TRANSFEROUT"
@@ -233,8 +233,8 @@ Partial Public Class ReportEssReport2Net
                     If Sk_CallDateDialog(constring, 0) = 5 Then mycon1.Close() : Exit Function
                 End If
             End If
-            mydt1 = Format(ReportFromDate, "MM/dd/yyyy")
-            mydt2 = Format(EndDate, "MM/dd/yyyy")
+            mydt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+            mydt2 = Format(EndDate, "MM\/dd\/yyyy")
             cddt1 = ReportFromDate : cddt2 = EndDate
             mystring = "|SL|SALE, TRANSFEROUT"
             myinvtype = "SELECT TYPE"
@@ -297,8 +297,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
 
-            mydt1 = Format(ReportFromDate, "MM/dd/yyyy")
-            mydt2 = Format(EndDate, "MM/dd/yyyy")
+            mydt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+            mydt2 = Format(EndDate, "MM\/dd\/yyyy")
             cddt1 = ReportFromDate
             cddt2 = EndDate
             mystring = "|SL|SALE, TRANSFEROUT"
@@ -398,8 +398,8 @@ Partial Public Class ReportEssReport2Net
                 End If
             End If
 
-            mydt1 = Format(ReportFromDate, "MM/dd/yyyy")
-            mydt2 = Format(EndDate, "MM/dd/yyyy")
+            mydt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+            mydt2 = Format(EndDate, "MM\/dd\/yyyy")
             cddt1 = ReportFromDate
             cddt2 = EndDate
             DispStack = DispStack + 1

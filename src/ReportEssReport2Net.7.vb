@@ -79,8 +79,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ''end if for both buttons of UseReportDateUniv = false and not false
-        txtReportDate1 = Format(ReportFromDate, "MM/dd/yyyy")
-        txtReportDate2 = Format(EndDate, "MM/dd/yyyy")
+        txtReportDate1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        txtReportDate2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -65,8 +65,8 @@ Partial Public Class ReportEssReport2Net
 65047:     Dim SK_fdt As String
 65048:     Dim SK_Tdt As String
 65049:     Dim SK_Sqlstr1 As String
-65050:     SK_fdt = Format(ReportFromDate, "MM/dd/yyyy")
-65051:     SK_Tdt = Format(EndDate, "MM/dd/yyyy")
+65050:     SK_fdt = Format(ReportFromDate, "MM\/dd\/yyyy")
+65051:     SK_Tdt = Format(EndDate, "MM\/dd\/yyyy")
 
 
 65052:     cddt1 = ReportFromDate

@@ -89,8 +89,8 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' The fixed MM/dd/yyyy pattern keeps the strings independent of the machine's locale.
-        FromDate = Format(ReportFromDate, "MM/dd/yyyy")
-        ToDate = Format(EndDate, "MM/dd/yyyy")
+        FromDate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ToDate = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

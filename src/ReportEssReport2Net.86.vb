@@ -59,8 +59,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        FromDt = Format(ReportFromDate, "MM/dd/yyyy")
-        ToDt = Format(EndDate, "MM/dd/yyyy")
+        FromDt = Format(ReportFromDate, "MM\/dd\/yyyy")
+        ToDt = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

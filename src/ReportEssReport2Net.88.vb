@@ -75,8 +75,8 @@ Partial Public Class ReportEssReport2Net
             End If
 
         End If
-        dt1str = Format(ReportFromDate, "MM/dd/yyyy")
-        dt2str = Format(EndDate, "MM/dd/yyyy")
+        dt1str = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dt2str = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

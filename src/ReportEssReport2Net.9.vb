@@ -111,8 +111,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' The range is passed on as MM/dd/yyyy text.
-        CDT1 = Format(ReportFromDate, "MM/dd/yyyy")
-        CDT2 = Format(EndDate, "MM/dd/yyyy")
+        CDT1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        CDT2 = Format(EndDate, "MM\/dd\/yyyy")
 
 
         cddt1 = ReportFromDate

@@ -62,8 +62,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        Dt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        Dt2 = Format(EndDate, "MM/dd/yyyy")
+        Dt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        Dt2 = Format(EndDate, "MM\/dd\/yyyy")
 
         cddt1 = ReportFromDate
         cddt2 = EndDate

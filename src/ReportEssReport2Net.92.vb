@@ -66,8 +66,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
         ' Dates go to the builder as MM/dd/yyyy text, e.g. 31 March 2018 becomes "03/31/2018".
-        date1 = Format(ReportFromDate, "MM/dd/yyyy")
-        date2 = Format(EndDate, "MM/dd/yyyy")
+        date1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        date2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         ' Leaves when the dialog did not produce usable dates.

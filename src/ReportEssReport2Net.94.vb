@@ -64,8 +64,8 @@ Partial Public Class ReportEssReport2Net
         Dim enddatetext As String = ""
         ' Dates are written month first, so the fifth day of March becomes "03/05/" and then the
         ' year.
-        startdate = Format(ReportFromDate, "MM/dd/yyyy")
-        enddatetext = Format(EndDate, "MM/dd/yyyy")
+        startdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        enddatetext = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -57,9 +57,9 @@ Partial Public Class ReportEssReport2Net
         Dim firstdate As String
         ' Jet's #...# date literals read month before day, so a period of 5 March to 4 April
         ' becomes #03/05/yyyy# to #04/04/yyyy#.
-        firstdate = Format(ReportFromDate, "MM/dd/yyyy")
+        firstdate = Format(ReportFromDate, "MM\/dd\/yyyy")
         Dim lastdate As String
-        lastdate = Format(EndDate, "MM/dd/yyyy")
+        lastdate = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 

@@ -84,8 +84,8 @@ Partial Public Class ReportEssReport2Net
 		End If ' ******** Use common date dialog ********
 		' Month-first text is used because the #...# date literals in the SQL below read month
 		' first. Day 5 of month 3 becomes "03/05/…".
-		dt1 = Format(ReportFromDate, "MM/dd/yyyy")
-		dt2 = Format(EndDate, "MM/dd/yyyy")
+		dt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+		dt2 = Format(EndDate, "MM\/dd\/yyyy")
 		cddt1 = ReportFromDate
 		cddt2 = EndDate
 

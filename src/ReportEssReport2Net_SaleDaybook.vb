@@ -155,8 +155,8 @@ Partial Public Class ReportEssReport2Net
 
 
         ' Both dates are passed on as MM/dd/yyyy text as well as Date values.
-        dt1 = Format(ReportFromDate, "MM/dd/yyyy")
-        dt2 = Format(EndDate, "MM/dd/yyyy")
+        dt1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        dt2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
         '-----------------------------------------------

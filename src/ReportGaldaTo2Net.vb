@@ -136,13 +136,13 @@ Partial Public Class ReportEssReport2Net
             .set_ColAlignmentfixed(4, 7)
 
             If pmsStatusFinalSelection <> "" Then
-                pmsQueryRange = " where credit.creditdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "#  and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & pmsStatusFinalSelection & ") and credit.pcode in (" & PartyCode & ")"
-                pmsQuerySaleRetRange = " where sale.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and SalesReturnDetail.pno1 in (" & ProductCode & ") AND SalesReturnDetail.status in (" & pmsStatusFinalSelection & ") and sale.pcode in (" & PartyCode & ")"
-                pmsQueryToutRange = " where transferout.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & pmsStatusFinalSelection & ") and Transferout.pcode in (" & PartyCode & ")"
+                pmsQueryRange = " where credit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "#  and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status in (" & pmsStatusFinalSelection & ") and credit.pcode in (" & PartyCode & ")"
+                pmsQuerySaleRetRange = " where sale.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and SalesReturnDetail.pno1 in (" & ProductCode & ") AND SalesReturnDetail.status in (" & pmsStatusFinalSelection & ") and sale.pcode in (" & PartyCode & ")"
+                pmsQueryToutRange = " where transferout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status in (" & pmsStatusFinalSelection & ") and Transferout.pcode in (" & PartyCode & ")"
             Else
-                pmsQueryRange = " where credit.creditdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
-                pmsQuerySaleRetRange = " where sale.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and  SalesReturnDetail.pno1 in (" & ProductCode & ") AND SalesReturnDetail.status <>'P' and sale.pcode in (" & PartyCode & ")"
-                pmsQueryToutRange = " where transferout.invdate between #" & Format(ReportFromDate, "MM/dd/yy") & "# and #" & Format(EndDate, "MM/dd/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P' and transferout.pcode in (" & PartyCode & ")"
+                pmsQueryRange = " where credit.creditdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and creditdetail.pno1 in (" & ProductCode & ") AND creditdetail.status <>'P' and credit.pcode in (" & PartyCode & ")"
+                pmsQuerySaleRetRange = " where sale.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and  SalesReturnDetail.pno1 in (" & ProductCode & ") AND SalesReturnDetail.status <>'P' and sale.pcode in (" & PartyCode & ")"
+                pmsQueryToutRange = " where transferout.invdate between #" & Format(ReportFromDate, "MM\/dd\/yy") & "# and #" & Format(EndDate, "MM\/dd\/yy") & "# and toutreturndetail.pno1 in (" & ProductCode & ") AND toutreturndetail.status <>'P' and transferout.pcode in (" & PartyCode & ")"
             End If
             '"Credit" pmsQueryRange
 

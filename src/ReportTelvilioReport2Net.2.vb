@@ -71,8 +71,8 @@ Partial Public Class ReportEssReport2Net
             End If
         End If
 
-        cddtf1 = Format(ReportFromDate, "MM/dd/yyyy")
-        cddtf2 = Format(EndDate, "MM/dd/yyyy")
+        cddtf1 = Format(ReportFromDate, "MM\/dd\/yyyy")
+        cddtf2 = Format(EndDate, "MM\/dd\/yyyy")
         cddt1 = ReportFromDate
         cddt2 = EndDate
 
