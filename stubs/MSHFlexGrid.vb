@@ -33,6 +33,7 @@ Namespace AxMSHierarchicalFlexGridLib
             Public Text As String = ""
             Public Bold, Italic, Underline As Boolean
             Public Back As Color = Color.Empty
+            Public Align As Integer = -1 ' -1: the column's alignment
         End Class
 
         Private Class GridRow
@@ -289,6 +290,15 @@ Namespace AxMSHierarchicalFlexGridLib
             End Set
         End Property
 
+        Public Property CellAlignment As Integer
+            Get
+                Return rowList(curRow).Cells(curCol).Align
+            End Get
+            Set(value As Integer)
+                FormatCells(Sub(x) x.Align = value)
+            End Set
+        End Property
+
         Public Property CellBackColor As Color
             Get
                 Return rowList(curRow).Cells(curCol).Back
@@ -426,7 +436,7 @@ Namespace AxMSHierarchicalFlexGridLib
             End Using
             g.DrawRectangle(SystemPens.ControlDark, box.X, box.Y, box.Width - 1, box.Height - 1)
             ' 0-2 left, 3-5 centre, 6-8 right (top, centre, bottom); 9 general: numbers right, text left.
-            Dim a = If(r < FixedRows, colList(c).AlignFixed, colList(c).Align)
+            Dim a = If(cell.Align >= 0, cell.Align, If(r < FixedRows, colList(c).AlignFixed, colList(c).Align))
             If a = MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignGeneral Then a = If(IsNumeric(cell.Text), 7, 1)
             Dim flags = TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix Or TextFormatFlags.EndEllipsis
             flags = flags Or If(a \ 3 = 0, TextFormatFlags.Left, If(a \ 3 = 1, TextFormatFlags.HorizontalCenter, TextFormatFlags.Right))
