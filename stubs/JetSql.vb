@@ -240,14 +240,10 @@ Namespace ADODB
         ' LIMIT -1 OFFSET 0 (no limit) keeps SQLite from flattening such a subquery.
         Private Function KeepUnionWhole(sql As String) As String
             If Not Regex.IsMatch(sql, "\bright\s+(outer\s+)?join\b", RegexOptions.IgnoreCase) Then Return sql
-            Dim unions As New Stack(Of Boolean), ends As New List(Of Integer), quote = ChrW(0)
-            For i = 0 To sql.Length - 1
+            Dim unions As New Stack(Of Boolean), ends As New List(Of Integer)
+            For Each i In Unquoted(sql)
                 Dim c = sql(i)
-                If quote <> ChrW(0) Then
-                    If c = quote Then quote = ChrW(0)
-                ElseIf c = "'"c OrElse c = "["c Then
-                    quote = If(c = "["c, "]"c, c)
-                ElseIf c = "("c Then
+                If c = "("c Then
                     unions.Push(False)
                 ElseIf c = ")"c AndAlso unions.Count > 0 Then
                     If unions.Pop() Then ends.Add(i)
@@ -266,14 +262,10 @@ Namespace ADODB
         ' as an alias (ORDER BY pno1 fails where pno1 is t.pno1 of a join). So a UNION whose ORDER
         ' BY names only columns is sorted from outside: SELECT * FROM (... UNION ...) ORDER BY ...
         Private Function SortUnion(sql As String) As String
-            Dim depth = 0, quote = ChrW(0), unionAt = -1, orderAt = -1
-            For i = 0 To sql.Length - 1
+            Dim depth = 0, unionAt = -1, orderAt = -1
+            For Each i In Unquoted(sql)
                 Dim c = sql(i)
-                If quote <> ChrW(0) Then
-                    If c = quote Then quote = ChrW(0)
-                ElseIf c = "'"c OrElse c = "["c Then
-                    quote = If(c = "["c, "]"c, c)
-                ElseIf c = "("c OrElse c = ")"c Then
+                If c = "("c OrElse c = ")"c Then
                     depth += If(c = "("c, 1, -1)
                 ElseIf depth = 0 AndAlso (i = 0 OrElse Not Char.IsLetterOrDigit(sql(i - 1))) Then
                     Dim m = UnionOrOrder.Match(sql, i)
@@ -283,6 +275,20 @@ Namespace ADODB
             Next
             If unionAt < 0 OrElse orderAt < unionAt OrElse Not Regex.IsMatch(sql.Substring(orderAt), "^order\s+by\s+\w+(\s+(asc|desc))?(\s*,\s*\w+(\s+(asc|desc))?)*\s*;?\s*$", RegexOptions.IgnoreCase) Then Return sql
             Return "SELECT * FROM (" & sql.Substring(0, orderAt) & ") " & sql.Substring(orderAt)
+        End Function
+
+        ' The positions in sql outside quoted text and [names], in order.
+        Private Iterator Function Unquoted(sql As String) As IEnumerable(Of Integer)
+            Dim quote = ChrW(0)
+            For i = 0 To sql.Length - 1
+                If quote <> ChrW(0) Then
+                    If sql(i) = quote Then quote = ChrW(0)
+                ElseIf sql(i) = "'"c OrElse sql(i) = "["c Then
+                    quote = If(sql(i) = "["c, "]"c, sql(i))
+                Else
+                    Yield i
+                End If
+            Next
         End Function
 
         Private Function NextChar(s As String, i As Integer) As Char
