@@ -783,7 +783,7 @@ Partial Public Class ReportEssReport2Net
                     Rst = New ADODB.Recordset
                     Rst.Open("SELECT salesreturndetail.status As Status,Sale.CMRPRpl As CMRP,Sum(salesreturndetail.amount+salesreturndetail.taxamount-salesreturndetail.discount) " & _
                              "AS Amt1,Sum(salesreturndetail.Mrp*salesreturndetail.Quantity) As Amt2 FROM (sale INNER JOIN party ON sale.salespersonno = party.pcode) INNER JOIN salesreturndetail " & _
-                             "ON sale.invno = salesreturndetail.creditno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# Group By salesreturndetail.status,Sale.CMRPRpl", con2, 3, -1)
+                             "ON sale.invno = salesreturndetail.creditno Where (" & VarQuery & ") > (0) Group By salesreturndetail.status,Sale.CMRPRpl", con2, 3, -1)
                     i1 = 0
                     i1 = Rst.RecordCount
                     If i1 > 0 Then
@@ -822,7 +822,7 @@ Partial Public Class ReportEssReport2Net
                     Rst = New ADODB.Recordset
                     Rst.Open("SELECT toutreturndetail.status As Status,Transferout.CMRPRpl As CMRP,Sum(toutreturndetail.amount+toutreturndetail.taxamount-toutreturndetail.discount) " & _
                              "AS Amt1,Sum(toutreturndetail.Mrp*toutreturndetail.Quantity) As Amt2 FROM (Transferout INNER JOIN party ON Transferout.salespersonno = party.pcode) INNER JOIN toutreturndetail " & _
-                             "ON Transferout.invno = toutreturndetail.creditno Where Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# Group By toutreturndetail.status,Transferout.CMRPRpl", con2, 3, -1)
+                             "ON Transferout.invno = toutreturndetail.creditno Where (" & VarToutQuery & ") > (0) Group By toutreturndetail.status,Transferout.CMRPRpl", con2, 3, -1)
                     i1 = 0
                     i1 = Rst.RecordCount
                     If i1 > 0 Then
@@ -861,7 +861,7 @@ Partial Public Class ReportEssReport2Net
                     Rst = New ADODB.Recordset
                     Rst.Open("SELECT salesreturndetail.status As Status,Sale.CMRPRpl As CMRP,Sum(salesreturndetail.amount+salesreturndetail.taxamount-salesreturndetail.discount) " & _
                              "AS Amt1,Sum(salesreturndetail.Mrp*salesreturndetail.Quantity) As Amt2 FROM (sale INNER JOIN party ON sale.salespersonno = party.pcode) INNER JOIN salesreturndetail " & _
-                             "ON sale.invno = salesreturndetail.creditno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# Group By salesreturndetail.status,Sale.CMRPRpl", con2, 3, -1)
+                             "ON sale.invno = salesreturndetail.creditno Where (" & VarQuery & ") > (0) Group By salesreturndetail.status,Sale.CMRPRpl", con2, 3, -1)
                     i1 = 0
                     i1 = Rst.RecordCount
                     If i1 > 0 Then
@@ -903,7 +903,7 @@ Partial Public Class ReportEssReport2Net
                     Rst = New ADODB.Recordset
                     Rst.Open("SELECT toutreturndetail.status As Status,Transferout.CMRPRpl As CMRP,Sum(toutreturndetail.amount+toutreturndetail.taxamount-toutreturndetail.discount) " & _
                              "AS Amt1,Sum(toutreturndetail.Mrp*toutreturndetail.Quantity) As Amt2 FROM (Transferout INNER JOIN party ON Transferout.salespersonno = party.pcode) INNER JOIN toutreturndetail " & _
-                             "ON Transferout.invno = toutreturndetail.creditno Where Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# Group By toutreturndetail.status,Transferout.CMRPRpl", con2, 3, -1)
+                             "ON Transferout.invno = toutreturndetail.creditno Where (" & VarToutQuery & ") > (0) Group By toutreturndetail.status,Transferout.CMRPRpl", con2, 3, -1)
                     i1 = 0
                     i1 = Rst.RecordCount
                     If i1 > 0 Then
@@ -1067,7 +1067,6 @@ Partial Public Class ReportEssReport2Net
                             P_Tgt.TextMatrix(P_Tgt.Rows - 1, 0) = Rst.Fields("Product").Value
                             Gtotcounter = Gtotcounter + 1
                         Else
-                            P_Tgt.Rows = P_Tgt.Rows + 1
                             P_Tgt.TextMatrix(P_Tgt.Rows - 1, 0) = Rst.Fields("Product").Value
                             P_Tgt.TextMatrix(P_Tgt.Rows - 1, 1) = 0
                             P_Tgt.TextMatrix(P_Tgt.Rows - 1, 2) = 0
