@@ -59,6 +59,8 @@ Partial Public Class ReportEssReport2Net
         ' and below.
         billrecd.Open(pcmd, leistrcrCN, 3, -1)
         If billrecd.RecordCount = 0 Then
+            billrecd.Close()
+            leistrcrCN.Close()
             Exit Function
         End If
         ptype = billrecd.Fields("accounttype").Value
@@ -99,6 +101,7 @@ Partial Public Class ReportEssReport2Net
         If yfrom >= cdtt Then
             finyear = financialyear1
             ReturnBalance = finyear
+            leistrcrCN.Close()
         Else
             ' Account types 1 and 2 take their own bills. Sales, posted transfers out and posted
             ' debit notes count as debit, while purchases, posted transfers in and posted credit
