@@ -253,6 +253,15 @@ Partial Public Class ReportEssReport2Net
             ' On a group change, the previous group's bold TOTAL row is written only if it held
             ' more than one account. A one-account group gets no count row.
             If CurrAcType <> PrevAcctype Then
+                If rw > 0 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(rw)))
+                    myform.MSHFlexGrid1.Row = AT
+                    myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    AT = AT + 1
+                    rw = 0
+                End If
                 If PrevNRecs > 1 Then
                     myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(PrevNRecs)))
                     myform.MSHFlexGrid1.Row = AT
@@ -280,19 +289,20 @@ Partial Public Class ReportEssReport2Net
             If r = 1 Or u = 1 Then
                 If Rs1.Fields("gst").Value <> "" Then
                     PresentGroupCode = Rs1.Fields("groupname").Value.ToString().Trim() & "_" & Rs1.Fields("gst").Value.ToString().Trim() & "_" & Rs1.Fields("accounttype").Value.ToString().Trim()
-                    rw = rw + 1
                     If l_Temp <> PresentGroupCode Then
-                        AT = myform.MSHFlexGrid1.rows
-                        myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
-                        ' PrevNRecs resets only on a group change, so this shows the running count
-                        ' within the group. Straight after a group header it is 0 and the row
-                        ' reads "TOTAL : 0".
-                        myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(PrevNRecs)))
-                        myform.MSHFlexGrid1.Row = AT
-                        myform.MSHFlexGrid1.col = 1
-                        myform.MSHFlexGrid1.CellFontBold = True
-                        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                        AT = AT + 1
+                        If rw > 0 Then
+                            AT = myform.MSHFlexGrid1.rows
+                            myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
+                            ' rw counts the accounts of the subsection just ended. Straight after a
+                            ' group header it is 0 and no total row is written.
+                            myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(rw)))
+                            myform.MSHFlexGrid1.Row = AT
+                            myform.MSHFlexGrid1.col = 1
+                            myform.MSHFlexGrid1.CellFontBold = True
+                            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                            AT = AT + 1
+                            rw = 0
+                        End If
                         AT = myform.MSHFlexGrid1.rows
                         myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(AT, 1, Rs1.Fields("gst").Value)
@@ -302,6 +312,7 @@ Partial Public Class ReportEssReport2Net
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         AT = AT + 1
                     End If
+                    rw = rw + 1
                 End If
             End If
             ' l_Temp is updated on every record, including those with blank gst, so it always
@@ -354,7 +365,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(AT, 19, Rs1.Fields("prefby").Value.ToString())
             myform.MSHFlexGrid1.set_TextMatrix(AT, 20, Rs1.Fields("billingon").Value.ToString())
             myform.MSHFlexGrid1.set_TextMatrix(AT, 21, Rs1.Fields("statecode").Value.ToString())
-            myform.MSHFlexGrid1.set_TextMatrix(AT, 22, Rs1.Fields("state").Value.ToString())
+            myform.MSHFlexGrid1.set_TextMatrix(AT, 22, Rs1.Fields("statename").Value.ToString())
             myform.MSHFlexGrid1.set_TextMatrix(AT, 23, Rs1.Fields("pancardno").Value.ToString())
             myform.MSHFlexGrid1.set_TextMatrix(AT, 24, Rs1.Fields("Aadhaarno").Value.ToString())
             ' partytype codes 0 to 4 map to these labels. Any other value leaves column 25 empty.
@@ -387,6 +398,15 @@ Partial Public Class ReportEssReport2Net
         End If
         ' The last group has no following group change to trigger its count, so it is written here
         ' under the same more-than-one rule.
+        If rw > 0 Then
+            myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(rw)))
+            myform.MSHFlexGrid1.Row = AT
+            myform.MSHFlexGrid1.col = 1
+            myform.MSHFlexGrid1.CellFontBold = True
+            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+            AT = AT + 1
+            rw = 0
+        End If
         If PrevNRecs > 1 Then
             myform.MSHFlexGrid1.set_TextMatrix(AT, 1, "TOTAL : " & CStr(Val(PrevNRecs)))
             myform.MSHFlexGrid1.Row = AT
@@ -398,7 +418,7 @@ Partial Public Class ReportEssReport2Net
         GroupTotal = GroupTotal + PrevNRecs
         PrevNRecs = 0
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-        myform.MSHFlexGrid1.set_TextMatrix(AT + 1, 1, "G TOTAL : " & CStr(Val(AT - 1)))
+        myform.MSHFlexGrid1.set_TextMatrix(AT + 1, 1, "G TOTAL : " & CStr(Val(GroupTotal)))
         myform.MSHFlexGrid1.Row = AT + 1
         myform.MSHFlexGrid1.col = 1
         myform.MSHFlexGrid1.CellBackColor = Drawing.Color.Yellow
