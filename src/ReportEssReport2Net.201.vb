@@ -346,7 +346,7 @@ Partial Public Class ReportEssReport2Net
                     ElseIf RsVoucher.Fields("TYPE2").Value = "C" Then
                         Sql4 = "SELECT party.pname, party.pcode FROM (party INNER JOIN JOURNALdetail ON party.pcode = JOURNALdetail.pcode)INNER JOIN JOURNAL ON JOURNAL.MNO=journalDETAIL.MNO WHERE party.accounttype=17 and JOURNAL.Type + '-' + JOURNAL.Mno='" & Replace(RsVoucher.Fields("VCHNO").Value & "", "'", "''") & "'"
                     ElseIf RsVoucher.Fields("TYPE2").Value = "D" Then
-                        Sql4 = "SELECT party.pname, party.pcode FROM (party INNER JOIN MJOURNALdetail ON party.pcode = MJOURNALdetail.pcode)INNER JOIN MJOURNAL ON MJOURNAL.MNO=mjournalDETAIL.MNO WHERE party.accounttype=17 and MJOURNAL.Type + '-' + MJOURNAL.Mno='" & Replace(RsVoucher.Fields("VCHNO").Value & "", "'", "''") & "'"
+                        Sql4 = "SELECT party.pname, party.pcode FROM (party INNER JOIN MJOURNALdetail ON party.pcode = MJOURNALdetail.pcode)INNER JOIN MJOURNAL ON MJOURNAL.MNO=mjournalDETAIL.MNO WHERE party.accounttype=17 and MJOURNAL.Mno='" & Replace(RsVoucher.Fields("VCHNO").Value & "", "'", "''") & "'"
                     End If
                     RsMaster = Nothing
                     RsMaster = New ADODB.Recordset
