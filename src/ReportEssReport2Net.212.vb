@@ -105,7 +105,7 @@ Partial Public Class ReportEssReport2Net
                     ' CDate("12:00:00 AM") is the default Date value, so this tests that a due
                     ' date was given.
                     If myduedt <> CDate("12:00:00 AM") And Not IsDBNull(duedate) Then
-                        myform.MSHFlexGrid1.TextMatrix(myrw, setval) = DateDiff("d", myduedt, Format(myrds4.Fields("mdate").Value, "dd/MM/yy"))
+                        myform.MSHFlexGrid1.TextMatrix(myrw, setval) = DateDiff("d", myduedt, myrds4.Fields("mdate").Value)
                         setval = setval + 1
                     Else
                         myform.MSHFlexGrid1.TextMatrix(myrw, setval) = 0
@@ -117,6 +117,7 @@ Partial Public Class ReportEssReport2Net
                         myduedays = 0
                     Else
                         myduedays = DateDiff("d", duedate, myrds4.Fields("mdate").Value)
+                        If myduedays < 0 Then myduedays = 0
                     End If
                     ' Simple interest for the period. For example, 10000 at 12% for 30 days gives
                     ' 10000*12*(30/365)/100 = 98.63.
@@ -140,29 +141,29 @@ Partial Public Class ReportEssReport2Net
                         totalduedays = totalduedays + 0
                     End If
 
-                    ' The next period is counted from this payment's date.
-                    duedate = myrds4.Fields("mdate").Value
+                    ' The next period is counted from this payment's date, or from the due date if later.
+                    If myrds4.Fields("mdate").Value > duedate Then duedate = myrds4.Fields("mdate").Value
                     myrds4.MoveNext()
                 Loop
-                ' The last period runs from the latest payment to cdt2.
-                myduedays = DateDiff("d", duedate, cdt2)
-                mydays = 0
-                mydays = myduedays
-                totalduedays = totalduedays + myduedays
-                myval2 = 0
-                tota = P_Amt * in_rate * (myduedays / 365) / 100
-                ' Keeps the last period's interest for the "Due Amt Till" row and for the total
-                ' when the balance is cleared.
-                myval2 = tota
-                If INTEREST_TYPE = 1 Then
-                    P_Amt = P_Amt
-                Else
-                    P_Amt = P_Amt + tota
-                End If
-
-                totpint = totpint + tota
-
             End If
+            ' The last period runs from the latest payment, or the due date, to cdt2.
+            myduedays = DateDiff("d", duedate, cdt2)
+            mydays = 0
+            mydays = myduedays
+            totalduedays = totalduedays + myduedays
+            myval2 = 0
+            tota = P_Amt * in_rate * (myduedays / 365) / 100
+            ' Keeps the last period's interest for the "Due Amt Till" row and for the total
+            ' when the balance is cleared.
+            myval2 = tota
+            If INTEREST_TYPE = 1 Then
+                P_Amt = P_Amt
+            Else
+                P_Amt = P_Amt + tota
+            End If
+
+            totpint = totpint + tota
+
             If Not IsNothing(myrds4) Then
                 If myrds4.State = ADODB.ObjectStateEnum.adStateOpen Then
                     myrds4.Close()
@@ -244,7 +245,8 @@ Partial Public Class ReportEssReport2Net
         If Val(myform.MSHFlexGrid1.TextMatrix(myrw - 1, 5)) > 0 Then
             myform.MSHFlexGrid1.TextMatrix(myrw, 10) = Format(tota, "#######0.00")
         Else
-            myform.MSHFlexGrid1.TextMatrix(myrw, 10) = Format(tota - myval2, "#######0.00")
+            tota = tota - myval2
+            myform.MSHFlexGrid1.TextMatrix(myrw, 10) = Format(tota, "#######0.00")
         End If
         ' The log entry below is written after this connection is closed, using constring.
         If cn.State = ADODB.ObjectStateEnum.adStateOpen Then
