@@ -55,19 +55,21 @@ Partial Public Class ReportEssReport2Net
         ' A reversed range returns only what temp holds so far, whatever Opy asks for. That is the
         ' opening value when Opy = 1, otherwise 0.
         If cdt2 < cdt1 Then
+            If Conninv1.State = ADODB.ObjectStateEnum.adStateOpen Then
+                Conninv1.Close()
+            End If
             Return temp
         End If
 
         Rsinv = Nothing
         Rsinv = New ADODB.Recordset
-        ' The dates become Access #...# literals by cutting the date's text form at characters
-        ' 4-5, 1-2 and 7-10. This assumes that text is dd/mm/yyyy with two-digit day and month.
-        ' For example, 05/03/2024 becomes #03-05-2024#, which Access reads as month-day-year.
+        ' The dates become Access #...# literals written month first, so 5 March 2024 becomes
+        ' #03/05/2024#, which Access reads as month-day-year under any date setting.
         ' Between includes both end dates. Sources from here through the transfer-out returns add
         ' to temp1.
         Rsinv.Open("select sum(qtybilled*purchaserate) as temp from " & _
                    " purchasedetail where sno in (select purchase.sno from " & _
-                   " purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product )", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -85,7 +87,7 @@ Partial Public Class ReportEssReport2Net
         ' 'F'.
         Rsinv.Open("select sum(quantity*rate1) as temp from " & _
                    " creditdetail where (creditno in (select credit.creditno from " & _
-                   " credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true) and (status='F' and " & _
+                   " credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true) and (status='F' and " & _
                    "pno1 in (select product.pno1 from " & _
                    " product )))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
@@ -105,7 +107,7 @@ Partial Public Class ReportEssReport2Net
         ' use the same flag.
         Rsinv.Open("select sum(qtybilled*purchaserate) as temp from " & _
                    " transferindetail where sno in (select transferin.sno from " & _
-                   " transferin where ((sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
+                   " transferin where ((sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
                    " product ))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -121,7 +123,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " surplusdetail where invno in (select surplus.invno from " & _
-                   " surplus where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " surplus where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product )", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -137,7 +139,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate1) as temp from " & _
                    " replaceindetail where (creditno in (select replacein.creditno from " & _
-                   " replacein where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (status='F' and " & _
+                   " replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (status='F' and " & _
                    "pno1 in (select product.pno1 from " & _
                    " product)))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
@@ -154,7 +156,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " releasedetail where invno in (select release.invno from " & _
-                   " release where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " release where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product)", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -172,7 +174,7 @@ Partial Public Class ReportEssReport2Net
         ' Pack lines below use the same rule.
         Rsinv.Open("select sum((qtybilled-convqty)*purchaserate) as temp from " & _
                    " challandetail where sno in (select challan.sno from " & _
-                   " challan where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " challan where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product)", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -190,7 +192,7 @@ Partial Public Class ReportEssReport2Net
         ' invdate decides whether they fall in the range.
         Rsinv.Open("select sum(quantity*rate1) as temp from " & _
                    " salesreturndetail where (creditno in (select sale.invno from " & _
-                   " sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (status='F' and pno1 in (select product.pno1 from " & _
+                   " sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (status='F' and pno1 in (select product.pno1 from " & _
                    " product )))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -206,7 +208,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate1) as temp from " & _
                    " toutreturndetail where (creditno in (select transferout.invno from " & _
-                   " transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (status='F' and pno1 in (select product.pno1 from " & _
+                   " transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (status='F' and pno1 in (select product.pno1 from " & _
                    " product )))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -224,7 +226,7 @@ Partial Public Class ReportEssReport2Net
         ' sum is positive.
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " holddetail where invno in (select hold.invno from " & _
-                   " hold where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " hold where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product )", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -240,7 +242,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " saledetail where invno in (select sale.invno from " & _
-                   " sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product )", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -256,7 +258,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " sampledetail where invno in (select sample.invno from " & _
-                   " sample where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
+                   " sample where ((invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
                    " product ))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -272,7 +274,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " transferoutdetail where invno in (select transferout.invno from " & _
-                   " transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
+                   " transferout where ((invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and postinginreport=true) and pno1 in (select product.pno1 from " & _
                    " product ))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -289,7 +291,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate1) as temp from " & _
                    " debitdetail where (creditno in (select debit.creditno from " & _
-                   " debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (status='F' and pno1 in (select product.pno1 from " & _
+                   " debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (status='F' and pno1 in (select product.pno1 from " & _
                    " product )))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -305,7 +307,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " breakagedetail where invno in (select breakage.invno from " & _
-                   " breakage where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)) and pno1 in (select product.pno1 from " & _
+                   " breakage where ((invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#)) and pno1 in (select product.pno1 from " & _
                    " product))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -321,7 +323,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " shortagedetail where invno in (select shortage.invno from " & _
-                   " shortage where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)) and pno1 in (select product.pno1 from " & _
+                   " shortage where ((invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#)) and pno1 in (select product.pno1 from " & _
                    " product ))", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -337,7 +339,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum(quantity*rate) as temp from " & _
                    " replaceoutdetail where invno in (select replaceout.invno from " & _
-                   " replaceout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " replaceout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product)", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
@@ -353,7 +355,7 @@ Partial Public Class ReportEssReport2Net
         Rsinv = New ADODB.Recordset
         Rsinv.Open("select sum((quantity-convqty)*rate) as temp from " & _
                    " packdetail where invno in (select pack.invno from " & _
-                   " pack where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 in (select product.pno1 from " & _
+                   " pack where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and pno1 in (select product.pno1 from " & _
                    " product )", Conninv1, CursorTypeEnum.adOpenStatic)
         If IsDBNull(Rsinv("Temp").Value) Then
         Else
