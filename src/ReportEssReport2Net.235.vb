@@ -58,6 +58,9 @@ Partial Public Class ReportEssReport2Net
         ' An unknown pcode ends the function before any assignment, so the caller gets Nothing,
         ' not zero.
         If partyRs.RecordCount = 0 Then
+            If partyRs.State = 1 Then partyRs.Close()
+            If companyRs.State = 1 Then companyRs.Close()
+            If pCn.State = 1 Then pCn.Close()
             Exit Function
         End If
 
@@ -69,6 +72,9 @@ Partial Public Class ReportEssReport2Net
         If mprs > cdtt Then
             prtot = inter
             ReturnRound = prtot
+            If partyRs.State = 1 Then partyRs.Close()
+            If companyRs.State = 1 Then companyRs.Close()
+            If pCn.State = 1 Then pCn.Close()
             Exit Function
         Else
             mprs = cdtt
@@ -88,46 +94,44 @@ Partial Public Class ReportEssReport2Net
         If DC = 2 Then
             moneyCrRs = Nothing
             moneyCrRs = New Recordset
-            ' The Mid calls read the date's text in the current culture, expecting dd/MM/yyyy (day
-            ' at 1-2, month at 4-5, year at 7-10), and rebuild it as MM-dd-yyyy inside #
-            ' delimiters for the date literal. A culture with another short date layout moves the
-            ' pieces. BETWEEN includes both end dates. Str puts a leading space before a
-            ' non-negative number, which LTrim removes.
-            moneyCrRs.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+            ' Each date is written month first (MM/dd/yyyy) inside # delimiters for the date
+            ' literal, whatever the culture. BETWEEN includes both end dates. Str puts a leading
+            ' space before a non-negative number, which LTrim removes.
+            moneyCrRs.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
             voucherCrRs = Nothing
             voucherCrRs = New Recordset
-            voucherCrRs.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+            voucherCrRs.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
             journalCrRs = Nothing
             journalCrRs = New Recordset
-            journalCrRs.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+            journalCrRs.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
             footerCrRs = Nothing
             footerCrRs = New Recordset
-            footerCrRs.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+            footerCrRs.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
             mjournalCrRs = Nothing
             mjournalCrRs = New Recordset
-            mjournalCrRs.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+            mjournalCrRs.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
             saleRs = Nothing
             saleRs = New Recordset
-            saleRs.Open("select sum(sale." & adt & ") as billtot from sale where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " >=0 ", pCn, CursorTypeEnum.adOpenStatic)
+            saleRs.Open("select sum(sale." & adt & ") as billtot from sale where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " >=0 ", pCn, CursorTypeEnum.adOpenStatic)
             purchaseRs = Nothing
             purchaseRs = New Recordset
-            purchaseRs.Open("select sum(purchase." & adt & ") as billtot from purchase where sdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " <=0 ", pCn, CursorTypeEnum.adOpenStatic)
+            purchaseRs.Open("select sum(purchase." & adt & ") as billtot from purchase where sdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " <=0 ", pCn, CursorTypeEnum.adOpenStatic)
             transferOutRs = Nothing
             transferOutRs = New Recordset
             ' Transfers, credit and debit notes count only when postinginaccount is true.
-            transferOutRs.Open("select sum(transferout." & adt & ") as billtot from transferout where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " >=0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+            transferOutRs.Open("select sum(transferout." & adt & ") as billtot from transferout where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " >=0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
             transferInRs = Nothing
             transferInRs = New Recordset
-            transferInRs.Open("select sum(transferin." & adt & ") as billtot from transferin where sdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " <=0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+            transferInRs.Open("select sum(transferin." & adt & ") as billtot from transferin where sdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " <=0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
             wholesaleRs = Nothing
             wholesaleRs = New Recordset
-            wholesaleRs.Open("select sum(wholesale." & adt & ") as billtot from wholesale where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " >= 0", pCn, CursorTypeEnum.adOpenStatic)
+            wholesaleRs.Open("select sum(wholesale." & adt & ") as billtot from wholesale where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " >= 0", pCn, CursorTypeEnum.adOpenStatic)
             creditRs = Nothing
             creditRs = New Recordset
-            creditRs.Open("select sum(credit.roundedoff) as purtot from credit where creditdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & "<= 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+            creditRs.Open("select sum(credit.roundedoff) as purtot from credit where creditdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & "<= 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
             debitRs = Nothing
             debitRs = New Recordset
-            debitRs.Open("select sum(debit." & adt & ") as purtot from debit where creditdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & "> 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+            debitRs.Open("select sum(debit." & adt & ") as purtot from debit where creditdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & "> 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
             If IsDBNull(moneyCrRs.Fields("mfromtot").Value) = True Then
                 amt = 0
             Else
@@ -169,42 +173,42 @@ Partial Public Class ReportEssReport2Net
             If DC = 1 Then
                 moneyDrRs = Nothing
                 moneyDrRs = New Recordset
-                moneyDrRs.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+                moneyDrRs.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
 
                 voucherDrRs = Nothing
                 voucherDrRs = New Recordset
-                voucherDrRs.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+                voucherDrRs.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
                 journalDrRs = Nothing
                 journalDrRs = New Recordset
-                journalDrRs.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+                journalDrRs.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
                 footerDrRs = Nothing
                 footerDrRs = New Recordset
-                footerDrRs.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+                footerDrRs.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
                 mjournalDrRs = Nothing
                 mjournalDrRs = New Recordset
-                mjournalDrRs.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
+                mjournalDrRs.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), pCn, CursorTypeEnum.adOpenStatic)
                 saleRs = Nothing
                 saleRs = New Recordset
-                saleRs.Open("select sum(sale." & adt & ") as billtot from sale where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " <0 ", pCn, CursorTypeEnum.adOpenStatic)
+                saleRs.Open("select sum(sale." & adt & ") as billtot from sale where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " <0 ", pCn, CursorTypeEnum.adOpenStatic)
                 transferOutRs = Nothing
                 transferOutRs = New Recordset
-                transferOutRs.Open("select sum(transferout." & adt & ") as billtot from transferout where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " <0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+                transferOutRs.Open("select sum(transferout." & adt & ") as billtot from transferout where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " <0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
                 wholesaleRs = Nothing
                 wholesaleRs = New Recordset
-                wholesaleRs.Open("select sum(wholesale." & adt & ") as billtot from wholesale where invdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " < 0", pCn, CursorTypeEnum.adOpenStatic)
+                wholesaleRs.Open("select sum(wholesale." & adt & ") as billtot from wholesale where invdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " < 0", pCn, CursorTypeEnum.adOpenStatic)
                 creditRs = Nothing
                 creditRs = New Recordset
-                creditRs.Open("select sum(credit.roundedoff) as purtot from credit where creditdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & "> 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+                creditRs.Open("select sum(credit.roundedoff) as purtot from credit where creditdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & "> 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
                 purchaseRs = Nothing
                 purchaseRs = New Recordset
-                purchaseRs.Open("select sum(purchase." & adt & ") as billtot from purchase where sdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " >0 ", pCn, CursorTypeEnum.adOpenStatic)
+                purchaseRs.Open("select sum(purchase." & adt & ") as billtot from purchase where sdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " >0 ", pCn, CursorTypeEnum.adOpenStatic)
 
                 transferInRs = Nothing
                 transferInRs = New Recordset
-                transferInRs.Open("select sum(transferin." & adt & ") as billtot from transferin where sdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & " >0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+                transferInRs.Open("select sum(transferin." & adt & ") as billtot from transferin where sdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & " >0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
                 debitRs = Nothing
                 debitRs = New Recordset
-                debitRs.Open("select sum(debit." & adt & ") as purtot from debit where creditdate between #" & Mid(mprs, 4, 2) & "-" & Mid(mprs, 1, 2) & "-" & Mid(mprs, 7, 4) & "# and #" & Mid(shddate, 4, 2) & "-" & Mid(shddate, 1, 2) & "-" & Mid(shddate, 7, 4) & "#" & " and " & adt & "< 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
+                debitRs.Open("select sum(debit." & adt & ") as purtot from debit where creditdate between #" & Format(mprs, "MM\/dd\/yyyy") & "# and #" & Format(shddate, "MM\/dd\/yyyy") & "#" & " and " & adt & "< 0 and postinginaccount = true", pCn, CursorTypeEnum.adOpenStatic)
 
                 If IsDBNull(moneyDrRs.Fields("mtotot").Value) = True Then
                     wstot = 0
