@@ -95,6 +95,9 @@ Partial Public Class ReportEssReport2Net
         ' When no party matches, nothing is computed and ReturnDiscount is never assigned, so the
         ' caller gets Nothing.
         If rspartybank.RecordCount = 0 Then
+            If rspartybank.State = 1 Then rspartybank.Close()
+            If rsbilltdstot.State = 1 Then rsbilltdstot.Close()
+            If ACon.State = 1 Then ACon.Close()
         Else
             dapto = cdtt2
             datefrom = CDate(rsbilltdstot.Fields("yearfrom").Value)
@@ -103,6 +106,9 @@ Partial Public Class ReportEssReport2Net
             If (datefrom > cdtt) Then
                 cashcreditdiscountp = discount
                 ReturnDiscount = cashcreditdiscountp
+                If rspartybank.State = 1 Then rspartybank.Close()
+                If rsbilltdstot.State = 1 Then rsbilltdstot.Close()
+                If ACon.State = 1 Then ACon.Close()
                 Exit Function
             End If
             ' From here on, both ends of cdtt..cdtt2 are included, because every query uses
@@ -120,58 +126,56 @@ Partial Public Class ReportEssReport2Net
 
                 rsbillcd = Nothing
                 rsbillcd = New ADODB.Recordset
-                ' Mid takes characters 4-5, 1-2 and 7-10 of the date's string form and rebuilds it
-                ' month first for the #...# literal. For example, "05/04/2023" becomes
-                ' #04-05-2023#. This holds only when dates convert to text as dd/MM/yyyy with
-                ' two-digit day and month.
-                rsbillcd.Open("select sum(sale." & discountname & ") as billtot from sale where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " > 0 ", ACon, 3, -1)
+                ' Each date is written month first for the #...# literal, whatever the culture.
+                ' For example, 5 April 2023 becomes #04/05/2023#.
+                rsbillcd.Open("select sum(sale." & discountname & ") as billtot from sale where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " > 0 ", ACon, 3, -1)
 
                 rsbillppd = Nothing
                 rsbillppd = New ADODB.Recordset
                 ' The bill queries are not filtered by pcode, so they sum over every party.
                 ' Purchase discounts are kept with their stored negative sign, and the final
                 ' subtraction turns them into an addition.
-                rsbillppd.Open("select sum(purchase.cashdiscountamount) as billtot from purchase where sdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamount < 0 ", ACon, 3, -1)
+                rsbillppd.Open("select sum(purchase.cashdiscountamount) as billtot from purchase where sdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamount < 0 ", ACon, 3, -1)
 
                 rsbilltransferoutcd = Nothing
                 rsbilltransferoutcd = New ADODB.Recordset
                 ' Transfers and credit notes count only rows with postinginaccount = true. Sale
                 ' and wholesale rows count regardless of it.
-                rsbilltransferoutcd.Open("select sum(transferout." & discountname & ") as billtot from transferout where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " > 0 and postinginaccount = true", ACon, 3, -1)
+                rsbilltransferoutcd.Open("select sum(transferout." & discountname & ") as billtot from transferout where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " > 0 and postinginaccount = true", ACon, 3, -1)
 
                 rsbilltransferinppd = Nothing
                 rsbilltransferinppd = New ADODB.Recordset
-                rsbilltransferinppd.Open("select sum(transferin." & discountname & ") as billtot from transferin where sdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true", ACon, 3, -1)
+                rsbilltransferinppd.Open("select sum(transferin.cashdiscountamount) as billtot from transferin where sdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamount < 0 and postinginaccount = true", ACon, 3, -1)
 
                 rsbillwholesalecd = Nothing
                 rsbillwholesalecd = New ADODB.Recordset
-                rsbillwholesalecd.Open("select sum(wholesale." & discountname & ") as billtot from wholesale where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " > 0 ", ACon, 3, -1)
+                rsbillwholesalecd.Open("select sum(wholesale." & discountname & ") as billtot from wholesale where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " > 0 ", ACon, 3, -1)
 
                 rsbillcreditppd = Nothing
                 rsbillcreditppd = New ADODB.Recordset
-                rsbillcreditppd.Open("select sum(credit.cashdiscountamt) as billtot from credit where creditdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true", ACon, 3, -1)
+                rsbillcreditppd.Open("select sum(credit.cashdiscountamt) as billtot from credit where creditdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamt < 0 and postinginaccount = true", ACon, 3, -1)
 
                 rsb5totot = Nothing
                 rsb5totot = New ADODB.Recordset
                 ' The ledger totals are filtered by the party. Str puts a leading space before a
                 ' positive number and LTrim removes it.
-                rsb5totot.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                rsb5totot.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                 rsb16totot = Nothing
                 rsb16totot = New ADODB.Recordset
-                rsb16totot.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                rsb16totot.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                 rsjourtotot = Nothing
                 rsjourtotot = New ADODB.Recordset
-                rsjourtotot.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                rsjourtotot.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                 rsfootertotot = Nothing
                 rsfootertotot = New ADODB.Recordset
-                rsfootertotot.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                rsfootertotot.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                 rsmjourtotot = Nothing
                 rsmjourtotot = New ADODB.Recordset
-                rsmjourtotot.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                rsmjourtotot.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                 ' SUM over no matching rows gives NULL, so a missing total counts as 0.
                 If IsDBNull(rsb5totot.Fields("mtotot").Value) = True Then
@@ -211,49 +215,49 @@ Partial Public Class ReportEssReport2Net
 
                     rsbillcd = Nothing
                     rsbillcd = New ADODB.Recordset
-                    rsbillcd.Open("select sum(sale." & discountname & ") as billtot from sale where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " < 0 ", ACon, 3, -1)
+                    rsbillcd.Open("select sum(sale." & discountname & ") as billtot from sale where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " < 0 ", ACon, 3, -1)
 
                     rsbillppd = Nothing
                     rsbillppd = New ADODB.Recordset
-                    rsbillppd.Open("select sum(purchase.cashdiscountamount) as billtot from purchase where sdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamount > 0 ", ACon, 3, -1)
+                    rsbillppd.Open("select sum(purchase.cashdiscountamount) as billtot from purchase where sdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamount > 0 ", ACon, 3, -1)
 
                     rsbilltransferoutcd = Nothing
                     rsbilltransferoutcd = New ADODB.Recordset
-                    rsbilltransferoutcd.Open("select sum(transferout." & discountname & ") as billtot from transferout where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " < 0 and postinginaccount = true", ACon, 3, -1)
+                    rsbilltransferoutcd.Open("select sum(transferout." & discountname & ") as billtot from transferout where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " < 0 and postinginaccount = true", ACon, 3, -1)
 
                     rsbilltransferinppd = Nothing
                     rsbilltransferinppd = New ADODB.Recordset
-                    rsbilltransferinppd.Open("select sum(transferin.cashdiscountamount) as billtot from transferin where sdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamount > 0 and postinginaccount = true", ACon, 3, -1)
+                    rsbilltransferinppd.Open("select sum(transferin.cashdiscountamount) as billtot from transferin where sdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamount > 0 and postinginaccount = true", ACon, 3, -1)
 
                     rsbillwholesalecd = Nothing
                     rsbillwholesalecd = New ADODB.Recordset
-                    rsbillwholesalecd.Open("select sum(wholesale." & discountname & ") as billtot from wholesale where invdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and " & discountname & " < 0 ", ACon, 3, -1)
+                    rsbillwholesalecd.Open("select sum(wholesale." & discountname & ") as billtot from wholesale where invdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and " & discountname & " < 0 ", ACon, 3, -1)
 
                     rsbillcreditppd = Nothing
                     rsbillcreditppd = New ADODB.Recordset
-                    rsbillcreditppd.Open("select sum(credit.cashdiscountamt) as billtot from credit where creditdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "# and cashdiscountamt > 0 and postinginaccount = true", ACon, 3, -1)
+                    rsbillcreditppd.Open("select sum(credit.cashdiscountamt) as billtot from credit where creditdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "# and cashdiscountamt > 0 and postinginaccount = true", ACon, 3, -1)
 
                     ' In this branch only the credit totals d11, d7, d6, d4 and d3 are filled. The
                     ' debit totals from the other branch stay 0.
                     rsb5frtot = Nothing
                     rsb5frtot = New ADODB.Recordset
-                    rsb5frtot.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                    rsb5frtot.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                     rsb16frtot = Nothing
                     rsb16frtot = New ADODB.Recordset
-                    rsb16frtot.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                    rsb16frtot.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                     rsjourfrtot = Nothing
                     rsjourfrtot = New ADODB.Recordset
-                    rsjourfrtot.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                    rsjourfrtot.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                     rsfooterfrtot = Nothing
                     rsfooterfrtot = New ADODB.Recordset
-                    rsfooterfrtot.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                    rsfooterfrtot.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                     rsmjourfrtot = Nothing
                     rsmjourfrtot = New ADODB.Recordset
-                    rsmjourfrtot.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(datefrom, 4, 2) & "-" & Mid(datefrom, 1, 2) & "-" & Mid(datefrom, 7, 4) & "# and #" & Mid(dapto, 4, 2) & "-" & Mid(dapto, 1, 2) & "-" & Mid(dapto, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
+                    rsmjourfrtot.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(datefrom, "MM\/dd\/yyyy") & "# and #" & Format(dapto, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), ACon, 3, -1)
 
                     If IsDBNull(rsb5frtot.Fields("mfromtot").Value) = True Then
                         d11 = 0
@@ -307,19 +311,19 @@ Partial Public Class ReportEssReport2Net
                 returnsale = Format((rsbilltransferoutcd.Fields("billtot").Value), "#########0.00")
             End If
 
-            If IsDBNull(rsbillcreditppd.Fields("billtot").Value) = True Then
+            If acc <> 9 OrElse IsDBNull(rsbillcreditppd.Fields("billtot").Value) = True Then
                 purchasereturn = 0
             Else
                 purchasereturn = Format((rsbillcreditppd.Fields("billtot").Value), "#########0.00")
             End If
 
-            If IsDBNull(rsbillppd.Fields("billtot").Value) = True Then
+            If acc <> 9 OrElse IsDBNull(rsbillppd.Fields("billtot").Value) = True Then
                 tjtot = 0
             Else
                 tjtot = Format((rsbillppd.Fields("billtot").Value), "#########0.00")
             End If
 
-            If IsDBNull(rsbilltransferinppd.Fields("billtot").Value) = True Then
+            If acc <> 9 OrElse IsDBNull(rsbilltransferinppd.Fields("billtot").Value) = True Then
                 tjtot1 = 0
             Else
                 tjtot1 = Format((rsbilltransferinppd.Fields("billtot").Value), "#########0.00")
