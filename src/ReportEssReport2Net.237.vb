@@ -20,8 +20,8 @@ Partial Public Class ReportEssReport2Net
         Dim errlog As New clsPmsErrorLog
         Dim casd As New ADODB.Connection
         casd.Open(constring)
-        Dim xdate As Date
-        Dim xdate2 As Date
+        Dim xdate As String
+        Dim xdate2 As String
         Dim rcptdiscount As Double
         Dim rcptcash As Double
         Dim mcramount As Double
@@ -90,27 +90,28 @@ Partial Public Class ReportEssReport2Net
         ' An unknown party code exits before a value is assigned, so the caller gets Nothing
         ' rather than "0.00".
         If rsc.RecordCount = 0 Then
+            If ADODB.ObjectStateEnum.adStateOpen = casd.State Then casd.Close()
             Exit Function
         End If
 
 
-        xdate2 = cdtt2
-        xdate = rsdata.Fields("yearfrom").Value
+        xdate2 = Format(cdtt2, "dd-MM-yyyy")
+        xdate = Format(rsdata.Fields("yearfrom").Value, "dd-MM-yyyy")
         ' The opening balance is taken as debit minus credit, which matches the sign used in the
         ' final sum.
         xxp = rsc.Fields("dropening").Value - rsc.Fields("cropening").Value
         ' If the financial year starts after the period end, no movements can fall in range. In
         ' that case only the opening balance is returned.
-        If xdate > cdtt2 Then
+        If rsdata.Fields("yearfrom").Value > cdtt2 Then
             xbalance = xxp
             ReturnFreightBalance = Format(xbalance, "#########0.00")
+            If ADODB.ObjectStateEnum.adStateOpen = casd.State Then casd.Close()
             Exit Function
 
 
         End If
-        ' Movements are summed from the caller's start date, not from yearfrom. Anything dated
-        ' between yearfrom and cdtt is left out of the balance.
-        xdate = cdtt
+        ' Movements are summed from yearfrom, or from the caller's start date when it is earlier.
+        If cdtt < rsdata.Fields("yearfrom").Value Then xdate = Format(cdtt, "dd-MM-yyyy")
 
         ' The column name is set only when acc = 10. Every sale, purchase, transfer and wholesale
         ' query below builds its SUM from this name.
@@ -120,9 +121,8 @@ Partial Public Class ReportEssReport2Net
 
         rsdata8 = Nothing
         rsdata8 = New ADODB.Recordset
-        ' Each date is rebuilt from its text form, which is taken as dd/mm/yyyy, into the
-        ' #mm-dd-yyyy# literal used in the SQL. BETWEEN includes both end dates. A date whose text
-        ' form differs, such as one without leading zeros, produces a wrong literal.
+        ' Each date is held as dd-MM-yyyy text and rebuilt into the #mm-dd-yyyy# literal used in
+        ' the SQL. BETWEEN includes both end dates.
         rsdata8.Open("select sum(sale." & db & ") as billtot from sale where invdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and #" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# ", casd, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         rsdata7 = Nothing
         rsdata7 = New ADODB.Recordset
@@ -165,12 +165,12 @@ Partial Public Class ReportEssReport2Net
         Else
             vdramount = Format(rsdata5.Fields("billtot").Value, "##########0.00")
         End If
-        If IsDBNull(rsdata3.Fields("billtot").Value) = True Then
+        If acc <> 10 OrElse IsDBNull(rsdata3.Fields("billtot").Value) = True Then
             vcramount = 0
         Else
             vcramount = Format(rsdata3.Fields("billtot").Value, "##########0.00")
         End If
-        If IsDBNull(rsdata2.Fields("billtot").Value) = True Then
+        If acc <> 10 OrElse IsDBNull(rsdata2.Fields("billtot").Value) = True Then
             pdramount = 0
         Else
             pdramount = Format(rsdata2.Fields("billtot").Value, "##########0.00")
@@ -361,8 +361,7 @@ Partial Public Class ReportEssReport2Net
         ' and debit-note otheradj. For example, an opening balance of 100 plus purchase freight of
         ' 50, less sale freight of 30, gives 120.
         xbalance = (Val(mdramount) + Val(vchdramount) + Val(jdramount) + Val(fdramount) + Val(mjdramount) + Val(xxp) + Val(xadjust) + Val(paydiscount) + Val(vdramount) + Val(vcramount)) - (Val(mcramount) + Val(vchcramount) + Val(jcramount) + Val(fcramount) + Val(mjcramount) + Val(paycash) + Val(pharr) + Val(chequearr) + Val(pdramount))
-        ' The connection is closed only here on the normal path. It is left open on both early
-        ' exits above.
+        ' The connection is closed here on the normal path, and before each early exit above.
         If ADODB.ObjectStateEnum.adStateOpen = casd.State Then casd.Close()
         ' The result is text. For example, 1234.5 becomes "1234.50" and -20 becomes "-20.00".
         ReturnFreightBalance = Format(xbalance, "########0.00")
