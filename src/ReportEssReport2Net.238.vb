@@ -49,6 +49,9 @@ Partial Public Class ReportEssReport2Net
 		' Nothing rather than "0.00".
 		rsparty.Open("select * from party where party.pcode=" & acc, CompanyConnection, 3, -1)
 		If rsparty.RecordCount = 0 Then
+			rsparty.Close()
+			rscompany.Close()
+			CompanyConnection.Close()
 			Exit Function
 		End If
 		Dim stockvalue As Double
@@ -60,6 +63,9 @@ Partial Public Class ReportEssReport2Net
 		' not a formatted string.
 		If (Sdate > cdtt) Then
 			ReturnFreight = mftot
+			rsparty.Close()
+			rscompany.Close()
+			CompanyConnection.Close()
 			Exit Function
 		End If
 		Sdate = cdtt
@@ -75,60 +81,58 @@ Partial Public Class ReportEssReport2Net
 		If DC = 2 Then
 			rsmr = Nothing
 			rsmr = New ADODB.Recordset
-			' Each date literal is rebuilt as #mm-dd-yyyy# by slicing the date's string form. That
-			' works only when dates print as dd/MM/yyyy with two-digit day and month, because
-			' characters 4-5 are taken as the month, 1-2 as the day and 7-10 as the year.
-			rsmr.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			' Each date literal is written month first as #MM/dd/yyyy#, whatever the culture.
+			rsmr.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 			rsV = Nothing
 			rsV = New ADODB.Recordset
-			rsV.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsV.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 			rsJ = Nothing
 			rsJ = New ADODB.Recordset
-			rsJ.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsJ.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 			rsFooter = Nothing
 			rsFooter = New ADODB.Recordset
 			' Footer rows are filtered on the mdate held in footerdetail itself, while the other
 			' ledgers filter on the date in their header table.
-			rsFooter.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsFooter.Open("select sum(footerdetail.cramount) as vfromtot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 
 			rsMJ = Nothing
 			rsMJ = New ADODB.Recordset
-			rsMJ.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsMJ.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 
 			'... this is for bill total
 			rsBill = Nothing
 			rsBill = New ADODB.Recordset
 			' On the credit side, sale, transfer-out and wholesale freight count only when zero or
 			' positive. Purchase, transfer-in and credit-note freight count only when negative.
-			rsBill.Open("select sum(sale." & freight & ") as billtot from sale where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " >=0 ", CompanyConnection, 3, -1)
+			rsBill.Open("select sum(sale." & freight & ") as billtot from sale where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " >=0 ", CompanyConnection, 3, -1)
 
 			rsP = Nothing
 			rsP = New ADODB.Recordset
-			rsP.Open("select sum(purchase." & freight & ") as billtot from purchase where sdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " < 0", CompanyConnection, 3, -1)
+			rsP.Open("select sum(purchase." & freight & ") as billtot from purchase where sdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " < 0", CompanyConnection, 3, -1)
 
 			rsCN = Nothing
 			rsCN = New ADODB.Recordset
 			' Transfer, credit-note and debit-note rows count only when postinginaccount is true.
 			' Sale, purchase and wholesale rows have no such filter.
-			rsCN.Open("select sum(transferout." & freight & ") as billtot from transferout where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " >=0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsCN.Open("select sum(transferout." & freight & ") as billtot from transferout where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " >=0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 
 			rsCharge = Nothing
 			rsCharge = New ADODB.Recordset
-			rsCharge.Open("select sum(transferin." & freight & ") as billtot from transferin where sdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " <0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsCharge.Open("select sum(transferin." & freight & ") as billtot from transferin where sdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " <0 and postinginaccount = true", CompanyConnection, 3, -1)
 			rsFT = Nothing
 			rsFT = New ADODB.Recordset
-			rsFT.Open("select sum(wholesale." & freight & ") as billtot from wholesale where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " >=0", CompanyConnection, 3, -1)
+			rsFT.Open("select sum(wholesale." & freight & ") as billtot from wholesale where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " >=0", CompanyConnection, 3, -1)
 
 			rsCredit = Nothing
 			rsCredit = New ADODB.Recordset
 			' Credit notes always read the freight column and debit notes always read otheradj,
 			' whatever freight holds.
-			rsCredit.Open("select sum(credit.freight) as purtot from credit where creditdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and freight < 0 and postinginaccount = true ", CompanyConnection, 3, -1)
+			rsCredit.Open("select sum(credit.freight) as purtot from credit where creditdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and freight < 0 and postinginaccount = true ", CompanyConnection, 3, -1)
 
 			rsDebit = Nothing
 			rsDebit = New ADODB.Recordset
-			rsDebit.Open("select sum(debit.otheradj) as purtot from debit where creditdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and otheradj > 0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsDebit.Open("select sum(debit.otheradj) as purtot from debit where creditdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and otheradj > 0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 
 			' SUM returns NULL when no row matches, so an empty range gives 0. Format rounds the
@@ -165,55 +169,55 @@ Partial Public Class ReportEssReport2Net
 			' dramount, and those totals are added in the final balance.
 			rsM = Nothing
 			rsM = New ADODB.Recordset
-			rsM.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsM.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 
 			rsV = Nothing
 			rsV = New ADODB.Recordset
-			rsV.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsV.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 			rsJ = Nothing
 			rsJ = New ADODB.Recordset
-			rsJ.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsJ.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 
 			rsFooter = Nothing
 			rsFooter = New ADODB.Recordset
-			rsFooter.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsFooter.Open("select sum(footerdetail.dramount) as vtotot from footerdetail where mno in (select footerdetail.mno from footerdetail where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 			rsMJ = Nothing
 			rsMJ = New ADODB.Recordset
-			rsMJ.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
+			rsMJ.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), CompanyConnection, 3, -1)
 
 
 			rsBill = Nothing
 			rsBill = New ADODB.Recordset
-			rsBill.Open("select sum(sale." & freight & ") as billtot from sale where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " < 0 ", CompanyConnection, 3, -1)
+			rsBill.Open("select sum(sale." & freight & ") as billtot from sale where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " < 0 ", CompanyConnection, 3, -1)
 
 			rsP = Nothing
 			rsP = New ADODB.Recordset
-			rsP.Open("select sum(purchase." & freight & ") as billtot from purchase where sdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " > 0 ", CompanyConnection, 3, -1)
+			rsP.Open("select sum(purchase." & freight & ") as billtot from purchase where sdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " > 0 ", CompanyConnection, 3, -1)
 
 
 			rsCN = Nothing
 			rsCN = New ADODB.Recordset
-			rsCN.Open("select sum(transferout." & freight & ") as billtot from transferout where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " < 0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsCN.Open("select sum(transferout." & freight & ") as billtot from transferout where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " < 0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 
 			rsCharge = Nothing
 			rsCharge = New ADODB.Recordset
-			rsCharge.Open("select sum(transferin." & freight & ") as billtot from transferin where sdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " > 0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsCharge.Open("select sum(transferin." & freight & ") as billtot from transferin where sdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " > 0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 			rsFT = Nothing
 			rsFT = New ADODB.Recordset
-			rsFT.Open("select sum(wholesale." & freight & ") as billtot from wholesale where invdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and " & freight & " < 0", CompanyConnection, 3, -1)
+			rsFT.Open("select sum(wholesale." & freight & ") as billtot from wholesale where invdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and " & freight & " < 0", CompanyConnection, 3, -1)
 
 
 			rsCredit = Nothing
 			rsCredit = New ADODB.Recordset
-			rsCredit.Open("select sum(credit.freight) as purtot from credit where creditdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and freight > 0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsCredit.Open("select sum(credit.freight) as purtot from credit where creditdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and freight > 0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 			rsDebit = Nothing
 			rsDebit = New ADODB.Recordset
 			' Here otheradj <= 0 also picks up zero rows, while the credit branch takes only
 			' otheradj > 0. A zero row adds nothing either way.
-			rsDebit.Open("select sum(debit.otheradj) as purtot from debit where creditdate between #" & VB.Mid(Sdate, 4, 2) & "-" & VB.Mid(Sdate, 1, 2) & "-" & VB.Mid(Sdate, 7, 4) & "# and #" & VB.Mid(edate, 4, 2) & "-" & VB.Mid(edate, 1, 2) & "-" & VB.Mid(edate, 7, 4) & "# and otheradj <= 0 and postinginaccount = true", CompanyConnection, 3, -1)
+			rsDebit.Open("select sum(debit.otheradj) as purtot from debit where creditdate between #" & VB.Format(Sdate, "MM\/dd\/yyyy") & "# and #" & VB.Format(edate, "MM\/dd\/yyyy") & "# and otheradj <= 0 and postinginaccount = true", CompanyConnection, 3, -1)
 
 			If IsDBNull(rsM.Fields("mtotot").Value) Then
 				cb = 0
@@ -268,12 +272,12 @@ Partial Public Class ReportEssReport2Net
 		Else
 			CNTot = VB.Format(rsCharge.Fields("billtot").Value, "#########0.00")
 		End If
-		If IsDBNull(rsCredit.Fields("purtot").Value) Then
+		If acc <> 10 OrElse IsDBNull(rsCredit.Fields("purtot").Value) Then
 			MTot = 0
 		Else
 			MTot = VB.Format(rsCredit.Fields("purtot").Value, "#########0.00")
 		End If
-		If IsDBNull(rsDebit.Fields("purtot").Value) Then
+		If acc <> 10 OrElse IsDBNull(rsDebit.Fields("purtot").Value) Then
 			mftot = 0
 		Else
 			mftot = VB.Format(rsDebit.Fields("purtot").Value, "##########0.00")
