@@ -144,6 +144,8 @@ Partial Public Class ReportEssReport2Net
         ' When no party row matches acc, the function ends without assigning a result, so it
         ' returns Nothing rather than "0.00".
         If rp9.RecordCount = 0 Then
+            rp9.Close()
+            cn.Close()
         Else
 
             EndDate = cdtt2
@@ -153,6 +155,8 @@ Partial Public Class ReportEssReport2Net
             If CDate(uptoDate) > cdtt Then
                 mcb = openbalance
                 ReturnTax = mcb
+                rp9.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -182,26 +186,24 @@ Partial Public Class ReportEssReport2Net
             If DC = 2 Then
                 rp5 = Nothing
                 rp5 = New ADODB.Recordset
-                ' The date literal is rebuilt by position from the text of CDate(StartDate):
-                ' characters 1-2 are the day, 4-5 the month and 7-10 the year, so the current
-                ' culture must print dates as dd/mm/yyyy. The pieces are rejoined month first
-                ' between # marks, so "dd/mm/yyyy" becomes #mm-dd-yyyy#. Every query below uses
-                ' the same pattern, and BETWEEN includes both end dates.
-                rp5.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                ' The date literal is written month first between # marks, #MM/dd/yyyy#, whatever
+                ' the culture. Every query below uses the same pattern, and BETWEEN includes both
+                ' end dates.
+                rp5.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp7 = Nothing
                 rp7 = New ADODB.Recordset
-                rp7.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp7.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp8 = Nothing
                 rp8 = New ADODB.Recordset
                 ' This total and the mjournal total below share the alias vfromtot. Each is read
                 ' from its own recordset, so the names do not clash.
-                rp8.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp8.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp6 = Nothing
                 rp6 = New ADODB.Recordset
-                rp6.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp6.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                 sCst = 0
@@ -212,7 +214,7 @@ Partial Public Class ReportEssReport2Net
                 rw8 = New ADODB.Recordset
                 ' Only detail lines whose taxper names a tax mapped to this account in taxplan are
                 ' counted.
-                rw8.Open("select saledetail.rate,saledetail.quantity,saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper,saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp  from saledetail where invno in (select sale.invno  from sale where invdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "# ) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select saledetail.rate,saledetail.quantity,saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper,saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp  from saledetail where invno in (select sale.invno  from sale where invdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# ) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -244,12 +246,13 @@ Partial Public Class ReportEssReport2Net
                     sale = sale + Format(cb, "##########0.00")
                     rw8.MoveNext()
                 Loop
+                rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
                 ' Unlike sales, transfers out count only when their header has postinginaccount
                 ' set. Debit notes, credit notes and transfers in follow the same rule, while
                 ' purchases have no such filter.
-                rw8.Open("select transferoutdetail.rate,transferoutdetail.quantity,transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper,transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp  from transferoutdetail where invno in (select transferout.invno  from transferout where invdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "# and postinginaccount=true) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select transferoutdetail.rate,transferoutdetail.quantity,transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper,transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp  from transferoutdetail where invno in (select transferout.invno  from transferout where invdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount=true) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -276,11 +279,12 @@ Partial Public Class ReportEssReport2Net
                 mcb2 = 0
                 cb = 0
 
+                rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
                 ' Debit and credit note lines name their tax in taxtype rather than taxper, and
                 ' their free quantity is read from quantityfree.
-                rw8.Open("select debitdetail.*  from debitdetail where creditno in (select debit.creditno  from debit where creditdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select debitdetail.*  from debitdetail where creditno in (select debit.creditno  from debit where creditdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -290,7 +294,7 @@ Partial Public Class ReportEssReport2Net
                     ' passed to TaxCal in place of a rate.
                     If rw8.Fields("status").Value = "F" Or rw8.Fields("status").Value = "B" Or rw8.Fields("status").Value = "E" Then
 
-                        sschemePR = rw8.Fields("scheme").Value
+                        If IsDBNull(rw8.Fields("scheme").Value) Then sschemePR = "" Else sschemePR = rw8.Fields("scheme").Value
                         If sschemePR = "" Then
                             rawMargin = rw8.Fields("rate1").Value * rw8.Fields("quantity").Value
                         Else
@@ -377,19 +381,19 @@ Partial Public Class ReportEssReport2Net
 
                 rp1 = Nothing
                 rp1 = New ADODB.Recordset
-                rp1.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp1.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp2 = Nothing
                 rp2 = New ADODB.Recordset
-                rp2.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp2.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp3 = Nothing
                 rp3 = New ADODB.Recordset
-                rp3.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp3.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp4 = Nothing
                 rp4 = New ADODB.Recordset
-                rp4.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp4.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                 cb = 0
@@ -397,13 +401,13 @@ Partial Public Class ReportEssReport2Net
 
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select creditdetail.*  from creditdetail where creditno in (select credit.creditno  from credit where creditdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select creditdetail.*  from creditdetail where creditno in (select credit.creditno  from credit where creditdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
                     If rw8.Fields("status").Value = "F" Or rw8.Fields("status").Value = "B" Or rw8.Fields("status").Value = "E" Then
 
-                        sschemePR = rw8.Fields("scheme").Value
+                        If IsDBNull(rw8.Fields("scheme").Value) Then sschemePR = "" Else sschemePR = rw8.Fields("scheme").Value
                         If sschemePR = "" Then
                             rawMargin = rw8.Fields("rate1").Value * rw8.Fields("quantity").Value
                         Else
@@ -451,9 +455,10 @@ Partial Public Class ReportEssReport2Net
                 sCst = 0
                 sExc = 0
                 cb = 0
+                rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise,purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "#) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise,purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -484,9 +489,10 @@ Partial Public Class ReportEssReport2Net
                     rw8.MoveNext()
                 Loop
 
+                rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise,transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Mid(CDate(StartDate), 4, 2) & "-" & Mid(CDate(StartDate), 1, 2) & "-" & Mid(CDate(StartDate), 7, 4) & "# and #" & Mid(CDate(EndDate), 4, 2) & "-" & Mid(CDate(EndDate), 1, 2) & "-" & Mid(CDate(EndDate), 7, 4) & "# and postinginaccount = true) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise,transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
