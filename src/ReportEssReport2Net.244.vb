@@ -257,9 +257,11 @@ Partial Public Class ReportEssReport2Net
             End If
 
 
-            ' The report stops before touching the grid when neither grid gives any company or
+            ' The report stops before touching the grid when either grid gives no company or
             ' product code.
-            If wherestring = "" And wherestring2 = "" Then
+            If wherestring = "" Or wherestring2 = "" Then
+
+                conn.Close()
 
                 Exit Sub
 
@@ -601,9 +603,9 @@ Partial Public Class ReportEssReport2Net
 
                     If PurRet = True Then
 
-                        ' UNION, not UNION ALL, drops rows that match in every column before
-                        ' the outer sums run.
-                        strquery1 = "Union " & _
+                        ' UNION ALL keeps rows that match in every column, so the outer sums
+                        ' count each line.
+                        strquery1 = "Union All " & _
                         "SELECT batchno,product.pname, product.pno, product.pno1, PurReturnDetail.quantity AS TotalQty, " & _
                         " PurReturnDetail.amount AS totalAmount, PurReturnDetail.quantityfree AS TotalFree, " & _
                         "party.pname AS companyName, PurReturnDetail.status FROM ((purchase INNER JOIN " & _
@@ -623,7 +625,7 @@ Partial Public Class ReportEssReport2Net
                     If tinret = True Then
 
 
-                        strquery2 = "Union " & _
+                        strquery2 = "Union All " & _
                         "SELECT batchno, product.pname, product.pno, product.pno1, tinReturnDetail.quantity AS TotalQty, " & _
                         " tinReturnDetail.amount AS totalAmount, tinReturnDetail.quantityfree AS TotalFree, " & _
                         "party.pname AS companyName, tinreturndetail.status " & _
@@ -648,6 +650,7 @@ Partial Public Class ReportEssReport2Net
                                         "sum(totalFree) as TotalFree, CompanyName, Status FROM ( " & strquery & " " & strquery1 & " " & strquery2 & ") GROUP BY batchno,pname, " & _
                                         "pno, pno1, companyname, status order by status, pname"
 
+                    If recct1.State = 1 Then recct1.Close()
                     recct1 = Nothing
                     ' Each company pass opens a new query, so a fresh recordset object is
                     ' created for it.
