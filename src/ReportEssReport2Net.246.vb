@@ -149,9 +149,10 @@ Partial Public Class ReportEssReport2Net
             End If
 
 
-            ' Both lists stay empty only when the grids have no data rows or blank code cells,
+            ' A list stays empty only when its grid has no data rows or blank code cells,
             ' because an empty selection falls back to all rows.
-            If bp1 = "" And bp2 = "" Then
+            If bp1 = "" Or bp2 = "" Then
+                myconnection.Close()
                 Exit Sub
             End If
 
@@ -409,9 +410,9 @@ Partial Public Class ReportEssReport2Net
                 If PurRet = True Then
                     ' The text starts with the Union keyword so it can be appended directly after
                     ' the debit note query. UNION matches columns by position, so these 19 columns
-                    ' must stay in the same order as the first SELECT. UNION also drops rows that
+                    ' must stay in the same order as the first SELECT. UNION ALL keeps rows that
                     ' are identical in every column.
-                    purretcstr = "Union  SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, 'PURRET-' + PurReturnDetail.creditno as InvNo, Purchase.Sdate as InvDate, PurReturnDetail.quantity, " &
+                    purretcstr = "Union All SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, 'PURRET-' + PurReturnDetail.creditno as InvNo, Purchase.Sdate as InvDate, PurReturnDetail.quantity, " &
                     " party.pname AS CompanyName,  PurReturnDetail.status, PurReturnDetail.mrp, PurReturnDetail.rate1, PurReturnDetail.rate2, " &
                     " PurReturnDetail.taxamount , PurReturnDetail.amount, PurReturnDetail.discount, PurReturnDetail.discountper,PurReturnDetail.quantityfree, Purchase.invno as INo, purchase.Invdate as IDate" &
                     " FROM ((((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN" &
@@ -419,7 +420,7 @@ Partial Public Class ReportEssReport2Net
                 End If
 
                 If tinret = True Then
-                    tinretstr = "Union SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, 'TINRET-' + TinReturnDetail.creditno as InvNo, transferin.sdate as InvDate, TinReturnDetail.quantity, " &
+                    tinretstr = "Union All SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, 'TINRET-' + TinReturnDetail.creditno as InvNo, transferin.sdate as InvDate, TinReturnDetail.quantity, " &
                                 "party.pname AS CompanyName,  TinReturnDetail.status, TinReturnDetail.mrp, TinReturnDetail.rate1, TinReturnDetail.rate2,  " &
                                 "TinReturnDetail.taxamount , TinReturnDetail.amount, TinReturnDetail.discount, TinReturnDetail.discountper,TinReturnDetail.quantityfree, TransferIn.InvNo as INo, TransferIn.InvDate as IDate " &
                                 " FROM ((((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN" &
@@ -432,6 +433,9 @@ Partial Public Class ReportEssReport2Net
                 ' header is written whenever status differs from the previous row, so unsorted
                 ' rows would repeat headers for the same status.
                 str1 = "Select batchno, pname, pno, partyname,InvNo,InvDate,quantity,companyname,status,mrp,rate1,rate2, taxamount,amount,discount,discountper,quantityfree, INo, Idate from (" & str & " " & purretcstr & " " & tinretstr & ") order by status, InvNo, InvDate"
+                If myrecordset.State = 1 Then
+                    myrecordset.Close()
+                End If
                 myrecordset = Nothing
                 myrecordset = New ADODB.Recordset
                 ' Cursor type 3 is adOpenStatic. It gives a real RecordCount, which the checks
@@ -484,7 +488,7 @@ Partial Public Class ReportEssReport2Net
                                 myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 6, qsum)
                                 myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 7, IIf(freeqty > 0, CStr(freeqty), ""))
                                 myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 8, IIf(amtsum > 0, Format(amtsum, "#0.00"), ""))
-                                myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 12, IIf(amtsum > 0, Format(taxsum, "#0.00"), ""))
+                                myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 12, IIf(taxsum > 0, Format(taxsum, "#0.00"), ""))
                                 myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 13, IIf(amtdiffsum > 0, Format(amtdiffsum, "#0.00"), ""))
 
                                 myform.MSHFlexGrid1.Row = myform.MSHFlexGrid1.Rows - 1
