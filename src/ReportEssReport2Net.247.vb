@@ -173,7 +173,8 @@ Partial Public Class ReportEssReport2Net
                 Next inti
             End If
 
-            If strsupp = "" And strsuppname = "" Then
+            If strsupp = "" Or strsuppname = "" Then
+                cnn.Close()
                 Exit Sub
             End If
 
@@ -360,8 +361,8 @@ Partial Public Class ReportEssReport2Net
                     strres = ""
 
                     If PurRet = True Then
-                        ' UNION drops rows that are identical in every selected column.
-                        selectsql1 = " Union " _
+                        ' UNION ALL keeps rows that are identical in every selected column.
+                        selectsql1 = " Union All " _
                                    & "SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
                                    & " 'PURRET-' + PurReturnDetail.creditno AS InvNo, Purchase.sdate AS InvDate, " _
                                    & " PurReturnDetail.quantity, " _
@@ -372,7 +373,7 @@ Partial Public Class ReportEssReport2Net
                                    & "ON  Purchase.sno = PurReturnDetail.creditno) " & strsql2
                     End If
                     If tinret = True Then
-                        strres = "Union " _
+                        strres = "Union All " _
                                    & "SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
                                    & " 'TINRET-' + TinReturnDetail.creditno AS InvNo, TransferIn.sdate AS InvDate, " _
                                    & " TinReturnDetail.quantity, " _
@@ -390,6 +391,7 @@ Partial Public Class ReportEssReport2Net
                     ' groups.
                     selectsql2 = "Select batchno, SuppName, pno, ProductName,InvNo,InvDate,quantity,status,mrp,rate1,rate2, taxamount,amount,discount,discountper,quantityfree, INo, Idate from (" & selectsql & " " & selectsql1 & " " & strres & ") order by status, InvNo, InvDate"
 
+                    If rsrecset.State = 1 Then rsrecset.Close()
                     rsrecset = Nothing
                     rsrecset = New ADODB.Recordset
                     ' A static cursor is used so that RecordCount gives the real number of rows.
