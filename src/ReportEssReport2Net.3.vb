@@ -36,7 +36,7 @@ Partial Public Class ReportEssReport2Net
 
             ' The date and time go in as literals, so only the five ? markers take parameters.
             sql1 = "INSERT INTO USERLOG(Username , Udate , Utime , Rtype , Recno, Cname,ValueText)" _
-                  & "VALUES(?,#" & Format(Date.Now, "dd/MM/yyyy") & "#,#" & Format(Date.Now, "hh:mm:ss tt") & "#,?,?,?,?)"
+                  & "VALUES(?,#" & Format(Date.Now, "MM\/dd\/yyyy") & "#,#" & Format(Date.Now, "hh:mm:ss tt") & "#,?,?,?,?)"
 
             Dim execount As Integer = 0
 
@@ -72,8 +72,8 @@ Partial Public Class ReportEssReport2Net
 
         Dim RecUL As New ADODB.Recordset
 
-        RecUL.AddNew()
         RecUL.Open("Select Username , Udate , Utime , Rtype , Recno From Userlog", G_con, 3, -1)
+        RecUL.AddNew()
         RecUL.Fields(0).Value = LoginOperator
         RecUL.Fields(1).Value = Format(Now(), "dd/MM/yyyy")
         RecUL.Fields(2).Value = Format(Now(), "hh:mm:ss tt")
@@ -131,6 +131,9 @@ Partial Public Class ReportEssReport2Net
         End If
         ' An unknown prefix returns Nothing, not "0-0".
         If sqlvt = "" Then
+            If GCONN.State = 1 Then
+                GCONN.Close()
+            End If
             Return Nothing
         End If
 
