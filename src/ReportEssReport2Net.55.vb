@@ -23,7 +23,7 @@ Partial Public Class ReportEssReport2Net
 
         Dim J As Object
         Dim SrNo As String
-        Dim Temp As String
+        Dim Temp As String = ""
 
         Dim Flag As Integer
         Dim BillFlag As Integer
@@ -108,7 +108,7 @@ Partial Public Class ReportEssReport2Net
             End If
         Next j
 
-        For j = 0 To P_lst.Rows - 1
+        For j = 1 To P_lst.Rows - 1
             If Tmp1 = 0 Or Val(P_lst.TextMatrix(j, 1)) = 1 Then
 
                 If StartCode = "" Then StartCode = P_lst.TextMatrix(j, 2)
@@ -117,8 +117,8 @@ Partial Public Class ReportEssReport2Net
                     L = P_lst.TextMatrix(j, 2) & "1"
                     TmpVal = StrReverse(L)
                     TmpVal = Val(TmpVal)
-                    TmpLen = Len(TmpVal)
-                    TmpCodeName = Left(L, TmpLen)
+                    TmpLen = Len(CStr(TmpVal))
+                    TmpCodeName = Left(L, Len(L) - TmpLen)
                     TmpVal = StrReverse(TmpVal)
                     TmpVal = Left(TmpVal, TmpLen - 1)
                 Else
