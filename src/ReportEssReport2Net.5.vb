@@ -183,6 +183,7 @@ Partial Public Class ReportEssReport2Net
                 .Close()
             End With
             If Namewhere = "" Then
+                con.Close()
                 Exit Function
             End If
 
