@@ -225,7 +225,20 @@ Partial Public Class ReportEssReport2Net
 
                 ' A subtotal is written only when the finished group has more than one party, so a
                 ' one-party group gets no TOTAL line. The first group has a count of 0, so nothing
-                ' is written before its heading.
+                ' is written before its heading. The last district of the finished group gets its
+                ' subtotal first, so it stays in its own group.
+                If tdis > 1 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 1, "TOTAL : " & Val(tdis))
+                    myform.MSHFlexGrid1.Row = SrlNo
+                    myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    SrlNo = SrlNo + 1
+                End If
+                gtdis = gtdis + tdis
+                tdis = 0
+                pdist = ""
+
                 If tgrp > 1 Then
                     myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 1, "TOTAL : " & Val(tgrp))
                     myform.MSHFlexGrid1.Row = SrlNo
@@ -250,8 +263,8 @@ Partial Public Class ReportEssReport2Net
 
             pgroup = rsParty.Fields("groupname").Value
 
-            ' pdist is not cleared when the group changes. A district that runs on across a group
-            ' boundary gets no new heading, and its count carries on.
+            ' pdist is cleared when the group changes, so a district that runs on across a group
+            ' boundary gets a new heading and a fresh count.
             cdist = rsParty.Fields("districtname").Value
             ' District names are compared after trimming spaces, so names that differ only in
             ' padding count as the same district. Group names are compared as they are.
@@ -367,19 +380,8 @@ Partial Public Class ReportEssReport2Net
             If rsParty.State = 1 Then rsParty.Close()
             rsParty = Nothing
         End If
-        ' After the loop, the last group's subtotal is written before the last district's
+        ' After the loop, the last district's subtotal is written before the last group's
         ' subtotal. The same more-than-one rule applies to both.
-        If tgrp > 1 Then
-
-
-            myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 1, "TOTAL : " & Val(tgrp))
-            myform.MSHFlexGrid1.Row = SrlNo
-            myform.MSHFlexGrid1.col = 1
-            myform.MSHFlexGrid1.CellFontBold = True
-
-            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-            SrlNo = SrlNo + 1
-        End If
         ' The last district run is added here, because no district change follows it inside the
         ' loop.
         gtdis = gtdis + tdis
@@ -388,6 +390,17 @@ Partial Public Class ReportEssReport2Net
 
 
             myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 1, "TOTAL : " & Val(tdis))
+            myform.MSHFlexGrid1.Row = SrlNo
+            myform.MSHFlexGrid1.col = 1
+            myform.MSHFlexGrid1.CellFontBold = True
+
+            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+            SrlNo = SrlNo + 1
+        End If
+        If tgrp > 1 Then
+
+
+            myform.MSHFlexGrid1.set_TextMatrix(SrlNo, 1, "TOTAL : " & Val(tgrp))
             myform.MSHFlexGrid1.Row = SrlNo
             myform.MSHFlexGrid1.col = 1
             myform.MSHFlexGrid1.CellFontBold = True
