@@ -335,6 +335,18 @@ Partial Public Class ReportEssReport2Net
                 ' group.
                 NewHead = ""
                 OldHead = ""
+                ' The last salesman of the finished group gets his total first, so it stays in
+                ' his own group.
+                If ExNo > 1 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 1, "TOTAL : " & Val(ExNo))
+                    myform.MSHFlexGrid1.Row = PrintRec
+                    myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    PrintRec = PrintRec + 1
+                End If
+                l_total = l_total + ExNo
+                ExNo = 0
                 ' A subtotal row is written only when the count is above 1. A group with a single
                 ' account gets a heading but no TOTAL line.
                 If SNo > 1 Then
@@ -466,8 +478,17 @@ Partial Public Class ReportEssReport2Net
             rs_PARTY = Nothing
         End If
 
-        ' After the loop, the last group's total is written before the last salesman's total. This
-        ' is the reverse of the order used inside the loop.
+        ' After the loop, the last salesman's total is written before the last group's total, the
+        ' same order as inside the loop.
+        If ExNo > 1 Then
+            myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 1, "TOTAL : " & Val(ExNo))
+            myform.MSHFlexGrid1.Row = PrintRec
+            myform.MSHFlexGrid1.col = 1
+            myform.MSHFlexGrid1.CellFontBold = True
+            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+            PrintRec = PrintRec + 1
+        End If
+        l_total = l_total + 1
         If SNo > 1 Then
             myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 1, "TOTAL : " & Val(SNo))
             myform.MSHFlexGrid1.Row = PrintRec
@@ -475,15 +496,6 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.CellFontBold = True
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
-            PrintRec = PrintRec + 1
-        End If
-        l_total = l_total + 1
-        If ExNo > 1 Then
-            myform.MSHFlexGrid1.set_TextMatrix(PrintRec, 1, "TOTAL : " & Val(ExNo))
-            myform.MSHFlexGrid1.Row = PrintRec
-            myform.MSHFlexGrid1.col = 1
-            myform.MSHFlexGrid1.CellFontBold = True
-            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             PrintRec = PrintRec + 1
         End If
         ' c_total adds each group's count at every group change and once more here. Its final
