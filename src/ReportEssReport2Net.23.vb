@@ -40,6 +40,7 @@ Partial Public Class ReportEssReport2Net
 
             ' Rejecting the dialog returns Nothing and leaves the stack unchanged.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
                 rsrpt.Close()
                 Exit Function
             End If
