@@ -26,6 +26,7 @@ Partial Public Class ReportEssReport2Net
         ' Rejecting the dialog leaves before the history entry is pushed, so nothing is recorded
         ' and no report runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
             cn.Close()
             Exit Function
         Else
