@@ -67,6 +67,7 @@ Partial Public Class ReportEssReport2Net
         '---------------------------------- Accept / Reject Cusparty code Start
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' A rejected selection ends here, so nothing is pushed on the display stack.
+            SK_FrmCusparty.Close()
             pccn.Close()
             Exit Function
         End If
