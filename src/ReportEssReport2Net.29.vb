@@ -117,7 +117,7 @@ Partial Public Class ReportEssReport2Net
 
         j = 1 : rr = 0 : m = 0
 
-        If cr.RecordCount > 0 Then
+        If cr1.RecordCount > 0 Then
             ' This rewinds cr1, which the grid fill left at EOF.
             cr1.MoveFirst()
         End If
