@@ -76,6 +76,7 @@ Partial Public Class ReportEssReport2Net
 
         ' A ticked reject box ends the function with nothing pushed on the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
             cn.Close()
             Exit Function
         Else
@@ -92,6 +93,7 @@ Partial Public Class ReportEssReport2Net
             ' A single row is only the header, so with no areas listed the function returns
             ' Nothing.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                SK_FrmCusparty.Close()
                 cn.Close()
                 Exit Function
             Else
@@ -122,6 +124,8 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If cusparty = "" Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
             ' Slot 0 holds the title, and slots 1 to 9 hold the same values passed to
