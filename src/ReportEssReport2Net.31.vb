@@ -180,7 +180,7 @@ Partial Public Class ReportEssReport2Net
         Dim cnt3 As Integer
         cnt3 = SK_FrmCusparty.MSHFlexGrid1.Rows
         ' A grid with only its header row has nothing to choose, so no report is run.
-        If cnt3 = 1 Then Exit Function
+        If cnt3 = 1 Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
         Dim sno1 As Integer
         ' This builds a quoted, comma-separated list from column 2 of the ticked rows, e.g. codes
         ' 12 and 40 give '12','40'.
@@ -225,6 +225,7 @@ Partial Public Class ReportEssReport2Net
         ' All grid values are read before the form is closed.
         SK_FrmCusparty.Close()
         If bcode = "" Then
+            cn.Close()
             Exit Function
         End If
 
