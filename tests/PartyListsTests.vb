@@ -145,6 +145,48 @@ Public Class PartyListsTests
     End Sub
 
     <Fact>
+    Public Sub GroupListingKeepsEachSubtotalInItsOwnGroupAndCountsTheParties()
+        ' Group Wise: the debtors' group splits into Registered (ALPHA, DELTA) and UnRegistered (BETA).
+        Dim db As TestDb = PartyDb()
+        db.Exec("update groupaccount set groupname = 'PARTY(Sundry Deb)' where groupaccno = 1;" &
+                "update party set bstno = '27AAA', statecode = '27' where pcode = 4;" &
+                "insert into party(pcode, pname, city, bstno, creditlimit, creditdays, partydistrict, accounttype, partytype) values(15, 'DELTA DRUGS', 'PUNE', '27BBB', 0, 0, 1, 1, 0);" &
+                "insert into statemaster(statecode, statename) values('27', 'MAHARASHTRA');")
+        ' HQtr and SalesMan Wise: every party in PUNE, so PUNE and 'Blank' (no salesman) end BANK ACCOUNTS and start CUSTOMERS.
+        Dim db2 As TestDb = PartyDb()
+        db2.Exec("update party set partydistrict = 1 where pcode in (9, 11, 12);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerSelection(1, 1)   ' the debtors' group
+                   AnswerSelection(1, 1)   ' Registered
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   ' Each GST part counts its own parties after them; the group's count follows; G TOTAL counts the parties.
+                   Assert.Equal(-1, win.FindRow(1, "TOTAL : 0"))
+                   Assert.Equal("TOTAL : 2", win.Cell(win.FindRow(1, "UnRegistered") - 2, 1))
+                   Dim r As Integer = win.FindRow(1, "BETA PHARMA")
+                   Assert.Equal({"TOTAL : 1", "TOTAL : 3"}, {win.Cell(r + 1, 1), win.Cell(r + 2, 1)})
+                   Assert.True(win.FindRow(1, "G TOTAL : 3") > 0)
+                   Assert.Equal("MAHARASHTRA", win.Cell(win.FindRow(1, "ALPHA MEDICALS"), 22))
+
+                   ' HQtr Wise: PUNE's count stays in BANK ACCOUNTS, and CUSTOMERS heads its own PUNE.
+                   AnswerSelection(2, 2)
+                   AnswerSelection()       ' every HQtr
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main(win, db2.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim c As Integer = win.FindRow(1, "CUSTOMERS")
+                   Assert.Equal({"TOTAL : 2", "TOTAL : 2", "CUSTOMERS", "PUNE"}, Enumerable.Range(c - 2, 4).Select(Function(x) win.Cell(x, 1)).ToArray())
+                   Assert.Equal(-1, win.FindRow(1, "TOTAL : 4"))
+                   Assert.True(win.FindRow(1, "G TOTAL : 4") > 0)
+
+                   ' SalesMan Wise: the banks' 'Blank' count stays in BANK ACCOUNTS.
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main(win, db2.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   c = win.FindRow(1, "CUSTOMERS")
+                   Assert.Equal({"TOTAL : 2", "TOTAL : 2", "CUSTOMERS", "Blank"}, Enumerable.Range(c - 2, 4).Select(Function(x) win.Cell(x, 1)).ToArray())
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PartyRateListsTheTickedPartysProductRates()
         Dim db As TestDb = PartyDb()
         Ui.Run(Sub()

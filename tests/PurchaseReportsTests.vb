@@ -47,6 +47,11 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().PurchaseReportAll_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("T-1|C3|BETA LABS|50.00|56.00|60|50.00", Row(win, 3, 0, 2, 4, 5, 6, 8, 9))
                    Assert.Equal("G Total : |3|350.00|392.00|450.00", Row(win, 5, 1, 2, 5, 6, 8))
+                   ' The older body, called directly: with no tax account the G Total still adds the bills' amounts.
+                   db.Exec("update party set accounttype = 2 where pcode = 50;")
+                   Dim win2 As New ReportWindow
+                   Call New ReportEssReport2Net().PurchaseReportAll_Original(win2, db.ConnectionString, "05/01/2024", "05/31/2024", #5/1/2024#, #5/31/2024#, 1, "", "OP")
+                   Assert.Equal("G Total|2|336.00", Row(win2, win2.FindRow(1, "G Total"), 1, 2, 5))
                End Sub)
     End Sub
 
