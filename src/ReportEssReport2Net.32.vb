@@ -88,11 +88,11 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If P_RTYPE = 1 Then
-                SQL = SQLI & " UNION " & SQLI & " UNION " & SQLII & " UNION " & SQLIII & " UNION " & SQLIV & " UNION " & SQLV & " Order By Type,Product,Type1"
+                SQL = SQLI & " UNION " & SQLI & " UNION ALL " & SQLII & " UNION ALL " & SQLIII & " UNION ALL " & SQLIV & " UNION ALL " & SQLV & " Order By Type,Product,Type1"
             ElseIf P_RTYPE = 2 Then
-                SQL = SQLI & " UNION " & SQLI & " UNION " & SQLII & " UNION " & SQLIII & " UNION " & SQLIV & " UNION " & SQLVI & " Order By Type,Product,Type1"
+                SQL = SQLI & " UNION " & SQLI & " UNION ALL " & SQLII & " UNION ALL " & SQLIII & " UNION ALL " & SQLIV & " UNION ALL " & SQLVI & " Order By Type,Product,Type1"
             ElseIf P_RTYPE = 3 Then
-                SQL = SQLI & " UNION " & SQLI & " UNION " & SQLII & " UNION " & SQLIII & " UNION " & SQLIV & " UNION " & SQLV & " UNION " & SQLVI & " Order By Type,Product,Type1"
+                SQL = SQLI & " UNION " & SQLI & " UNION ALL " & SQLII & " UNION ALL " & SQLIII & " UNION ALL " & SQLIV & " UNION ALL " & SQLV & " UNION ALL " & SQLVI & " Order By Type,Product,Type1"
             End If
             .MSHFlexGrid1.Clear()
             .MSHFlexGrid1.Rows = 2
@@ -258,7 +258,7 @@ Partial Public Class ReportEssReport2Net
                     xold1 = Rec3.Fields("Type").Value
 
                     xold2 = Rec3.Fields("Product").Value
-                    If xold2 <> oldto Then
+                    If xold2 <> oldto OrElse nrow = 0 Then
                         MRow = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = MRow + 1
                         .MSHFlexGrid1.set_TextMatrix(MRow, 0, Rec3.Fields("Product").Value)
@@ -275,13 +275,13 @@ Partial Public Class ReportEssReport2Net
                     End If
                     oldto = Rec3.Fields("Product").Value
 
-                    If CStr(Rec3.Fields("Qty").Value).ToString <> "" Then
+                    If Rec3.Fields("Qty").Value.ToString <> "" Then
                         t32 = Rec3.Fields("Qty").Value
                     Else
                         t32 = 0
                     End If
 
-                    If CStr(Rec3.Fields("Amt").Value).ToString <> "" Then
+                    If Rec3.Fields("Amt").Value.ToString <> "" Then
                         t52 = Rec3.Fields("Amt").Value
                     Else
                         t52 = 0
