@@ -106,6 +106,36 @@ Public Class ReplacementReportsTests
     End Sub
 
     <Fact>
+    Public Sub RplBreakageReconciliationCountsEqualOutLinesAndStartsEachPartysOwnProductRow()
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into party(pcode, pname, accounttype) values(5, 'GAMMA MEDICALS', 1);" &
+                "insert into product(pno1, pname) values(1, 'AMOXY 250');" &
+                "insert into product(pno1, pname) values(2, 'PARACET 500');" &
+                "insert into replacein(creditno, creditdate, pcode) values('C1', '2024-05-10 00:00:00', 4);" &
+                "insert into replaceindetail(creditno, pno1, quantity, rate1, mrp, discount, status) values('C1', 1, 10, 5, 6, 0, 'B');" &
+                "insert into replacein(creditno, creditdate, pcode) values('C2', '2024-05-11 00:00:00', 5);" &
+                "insert into replaceindetail(creditno, pno1, quantity, rate1, mrp, discount, status) values('C2', 2, 3, 10, 12, 0, 'B');" &
+                "insert into replaceout(invno, invdate, pcode) values('O1', '2024-05-12 00:00:00', 4);" &
+                "insert into replaceoutdetail(invno, pno1, quantity, rate, mrp, discount) values('O1', 2, 2, 10, 12, 0);" &
+                "insert into sale(invno, invdate, pcode) values('S1', '2024-05-15 00:00:00', 4);" &
+                "insert into saledetail(invno, pno1, repqty, rate, mrp, discount) values('S1', 2, 2, 10, 12, 0);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 1)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().Sk_RplOutReport_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   ' ALPHA's PARACET 500 went out twice alike (replace-out 2 x 10 and sale 2 x 10): both count.
+                   Assert.Equal({"PARACET 500", "0", "0", "0", "0", "0.00", "4", "40.00", "4", "40.00"}, win.RowCells(win.FindRow(0, "PARACET 500")))
+                   ' GAMMA's first product is ALPHA's last: it still gets its own row under GAMMA's heading.
+                   Dim r As Integer = win.FindRow(0, "GAMMA MEDICALS")
+                   Assert.Equal({"GAMMA MEDICALS", ""}, win.RowCells(r, 2))
+                   Assert.Equal({"PARACET 500", "3", "0", "0", "3", "30.00", "0", "0", "-3", "-30.00"}, win.RowCells(r + 1))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ReplaceInProductWiseRegisterSumsTheTickedPartysProducts()
         Dim db As TestDb = NewDb()
         AddReplacements(db)
