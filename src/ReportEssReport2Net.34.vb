@@ -226,7 +226,7 @@ Partial Public Class ReportEssReport2Net
                             Tygroup = Rs.Fields("COMPANY").Value
 
                             If tygroup <> tgroup Then
-                                If VB.Val(l) > 1 Then
+                                If VB.Val(l) > 0 Then
                                     rowcount = rowcount + 1
                                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                     myform.MSHFlexGrid1.row = rowcount
@@ -267,6 +267,7 @@ Partial Public Class ReportEssReport2Net
                                 TPArr(8) = 0
                                 TPArr(9) = 0
                                 TPArr(10) = 0
+                                l = 0
                                 rowcount = rowcount + 1
                                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
@@ -338,9 +339,9 @@ Partial Public Class ReportEssReport2Net
                             End If
                             comname = Rs.Fields("COMPANY").Value
                         End If
-                        pnet = Rs.Fields("Pnet").Value
-                        snet = Rs.Fields("Snet").Value
-                        tqty = Rs.Fields("Qty").Value
+                        pnet = IIf(IsDBNull(Rs.Fields("Pnet").Value), 0, Rs.Fields("Pnet").Value)
+                        snet = IIf(IsDBNull(Rs.Fields("Snet").Value), 0, Rs.Fields("Snet").Value)
+                        tqty = IIf(IsDBNull(Rs.Fields("Qty").Value), 0, Rs.Fields("Qty").Value)
                         Tpamt = (CStr(IIf(IsDBNull(pnet) = True, 0, pnet)) * VB.Val(tqty))
                         Tsamt = VB.Val(snet) * VB.Val(tqty)
 
@@ -417,8 +418,8 @@ Partial Public Class ReportEssReport2Net
                             myform.MSHFlexGrid1.set_TextMatrix(rowcount, 5, VB6.Format(Rs.Fields("Snet").Value, "########0.00"))
                             snet = Rs.Fields("Snet").Value
                             If CStr(Rs.Fields("Qty").Value).ToString <> "" Then tqty = Rs.Fields("Qty").Value
-                            If CStr(Rs.Fields("Free").Value).ToString <> "" Then tfree = Rs.Fields("Free").Value
-                            If CStr(Rs.Fields("Repl").Value).ToString <> "" Then trepl = Rs.Fields("Repl").Value
+                            If Rs.Fields("Free").Value.ToString <> "" Then tfree = Rs.Fields("Free").Value Else tfree = 0
+                            If Rs.Fields("Repl").Value.ToString <> "" Then trepl = Rs.Fields("Repl").Value Else trepl = 0
                             str1 = (CStr(VB.Val(tqty)) & "+" & CStr(VB.Val(tfree)) & "+" & CStr(VB.Val(trepl)))
                             myform.MSHFlexGrid1.set_TextMatrix(rowcount, 6, str1)
                             totqty = VB.Val(totqty) + VB.Val(tqty)
@@ -480,9 +481,35 @@ Partial Public Class ReportEssReport2Net
                         End If
                         Rs.MoveNext()
                     Loop
+                    ' The last invoice's total, as the loop writes each earlier one when the next begins.
+                    If VB.Val(K1) > 1 Then
+                        rowcount = rowcount + 1
+                        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                        myform.MSHFlexGrid1.row = rowcount
+                        myform.MSHFlexGrid1.col = 2
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        myform.MSHFlexGrid1.set_TextMatrix(rowcount, 2, "TOTAL : ")
+                        myform.MSHFlexGrid1.col = 6
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        myform.MSHFlexGrid1.set_TextMatrix(rowcount, 6, CStr(Val(totqty)) & "+" & CStr(Val(totfr)) & "+" & CStr(Val(totrp)))
+                        myform.MSHFlexGrid1.col = 7
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        myform.MSHFlexGrid1.set_TextMatrix(rowcount, 7, VB6.Format(Tamt, "########0.00"))
+                        myform.MSHFlexGrid1.col = 8
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        myform.MSHFlexGrid1.set_TextMatrix(rowcount, 8, VB6.Format(TotSamt, "########0.00"))
+                        myform.MSHFlexGrid1.col = 9
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        myform.MSHFlexGrid1.set_TextMatrix(rowcount, 9, VB6.Format(TotZamt, "########0.00"))
+                        Lper = VB.Val(TotZamt) / VB.Val(Tamt) * 100
+                        myform.MSHFlexGrid1.col = 10
+                        myform.MSHFlexGrid1.cellfontbold = True
+                        If Not IsDBNull(Lper) And Val(Tamt) <> 0 Then myform.MSHFlexGrid1.set_TextMatrix(rowcount, 10, VB6.Format(Lper, "########0.00"))
+                    End If
                     If GTYPE = 1 Then
-                        If VB.Val(K1) > 1 Then
-
+                        If VB.Val(l) > 0 Then
+                            rowcount = rowcount + 1
+                            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.row = rowcount
                             myform.MSHFlexGrid1.col = 2
                             myform.MSHFlexGrid1.cellfontbold = True
