@@ -166,7 +166,7 @@ Partial Public Class ReportEssReport2Net
                     If GTYPE = 1 Then
                         chk2 = j.Fields("COMPANY").Value
                         If chk2 <> chk Then
-                            If Val(CCNT) > 1 Then
+                            If Val(CCNT) > 0 Then
                                 i = i + 1
                                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                                 .MSHFlexGrid1.row = i
@@ -210,6 +210,7 @@ Partial Public Class ReportEssReport2Net
                             GTotals(8) = 0
                             GTotals(9) = 0
                             GTotals(10) = 0
+                            CCNT = 0
                             i = i + 1
                             .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                             .MSHFlexGrid1.Row = i
@@ -219,9 +220,9 @@ Partial Public Class ReportEssReport2Net
                         End If
                         chk = j.Fields("COMPANY").Value
                     End If
-                    BPNet = j.Fields("Pnet").Value
-                    BSNet = j.Fields("Snet").Value
-                    Tqty = j.Fields("Qty").Value
+                    BPNet = IIf(IsDBNull(j.Fields("Pnet").Value), 0, j.Fields("Pnet").Value)
+                    BSNet = IIf(IsDBNull(j.Fields("Snet").Value), 0, j.Fields("Snet").Value)
+                    Tqty = IIf(IsDBNull(j.Fields("Qty").Value), 0, j.Fields("Qty").Value)
                     TPNet = If(IsDBNull(BPNet), 0, Val(BPNet)) * Val(Tqty)
                     TSNet = Val(BSNet) * Val(Tqty)
                     If Val(TSNet) < Val(TPNet) Then
@@ -290,10 +291,10 @@ Partial Public Class ReportEssReport2Net
                         BPNet = j.Fields("Pnet").Value
                         .MSHFlexGrid1.set_TextMatrix(i, 5, Format(j.Fields("Snet").Value, "########0.00"))
                         BSNet = j.Fields("Snet").Value
-                        If CStr(j.Fields("Qty").Value).ToString <> "" Then Tqty = j.Fields("Qty").Value
+                        If j.Fields("Qty").Value.ToString <> "" Then Tqty = j.Fields("Qty").Value Else Tqty = 0
 
-                        If CStr(j.Fields("Free").Value).ToString <> "" Then Tfree = j.Fields("Free").Value
-                        If CStr(j.Fields("Repl").Value).ToString <> "" Then Trepl = j.Fields("Repl").Value
+                        If j.Fields("Free").Value.ToString <> "" Then Tfree = j.Fields("Free").Value Else Tfree = 0
+                        If j.Fields("Repl").Value.ToString <> "" Then Trepl = j.Fields("Repl").Value Else Trepl = 0
 
                         Ttnet = Val(Tqty) & "+" & Val(Tfree) & "+" & Val(Trepl)
                         .MSHFlexGrid1.set_TextMatrix(i, 6, Ttnet)
@@ -335,8 +336,33 @@ Partial Public Class ReportEssReport2Net
                     End If
                     j.MoveNext()
                 Loop
+                ' The last invoice's total, as the loop writes each earlier one when the next begins.
+                If Val(ChkRows) > 1 Then
+                    i = i + 1
+                    .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
+                    .MSHFlexGrid1.row = i
+                    .MSHFlexGrid1.col = 2
+                    .MSHFlexGrid1.cellfontbold = True
+                    .MSHFlexGrid1.set_TextMatrix(i, 2, "TOTAL : ")
+                    .MSHFlexGrid1.col = 6
+                    .MSHFlexGrid1.cellfontbold = True
+                    .MSHFlexGrid1.set_TextMatrix(i, 6, Val(ITQty) & "+" & Val(ITFree) & "+" & Val(ITRepl))
+                    .MSHFlexGrid1.col = 7
+                    .MSHFlexGrid1.cellfontbold = True
+                    .MSHFlexGrid1.set_TextMatrix(i, 7, Format(Tpamt, "########0.00"))
+                    .MSHFlexGrid1.col = 8
+                    .MSHFlexGrid1.cellfontbold = True
+                    .MSHFlexGrid1.set_TextMatrix(i, 8, Format(Tsamt, "########0.00"))
+                    .MSHFlexGrid1.col = 9
+                    .MSHFlexGrid1.cellfontbold = True
+                    .MSHFlexGrid1.set_TextMatrix(i, 9, Format(TLAMT, "########0.00"))
+                    .MSHFlexGrid1.col = 10
+                    .MSHFlexGrid1.cellfontbold = True
+                    LOSSPER = (Val(TLAMT) / Val(Tpamt)) * 100
+                    .MSHFlexGrid1.set_TextMatrix(i, 10, Format(LOSSPER, "########0.00"))
+                End If
                 If GTYPE = 1 Then
-                    If Val(ChkRows) > 1 Then
+                    If Val(CCNT) > 0 Then
                         i = i + 1
                         .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                         .MSHFlexGrid1.row = i
