@@ -111,6 +111,23 @@ Public Class SalesReportsTests
                    grand = win.FindRow(2, "GRAND TOTAL :")
                    Assert.Equal("220.00", win.Cell(grand, 7))
                    Assert.Equal("-50.00", win.Cell(grand, 9))
+                   ' A second loss line on the last invoice: that invoice gets its TOTAL, then the company's on a row of its own.
+                   db.Exec("insert into transferoutdetail(invno, pno1, Batchno, Netrate, quantity, freequantity, repqty) values('T1', 1, 'B1', 9, 5, 0, 0);")
+                   For Each GPartyColumn As Boolean In {False, True}
+                       win = New ReportWindow
+                       AnswerDates(#5/1/2024#, #5/31/2024#)
+                       AnswerSelection(2, 1)
+                       If GPartyColumn Then
+                           Call New ReportEssReport2Net().SK_SaleTransferInvLossReport_Main_GPartyColumnAdded04022021(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                       Else
+                           Call New ReportEssReport2Net().SK_SaleTransferInvLossReport_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                       End If
+                       Dim total As Integer = win.FindRow(2, "TOTAL :")
+                       Assert.True(total > 0)
+                       Assert.Equal({"11+0+2", "170.00", "135.00", "-35.00", "-20.59"}, win.RowCells(total, 11).Skip(6).ToArray())
+                       Assert.Equal("C TOTAL :", win.Cell(total + 1, 2).Trim())
+                       Assert.Equal({"21+1+2", "270.00", "215.00", "-55.00", "-20.37"}, win.RowCells(total + 1, 11).Skip(6).ToArray())
+                   Next
                End Sub)
     End Sub
 
