@@ -108,9 +108,9 @@ Partial Public Class ReportEssReport2Net
                         For g = 1 To .MSHFlexGrid2.Rows - 1
                             If .MSHFlexGrid2.get_TextMatrix(g, 1) = 1 Then
                                 If bothitemsl = "" Then
-                                    bothitemsl = "'" & .MSHFlexGrid2.get_TextMatrix(g, 2) & "'"
+                                    bothitemsl = "'" & Replace(.MSHFlexGrid2.get_TextMatrix(g, 2), "'", "''") & "'"
                                 Else
-                                    bothitemsl = bothitemsl & "," & "'" & .MSHFlexGrid2.get_TextMatrix(g, 2) & "'"
+                                    bothitemsl = bothitemsl & "," & "'" & Replace(.MSHFlexGrid2.get_TextMatrix(g, 2), "'", "''") & "'"
                                 End If
                                 itemrowcount = itemrowcount + 1
                                 normalselected = normalselected + 1
@@ -122,9 +122,9 @@ Partial Public Class ReportEssReport2Net
                         If normalselected = 0 Then
                             For g = 1 To .MSHFlexGrid2.Rows - 1
                                 If bothitemsl = "" Then
-                                    bothitemsl = "'" & .MSHFlexGrid2.get_TextMatrix(g, 2) & "'"
+                                    bothitemsl = "'" & Replace(.MSHFlexGrid2.get_TextMatrix(g, 2), "'", "''") & "'"
                                 Else
-                                    bothitemsl = bothitemsl & "," & "'" & .MSHFlexGrid2.get_TextMatrix(g, 2) & "'"
+                                    bothitemsl = bothitemsl & "," & "'" & Replace(.MSHFlexGrid2.get_TextMatrix(g, 2), "'", "''") & "'"
                                 End If
                                 itemrowcount = itemrowcount + 1
                             Next
@@ -133,6 +133,7 @@ Partial Public Class ReportEssReport2Net
                         ' An empty batch list ends the function before the dialog is closed or the
                         ' display stack is touched.
                         If bothitemsl = "" Then
+                            dcnn.Close()
                             Exit Function
                         End If
 
