@@ -31,6 +31,9 @@ Partial Public Class ReportEssReport2Net
 
         'calculate the stock change - strip tab qty
         qty = rQty * packFact
+        ' Without pack sizes a pack cannot be split into tabs, so the quantity is shown as whole
+        ' packs.
+        If packFact = 0 Then Return Int(rQty) & "-0"
         ' Pack1 10, Pack2 1 and rQty 2.5 give packFact 10, qty 25, strip 2 and tabs 5, returned as
         ' "2-5".
         strip = Int(qty / packFact)
