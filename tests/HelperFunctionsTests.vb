@@ -90,12 +90,15 @@ Public Class HelperFunctionsTests
     Public Sub PharmaRetailCheckAndStripTabletSplit()
         Dim db As New TestDb
         db.Exec("insert into company(sectorid) values(5);" &
-                "insert into product(pno1, pack1, pack2) values(7, 10, 1);")
+                "insert into product(pno1, pack1, pack2) values(7, 10, 1);" &
+                "insert into product(pno1) values(8);")
         Ui.Run(Sub()
                    Dim r As New ReportEssReport2Net
                    Module1.AdoConnectionString = db.ConnectionString
                    Assert.Equal(1, r.pmsCheckPharmaRetail())
                    Assert.Equal("2-5", r.pmsStockChangeWithStripAndTAb(7, 2.5))
+                   ' No pack sizes: the stock shows as whole packs.
+                   Assert.Equal("3-0", r.pmsStockChangeWithStripAndTAb(8, 3))
                    db.Exec("update company set sectorid = 1;")
                    Assert.Equal(0, r.pmsCheckPharmaRetail())
                End Sub)
