@@ -118,6 +118,12 @@ Public Class StockReportsTests
                    AnswerDates(PeriodFrom, PeriodTo)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP"))
+
+                   ' A period after the breakage: BETADINE opens with the 8 / 70.00 it closed with above (free unit included).
+                   AnswerDates(#7/7/2024#, #12/12/2024#)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"BETADINE", "8", "70.00"}, {win.Cell(2, 1), win.Cell(2, 3), win.Cell(2, 4)})
                End Sub)
     End Sub
 
