@@ -39,9 +39,9 @@ Partial Public Class ReportEssReport2Net
         mypartystr = AS_ReturnPartyForPartyWiseCreditNoteREgister_060411(constring, cdt1, cdt2)
         Dim partystr() As String = Split(mypartystr, ",")
         SSql2 = "Select pname, pcode From party where pcode in (" & mypartystr & ") Order By pname"
-        ' UBound of the split array is one less than the number of entries, so three codes show as
-        ' 2 in the header.
-        ColumnField = "PARTY NAME (" & UBound(partystr) & "),PARTY CODE"
+        ' UBound of the split array is one less than the number of entries, so one is added to
+        ' show the number of codes in the header.
+        ColumnField = "PARTY NAME (" & (UBound(partystr) + 1) & "),PARTY CODE"
         myColWidth = "3600"
         mycolformat = "1,1"
 
@@ -49,7 +49,7 @@ Partial Public Class ReportEssReport2Net
         Dim productstr() As String = Split(myporductstr, ",")
 
         mysqlstring = "Select distinct pname,pno1 from product where pno1 in (" & myporductstr & ") order by pname"
-        Fsql = "PRODUCT NAME (" & UBound(productstr) & "),PRODUCT NO,COMPANY"
+        Fsql = "PRODUCT NAME (" & (UBound(productstr) + 1) & "),PRODUCT NO,COMPANY"
         myColWidth = "3600"
         mylockfield = ""
         MySelectionField = "INCLUDE SALE RETURN,INCLUDE TOUT RETURN"
@@ -113,6 +113,7 @@ Partial Public Class ReportEssReport2Net
         ' With no product names the dialog is closed and no register is built.
         If myProductName = "" Then
             Sk_ModCusparty.SK_FrmCusparty.Close()
+            mycon.Close()
             Exit Sub
         End If
         tempcount = 0
