@@ -179,13 +179,13 @@ Partial Public Class ReportEssReport2Net
             ' Sort keys must follow the break order used in the loop: party first, then company,
             ' then status. A party's rows must arrive together, or its header and total repeat.
             If GroupByCompany = True And GroupBySupp = True Then
-                sOrderBy = "Order by MainTable.PartyName, Maintable.CompanyName,partymaster.pname ,MainTable.status, MainTable.invno,maintable.invdate"
+                sOrderBy = "Order by MainTable.PartyName, Maintable.CompanyName,MainTable.status, MainTable.invno,maintable.invdate"
             Else
                 If GroupByCompany = True And GroupBySupp = False Then
                     sOrderBy = "Order by MainTable.PartyName, Maintable.CompanyName,MainTable.status,MainTable.invno,maintable.invdate"
                 Else
                     If GroupByCompany = False And GroupBySupp = True Then
-                        sOrderBy = "Order by MainTable.PartyName, partymaster.pname,MainTable.status, MainTable.invno,maintable.invdate"
+                        sOrderBy = "Order by MainTable.PartyName, MainTable.status, MainTable.invno,maintable.invdate"
                     Else
                         sOrderBy = "Order by MainTable.PartyName, MainTable.status, MainTable.invno,maintable.invdate"
                     End If
@@ -266,9 +266,9 @@ Skip1:              sProcess = "Gathering Information....."
                         .MSHFlexGrid1.CellBackColor = Color.Yellow
 
                         CsubQty2 = 0 : CsubQtyFree2 = 0
-                        CsubTotal2 = 0 : CTaxAmt2 = 0 : CsubDiscAmt2 = 0
+                        CsubTotal2 = 0 : CTaxAmt2 = 0 : CsubDiscAmt2 = 0 : CNetAmt2 = 0
                         Cuflq = 0 : TBT1 = 0 : TQty2 = 0 : Cuflqsqty = 0
-                        CStatus = "" : cntrqty = 0
+                        CStatus = "" : cntrqty = 0 : CompName2 = ""
                         ' cntgrand counts parties. The grand total needs at least two.
                         cntgrand = cntgrand + 1
                     End If
@@ -280,7 +280,7 @@ Skip1:              sProcess = "Gathering Information....."
                             .MSHFlexGrid1.set_TextMatrix(.MSHFlexGrid1.Rows - 1, 0, MyRec7.Fields("companyname").Value)
                             CompName2 = MyRec7.Fields("companyname").Value
                             CsubQty2 = 0 : CsubQtyFree2 = 0
-                            CsubTotal2 = 0 : CTaxAmt2 = 0 : CsubDiscAmt2 = 0
+                            CsubTotal2 = 0 : CTaxAmt2 = 0 : CsubDiscAmt2 = 0 : CNetAmt2 = 0
                             Cuflq = 0 : TBT1 = 0
                             .MSHFlexGrid1.Row = .MSHFlexGrid1.Rows - 1
                             .MSHFlexGrid1.col = 0
@@ -350,6 +350,7 @@ Skip1:              sProcess = "Gathering Information....."
                     ST1 = ""
                     ' pno1 is placed without quotes, so the lookup treats it as a numeric key.
                     ST1 = "Select weight,noofcase from product where pno1=" & MyRec7.Fields("pno1").Value
+                    If MyRec2.State = 1 Then MyRec2.Close()
                     MyRec2 = Nothing
                     MyRec2 = New ADODB.Recordset
                     MyRec2.Open(ST1, MyConn, 3, -1)
@@ -534,9 +535,9 @@ Skip1:              sProcess = "Gathering Information....."
                             .MSHFlexGrid1.CellFontBold = True
                         End If
                     Else
-                        ' Cuflq is reset whenever the company changes, but the COMPANY TOTAL row
+                        ' Cuflq is reset whenever the company or the party changes, but the COMPANY TOTAL row
                         ' is only added when GroupByCompany is set.
-                        If MyRec7.Fields("companyname").Value <> CompName2 Then
+                        If MyRec7.Fields("companyname").Value <> CompName2 Or MyRec7.Fields("partyname").Value <> PartyN Then
                             If Cuflq > 1 Then
                                 If GroupByCompany = True Then
                                     .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
@@ -627,7 +628,7 @@ Skip1:              sProcess = "Gathering Information....."
                 End If
             End If
 
-            ' MyRec2 is reopened for every row, so only the last one is closed here.
+            ' MyRec2 is reopened for every row after closing the previous one; the last one is closed here.
             If Not IsNothing(MyRec2) Then
                 If MyRec2.State = 1 Then MyRec2.Close()
                 MyRec2 = Nothing
