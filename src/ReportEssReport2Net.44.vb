@@ -354,7 +354,7 @@ make_skip:
                     End If
                 Else
                     If lastcomp1 <> lastcomp Then
-                        If lastparty1 = lastparty Then
+                        If GroupByCompany = True Then
 
                             myform1.MSHFlexGrid1.Rows = myform1.MSHFlexGrid1.Rows + 1
                             If rescmp > 1 Then
