@@ -214,7 +214,7 @@ Partial Public Class ReportEssReport2Net
                         " rate1, rate2, SUM(taxamount) AS taxamount, SUM(amount) AS amount, SUM(quantityfree) AS quantityfree from (" & _
                         MainSqlstring & " " & innersales & " " & innertout & ") MainTable " & _
                         "GROUP BY pname, pno, pno1, PartyName, InvNo, InvDate, CompanyName, status, mrp, rate1, rate2 " & _
-                        "ORDER BY CompanyName, status, InvNo, InvDate"
+                        OrderByStr
 
             rs = Nothing
             rs = New ADODB.Recordset
@@ -405,6 +405,7 @@ ProcLoop:
                             End If
                         End If
                     End If
+                    If ds.State = 1 Then ds.Close()
                     PartyWeight = PartyWeight + Val(.get_TextMatrix(.Rows - 1, 14))
                     GrandTotalWeight = GrandTotalWeight + Val(.get_TextMatrix(.Rows - 1, 14))
                     CompanyWeight = CompanyWeight + Val(.get_TextMatrix(.Rows - 1, 14))
@@ -462,7 +463,8 @@ ProcLoop:
                                     .col = 0
                                     .CellFontItalic = True
                                     .col = 5
-                                    .CellFontBold = .CellFontItalic = True
+                                    .CellFontItalic = True
+                                    .CellFontBold = True
                                     .col = 6
                                     .CellFontItalic = True
                                     .col = 7
@@ -493,7 +495,8 @@ ProcLoop:
                                     .col = 0
                                     .CellFontItalic = True
                                     .col = 5
-                                    .CellFontBold = .CellFontItalic = True
+                                    .CellFontItalic = True
+                                    .CellFontBold = True
                                     .col = 6
                                     .CellFontItalic = True
                                     .col = 7
