@@ -445,49 +445,49 @@ p_Dt2 & "# ) group by pno1 order by pno1"
             ''''''''''''''''''''''''OP QTY & AMT CALCU
 
             mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
-            "from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & _
-                 Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+            "from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                 "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp1 = Nothing
             rsdisp1 = New ADODB.Recordset
             rsdisp1.Open(mySql, cn, 3, -1)
 
             mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
-         "from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Mid(cdt1, 4, 2) & "-" & _
-              Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+         "from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+              "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp2 = Nothing
             rsdisp2 = New ADODB.Recordset
             rsdisp2.Open(mySql, cn, 3, -1)
 
             mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
-           "from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Mid(cdt1, 4, 2) & "-" & _
-                Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+           "from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp3 = Nothing
             rsdisp3 = New ADODB.Recordset
             rsdisp3.Open(mySql, cn, 3, -1)
 
             mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
-               "from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Mid(cdt1, 4, 2) & "-" & _
-                    Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+               "from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                    "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp4 = Nothing
             rsdisp4 = New ADODB.Recordset
             rsdisp4.Open(mySql, cn, 3, -1)
 
             mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
-             "from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Mid(cdt1, 4, 2) & "-" & _
-                  Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+             "from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                  "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp5 = Nothing
             rsdisp5 = New ADODB.Recordset
             rsdisp5.Open(mySql, cn, 3, -1)
 
             mySql = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 " & _
-              "from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & _
-                   Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
+              "from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+                   "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp6 = Nothing
             rsdisp6 = New ADODB.Recordset
             rsdisp6.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(cdt1, 4, 2) & "-" & _
-     Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and pno1 = " & LTrim(Str(lastdate))
+            mySql = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+     "#) and pno1 = " & LTrim(Str(lastdate))
             rsdisp7 = Nothing
             rsdisp7 = New ADODB.Recordset
             rsdisp7.Open(mySql, cn, 3, -1)
@@ -554,6 +554,19 @@ p_Dt2 & "# ) group by pno1 order by pno1"
             ''''''''''''''CREDIT BREAKAGE
             nofreerep = 0
             consrepf = 0
+            noffrep.Filter = "pno1 = " & LTrim(Str(lastdate))
+            noffrepr.Filter = "pno1 = " & LTrim(Str(lastdate))
+            toutret.Filter = "pno1 = " & LTrim(Str(lastdate))
+            salep.Filter = "pno1 = " & LTrim(Str(lastdate))
+            purp.Filter = "pno1 = " & LTrim(Str(lastdate))
+            consfrepr.Filter = "pno1 = " & LTrim(Str(lastdate))
+            consfrep.Filter = "pno1 = " & LTrim(Str(lastdate))
+            saleexp.Filter = "pno1 = " & LTrim(Str(lastdate))
+            salefreerp.Filter = "pno1 = " & LTrim(Str(lastdate))
+            othd.Filter = "pno1 = " & LTrim(Str(lastdate))
+            breakdep.Filter = "pno1 = " & LTrim(Str(lastdate))
+            othdr.Filter = "pno1 = " & LTrim(Str(lastdate))
+            othdrr.Filter = "pno1 = " & LTrim(Str(lastdate))
             If (Not noffrep.EOF) And (noffrep.Fields("pno1").Value = lastdate) Then
                 nofreerep = nofreerep + noffrep.Fields("m4ss1").Value
                 consrepf = consrepf + noffrep.Fields("m4ss2").Value
@@ -570,6 +583,18 @@ p_Dt2 & "# ) group by pno1 order by pno1"
                 nofreerep = nofreerep + toutret.Fields("m4ss1").Value
                 consrepf = consrepf + toutret.Fields("m4ss2").Value
                 toutret.MoveNext()
+            End If
+
+            If (Not salep.EOF) And (salep.Fields("pno1").Value = lastdate) Then
+                nofreerep = nofreerep + salep.Fields("m4ss1").Value
+                consrepf = consrepf + salep.Fields("m4ss2").Value
+                salep.MoveNext()
+            End If
+
+            If (Not purp.EOF) And (purp.Fields("pno1").Value = lastdate) Then
+                nofreerep = nofreerep + purp.Fields("m4ss1").Value
+                consrepf = consrepf + purp.Fields("m4ss2").Value
+                purp.MoveNext()
             End If
 
             If nofreerep > 0 Then
@@ -592,6 +617,30 @@ p_Dt2 & "# ) group by pno1 order by pno1"
                 nofreerepr = nofreerepr + consfrepr.Fields("m404ss1").Value
                 consrepr = consrepr + consfrepr.Fields("m404ss2").Value
                 consfrepr.MoveNext()
+            End If
+
+            If (Not consfrep.EOF) And (consfrep.Fields("pno1").Value = lastdate) Then
+                nofreerepr = nofreerepr + consfrep.Fields("m404ss1").Value
+                consrepr = consrepr + consfrep.Fields("m404ss2").Value
+                consfrep.MoveNext()
+            End If
+
+            If (Not saleexp.EOF) And (saleexp.Fields("pno1").Value = lastdate) Then
+                nofreerepr = nofreerepr + saleexp.Fields("m404ss1").Value
+                consrepr = consrepr + saleexp.Fields("m404ss2").Value
+                saleexp.MoveNext()
+            End If
+
+            If (Not salefreerp.EOF) And (salefreerp.Fields("pno1").Value = lastdate) Then
+                nofreerepr = nofreerepr + salefreerp.Fields("m404ss1").Value
+                consrepr = consrepr + salefreerp.Fields("m404ss2").Value
+                salefreerp.MoveNext()
+            End If
+
+            If (Not othd.EOF) And (othd.Fields("pno1").Value = lastdate) Then
+                nofreerepr = nofreerepr + othd.Fields("m404ss1").Value
+                consrepr = consrepr + othd.Fields("m404ss2").Value
+                othd.MoveNext()
             End If
 
             If nofreerepr > 0 Then
@@ -639,7 +688,7 @@ p_Dt2 & "# ) group by pno1 order by pno1"
                     nofreerep = breakdep.Fields("m15ss1").Value
                     If breakdep.Fields("m15ss3").Value > 0 Then
                         If Int(breakdep.Fields("m15ss1").Value) <> breakdep.Fields("m15ss1").Value Then
-                            myform.MSHFlexGrid1.set_TextMatrix(sr, 9, Format(breakdep.Fields("m15ss3").Value, "########0.0"))
+                            myform.MSHFlexGrid1.set_TextMatrix(sr, 9, Format(breakdep.Fields("m15ss3").Value, "########0.00"))
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(sr, 9, breakdep.Fields("m15ss3").Value)
                         End If
@@ -801,7 +850,7 @@ p_Dt2 & "# ) group by pno1 order by pno1"
             CntRec = CntRec + 1
             If ncompany <> lcompany Then
 
-                If CntRec > 1 Then
+                If CntRec > 0 Then
 
                     myform.MSHFlexGrid1.Row = sr
                     myform.MSHFlexGrid1.Col = 1
