@@ -26,7 +26,7 @@ Partial Public Class ReportEssReport2Net
         Dim strInvcol As String = "PARTY,CODE"
         Dim strinvsize As String = "2500,800"
         Dim strinvpos As String = "1,1"
-        Dim strgroupquery As String = "Select distinct [group].groupname,[group].groupno from (partydetailrate left join product on partydetailrate.product=product.pno1)left join [group] on product.groupname=[group].groupname order by group.groupname"
+        Dim strgroupquery As String = "Select distinct [group].groupname,[group].groupno from (partydetailrate left join product on partydetailrate.product=product.pno1)left join [group] on product.groupname=[group].groupname order by [group].groupname"
         Dim strgroupcol As String = "GROUP,GNO"
         Dim strgroupsize As String = "2500,800"
         Dim strgrouppos As String = "1,1"
@@ -41,6 +41,8 @@ Partial Public Class ReportEssReport2Net
         Else
             ' Row -1 means the picker grid has no current row.
             If SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then
+                SK_FrmCusparty.Close()
+                dbTemp.Close()
                 Exit Function
             End If
             GrFlag = 0
@@ -125,6 +127,8 @@ Partial Public Class ReportEssReport2Net
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then
+                SK_FrmCusparty.Close()
+                dbTemp.Close()
                 Exit Function
             End If
             GrFlag = 0
