@@ -107,6 +107,38 @@ Public Class PurchaseReportsTests
                End Sub)
     End Sub
 
+    ''' <summary>The register grouped by invoice with company subtotals (and by supplier): each party's companies get their own heading and total.</summary>
+    <Fact>
+    Public Sub PartyWiseCreditNoteRegisterGroupedByCompanyTotalsEachCompanyOfEachParty()
+        Dim db As TestDb = NewDb()
+        AddCreditNotes(db)
+        db.Exec("insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('2', 102, 2, 0, 20, 'B', 12, 10, 0, 2.4);" &
+                "update creditdetail set rate2 = 8;")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   ' SUB TOTAL DIFFERENCE ticked (grid 4), then GROUP BY INVOICE: both parties return ACME CO's goods.
+                   AnswerSelection(4, 1)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#)
+                   Assert.Equal("ACME CO", win.Cell(win.FindRow(0, "BETA LABS") + 1, 0))
+                   ' AMT DIFF is (10 - 8) x quantity: ALPHA's 15 give 30, BETA's 6 give 12.
+                   Dim totals = Enumerable.Range(0, win.MSHFlexGrid1.Rows).Where(Function(r) win.Cell(r, 0).StartsWith("COMPANY TOTAL")).Select(Function(r) Row(win, r, 0, 5, 12)).ToArray()
+                   Assert.Equal({"COMPANY TOTAL : 2|15|30", "COMPANY TOTAL : 2|6|12"}, totals)
+                   ' GROUP BY SUPPLIER (Check1) as well: the same register.
+                   Answer(Of FrmCusparty)(Sub(f)
+                                              f.MSHFlexGrid4.set_TextMatrix(1, 1, "1")
+                                              f.Check1.Checked = True
+                                              f.cmdOK.PerformClick()
+                                          End Sub)
+                   AnswerSelection(2, 1)
+                   Dim win2 As New ReportWindow
+                   Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win2, db.ConnectionString, #5/1/2024#, #5/31/2024#)
+                   Assert.Equal("ACME CO", win2.Cell(win2.FindRow(0, "BETA LABS") + 1, 0))
+                   totals = Enumerable.Range(0, win2.MSHFlexGrid1.Rows).Where(Function(r) win2.Cell(r, 0).StartsWith("COMPANY TOTAL")).Select(Function(r) Row(win2, r, 0, 5, 12)).ToArray()
+                   Assert.Equal({"COMPANY TOTAL : 2|15|30", "COMPANY TOTAL : 2|6|12"}, totals)
+               End Sub)
+    End Sub
+
 
     <Fact>
     Public Sub CompanyWiseCreditNoteRegisterGroupsReturnsByProductCompany()
@@ -137,6 +169,35 @@ Public Class PurchaseReportsTests
                    ' ZINC TABS: 6 in cases of 4, weighing 6 x 0.2 (a Double, as Jet gives it).
                    Assert.Equal("ZINC TABS-103|CDT-2|6|60.00|9.00|7.20|6.00|1-2|1.2", Row(win, 10, 0, 2, 5, 7, 10, 11, 12, 13, 14))
                    Assert.Equal("GRAND TOTAL : 3|20|200.00|24.00|6.00", Row(win, 12, 0, 5, 7, 11, 12))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyWiseCreditNoteRegisterGroupedByPartyKeepsEachPartysRowsTogether()
+        Dim db As TestDb = NewDb()
+        AddCreditNotes(db)
+        db.Exec("insert into party(pcode, pname, accounttype) values(30, 'ZETA LTD', 5);" &
+                "insert into product(pno1, pno, pname, company, noofcase, weight) values(103, 'Z3', 'ZINC TABS', 30, 0, 0);" &
+                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('2', 102, 2, 0, 20, 'B', 12, 10, 0, 2.4);" &
+                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('1', 103, 6, 0, 60, 'F', 12, 10, 0, 7.2);" &
+                "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('2', 103, 3, 0, 30, 'F', 12, 10, 0, 3.6);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim names As String() = {"ACME CO", "ZETA LTD", "ALPHA PHARMA", "BETA LABS"}
+                   ' Grouped by party: ACME CO's returns by ALPHA PHARMA (2 lines) then by BETA LABS (2 lines), then ZETA LTD's.
+                   AnswerSelection()
+                   Sk_LoadCusparty("SALE RETURN,BREAKAGE,EXPIRED", 1)
+                   Call New ReportEssReport2Net().AS_Comp_WithoutINVGroup_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#, False, False, "4,9", "", False, True, "101,102,103", "", "ACME CO,ZETA LTD", "20,30")
+                   Dim totals = Enumerable.Range(0, win.MSHFlexGrid1.Rows).Where(Function(r) win.Cell(r, 0).StartsWith("PARTY TOTAL")).Select(Function(r) Row(win, r, 0, 2)).ToArray()
+                   Assert.Equal({"PARTY TOTAL : 2|15", "PARTY TOTAL : 2|6"}, totals)
+                   ' By note: each party's heading once under each company.
+                   AnswerSelection()
+                   Sk_LoadCusparty("SALE RETURN,BREAKAGE,EXPIRED", 1)
+                   Call New ReportEssReport2Net().AS_CompWiseCreditNoteRegister_INVGroup_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#, False, False, "4,9", "", False, True, "101,102,103", "", "20,30")
+                   Dim headings = Enumerable.Range(0, win.MSHFlexGrid1.Rows).Select(Function(r) win.Cell(r, 0)).Where(Function(t) names.Contains(t)).ToArray()
+                   Assert.Equal({"ACME CO", "ALPHA PHARMA", "BETA LABS", "ZETA LTD", "ALPHA PHARMA", "BETA LABS"}, headings)
+                   totals = Enumerable.Range(0, win.MSHFlexGrid1.Rows).Where(Function(r) win.Cell(r, 0).StartsWith("PARTY TOTAL")).Select(Function(r) Row(win, r, 0, 5)).ToArray()
+                   Assert.Equal({"PARTY TOTAL : 2|15", "PARTY TOTAL : 2|6"}, totals)
                End Sub)
     End Sub
 

@@ -162,7 +162,22 @@ Public Class StockReportsTests
                    Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_Fast_Main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP")
                    Assert.Equal("ZYDUS", win.Cell(6, 1))
                    Assert.Equal("ZINCOVIT", win.Cell(7, 1))
-                   Assert.Equal("96.00", win.Cell(win.FindRow(1, "GRAND TOTAL : 2"), 18))
+                   ' ZYDUS's single product gets its total too, and counts in the grand total.
+                   Assert.Equal("TOTAL : 1", win.Cell(8, 1))
+                   Assert.Equal("96.00", win.Cell(win.FindRow(1, "GRAND TOTAL : 3"), 18))
+
+                   ' CROCIN (4) of CIPLA comes after ZYDUS's ZINCOVIT (3) in the period's credits, and ASPIRIN has an expiry credit.
+                   db.Exec("insert into product(pno1, pname, groupname, company, pack1, pack2, producttype) values(4, 'CROCIN', 'TABLETS', 50, 10, 1, 'G');" &
+                           "insert into credit(creditno, creditdate, pcode) values('C3', '2024-05-20 00:00:00', 50);" &
+                           "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 3, 'Z1', 'B', 1, 0, 10);" &
+                           "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 4, 'K1', 'B', 2, 0, 24);" &
+                           "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 1, 'B1', 'E', 1, 0, 9);")
+                   AnswerDates(PeriodFrom, PeriodTo)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP")
+                   ' ASPIRIN: credit ex 2 (replacement) + 1 (credit note), 30.00 + 16.00 + 9.00.
+                   Assert.Equal({"ASPIRIN", "4", "3", "55.00"}, {1, 5, 6, 7}.Select(Function(c) win.Cell(3, c)).ToArray())
+                   Assert.Equal({"CROCIN", "2", "24.00"}, {1, 5, 7}.Select(Function(c) win.Cell(5, c)).ToArray())
                End Sub)
     End Sub
 
