@@ -262,9 +262,9 @@ Partial Public Class ReportEssReport2Net
             If SK_FrmCusparty.MSHFlexGrid4.Rows <> 1 Then
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                     If txtPCodeList = "" Then
-                        txtPCodeList = "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 4) & "'"
+                        txtPCodeList = "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
                     Else
-                        txtPCodeList = txtPCodeList & ",'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 4) & "'"
+                        txtPCodeList = txtPCodeList & ",'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
                     End If
                 Next
             End If
