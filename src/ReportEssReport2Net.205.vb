@@ -299,6 +299,7 @@ Partial Public Class ReportEssReport2Net
                         TotDrAmt = 0
                         TotCrAmt = 0
                         DayCount = 0
+                        CParty = ""
                         ' DayCount1 counts the non-"L" type headings in the day. DAY TOTAL
                         ' appears only when there are two or more.
                         If rs_CostMast.Fields("Type1").Value <> "L" Then DayCount1 = DayCount1 + 1
@@ -390,7 +391,8 @@ Partial Public Class ReportEssReport2Net
                 If DayCount > 1 Then
 
                     mrow = .MSHFlexGrid1.Rows
-                    .MSHFlexGrid1.Rows = mrow + 1
+                    If LTrim(RTrim(Type1)) <> "L" Then .MSHFlexGrid1.Rows = mrow + 1
+                    If LTrim(RTrim(Type1)) = "L" Then mrow = mrow - 1
                     If LTrim(RTrim(Type1)) = "L" Then
                         .MSHFlexGrid1.set_TextMatrix(mrow, 1, "TOTAL : ")
                     Else
