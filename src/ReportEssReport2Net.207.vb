@@ -64,7 +64,7 @@ Partial Public Class ReportEssReport2Net
 			Dim ci As String
 			Dim arycum() As Object
 			Dim arycum1() As Object
-			Do While cM < CD
+			Do While DateDiff(DateInterval.Month, cM, CD) >= 0
 				colm = Format(cM, "MMM yy")
 
 				cmno = .MSHFlexGrid1.get_Cols()
