@@ -184,6 +184,7 @@ Partial Public Class ReportEssReport2Net
                                         amt = MRS1.Fields("amt").Value
                                     End If
                                 End If
+                                MRS1.Close()
                             End If
                         End If
                     End If
@@ -209,7 +210,7 @@ Partial Public Class ReportEssReport2Net
                         .MSHFlexGrid1.set_TextMatrix(W, P, VB.Format$(instAmt, "##########0.00")) : P = P + 1
                         .MSHFlexGrid1.set_TextMatrix(W, P, VB.Format$(bal1, "##########0.00")) : P = P + 1
                         RECAMT = RECAMT + MRS.Fields("GROSS").Value
-                        amt2 = amt2 + (MRS.Fields("gross").Value - MRS.Fields("paid").Value)
+                        amt2 = amt2 + MRS.Fields("paid").Value
                         tot = tot + amt1
                         totInst = totInst + instAmt
                         totDue = totDue + bal1
