@@ -78,23 +78,23 @@ Partial Public Class ReportEssReport2Net
                     duedate = rsdas.Fields("mdate").Value
                     rsdas.MoveNext()
                 Loop
-
-                ' The last period runs from the last repayment to the cut-off date.
-                difdate = DateDiff("d", CDate(duedate), CDate(cdt2))
-                PINTEREST = (P_Amt * in_rate * (difdate / 365)) / 100
-                ' The principal is kept before the final interest is added, so the total does not
-                ' count that interest twice.
-                P_Amt_Old = P_Amt
-                If INTEREST_TYPE = 1 Then P_Amt = P_Amt Else P_Amt = P_Amt + PINTEREST
-                In_ter = In_ter + PINTEREST
             End If
+
+            ' The last period runs from the last repayment, or the due date, to the cut-off date.
+            difdate = DateDiff("d", CDate(duedate), CDate(cdt2))
+            PINTEREST = (P_Amt * in_rate * (difdate / 365)) / 100
+            ' The principal is kept before the final interest is added, so the total does not
+            ' count that interest twice.
+            P_Amt_Old = P_Amt
+            If INTEREST_TYPE = 1 Then P_Amt = P_Amt Else P_Amt = P_Amt + PINTEREST
+            In_ter = In_ter + PINTEREST
             If Not IsNothing(rsdas) Then
                 If rsdas.State = 1 Then rsdas.Close()
                 rsdas = Nothing
             End If
             I_amt = In_ter
             Dim v_incal As Double : v_incal = In_ter
-            R_amt = v_incal + P_Amt_Old
+            If INTEREST_TYPE = 1 Then R_amt = v_incal + P_Amt_Old Else R_amt = P_Amt
         Else
             difdate = DateDiff("d", CDate(duedate), CDate(cdt2))
             If INTEREST_TYPE = 1 Then
