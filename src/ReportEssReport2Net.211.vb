@@ -146,6 +146,7 @@ Partial Public Class ReportEssReport2Net
                 ps = pmsSetProcess("Please Wait !!! Preparing Report.....", MsgString)
             ElseIf pmsProcessStatus(ps, "") Then
                 pmsCloseProcess(ps)
+                rs_Ledger.Close()
                 Cn.Close()
                 Exit Sub
             End If
@@ -233,6 +234,7 @@ Partial Public Class ReportEssReport2Net
 
 
                             End If
+                            rs_due.Close()
                         End If
                     End If
                 End If
@@ -323,6 +325,7 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1 : ROW = ROW + 1
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(ps)
+        rs_Ledger.Close()
         If Cn.State = 1 Then Cn.Close()
     End Sub
 End Class
