@@ -158,7 +158,7 @@ Partial Public Class ReportEssReport2Net
             DispRecord(DispStack, 3) = FromDate
             DispRecord(DispStack, 4) = ToDate
             DispRecord(DispStack, 5) = CStr(ReportFromDate)
-            DispRecord(DispStack, 6) = CStr(ReportFromDate)
+            DispRecord(DispStack, 6) = CStr(EndDate)
             DispRecord(DispStack, 7) = CStr(Invtypeall)
             DispRecord(DispStack, 8) = NOPart
             DispRecord(DispStack, 9) = CStr(substringd)
