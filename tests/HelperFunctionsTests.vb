@@ -267,7 +267,9 @@ Public Class HelperFunctionsTests
     Public Sub SaleBillInterestRunsFromTheDueDateAndStepsAtEachPayment()
         Dim db As New TestDb
         db.Exec("insert into adjustvalue(tono, totype, type, fromno, amount) values('S1', 'Distribution', 15, 'M1', 4000);" &
-                "insert into money(mno, mdate) values('M1', '2024-06-13 00:00:00');")
+                "insert into money(mno, mdate) values('M1', '2024-06-13 00:00:00');" &
+                "insert into adjustvalue(tono, totype, type, fromno, amount) values('S3', 'Distribution', 15, 'M3', 4000);" &
+                "insert into money(mno, mdate) values('M3', '2024-03-20 00:00:00');")
         Ui.Run(Sub()
                    Dim r As New ReportEssReport2Net
                    Dim cs As String = db.ConnectionString
@@ -276,6 +278,10 @@ Public Class HelperFunctionsTests
                    ' No payment: simple 73 days = 240.00; compound 25% for 365 days = 2500.00.
                    Assert.Equal("10240::240.00", r.nk_ReturnInterenst("S2", #6/13/2024#, #4/1/2024#, 10000, 12, 1, 0, cs))
                    Assert.Equal("12500::2500.00", r.nk_ReturnInterenst("S2", #4/1/2025#, #4/1/2024#, 10000, 25, 2, 0, cs))
+                   ' Compound: 500.00 to the payment goes into the principal once, 6500.00 then earns 325.00.
+                   Assert.Equal("6825::825.00", r.nk_ReturnInterenst("S1", #8/25/2024#, #4/1/2024#, 10000, 25, 2, 0, cs))
+                   ' S3 was paid in part before its due date: the 6000.00 left earns 144.00 over 73 days.
+                   Assert.Equal("6144::144.00", r.nk_ReturnInterenst("S3", #6/13/2024#, #4/1/2024#, 6000, 12, 1, 0, cs))
                End Sub)
     End Sub
 
@@ -378,6 +384,40 @@ Public Class HelperFunctionsTests
                    Assert.Equal("S1|11/05/24|ALPHA MEDICALS|MAIN ROAD|PUNE|110.00|0.00|0.00|110.00|1|6.00", String.Join("|", Enumerable.Range(0, 11).Select(Function(c) grid.TextMatrix(5, c))))
                    Assert.Equal("AMOXY 250|20|12|||8", String.Join("|", Enumerable.Range(0, 6).Select(Function(c) grid.TextMatrix(26, c))))
                    Assert.Equal("AMOXY 250|12.00|10|2|0|12|1|6|110.00", String.Join("|", Enumerable.Range(0, 9).Select(Function(c) grid.TextMatrix(30, c))))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CombinedSalesmanReportLeavesOutDeliveredProductsAndOtherBillsReturns()
+        Dim db As New TestDb
+        ' Load 5 gives ACECLO 5 (all sold on S1) and AMOXY 20 (10 sold). S1 and S2 each have a
+        ' return of status F; S2 is not a bill of the load.
+        db.Exec("insert into party(pcode, pname) values(3, 'RAMESH');" &
+                "insert into party(pcode, pname) values(10, 'ALPHA MEDICALS');" &
+                "insert into product(pno1, pname, noofcase, weight) values(1, 'AMOXY 250', 12, 0.5);" &
+                "insert into product(pno1, pname, noofcase, weight) values(2, 'ACECLO 100', 10, 0.1);" &
+                "insert into companyorder(sno, date, fromdate, todate, salespersonno) values('5', '2024-05-10 00:00:00', '2024-05-10 00:00:00', '2024-05-12 00:00:00', 3);" &
+                "insert into companyorderdetail(sno, pno1, quantity, free) values('5', 1, 20, 0);" &
+                "insert into companyorderdetail(sno, pno1, quantity, free) values('5', 2, 5, 0);" &
+                "insert into companyorderbilldetails(invno, sno, type) values('S1', '5', 'SALE');" &
+                "insert into sale(invno, invdate, pcode, salespersonno, invoicetype, gross, total, paid, cmrprpl) values('S1', '2024-05-11 00:00:00', 10, 3, 1, 160, 150, 0, 0);" &
+                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, amount, netamount, mrp) values('S1', 1, 10, 0, 0, 100, 110, 12);" &
+                "insert into saledetail(invno, pno1, quantity, freequantity, repqty, amount, netamount, mrp) values('S1', 2, 5, 0, 0, 50, 50, 10);" &
+                "insert into sale(invno, invdate, pcode, salespersonno, invoicetype, gross, total, paid, cmrprpl) values('S2', '2024-05-20 00:00:00', 10, 3, 1, 500, 500, 0, 0);" &
+                "insert into salesreturndetail(creditno, pno1, quantity, quantityfree, amount, taxamount, discount, mrp, status) values('S1', 1, 2, 0, 20, 0, 0, 12, 'F');" &
+                "insert into salesreturndetail(creditno, pno1, quantity, quantityfree, amount, taxamount, discount, mrp, status) values('S2', 1, 5, 0, 50, 0, 0, 12, 'F');")
+        Ui.Run(Sub()
+                   Dim grid As New AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+                   grid.Cols = 11
+                   grid.Rows = 1
+                   Call New ReportEssReport2Net().Sk_SalesmanSaleReportCombined_250310(db.ConnectionString, grid, "5", "05/01/2024", "05/31/2024", 1, Nothing, 1)
+                   ' The returns' status total counts S1's return only, as the returns listed above it.
+                   Dim returnsTotal As Integer = Enumerable.Range(0, grid.Rows).Last(Function(r) grid.TextMatrix(r, 0) = "TOTAL : ")
+                   Assert.Equal("S:20.00", grid.TextMatrix(returnsTotal, 4))
+                   Assert.Equal("20.00", grid.TextMatrix(returnsTotal, 8))
+                   ' ACECLO, all delivered, gives its row to AMOXY.
+                   Dim notDelivered As Integer = Enumerable.Range(0, grid.Rows).First(Function(r) grid.TextMatrix(r, 0) = "PRODUCT NOT DELIVERED")
+                   Assert.Equal("AMOXY 250|20|10|||10", String.Join("|", Enumerable.Range(0, 6).Select(Function(c) grid.TextMatrix(notDelivered + 1, c))))
                End Sub)
     End Sub
 

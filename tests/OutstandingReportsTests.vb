@@ -249,6 +249,37 @@ Public Class OutstandingReportsTests
                    ' BETA's opening balance due 21/05 (its query takes duedate<>null, Jet's Is Not Null): 365 at 10% for 10 days.
                    Assert.Equal("1.00", win2.Cell(win2.FindRow(0, "O-DIST-1"), 10))
                    Assert.Equal("49.40", win2.Cell(win2.FindRow(2, "GRAND TOTAL : 4"), 10))
+
+                   ' DELTA DRUGS: an opening balance with an opening receipt 10 days before its due date
+                   ' (no interest before the due date: 265 for the 10 days to 31/05), bill 7 overpaid
+                   ' on 11/05 (its interest stays 2.40) and bill 6 half paid before its due date (365
+                   ' for the 21 days from 10/05).
+                   db.Exec("insert into party(pcode, pname, address1, city, accounttype, interestrate) values(11, 'DELTA DRUGS', 'MG ROAD', 'SATARA', 1, 12);" &
+                           "insert into openingbalance(no1, date, duedate, dramount, paid, pcode) values('OB9', '2024-03-31 00:00:00', '2024-05-21 00:00:00', 365, 0, 11);" &
+                           "insert into adjustvalue(tono, totype, type, fromno, amount) values('OB9', 'Opening', 15, 'M9', 100);" &
+                           "insert into money(mno, mdate) values('M9', '2024-05-11 00:00:00');" &
+                           "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('7', '2024-04-01 00:00:00', '2024-05-01 00:00:00', 11, 730, 0, 0);" &
+                           "insert into adjustvalue(tono, totype, type, fromno, amount) values('7', 'Distribution', 15, 'M7', 800);" &
+                           "insert into money(mno, mdate) values('M7', '2024-05-11 00:00:00');" &
+                           "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('6', '2024-04-10 00:00:00', '2024-05-10 00:00:00', 11, 730, 365, 0);" &
+                           "insert into adjustvalue(tono, totype, type, fromno, amount) values('6', 'Distribution', 15, 'M6', 365);" &
+                           "insert into money(mno, mdate) values('M6', '2024-05-05 00:00:00');" &
+                           "insert into moneydetail(mno, mdate, pcode, acctype, cramount, dramount) values('M6', '2024-05-05 00:00:00', 11, 'Cr', 365, 0);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 3, 3, 1, 4, 1)
+                   Dim win3 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_DueDate_Main(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("0.87", win3.Cell(win3.FindRow(0, "O-DIST-OB9") + 3, 10))
+                   Assert.Equal("2.40", win3.Cell(win3.FindRow(0, "7") + 2, 10))
+                   Assert.Equal("2.52", win3.Cell(win3.FindRow(0, "6") + 2, 10))
+                   Assert.Equal("5.79", win3.Cell(win3.FindRow(2, "PARTY TOTAL : 3"), 10))
+                   ' The summary's PAID total adds what was paid.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 3, 3, 1, 4, 2)
+                   Dim win4 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_DueDate_Main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("2.52", win4.Cell(win4.FindRow(0, "6"), 7))
+                   Assert.Equal("365.00", win4.Cell(win4.FindRow(2, "TOTAL : 2"), 4))
                End Sub)
     End Sub
 
@@ -274,6 +305,8 @@ Public Class OutstandingReportsTests
                    Dim result = New ReportEssReport2Net().NK_interest_PURCHASE_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(1, result("1"))
                    Assert.Equal("COMPANY WISE DUE DATE INTEREST|PMS|5", DispRecord(1, 0))
+                   Assert.Equal(CStr(#5/1/2024#), DispRecord(1, 5))
+                   Assert.Equal(CStr(#5/31/2024#), DispRecord(1, 6))
                    Assert.Equal("ZETA LABS", win.Cell(2, 2))
                    Assert.Equal("MUMBAI", win.Cell(4, 2))
                    ' 3650 at 12% for the 30 days from 01/05 to 31/05 is 36.00; 730 for 10 days is 2.40.

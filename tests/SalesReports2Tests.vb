@@ -396,6 +396,13 @@ Public Class SalesReports2Tests
                    Assert.Equal("TABLET", win.Cell(1, 0))
                    Assert.Equal(-1, win.FindRow(0, "CROCIN"))
                    Assert.Equal("80.00", win.Cell(win.FindRow(0, "GRAND TOTAL : 1"), 9))
+
+                   ' Group Wise with no group ticked takes every group.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(3, 4)
+                   Call New ReportEssReport2Net().MR_SPProdcutwise_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.NotEqual(-1, win.FindRow(0, "SYRUP"))
+                   Assert.NotEqual(-1, win.FindRow(0, "TABLET"))
                End Sub)
     End Sub
 
