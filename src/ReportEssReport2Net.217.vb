@@ -127,6 +127,7 @@ Partial Public Class ReportEssReport2Net
         While (I <= myform.MSHFlexGrid1.Rows - 1)
             If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...") = True Then
                 JK_CloseProgressbar()
+                If rs.state = 1 Then rs.Close()
                 cndb.Close()
                 Exit Function
             End If
