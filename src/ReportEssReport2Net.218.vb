@@ -143,7 +143,7 @@ Partial Public Class ReportEssReport2Net
             If DistCondStr <> "" And DistrictCondtition <> "" Then
                 SqlStr = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from ((emi left join emidetail on emi.emino=emidetail.emino)left join party on emi.pcode=party.pcode)" & _
                       "left join district on party.partydistrict=district.districtno where emidetail.emimonth " & _
-                      "BETWEEN # " & DateString & "# and # " & DateString3 & " # and district.districtname in (" & DistCondStr & ") " & DistrictCondtition & " order by partyname "
+                      "BETWEEN # " & DateString & "# and # " & DateString3 & " # and (district.districtname in (" & DistCondStr & ") " & DistrictCondtition & ") order by partyname "
             ElseIf DistCondStr <> "" And DistrictCondtition = "" Then
                 SqlStr = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from ((emi left join emidetail on emi.emino=emidetail.emino)left join party on emi.pcode=party.pcode)" & _
                      "left join district on party.partydistrict=district.districtno where emidetail.emimonth " & _
@@ -197,6 +197,7 @@ Partial Public Class ReportEssReport2Net
         End If
         If PcodeList = "" Then
             MsgBox("No Party Found!!, Exiting...")
+            Conn.Close()
             Exit Function
         End If
         ' Check1 on the party dialog chooses the detail letter (1) over the summary (0), so it has
