@@ -44,7 +44,7 @@ Partial Public Class ReportEssReport2Net
         r_Rs = Nothing
         r_Rs = New ADODB.Recordset
         r_Rs.Open(sqlstring, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : cn.Close() : Exit Sub
+        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : r_Rs.Close() : cn.Close() : Exit Sub
         curpartyname = ""
         lastpartyname = ""
         nxtpartyname = ""
@@ -55,7 +55,7 @@ Partial Public Class ReportEssReport2Net
         nxtemino = 0
         crow = 1
         Do While Not r_Rs.EOF
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : cn.Close() : Exit Sub
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : r_Rs.Close() : cn.Close() : Exit Sub
             nxtpartyname = r_Rs.Fields("partyname").Value
             If nxtpartyname <> prevpartyname Then
                 If grpcnt > 1 Then
