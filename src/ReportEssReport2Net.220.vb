@@ -93,6 +93,8 @@ Partial Public Class ReportEssReport2Net
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...",
               0, 0, "", -1) = True Then
             JK_CloseProgressbar()
+            If (Rs.State = ADODB.ObjectStateEnum.adStateOpen) Then Rs.Close()
+            If (Rs2.State = ADODB.ObjectStateEnum.adStateOpen) Then Rs2.Close()
             bCn.Close()
             Exit Sub
         End If
@@ -111,6 +113,8 @@ Partial Public Class ReportEssReport2Net
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...",
                   0, 0, "", -1) = True Then
                 JK_CloseProgressbar()
+                If (Rs.State = ADODB.ObjectStateEnum.adStateOpen) Then Rs.Close()
+                If (Rs2.State = ADODB.ObjectStateEnum.adStateOpen) Then Rs2.Close()
                 bCn.Close()
                 Exit Sub
             End If
@@ -122,7 +126,8 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Rs.Fields("mobileno").Value) : i = i + 1
             myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Format(Rs.Fields("TOTEMIAMT").Value, "########0.00")) : i = i + 1
             EmiAmt = EmiAmt + Val(Rs.Fields("TOTEMIAMT").Value.ToString) : TotEmiAmt = TotEmiAmt + Val(Rs.Fields("TOTEMIAMT").Value.ToString)
-            myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Format(Rs.Fields("TOTDUEAMT").Value, "########0.00")) : i = i + 2
+            myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Format(Rs.Fields("TOTDUEAMT").Value, "########0.00")) : i = i + 1
+            myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Format(Rs.Fields("TOTPAID").Value, "########0.00")) : i = i + 1
             DueAmt = DueAmt + Val(Rs.Fields("TOTDUEAMT").Value.ToString) : TotDueAmt = TotDueAmt + Val(Rs.Fields("TOTDUEAMT").Value.ToString)
             If Rs2.State = ADODB.ObjectStateEnum.adStateOpen Then
                 If Rs2.RecordCount > 0 Then
@@ -130,8 +135,11 @@ Partial Public Class ReportEssReport2Net
                     If Rs2.RecordCount > 0 Then
                         myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Rs2.Fields("EMICOUNT").Value) : i = i + 1
                         myform.MSHFlexGrid1.set_TextMatrix(startrow, i, Format(Rs2.Fields("TOTDUE").Value, "########0.00")) : i = i + 1
-                        PrevDueAmt = PrevDueAmt + Val(Rs2.Fields("TOTDUE").Value.ToString)
-                        TotPrevDueAmt = TotPrevDueAmt + Val(Rs2.Fields("TOTDUE").Value.ToString)
+                        If InStr(newname1, "," & Rs.Fields("pcode").Value & ",") = 0 Then
+                            PrevDueAmt = PrevDueAmt + Val(Rs2.Fields("TOTDUE").Value.ToString)
+                            TotPrevDueAmt = TotPrevDueAmt + Val(Rs2.Fields("TOTDUE").Value.ToString)
+                            newname1 = newname1 & "," & Rs.Fields("pcode").Value & ","
+                        End If
                     End If
                     Rs2.Filter = ADODB.FilterGroupEnum.adFilterNone
                 End If
