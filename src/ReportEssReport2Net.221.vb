@@ -88,6 +88,7 @@ Partial Public Class ReportEssReport2Net
 
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_CloseProgressbar()
+            If rsmrreg.State = 1 Then rsmrreg.Close()
             tcon.Close()
             Exit Sub
         End If
@@ -118,6 +119,7 @@ Partial Public Class ReportEssReport2Net
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_CloseProgressbar()
+                If rsmrreg.State = 1 Then rsmrreg.Close()
                 tcon.Close()
                 Exit Sub
             End If
@@ -149,7 +151,7 @@ Partial Public Class ReportEssReport2Net
                     myform.MSHFlexGrid1.Row = RowNo
                     myform.MSHFlexGrid1.Col = 1
                     myform.MSHFlexGrid1.CellFontBold = True
-                    myform.MSHFlexGrid1.set_TextMatrix(RowNo, 1, "HQTR Total " & Val(ekgtotb))
+                    myform.MSHFlexGrid1.set_TextMatrix(RowNo, 1, "HQTR Total " & Val(ekgtotc))
 
 
                     myform.MSHFlexGrid1.Row = RowNo
@@ -291,6 +293,7 @@ Partial Public Class ReportEssReport2Net
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_CloseProgressbar()
+                If rsmrreg.State = 1 Then rsmrreg.Close()
                 tcon.Close()
                 Exit Sub
             End If
@@ -329,7 +332,7 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.Row = RowNo
             myform.MSHFlexGrid1.Col = 1
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-            myform.MSHFlexGrid1.set_TextMatrix(RowNo, 1, "HQTR Total : " & Val(ekgtotb))
+            myform.MSHFlexGrid1.set_TextMatrix(RowNo, 1, "HQTR Total : " & Val(ekgtotc))
 
 
             myform.MSHFlexGrid1.Row = RowNo
