@@ -96,7 +96,7 @@ Partial Public Class ReportEssReport2Net
         rs1 = New Recordset
         rs1.Open(SQLstring, cn1, 3, -1)
 
-        If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : cn1.Close() : GoTo EndProcess
+        If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : rs1.Close() : cn1.Close() : GoTo EndProcess
 
         partyname = ""
         retcol = ""
@@ -110,7 +110,7 @@ Partial Public Class ReportEssReport2Net
 
         Do While rs1.EOF = False
 
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : cn1.Close() : Exit Sub
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : rs1.Close() : cn1.Close() : Exit Sub
             districtname = rs1.Fields("DISTRICTNAME").Value
 
             If districtname <> districtprevstatus Then
@@ -206,7 +206,7 @@ Partial Public Class ReportEssReport2Net
 
             District_Tot_Count = District_Tot_Count + 1
 
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : cn1.Close() : Exit Sub
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : rs1.Close() : cn1.Close() : Exit Sub
             gtotcount = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
