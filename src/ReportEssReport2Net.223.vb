@@ -100,6 +100,8 @@ Partial Public Class ReportEssReport2Net
         rsemi1.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
+            If rsemi.State = 1 Then rsemi.Close()
+            If rsemi1.State = 1 Then rsemi1.Close()
             oconn.Close()
             Exit Sub
         End If
@@ -118,6 +120,8 @@ Partial Public Class ReportEssReport2Net
         rsemi.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
+            If rsemi.State = 1 Then rsemi.Close()
+            If rsemi1.State = 1 Then rsemi1.Close()
             oconn.Close()
             Exit Sub
         End If
@@ -131,6 +135,8 @@ Partial Public Class ReportEssReport2Net
         While Not rsemi.EOF
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_Modprogress.JK_CloseProgressbar()
+                If rsemi.State = 1 Then rsemi.Close()
+                If rsemi1.State = 1 Then rsemi1.Close()
                 oconn.Close()
                 Exit Sub
             End If
@@ -185,24 +191,31 @@ Partial Public Class ReportEssReport2Net
             GTotalemicount = GTotalemicount + Val(rsemi.Fields("TOTEMIAMT").Value.ToString)
             GTotalEmi1 = GTotalEmi1 + Val(rsemi.Fields("TOTEMIAMT").Value.ToString)
             myform.MSHFlexGrid1.set_TextMatrix(j, i, Format(rsemi.Fields("TOTDUEAMT").Value, "########0.00"))
-            i = i + 2
+            i = i + 1
+            myform.MSHFlexGrid1.set_TextMatrix(j, i, Format(rsemi.Fields("TOTPAID").Value, "########0.00"))
+            i = i + 1
             GTotalColl = GTotalColl + Val(rsemi.Fields("TOTDUEAMT").Value.ToString)
             GTotalColl1 = GTotalColl1 + Val(rsemi.Fields("TOTDUEAMT").Value.ToString)
             If rsemi1.State = 1 Then
                 If rsemi1.RecordCount > 0 Then
-                    rsemi1.Filter = "PCODE=" & rsemi.Fields("pcode").Value & " and DISTRICTNAME='" & rsemi.Fields("DISTRICTNAME").Value & "'"
+                    rsemi1.Filter = "PCODE=" & rsemi.Fields("pcode").Value & " and DISTRICTNAME='" & Replace(rsemi.Fields("DISTRICTNAME").Value.ToString, "'", "''") & "'"
                     If rsemi1.RecordCount > 0 Then
                         myform.MSHFlexGrid1.set_TextMatrix(j, i, rsemi1.Fields("EMICOUNT").Value)
                         i = i + 1
                         myform.MSHFlexGrid1.set_TextMatrix(j, i, Format(rsemi1.Fields("TOTDUE").Value, "########0.00"))
-                        GTotalLoan = GTotalLoan + Val(rsemi1.Fields("TOTDUE").Value.ToString)
-                        GTotalLoan1 = GTotalLoan1 + Val(rsemi1.Fields("TOTDUE").Value.ToString)
+                        If InStr(tempPcode, "," & rsemi.Fields("pcode").Value & ",") = 0 Then
+                            GTotalLoan = GTotalLoan + Val(rsemi1.Fields("TOTDUE").Value.ToString)
+                            GTotalLoan1 = GTotalLoan1 + Val(rsemi1.Fields("TOTDUE").Value.ToString)
+                            tempPcode = tempPcode & "," & rsemi.Fields("pcode").Value & ","
+                        End If
                     End If
                     rsemi1.Filter = ADODB.FilterGroupEnum.adFilterNone
                 End If
             End If
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_Modprogress.JK_CloseProgressbar()
+                If rsemi.State = 1 Then rsemi.Close()
+                If rsemi1.State = 1 Then rsemi1.Close()
                 oconn.Close()
                 Exit Sub
             End If
