@@ -199,9 +199,6 @@ Partial Public Class ReportEssReport2Net
                 myform.MSHFlexGrid1.Col = 1
                 myform.MSHFlexGrid1.CellBackColor = Color.Yellow
                 myform.MSHFlexGrid1.set_TextMatrix(xaxis, 1, RsRepOrder.Fields("partyname").Value)
-                ' The due day comes from the party's first record and is reused for every
-                ' instalment of that party.
-                dueday = RsRepOrder.Fields("emiduedateday").Value
                 xaxis = myform.MSHFlexGrid1.rows
                 myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
             End If
@@ -230,7 +227,9 @@ Partial Public Class ReportEssReport2Net
             SR = SR + 1
             myform.MSHFlexGrid1.set_TextMatrix(xaxis, SR, RsRepOrder.Fields("monthno").Value)
             SR = SR + 1
-            ' The due day is followed by the instalment month, for example "5 Mar 24".
+            ' The due day of the row's own loan is followed by the instalment month, for example
+            ' "5 Mar 24".
+            dueday = RsRepOrder.Fields("emiduedateday").Value
             myform.MSHFlexGrid1.set_TextMatrix(xaxis, SR, dueday & " " & Format(CDate(RsRepOrder.Fields("emimonth").Value), "MMM yy"))
             SR = SR + 1
             myform.MSHFlexGrid1.set_TextMatrix(xaxis, SR, Format(RsRepOrder.Fields("emiamount").Value, "########0.00")) : SR = SR + 1
@@ -269,6 +268,7 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_TextMatrix(xaxis, 9, Format(gtotal, "########0.00"))
         xaxis = myform.MSHFlexGrid1.rows
         myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
+        RsRepOrder.Close()
         CN.Close()
     End Function
 End Class
