@@ -176,6 +176,7 @@ Partial Public Class ReportEssReport2Net
             Else
                 If pmsProcessStatus(iRetBarNo, "") Then
                     pmsCloseProcess(iRetBarNo)
+                    If rspcm.State = ADODB.ObjectStateEnum.adStateOpen Then rspcm.Close()
                     cn.Close()
                     Exit Sub
                 End If
@@ -187,6 +188,12 @@ Partial Public Class ReportEssReport2Net
             ' Quotes are doubled so that a district name containing an apostrophe stays a valid
             ' SQL literal.
             rspty.Open("select * from district where district.districtname='" & Replace(rspcm.Fields("dstring").Value.ToString, "'", "''") & "'", cn, 3, -1)
+            ' A name with no district row is skipped, so it does not list the previous district again.
+            If rspty.RecordCount = 0 Then
+                rspty.Close()
+                rspcm.MoveNext()
+                Continue Do
+            End If
             vsptno = rspty.Fields("districtno").Value
 
             rsparty = Nothing
@@ -267,12 +274,9 @@ Partial Public Class ReportEssReport2Net
                 If vpcode = 2 Then
                     rspcmPurchase = Nothing
                     rspcmPurchase = New ADODB.Recordset
-                    ' The date literal is built from fixed character positions of the date's
-                    ' string form: characters 4-5, then 1-2, then 7-10. This gives month-day-year
-                    ' only when the culture prints dates as dd/MM/yyyy with two-digit day and
-                    ' month. For example, "05/03/2021" becomes #03-05-2021#. The same pattern is
-                    ' used in every query below.
-                    rspcmPurchase.Open("select sum(purchase.invamt) as puractot from purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, 3, -1)
+                    ' The date literal is written month first whatever the culture, so 5 March
+                    ' 2021 becomes #03/05/2021#. The same pattern is used in every query below.
+                    rspcmPurchase.Open("select sum(purchase.invamt) as puractot from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, 3, -1)
                     If IsDBNull(rspcmPurchase.Fields("puractot").Value) = False Then
                         ccAmt1 = ccAmt1 + rspcmPurchase.Fields("puractot").Value
                         PartyBalance = PartyBalance + rspcmPurchase.Fields("puractot").Value
@@ -285,7 +289,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmTransferIn = Nothing
                     rspcmTransferIn = New ADODB.Recordset
-                    rspcmTransferIn.Open("select sum(transferin.invamt) as puractot from " & vyear & ".transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true ", cn, 3, -1)
+                    rspcmTransferIn.Open("select sum(transferin.invamt) as puractot from transferin where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true ", cn, 3, -1)
                     If IsDBNull(rspcmTransferIn.Fields("puractot").Value) = False Then
                         ccAmt1 = ccAmt1 + rspcmTransferIn.Fields("puractot").Value
                         PartyBalance = PartyBalance + rspcmTransferIn.Fields("puractot").Value
@@ -300,7 +304,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmCredit = Nothing
                     rspcmCredit = New ADODB.Recordset
-                    rspcmCredit.Open("select sum(credit.amount - credit.lessdiscount) as puractot from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true", cn, 3, -1)
+                    rspcmCredit.Open("select sum(credit.amount - credit.lessdiscount) as puractot from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true", cn, 3, -1)
 
                     If IsDBNull(rspcmCredit.Fields("puractot").Value) = False Then
                         ccAmt1 = ccAmt1 + rspcmCredit.Fields("puractot").Value
@@ -315,7 +319,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmSaleP = Nothing
                     rspcmSaleP = New ADODB.Recordset
-                    rspcmSaleP.Open("select sum(sale.total - sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, 3, -1)
+                    rspcmSaleP.Open("select sum(sale.total - sale.prodwisediscount) as saleactot from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, 3, -1)
 
                     If IsDBNull(rspcmSaleP.Fields("saleactot").Value) = False Then
                         ocldAmt = ocldAmt + rspcmSaleP.Fields("saleactot").Value
@@ -329,7 +333,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmWSaleP = Nothing
                     rspcmWSaleP = New ADODB.Recordset
-                    rspcmWSaleP.Open("select sum(wholesale.total - wholesale.prodwisediscount) as saleactot from wholesale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, 3, -1)
+                    rspcmWSaleP.Open("select sum(wholesale.total - wholesale.prodwisediscount) as saleactot from wholesale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, 3, -1)
 
                     If IsDBNull(rspcmWSaleP.Fields("saleactot").Value) = False Then
                         ocldAmt = ocldAmt + rspcmWSaleP.Fields("saleactot").Value
@@ -343,7 +347,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmTransferOut = Nothing
                     rspcmTransferOut = New ADODB.Recordset
-                    rspcmTransferOut.Open("select sum(transferout.total - transferout.prodwisediscount) as saleactot from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true ", cn, 3, -1)
+                    rspcmTransferOut.Open("select sum(transferout.total - transferout.prodwisediscount) as saleactot from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true ", cn, 3, -1)
 
                     If IsDBNull(rspcmTransferOut.Fields("saleactot").Value) = False Then
                         ocldAmt = ocldAmt + rspcmTransferOut.Fields("saleactot").Value
@@ -358,7 +362,7 @@ Partial Public Class ReportEssReport2Net
 
                     rspcmDebit = Nothing
                     rspcmDebit = New ADODB.Recordset
-                    rspcmDebit.Open("select sum(debit.gross) as saleactot from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true", cn, 3, -1)
+                    rspcmDebit.Open("select sum(debit.gross) as saleactot from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true", cn, 3, -1)
 
                     If IsDBNull(rspcmDebit.Fields("saleactot").Value) = False Then
                         ocldAmt = ocldAmt + rspcmDebit.Fields("saleactot").Value
@@ -480,63 +484,63 @@ Partial Public Class ReportEssReport2Net
                 ' detail dramount add to the debit column. Purchase and transfer-in invamt,
                 ' credit-note gross, and detail cramount add to the credit column. Only the
                 ' transfer, credit and debit tables are limited to postinginaccount = true.
-                rspcmSale.Open("select sum(sale.gross) as saletot from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmSale.Open("select sum(sale.gross) as saletot from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspcmWsale = Nothing
                 rspcmWsale = New ADODB.Recordset
-                rspcmWsale.Open("select sum(wholesale.gross) as saletot from wholesale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmWsale.Open("select sum(wholesale.gross) as saletot from wholesale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspcmTrout = Nothing
                 rspcmTrout = New ADODB.Recordset
-                rspcmTrout.Open("select sum(transferout.gross) as saletot from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmTrout.Open("select sum(transferout.gross) as saletot from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspMfrom = Nothing
                 rspMfrom = New ADODB.Recordset
-                rspMfrom.Open("select sum(moneydetail.cramount) as mtotfrom from moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspMfrom.Open("select sum(moneydetail.cramount) as mtotfrom from moneydetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspMto = Nothing
                 rspMto = New ADODB.Recordset
-                rspMto.Open("select sum(moneydetail.dramount) as mtotto from moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspMto.Open("select sum(moneydetail.dramount) as mtotto from moneydetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
                 rspcmPurchase = Nothing
                 rspcmPurchase = New ADODB.Recordset
                 ' rspcmPurchase is reused here for the voucher credit total. Any earlier use in
                 ' the pcode 2 block has already closed it.
-                rspcmPurchase.Open("select sum(voucherdetail.cramount) as mtotfrom from voucherdetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmPurchase.Open("select sum(voucherdetail.cramount) as mtotfrom from voucherdetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
                 rspVto = Nothing
                 rspVto = New ADODB.Recordset
-                rspVto.Open("select sum(voucherdetail.dramount) as mtotto from voucherdetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspVto.Open("select sum(voucherdetail.dramount) as mtotto from voucherdetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspMfrom1 = Nothing
                 rspMfrom1 = New ADODB.Recordset
-                rspMfrom1.Open("select sum(journaldetail.cramount) as mtotfrom from journaldetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspMfrom1.Open("select sum(journaldetail.cramount) as mtotfrom from journaldetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspMto1 = Nothing
                 rspMto1 = New ADODB.Recordset
-                rspMto1.Open("select sum(journaldetail.dramount) as mtotto from journaldetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspMto1.Open("select sum(journaldetail.dramount) as mtotto from journaldetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
 
                 rspcmPur = Nothing
                 rspcmPur = New ADODB.Recordset
-                rspcmPur.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmPur.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
                 rspcmTrin = Nothing
                 rspcmTrin = New ADODB.Recordset
-                rspcmTrin.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmTrin.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
 
                 rspcmSIssue = Nothing
                 rspcmSIssue = New ADODB.Recordset
-                rspcmSIssue.Open("select sum(credit.gross) as credittot from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(vpcode)) & " and postinginaccount = true", cn, 3, -1)
+                rspcmSIssue.Open("select sum(credit.gross) as credittot from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(vpcode)) & " and postinginaccount = true", cn, 3, -1)
                 rspcmSIssueOut = Nothing
 
                 rspcmSIssueOut = New ADODB.Recordset
-                rspcmSIssueOut.Open("select sum(debit.gross) as credittot from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
+                rspcmSIssueOut.Open("select sum(debit.gross) as credittot from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(vpcode)), cn, 3, -1)
                 If z = 0 Then
                     ' SUM over no matching rows still returns one row holding NULL, hence the
                     ' IsDBNull checks. A party with no movement keeps zero debit and credit.
