@@ -58,7 +58,7 @@ Partial Public Class ReportEssReport2Net
         Dim taxtype As Integer
         Dim getrate As Double = Nothing
         Dim opbalance As Double = Nothing
-        Dim i9 As Integer
+        Dim i9 As Double
         Dim fname As String
         Dim totalacc As String
         Dim gltotalvat As Double
@@ -176,9 +176,9 @@ Partial Public Class ReportEssReport2Net
         totalpartydr = 0
         While brec.EOF = False
             ' The first district opens the progress window. On later districts, if
-            ' pmsProcessStatus returns True the method leaves at once. The grid keeps the rows
-            ' built so far, and the user log, progress close and cn.Close at the end are not
-            ' reached.
+            ' pmsProcessStatus returns True the method closes the progress window and the
+            ' connection and leaves. The grid keeps the rows built so far, and the user log at
+            ' the end is not reached.
             recordposition = brec.AbsolutePosition
             rccount = recordposition
             subhead = "HQtr Wise Trail Balance From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -203,6 +203,12 @@ Partial Public Class ReportEssReport2Net
             districtcmd.CommandText = "select * from district where district.districtname=?"
             districtcmd.Parameters.Append(districtcmd.CreateParameter("districtname", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, brec.Fields("dstring").Value))
             drec.Open(districtcmd, , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            ' A name with no district row is skipped, so it does not list the previous district again.
+            If drec.RecordCount = 0 Then
+                drec.Close()
+                brec.MoveNext()
+                Continue While
+            End If
             disordercode = drec.Fields("districtno").Value
             srec = Nothing
             srec = New ADODB.Recordset
@@ -279,12 +285,9 @@ Partial Public Class ReportEssReport2Net
                     Case 2
                         mrec = Nothing
                         mrec = New ADODB.Recordset
-                        ' Each date literal is cut from the text form of the Date. Characters 4-5,
-                        ' 1-2 and 7-10 become the month, day and year of a #MM-dd-yyyy# literal.
-                        ' This gives the intended date only when the Date converts to text as
-                        ' dd/MM/yyyy in the current culture. Every query below builds its range
-                        ' the same way.
-                        mrec.Open("select sum(purchase.invamt) as puractot from purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        ' Each date literal is written month first whatever the culture, as
+                        ' #MM/dd/yyyy#. Every query below builds its range the same way.
+                        mrec.Open("select sum(purchase.invamt) as puractot from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(mrec.Fields("puractot").Value) Then
                             flexgrowtotal = flexgrowtotal + mrec.Fields("puractot").Value
                             disamt = disamt + mrec.Fields("puractot").Value
@@ -298,7 +301,7 @@ Partial Public Class ReportEssReport2Net
                         End If
                         prec = Nothing
                         prec = New ADODB.Recordset
-                        prec.Open("select sum(transferin.invamt) as puractot from " & fname & ".transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true ", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        prec.Open("select sum(transferin.invamt) as puractot from transferin where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true ", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(prec.Fields("puractot").Value) Then
                             flexgrowtotal = flexgrowtotal + prec.Fields("puractot").Value
                             disamt = disamt + prec.Fields("puractot").Value
@@ -314,7 +317,7 @@ Partial Public Class ReportEssReport2Net
                         nrec = Nothing
                         nrec = New ADODB.Recordset
                         ' Credit notes count net of lessdiscount.
-                        nrec.Open("select sum(credit.amount - credit.lessdiscount) as puractot from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        nrec.Open("select sum(credit.amount - credit.lessdiscount) as puractot from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(nrec.Fields("puractot").Value) Then
                             flexgrowtotal = flexgrowtotal + nrec.Fields("puractot").Value
                             disamt = disamt + nrec.Fields("puractot").Value
@@ -330,7 +333,7 @@ Partial Public Class ReportEssReport2Net
                         frec = Nothing
                         frec = New ADODB.Recordset
                         ' Sales and wholesale count net of prodwisediscount.
-                        frec.Open("select sum(sale.total - sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        frec.Open("select sum(sale.total - sale.prodwisediscount) as saleactot from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(frec.Fields("saleactot").Value) Then
                             pro_sales = pro_sales + frec.Fields("saleactot").Value
                             disamt = disamt - frec.Fields("saleactot").Value
@@ -345,7 +348,7 @@ Partial Public Class ReportEssReport2Net
                         erec = Nothing
                         erec = New ADODB.Recordset
 
-                        erec.Open("select sum(wholesale.total - wholesale.prodwisediscount) as saleactot from wholesale" & " where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        erec.Open("select sum(wholesale.total - wholesale.prodwisediscount) as saleactot from wholesale" & " where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(erec.Fields("saleactot").Value) Then
                             pro_sales = pro_sales + erec.Fields("saleactot").Value
                             disamt = disamt - erec.Fields("saleactot").Value
@@ -359,7 +362,7 @@ Partial Public Class ReportEssReport2Net
                         End If
                         lrec = Nothing
                         lrec = New ADODB.Recordset
-                        lrec.Open("select sum(transferout.total - transferout.prodwisediscount) as saleactot from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true ", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        lrec.Open("select sum(transferout.total - transferout.prodwisediscount) as saleactot from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true ", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(lrec.Fields("saleactot").Value) Then
                             pro_sales = pro_sales + lrec.Fields("saleactot").Value
                             disamt = disamt - lrec.Fields("saleactot").Value
@@ -374,7 +377,7 @@ Partial Public Class ReportEssReport2Net
                     Case 6
                         orec = Nothing
                         orec = New ADODB.Recordset
-                        orec.Open("select sum(debit.gross) as saleactot from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        orec.Open("select sum(debit.gross) as saleactot from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not IsDBNull(orec.Fields("saleactot").Value) Then
                             pro_sales = pro_sales + orec.Fields("saleactot").Value
                             disamt = disamt - orec.Fields("saleactot").Value
@@ -388,8 +391,8 @@ Partial Public Class ReportEssReport2Net
                         End If
                     Case 4
                         i9 = 0
-                        ' i9 is an Integer, so each stock value is rounded to a whole number
-                        ' before use. The value from the first call goes to debits. The second is
+                        ' i9 is a Double, so each stock value keeps its fractions. The value from
+                        ' the first call goes to debits. The second is
                         ' negated before it is added to credits, so a second value of 300 lowers
                         ' the credit column by 300 and raises the balance by 300.
                         i9 = ReturnOpeningStockValueTotal(constring, cdt1, cdt2, 2)
@@ -484,43 +487,43 @@ Partial Public Class ReportEssReport2Net
                 ' true. Sale, wholesale, purchase, money, voucher and journal rows have no such
                 ' filter. Str puts a leading space before a non-negative number, hence the LTrim
                 ' around it.
-                arec.Open("select sum(sale.gross) as saletot from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                arec.Open("select sum(sale.gross) as saletot from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 crec = Nothing
                 crec = New ADODB.Recordset
-                crec.Open("select sum(wholesale.gross) as saletot from wholesale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                crec.Open("select sum(wholesale.gross) as saletot from wholesale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 irec = Nothing
                 irec = New ADODB.Recordset
-                irec.Open("select sum(transferout.gross) as saletot from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                irec.Open("select sum(transferout.gross) as saletot from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 krec = Nothing
                 krec = New ADODB.Recordset
-                krec.Open("select sum(moneydetail.cramount) as mtotfrom from moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                krec.Open("select sum(moneydetail.cramount) as mtotfrom from moneydetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 grec = Nothing
                 grec = New ADODB.Recordset
-                grec.Open("select sum(moneydetail.dramount) as mtotto from moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                grec.Open("select sum(moneydetail.dramount) as mtotto from moneydetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 mrec = Nothing
                 mrec = New ADODB.Recordset
-                mrec.Open("select sum(voucherdetail.cramount) as mtotfrom from voucherdetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                mrec.Open("select sum(voucherdetail.cramount) as mtotfrom from voucherdetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 jrec = Nothing
                 jrec = New ADODB.Recordset
-                jrec.Open("select sum(voucherdetail.dramount) as mtotto from voucherdetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                jrec.Open("select sum(voucherdetail.dramount) as mtotto from voucherdetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 xrec = Nothing
                 xrec = New ADODB.Recordset
-                xrec.Open("select sum(journaldetail.cramount) as mtotfrom from journaldetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                xrec.Open("select sum(journaldetail.cramount) as mtotfrom from journaldetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 wrec = Nothing
                 wrec = New ADODB.Recordset
-                wrec.Open("select sum(journaldetail.dramount) as mtotto from journaldetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                wrec.Open("select sum(journaldetail.dramount) as mtotto from journaldetail where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 vrec = Nothing
                 vrec = New ADODB.Recordset
-                vrec.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                vrec.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 hrec = Nothing
                 hrec = New ADODB.Recordset
-                hrec.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                hrec.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 zrec = Nothing
                 zrec = New ADODB.Recordset
-                zrec.Open("select sum(credit.gross) as credittot from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(partycode)) & " and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                zrec.Open("select sum(credit.gross) as credittot from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(partycode)) & " and postinginaccount = true", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 xrec1 = Nothing
                 xrec1 = New ADODB.Recordset
-                xrec1.Open("select sum(debit.gross) as credittot from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                xrec1.Open("select sum(debit.gross) as credittot from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(partycode)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 ' With gettype 0, the money, voucher and journal detail lines count: dramount adds
                 ' to debits and cramount adds to credits. Parties that set gettype to 1 skip all
                 ' six.
@@ -672,8 +675,8 @@ Partial Public Class ReportEssReport2Net
                     End If
                     wrec = Nothing
                 End If
-                ' Only rows actually written add to the district subtotals dramount, cramount and
-                ' vatvalue, and only they advance i and Rows. stype 0 (All) writes every party, 1
+                ' Only rows actually written add to the district subtotals dramount, cramount,
+                ' vatvalue and totalpartydr, and only they advance i and Rows. stype 0 (All) writes every party, 1
                 ' (Only Dr) a debit balance and 2 (Only Cr) a credit balance.
                 If stype = 0 Or (stype = 1 And disamt > 0) Then
                     myform.MSHFlexGrid1.set_TextMatrix(i, 0, LTrim(RTrim(Str(srec.Fields("pcode").Value))))
@@ -763,7 +766,12 @@ Partial Public Class ReportEssReport2Net
                         End If
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         i = i + 1
+                    Else
+                        totalpartydr = totalpartydr - disamt
                     End If
+                Else
+                    ' A party left out of Only Dr leaves the closing totals too.
+                    totalpartydr = totalpartydr - disamt
                 End If
 
                 lastcdate = cdt1
