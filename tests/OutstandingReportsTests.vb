@@ -457,6 +457,56 @@ Public Class OutstandingReportsTests
     End Sub
 
     <Fact>
+    Public Sub EmiDueListCountsEachPartyOnceAndShowsEachLoansDueDay()
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into district(areano, districtname, districtno) values(1, 'PUNE', 10);" &
+                "insert into party(pcode, pname, accounttype, partydistrict) values(4, 'ALPHA MEDICALS', 1, 10);" &
+                "insert into party(pcode, pname, accounttype, partydistrict) values(5, 'GAMMA STORES', 1, 10);" &
+                "insert into emi(emino, createdate, partyname, pcode, loanamount, rateofinterest, noifemi, invno, invtype, calculationon, emiduedateday, mobileno) values('101', '2024-03-10 00:00:00', 'ALPHA MEDICALS', 4, 12000, 12, '12', '5', 'SALE', 'EMI %', '10', '98220');" &
+                "insert into emi(emino, createdate, partyname, pcode, loanamount, rateofinterest, noifemi, invno, invtype, calculationon, emiduedateday, mobileno) values('103', '2024-04-25 00:00:00', 'ALPHA MEDICALS', 4, 8000, 12, '10', '6', 'SALE', 'EMI %', '25', '98220');" &
+                "insert into emi(emino, createdate, partyname, pcode, loanamount, rateofinterest, noifemi, invno, invtype, calculationon, emiduedateday, mobileno) values('104', '2024-04-05 00:00:00', 'GAMMA STORES', 5, 5000, 10, '10', '7', 'SALE', 'EMI %', '5', '98223');" &
+                "insert into emidetail(emino, monthno, emimonth, emiamount, paid, jrlno) values('101', '1', '2024-04-10 00:00:00', 1000, 0, 'J0');" &
+                "insert into emidetail(emino, monthno, emimonth, emiamount, paid, jrlno) values('101', '2', '2024-05-10 00:00:00', 1000, 0, 'J1');" &
+                "insert into emidetail(emino, monthno, emimonth, emiamount, paid, jrlno) values('103', '1', '2024-05-25 00:00:00', 800, 0, 'J3');" &
+                "insert into emidetail(emino, monthno, emimonth, emiamount, paid, jrlno) values('104', '1', '2024-05-05 00:00:00', 500, 200, 'J4');")
+        Ui.Run(Sub()
+                   Dim DispRecord(10, 30) As Object
+                   ' Summary, no HQtr: ALPHA's April due (1000) shows on both its loans' rows but
+                   ' counts once in the total; COLL AMT shows what was paid.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   AnswerEmiParties(False)
+                   Dim win As New ReportWindow
+                   Call New ReportEssReport2Net().MR_EmiDueList(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("200.00", win.Cell(win.FindRow(1, "GAMMA STORES"), 6))
+                   Assert.Equal("1000.00", win.Cell(win.FindRow(1, "G Total :"), 8))
+                   ' The same per HQtr.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerEmiParties(False)
+                   Dim win2 As New ReportWindow
+                   Call New ReportEssReport2Net().MR_EmiDueList(win2, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("200.00", win2.Cell(win2.FindRow(1, "GAMMA STORES"), 6))
+                   Assert.Equal("1000.00", win2.Cell(win2.FindRow(1, "Total : 3"), 8))
+                   Assert.Equal("1000.00", win2.Cell(win2.FindRow(1, "G Total :"), 8))
+                   ' Detail per HQtr: the HQtr total counts its two parties.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerEmiParties(True)
+                   Dim win3 As New ReportWindow
+                   Call New ReportEssReport2Net().MR_EmiDueList(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.NotEqual(-1, win3.FindRow(1, "HQTR Total : 2"))
+                   ' The _Original entry shows each loan's own due day.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   Dim win4 As New ReportWindow
+                   Call New ReportEssReport2Net().MR_EmiDueList_Original(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.NotEqual(-1, win4.FindRow(8, "10 May 24"))
+                   Assert.NotEqual(-1, win4.FindRow(8, "25 May 24"))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub HeadQtrTrialBalanceGivesOpeningDebitCreditAndClosingPerParty()
         Dim db As TestDb = NewDb()
         db.Exec("insert into district(areano, districtname, districtno) values(1, 'PUNE', 10);" &
@@ -466,7 +516,13 @@ Public Class OutstandingReportsTests
                 "insert into party(pcode, pname, address1, city, accounttype, partydistrict, dropening, cropening) values(91, 'BETA PHARMA', 'STATION ROAD', 'NASIK', 1, 20, 300, 0);" &
                 "insert into sale(invno, invdate, pcode, gross) values('1', '2024-04-10 00:00:00', 41, 200);" &
                 "insert into sale(invno, invdate, pcode, gross) values('2', '2024-04-12 00:00:00', 42, 250);" &
-                "insert into moneydetail(mno, mdate, pcode, cramount, dramount) values('M1', '2024-04-20 00:00:00', 41, 800, 0);")
+                "insert into moneydetail(mno, mdate, pcode, cramount, dramount) values('M1', '2024-04-20 00:00:00', 41, 800, 0);" &
+                "insert into party(pcode, pname, accounttype, partydistrict) values(2, 'PURCHASE A/C', 1, 20);" &
+                "insert into party(pcode, pname, accounttype, partydistrict) values(4, 'STOCK A/C', 1, 20);" &
+                "insert into product(pno1) values(1);" &
+                "insert into purchase(sno, sdate, pcode, invamt) values('P1', '2024-04-05 00:00:00', 93, 110.5);" &
+                "insert into purchasedetail(sno, pno1, qtybilled, purchaserate) values('P1', 1, 3, 10.25);" &
+                "insert into transferin(sno, sdate, pcode, invamt, postinginaccount) values('T1', '2024-04-06 00:00:00', 93, 40, 1);")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -487,8 +543,8 @@ Public Class OutstandingReportsTests
                    Assert.Equal(-1, win.FindRow(1, "GAMMA STORES"))
                    Assert.Equal("TOTAL : ", win.Cell(5, 1))
                    Assert.Equal("500.00 Dr.", win.Cell(5, 4))
-                   Assert.Equal("50.00 Dr.", win.Cell(5, 7))
-                   Assert.Equal("50.00 Dr.", win.Cell(win.FindRow(1, "GRAND TOTAL :"), 7))
+                   Assert.Equal("100.00 Cr.", win.Cell(5, 7))
+                   Assert.Equal("100.00 Cr.", win.Cell(win.FindRow(1, "GRAND TOTAL :"), 7))
                    ' No HQtr ticked: the user is told, and nothing is returned.
                    Dim told As Boolean = False
                    AnswerDates(#4/1/2024#, #4/30/2024#)
@@ -520,6 +576,20 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().TrailBalanceHqtr_Main(win5, db.ConnectionString, False, #4/1/2024#, #4/30/2024#, 0, DispRecord, "OP")
                    Assert.Equal(-1, win5.FindRow(1, "ALPHA MEDICALS"))
                    Assert.Equal("150.00 Dr.", win5.Cell(win5.FindRow(1, "GAMMA STORES"), 7))
+                   Assert.Equal("150.00 Dr.", win5.Cell(win5.FindRow(1, "TOTAL :"), 7))
+                   ' HQtr NASIK, All: the purchase account's debits take the period's purchases and
+                   ' transfers in, the stock account's the stock bought in, fractions kept.
+                   AnswerDates(#4/1/2024#, #4/30/2024#)
+                   AnswerSelection(1, 1, 2, 1)
+                   Dim win6 As New ReportWindow
+                   Call New ReportEssReport2Net().TrailBalanceHqtr_Main(win6, db.ConnectionString, False, #4/1/2024#, #4/30/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("150.50", win6.Cell(win6.FindRow(1, "PURCHASE A/C"), 5))
+                   Assert.Equal("30.75", win6.Cell(win6.FindRow(1, "STOCK A/C"), 5))
+                   AnswerDates(#4/1/2024#, #4/30/2024#)
+                   AnswerSelection(1, 1)
+                   Dim win7 As New ReportWindow
+                   Call New ReportEssReport2Net().TrailBalanceHqtr_Main_OriginalRunning02042021(win7, db.ConnectionString, False, #4/1/2024#, #4/30/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("150.50", win7.Cell(win7.FindRow(1, "PURCHASE A/C"), 5))
                End Sub)
     End Sub
 
