@@ -36,7 +36,7 @@ Partial Public Class ReportEssReport2Net
         Tr.Open(TCmd, , ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         TaxCal = 0
         ' A plan name with no rows gives a tax of 0.
-        If Tr.RecordCount = 0 Then Exit Function
+        If Tr.RecordCount = 0 Then Tr.Close() : TCon.Close() : Exit Function
 
         'this will give tax as on 'acname' field value
 
@@ -56,6 +56,7 @@ Partial Public Class ReportEssReport2Net
             End If
             If f = 0 Then
                 TaxCal = 0
+                Tr.Close() : TCon.Close()
                 Exit Function
             End If
         End If
@@ -325,13 +326,13 @@ Partial Public Class ReportEssReport2Net
         subhead = "Select Product Wise Report"
         Sk_LoadCusparty(sql1, 0, docname, comm, colwidth, 1, TCon, 0, "", "INCLUDE ALL TRANSACTION", colalign, 1, formula, col, record, 1, TCon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, subhead, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then TCon.Close() : Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : TCon.Close() : Exit Function
 
         reccount = 0
         reccount1 = 0
         slctproducts = ""
         ' One row means the grid has only its header, so there are no products to choose.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then TCon.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : TCon.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Ticked rows have 1 in column 1. Their column 3 values are joined into a comma
             ' list.
