@@ -223,6 +223,40 @@ Public Class HelperFunctionsTests
     End Sub
 
     <Fact>
+    Public Sub PartyTotalsTakeTheirOwnColumnsForTheirOwnAccountFromTheYearStart()
+        Dim db As New TestDb
+        db.Exec("insert into company(yearfrom, yearto) values('2024-04-01 00:00:00', '2025-03-31 00:00:00');" &
+                "insert into party(pcode, pname, dropening, cropening, yearfrom) values(9, 'DISCOUNT', 0, 0, '2024-04-01 00:00:00');" &
+                "insert into party(pcode, pname, dropening, cropening, yearfrom) values(10, 'FREIGHT', 0, 0, '2024-04-01 00:00:00');" &
+                "insert into party(pcode, pname, dropening, cropening, yearfrom) values(11, 'VAT 5%', 0, 0, '2024-04-01 00:00:00');" &
+                "insert into party(pcode, pname, dropening, cropening, yearfrom) values(12, 'SUNDRY', 0, 0, '2024-04-01 00:00:00');" &
+                "insert into taxplan(taxname, orderby, account, taxsur, afterbefore, taxonrate, taxonfree, calculateon, lessperonamt, percent) values('5', '1', 11, 1, 1, 1, 0, '1', 0, 5);" &
+                "insert into money(mno, mdate) values('M1', '2024-04-20 00:00:00');" &
+                "insert into moneydetail(mno, pcode, dramount, cramount) values('M1', 10, 50, 0);" &
+                "insert into transferin(sno, sdate, cashdiscount, cashdiscountamount, postinginaccount) values('T1', '2024-05-14 00:00:00', 3, -8, 1);" &
+                "insert into credit(creditno, creditdate, freight, postinginaccount) values('C1', '2024-05-16 00:00:00', 25, 1);" &
+                "insert into debit(creditno, creditdate, postinginaccount) values('D1', '2024-05-18 00:00:00', 1);" &
+                "insert into debitdetail(creditno, status, scheme, rate1, rate2, quantity, quantityfree, discountper, mrp, orgmrp, taxtype) values('D1', 'F', '1+1', 10, 0, 10, 0, 0, 12, 0, 5);" &
+                "insert into debitdetail(creditno, status, scheme, rate1, rate2, quantity, quantityfree, discountper, mrp, orgmrp, taxtype) values('D1', 'F', NULL, 10, 0, 10, 0, 0, 12, 0, 5);")
+        Ui.Run(Sub()
+                   Dim r As New ReportEssReport2Net
+                   Dim cs As String = db.ConnectionString
+                   Dim d1 As Date = #5/1/2024#, d2 As Date = #5/31/2024#
+                   ' Discount (9), Dr: less the transfer-in discount amount -8.00 (not its cashdiscount column).
+                   Assert.Equal("8.00", r.ReturnDiscount(cs, 9, d1, d2, 1))
+                   ' Freight (10) takes the credit-note freight 25.00; another account takes none of it.
+                   Assert.Equal("25.00", r.ReturnFreight(cs, 10, d1, d2, 1))
+                   Assert.Equal("0.00", r.ReturnFreight(cs, 12, d1, d2, 1))
+                   Assert.Equal("0.00", r.ReturnDiscount(cs, 12, d1, d2, 1))
+                   ' Freight balance: the April payment 50.00 counts from the year start, + credit 25.00.
+                   Assert.Equal("75.00", r.ReturnFreightBalance(cs, 10, d1, d2))
+                   Assert.Equal("0.00", r.ReturnFreightBalance(cs, 12, d1, d2))
+                   ' Tax (11), Cr: debit note with scheme 1+1 at 10.00 x 10 = 50.00 -> 2.50; the next line has no scheme: 100.00 -> 5.00.
+                   Assert.Equal("-7.50", r.ReturnTax(cs, 11, d1, d2, 2))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub GodownOpeningStockCountsMovesUpToTheDayBefore()
         Dim db As New TestDb
         db.Exec("insert into company(yearfrom, yearto) values('2024-04-01 00:00:00', '2025-03-31 00:00:00');" &
