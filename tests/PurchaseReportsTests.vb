@@ -568,4 +568,33 @@ Public Class PurchaseReportsTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub PurchaseReturnProductWiseCountsEveryLikeReturnLine()
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into product(pno1, pno, pname, company, noofcase, weight) values(101, 'P1', 'PARACETAMOL', 4, 0, 0);" &
+                "insert into debit(creditno, creditdate, pcode) values('1', '2024-05-10 00:00:00', 4);" &
+                "insert into debitdetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount) values('1', 101, 5, 1, 50, 'F', 15, 10, 0, 6);" &
+                "insert into purchase(sno, sdate, invno, invdate, pcode) values('7', '2024-05-12 00:00:00', 'A1', '2024-05-11 00:00:00', 4);" &
+                "insert into purreturndetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount, discount, discountper) values('7', 101, 2, 0, 20, 'F', 15, 10, 0, 2.4, 0, 0);" &
+                "insert into purreturndetail(creditno, pno1, quantity, quantityfree, amount, status, mrp, rate1, rate2, taxamount, discount, discountper) values('7', 101, 2, 0, 20, 'F', 15, 10, 0, 2.4, 0, 0);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   ' INCLUDE PURCHASE RETURN, COMPANY WISE: the two like return lines add 4 to the debit note's 5.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().AS_ProductWiseDebitNoteRegister_090311_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("PARACETAMOL|P1|9|1|90.00", Row(win, 4, 0, 1, 3, 4, 5))
+                   Assert.Equal("G TOTAL : 1|9|1|90.00", Row(win, 7, 0, 3, 4, 5))
+                   ' The same, GROUP BY INVOICE: each return line has its own row.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   AnswerSelection(4, 1)
+                   Call New ReportEssReport2Net().AS_ProductWiseDebitNoteRegister_090311_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("PARACETAMOL|PURRET-7|2|20.00", Row(win, 6, 0, 3, 6, 8))
+                   Assert.Equal("TOTAL PURCHASE RETURN : 3|9|1|90.00|10.80", Row(win, 7, 0, 6, 7, 8, 12))
+               End Sub)
+    End Sub
+
 End Class
