@@ -108,12 +108,11 @@ Partial Public Class ReportEssReport2Net
             ' notes count as credit.
             If billrecd.Fields("accounttype").Value = 1 Or billrecd.Fields("accounttype").Value = 2 Then
 
-                ' The date literal is rebuilt from the date's string form. Characters 4-5 are
-                ' taken as month, 1-2 as day and 7-10 as year. This needs that form to be
-                ' dd/mm/yyyy with two-digit day and month: 05/04/2024 becomes #04-05-2024#.
-                pcmd = "select sum(sale.gross) as billtot from sale where invdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#  and pcode = " & LTrim(Str(acc))
-                allcmd = "select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
-                giandd = "select sum(debit.gross) as billtot from debit where creditdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
+                ' The date literal is written month first whatever the culture: 5 April 2024
+                ' becomes #04/05/2024#.
+                pcmd = "select sum(sale.gross) as billtot from sale where invdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#  and pcode = " & LTrim(Str(acc))
+                allcmd = "select sum(transferout.gross) as billtot from transferout where invdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
+                giandd = "select sum(debit.gross) as billtot from debit where creditdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
                 ' UNION ALL keeps one row per table even when two sums are equal; a plain UNION
                 ' would merge them and lose an amount.
                 pcmd = pcmd & " UNION all " & allcmd & " UNION all " & giandd
@@ -132,9 +131,9 @@ Partial Public Class ReportEssReport2Net
                     Loop
                 End If
                 costmast.Close()
-                pcmd = "select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and pcode = " & LTrim(Str(acc))
-                allcmd = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
-                giandd = "select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true"
+                pcmd = "select sum(purchase.invamt) as purtot from purchase where sdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(acc))
+                allcmd = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
+                giandd = "select sum(credit.gross) as purtot from credit where creditdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true"
                 pcmd = pcmd & " UNION all " & allcmd & " UNION all " & giandd
 
                 costmast.Open(pcmd, leistrcrCN, 3, -1)
@@ -158,14 +157,14 @@ Partial Public Class ReportEssReport2Net
             ' added, not just this pcode.
             If acc = 2 Then 'only sundry creditors selected 
                 Dim purarecd As Object = New ADODB.Recordset
-                pcmd = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#"
+                pcmd = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#"
                 purarecd.Open(pcmd, leistrcrCN, ADODB.CursorTypeEnum.adOpenStatic)
                 If Not IsDBNull(purarecd.Fields("puractot").Value) Then
                     puraramtot = Format((purarecd.Fields("puractot").Value), "#########0.00")
                 End If
 
                 Dim purarecd1 As New ADODB.Recordset
-                pcmd = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true "
+                pcmd = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true "
 
                 purarecd1.Open(pcmd, leistrcrCN, 3, -1)
                 If Not IsDBNull(purarecd1.Fields("puractot").Value) Then
@@ -176,7 +175,7 @@ Partial Public Class ReportEssReport2Net
 
                     Dim purarecd1 As New ADODB.Recordset
                     ' For account 6 the net amount of posted debit notes is taken first.
-                    pcmd = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true "
+                    pcmd = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true "
 
                     purarecd1.Open(pcmd, leistrcrCN, 3, -1)
                     If Not IsDBNull(purarecd1.Fields("puractot").Value) Then
@@ -186,7 +185,7 @@ Partial Public Class ReportEssReport2Net
                     purarecd1 = Nothing
 
                     purarecd1 = New ADODB.Recordset
-                    pcmd = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# "
+                    pcmd = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# "
                     ' If this sum is not Null, its value replaces the debit-note figure above.
                     purarecd1.Open(pcmd, leistrcrCN, 3, -1)
                     If Not IsDBNull(purarecd1.Fields("puractot").Value) Then
@@ -204,7 +203,7 @@ Partial Public Class ReportEssReport2Net
 
                         Dim purarecd1 As New ADODB.Recordset
                         ' For account 7 the net amount of posted credit notes is added as debit.
-                        pcmd = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true"
+                        pcmd = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true"
                         purarecd1.Open(pcmd, leistrcrCN, 3, -1)
                         If Not IsDBNull(purarecd1.Fields("saleactot").Value) Then
                             creditsaletot = Format((purarecd1.Fields("saleactot").Value), "#########0.00")
@@ -215,13 +214,13 @@ Partial Public Class ReportEssReport2Net
                             Dim purarecd1 As New ADODB.Recordset
                             ' For account 3 the net sales and posted transfers out of all parties
                             ' are subtracted as credit.
-                            pcmd = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#"
+                            pcmd = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#"
                             purarecd1.Open(pcmd, leistrcrCN, 3, -1)
                             If Not IsDBNull(purarecd1.Fields("saleactot").Value) Then
                                 saletot = Format((purarecd1.Fields("saleactot").Value), "#########0.00")
                             End If
                             Dim purarecd2 As New ADODB.Recordset
-                            pcmd = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "# and postinginaccount = true "
+                            pcmd = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "# and postinginaccount = true "
                             purarecd2.Open(pcmd, leistrcrCN, 3, -1)
                             If Not IsDBNull(purarecd2.Fields("saleactot").Value) Then
                                 transferouttot = Format((purarecd2.Fields("saleactot").Value), "#########0.00")
@@ -235,11 +234,11 @@ Partial Public Class ReportEssReport2Net
 
             ' Credits posted to this account from money, voucher, journal, footer and mjournal
             ' entries. Footer entries have no header table, so their own mdate is filtered.
-            pcmd = "select sum(moneydetail.cramount) as mf1 from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
-            allcmd = "select sum(voucherdetail.cramount) as mf1 from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
-            giandd = "select sum(journaldetail.cramount) as mf1 from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
-            etype = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
-            ee = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+            pcmd = "select sum(moneydetail.cramount) as mf1 from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+            allcmd = "select sum(voucherdetail.cramount) as mf1 from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+            giandd = "select sum(journaldetail.cramount) as mf1 from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+            etype = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+            ee = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
             pcmd = pcmd & " UNION all " & allcmd & " UNION all " & giandd & " UNION all " & etype & " UNION all " & ee
 
             costmast.Open(pcmd, leistrcrCN, 3, -1)
@@ -256,11 +255,11 @@ Partial Public Class ReportEssReport2Net
             End If
             costmast.Close()
             ' Same five sources as above, taking the debit column.
-            pcmd = "select sum(moneydetail.dramount) as mt from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
-            allcmd = "select sum(voucherdetail.dramount) as mt from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
-            giandd = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
-            etype = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
-            ee = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(yfrom, 4, 2) & "-" & Mid(yfrom, 1, 2) & "-" & Mid(yfrom, 7, 4) & "# and #" & Mid(enddt, 4, 2) & "-" & Mid(enddt, 1, 2) & "-" & Mid(enddt, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+            pcmd = "select sum(moneydetail.dramount) as mt from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+            allcmd = "select sum(voucherdetail.dramount) as mt from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+            giandd = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+            etype = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+            ee = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(yfrom, "MM\/dd\/yyyy") & "# and #" & Format(enddt, "MM\/dd\/yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
             pcmd = pcmd & " UNION all " & allcmd & " UNION all " & giandd & " UNION all " & etype & " UNION all " & ee
 
             costmast.Open(pcmd, leistrcrCN, 3, -1)

@@ -55,11 +55,10 @@ Partial Public Class ReportEssReport2Net
         'purchase
         mors = Nothing
         mors = New Recordset
-        ' Mid reads the date's text form as dd/mm/yyyy and rebuilds it as #mm-dd-yyyy#, the order
-        ' a # date literal is read in. If the current culture formats dates another way, the range
-        ' is wrong. BETWEEN includes both end days. Purchases add billed, free and replacement
-        ' quantity.
-        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        ' Each date is written month first as #MM/dd/yyyy#, the order a # date literal is read in,
+        ' whatever the culture. BETWEEN includes both end days. Purchases add billed, free and
+        ' replacement quantity.
+        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -68,7 +67,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Only lines with status 'F' count. Lines with any other status are left out of the stock.
-        mors.Open("select sum(quantity+quantityfree) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+quantityfree) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -76,7 +75,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Transfers in count only when their header has postinginreport set.
-        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -86,7 +85,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Hold quantity is taken out of stock. Release, further down, puts it back.
-        mors.Open("select sum(quantity+freequantity) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -94,7 +93,7 @@ Partial Public Class ReportEssReport2Net
         'surplus
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -103,7 +102,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Sales subtract billed, free and replacement quantity.
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -113,7 +112,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Samples and transfers out, like transfers in, count only when the header has
         ' postinginreport set.
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -121,7 +120,7 @@ Partial Public Class ReportEssReport2Net
         'transferout
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -129,7 +128,7 @@ Partial Public Class ReportEssReport2Net
         'debitnote fresh
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+quantityfree) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+quantityfree) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -138,7 +137,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Breakage and shortage have no posting flag, so every line in range is subtracted.
-        mors.Open("select sum(quantity+freequantity) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -146,7 +145,7 @@ Partial Public Class ReportEssReport2Net
         'shortage
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -154,7 +153,7 @@ Partial Public Class ReportEssReport2Net
         'replacein fresh
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+quantityfree) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+quantityfree) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -162,7 +161,7 @@ Partial Public Class ReportEssReport2Net
         'replacein out
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -170,7 +169,7 @@ Partial Public Class ReportEssReport2Net
         'release
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -180,7 +179,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Converted quantity lowers the deduction. For example, 10 + 2 free + 0 replaced − 3
         ' converted subtracts 9.
-        mors.Open("select sum(quantity+freequantity+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+freequantity+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -190,7 +189,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Challans add billed quantity less converted quantity. For example, 20 billed with 5
         ' converted adds 15.
-        mors.Open("select sum(qtybilled-convqty) as temp from challandetail where sno in (select challan.sno from challan where sdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled-convqty) as temp from challandetail where sno in (select challan.sno from challan where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -200,7 +199,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Returns are matched to sale.invno and dated by that sale's invoice date, not by a date
         ' of their own. A return counts only if the sale it refers to falls in the range.
-        mors.Open("select sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -209,7 +208,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Transfer-out returns are likewise dated by the transfer-out invoice they refer to.
-        mors.Open("select sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -224,7 +223,7 @@ Partial Public Class ReportEssReport2Net
         ' A stocktransfer row with this godown as its source subtracts here. A row with this
         ' godown as its destination adds in the next query. A move between two godowns therefore
         ' leaves the product's total across godowns unchanged.
-        mors2.Open("select sum(quantity) as temp from stocktransfer where (sdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "# and fromgno='" + gname + "' and pno1=" + LTrim(RTrim(Str(pco))) + ")", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors2.Open("select sum(quantity) as temp from stocktransfer where (sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "# and fromgno='" + gname + "' and pno1=" + LTrim(RTrim(Str(pco))) + ")", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors2.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors2.Fields("Temp").Value
@@ -240,7 +239,7 @@ Partial Public Class ReportEssReport2Net
         mors1 = Nothing
         mors1 = New Recordset
         ' This is the receiving side of the same stocktransfer rows.
-        mors1.Open("select sum(quantity) as temp from stocktransfer where (sdate between #" + Mid(finst, 4, 2) + "-" + Mid(finst, 1, 2) + "-" + Mid(finst, 7, 4) + "# and #" + Mid(cda, 4, 2) + "-" + Mid(cda, 1, 2) + "-" + Mid(cda, 7, 4) + "# and togno='" + gname + "' and pno1=" + LTrim(RTrim(Str(pco))) + ")", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors1.Open("select sum(quantity) as temp from stocktransfer where (sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "# and togno='" + gname + "' and pno1=" + LTrim(RTrim(Str(pco))) + ")", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors1.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors1.Fields("Temp").Value

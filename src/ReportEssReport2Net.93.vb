@@ -12,7 +12,7 @@ Partial Public Class ReportEssReport2Net
         myform.mshflexgrid1.set_cols(0)
         Dim dwxcl(15)
         Dim rs, Rs1 As New ADODB.Recordset
-        rs.Open("select replacein.* from replacein where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#  and (pcode in(" & P_Tcode & ")) order by creditdate,val(creditno)", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select replacein.* from replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#  and (pcode in(" & P_Tcode & ")) order by creditdate,val(creditno)", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Dim Cll As Integer
         With myform
             .MSHFlexGrid1.Rows = 2
@@ -152,7 +152,7 @@ Partial Public Class ReportEssReport2Net
             .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
             Ctr = Ctr + 1
             If rs.State = 1 Then rs.Close()
-            rs.Open("select replaceout.* from replaceout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#  and (pcode in(" & P_Tcode & ")) order by invdate,val(invno)", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rs.Open("select replaceout.* from replaceout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#  and (pcode in(" & P_Tcode & ")) order by invdate,val(invno)", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If rs.recordcount > 0 Then
                 rs.MoveFirst()
             End If

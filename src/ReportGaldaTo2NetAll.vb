@@ -385,37 +385,37 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.TextMatrix(mpno, 3) = (LTrim(RTrim(Str(rptRecSet.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(rptRecSet.Fields("pack2").Value))))
 
             'Opening: movements before the period
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet17 = Nothing
             rptRecSet17 = New ADODB.Recordset
             rptRecSet17.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet18 = Nothing
             rptRecSet18 = New ADODB.Recordset
             rptRecSet18.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet21 = Nothing
             rptRecSet21 = New ADODB.Recordset
             rptRecSet21.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet15 = Nothing
             rptRecSet15 = New ADODB.Recordset
             rptRecSet15.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet19 = Nothing
             rptRecSet19 = New ADODB.Recordset
             rptRecSet19.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet2 = Nothing
             rptRecSet2 = New ADODB.Recordset
             rptRecSet2.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet22 = Nothing
             rptRecSet22 = New ADODB.Recordset
             rptRecSet22.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)

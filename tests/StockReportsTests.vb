@@ -37,8 +37,7 @@ Public Class StockReportsTests
         Return db
     End Function
 
-    ' The reconciliation bodies write their date literals from the Date's text (Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2)),
-    ' which reads right in the host's dd/MM culture only; periods whose day and month agree read the same in any culture.
+    ' Periods whose day and month agree read the same in any culture.
     Private Shared ReadOnly PeriodFrom As Date = #4/4/2024#
     Private Shared ReadOnly PeriodTo As Date = #12/12/2024#
 
