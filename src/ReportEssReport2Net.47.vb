@@ -486,7 +486,7 @@ p_Dt2 & "# ) group by pno1 order by pno1"
             rsdisp6 = New ADODB.Recordset
             rsdisp6.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+            mySql = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
      "#) and pno1 = " & LTrim(Str(lastdate))
             rsdisp7 = Nothing
             rsdisp7 = New ADODB.Recordset

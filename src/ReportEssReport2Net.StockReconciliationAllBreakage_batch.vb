@@ -35,8 +35,8 @@ Partial Public Class ReportEssReport2Net
         For s = 0 To 6
             For per = 0 To 1
                 If s = 6 Then
-                    ' As in the siblings, the opening breakage counts quantity only.
-                    sql = "select d.pno1 as pno1, d.batchno as batchno, 'B' as st, sum(" & IIf(per = 0, "d.quantity", "d.quantity+d.freequantity") & ") as q, sum(d.quantity*d.rate) as a"
+                    ' The breakage counts quantity and freequantity, in the opening as in the period.
+                    sql = "select d.pno1 as pno1, d.batchno as batchno, 'B' as st, sum(d.quantity+d.freequantity) as q, sum(d.quantity*d.rate) as a"
                 Else
                     sql = "select d.pno1 as pno1, d.batchno as batchno, d.status as st, sum(d.quantity+d.quantityfree) as q, sum(d.amount) as a"
                 End If

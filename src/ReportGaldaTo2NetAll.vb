@@ -415,7 +415,7 @@ Partial Public Class ReportEssReport2Net
             rptRecSet2 = New ADODB.Recordset
             rptRecSet2.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet22 = Nothing
             rptRecSet22 = New ADODB.Recordset
             rptRecSet22.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)

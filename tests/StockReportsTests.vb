@@ -123,6 +123,11 @@ Public Class StockReportsTests
                    AnswerSelection()
                    Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"BETADINE", "8", "70.00"}, {win.Cell(2, 1), win.Cell(2, 3), win.Cell(2, 4)})
+                   ' The same batch-wise.
+                   AnswerDates(#7/7/2024#, #12/12/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"BETADINE", "X9", "8", "70.00"}, {win.Cell(2, 1), win.Cell(2, 2), win.Cell(2, 4), win.Cell(2, 5)})
                End Sub)
     End Sub
 
@@ -177,6 +182,13 @@ Public Class StockReportsTests
                    ' ASPIRIN: credit ex 2 (replacement) + 1 (credit note), 30.00 + 16.00 + 9.00.
                    Assert.Equal({"ASPIRIN", "4", "3", "55.00"}, {1, 5, 6, 7}.Select(Function(c) win.Cell(3, c)).ToArray())
                    Assert.Equal({"CROCIN", "2", "24.00"}, {1, 5, 7}.Select(Function(c) win.Cell(5, c)).ToArray())
+
+                   ' A period after the breakage: BETADINE opens with the 8 / 70.00 it closed with above (free unit included).
+                   AnswerDates(#7/7/2024#, #12/12/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
+                   Dim betadine As Integer = win.FindRow(1, "BETADINE")
+                   Assert.Equal({"8", "70.00"}, {win.Cell(betadine, 3), win.Cell(betadine, 4)})
                End Sub)
     End Sub
 
