@@ -278,16 +278,6 @@ Partial Public Class ReportEssReport2Net
         Do While Not rsfetch.EOF
             prevgroup = rsfetch.Fields("groupname").Value
             If prevgroup <> p_groupname Then
-                ' A TOTAL line is written only when the closed group had more than one party. A
-                ' group with one party gets only its heading.
-                If groupsum > 1 Then
-                    myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(groupsum)))
-                    myform.MSHFlexGrid1.Row = cnt
-                    myform.MSHFlexGrid1.col = 1
-                    myform.MSHFlexGrid1.CellFontBold = True
-                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                    cnt = cnt + 1
-                End If
                 If discnt > 1 Then
                     myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
                     myform.MSHFlexGrid1.Row = cnt
@@ -298,6 +288,17 @@ Partial Public Class ReportEssReport2Net
                 End If
                 distotal = distotal + discnt
                 discnt = 0
+                pp_districtname = ""
+                ' A TOTAL line is written only when the closed group had more than one party. A
+                ' group with one party gets only its heading.
+                If groupsum > 1 Then
+                    myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(groupsum)))
+                    myform.MSHFlexGrid1.Row = cnt
+                    myform.MSHFlexGrid1.col = 1
+                    myform.MSHFlexGrid1.CellFontBold = True
+                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                    cnt = cnt + 1
+                End If
                 gcnt = gcnt + groupsum
                 groupsum = 0
                 myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, rsfetch.Fields("groupname").Value)
@@ -311,8 +312,8 @@ Partial Public Class ReportEssReport2Net
             p_groupname = rsfetch.Fields("groupname").Value
             p_districtname = rsfetch.Fields("districtname").Value
 
-            ' Districts are compared by trimmed name only. If a new group's first district has the
-            ' same name as the last district shown, no new district heading or total is written.
+            ' Districts are compared by trimmed name only. pp_districtname is cleared at a group
+            ' change, so a new group's first district always gets its own heading and count.
             If LTrim(RTrim(p_districtname)) <> LTrim(RTrim(pp_districtname)) Then
                 If discnt > 1 Then
                     myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
@@ -442,10 +443,12 @@ Partial Public Class ReportEssReport2Net
         ''This block will be execute when the last record break
 
 
-        If groupsum > 1 Then
-            ' This writes the totals for the group and district still open when the records run
-            ' out. The group total comes before the district total.
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(groupsum)))
+        distotal = distotal + discnt
+
+        If discnt > 1 Then
+            ' This writes the totals for the district and group still open when the records run
+            ' out. The district total comes before the group total.
+            myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
             myform.MSHFlexGrid1.Row = cnt
             myform.MSHFlexGrid1.col = 1
             myform.MSHFlexGrid1.CellFontBold = True
@@ -453,10 +456,8 @@ Partial Public Class ReportEssReport2Net
             cnt = cnt + 1
         End If
 
-        distotal = distotal + discnt
-
-        If discnt > 1 Then
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(discnt)))
+        If groupsum > 1 Then
+            myform.MSHFlexGrid1.set_TextMatrix(cnt, 1, "TOTAL : " & CStr(Val(groupsum)))
             myform.MSHFlexGrid1.Row = cnt
             myform.MSHFlexGrid1.col = 1
             myform.MSHFlexGrid1.CellFontBold = True

@@ -398,18 +398,19 @@ Partial Public Class ReportEssReport2Net
         End If
 
         ' The final group and salesman blocks have no following record to trigger a break, so
-        ' their subtotals and the last salesman count are written here.
-        If cnt > 1 Then
-            myform.MSHFlexGrid1.set_TextMatrix(s2, 1, "TOTAL : " & Val(cnt))
+        ' their subtotals and the last salesman count are written here, the salesman's first, the
+        ' same order as inside the loop.
+        grandtotal = grandtotal + Totalcount1
+
+        If Totalcount1 > 1 Then
+            myform.MSHFlexGrid1.set_TextMatrix(s2, 1, "TOTAL : " & Val(Totalcount1))
             myform.MSHFlexGrid1.Row = s2 : myform.MSHFlexGrid1.col = 1
             myform.MSHFlexGrid1.CellFontBold = True
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             s2 = s2 + 1
         End If
-        grandtotal = grandtotal + Totalcount1
-
-        If Totalcount1 > 1 Then
-            myform.MSHFlexGrid1.set_TextMatrix(s2, 1, "TOTAL : " & Val(Totalcount1))
+        If cnt > 1 Then
+            myform.MSHFlexGrid1.set_TextMatrix(s2, 1, "TOTAL : " & Val(cnt))
             myform.MSHFlexGrid1.Row = s2 : myform.MSHFlexGrid1.col = 1
             myform.MSHFlexGrid1.CellFontBold = True
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1

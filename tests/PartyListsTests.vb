@@ -183,6 +183,27 @@ Public Class PartyListsTests
                    Call New ReportEssReport2Net().PartyListGroupDetail_Main(win, db2.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    c = win.FindRow(1, "CUSTOMERS")
                    Assert.Equal({"TOTAL : 2", "TOTAL : 2", "CUSTOMERS", "Blank"}, Enumerable.Range(c - 2, 4).Select(Function(x) win.Cell(x, 1)).ToArray())
+
+                   ' The 26/11/2019 entry, HQtr Wise: the same; at the end PUNE's count (2) comes before the group's (3).
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 2)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main_org26112019(win, db2.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   c = win.FindRow(1, "CUSTOMERS")
+                   Assert.Equal({"TOTAL : 2", "TOTAL : 2", "CUSTOMERS", "PUNE"}, Enumerable.Range(c - 2, 4).Select(Function(x) win.Cell(x, 1)).ToArray())
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 2)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main_org26112019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   r = win.FindRow(1, "DELTA DRUGS")
+                   Assert.Equal({"TOTAL : 2", "TOTAL : 3"}, {win.Cell(r + 1, 1), win.Cell(r + 2, 1)})
+                   ' The 26/11/2019 entry, SalesMan Wise: at the end RAVI's count (2) comes before the group's (3).
+                   db.Exec("update party set msrno = '7' where pcode = 15;")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().PartyListGroupDetail_Main_org26112019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   r = win.FindRow(1, "RAVI")
+                   Assert.Equal({"TOTAL : 2", "TOTAL : 3"}, {win.Cell(r + 3, 1), win.Cell(r + 4, 1)})
                End Sub)
     End Sub
 
