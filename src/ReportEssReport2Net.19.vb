@@ -45,6 +45,7 @@ Partial Public Class ReportEssReport2Net
         ' A checked cbCheckReject ends the function without running any report. Each dialog below
         ' repeats this check.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
             mcmd.Close()
             Exit Function
         End If
@@ -52,6 +53,7 @@ Partial Public Class ReportEssReport2Net
 
         ' A single row is only the header, so there is nothing to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
             mcmd.Close()
             Exit Function
         End If
@@ -124,11 +126,13 @@ Partial Public Class ReportEssReport2Net
             Call Sk_LoadCusparty(SQLStmt, 1, fields, newline, mpic, 1, mcmd, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rstitle, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
                 mcmd.Close()
                 Exit Function
             End If
             group = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
                 mcmd.Close()
                 Exit Function
             End If
@@ -177,12 +181,14 @@ Partial Public Class ReportEssReport2Net
             End If
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
                 mcmd.Close()
                 Exit Function
             End If
             group = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
                 mcmd.Close()
                 Exit Function
             End If
@@ -234,6 +240,7 @@ Partial Public Class ReportEssReport2Net
         End If
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
             mcmd.Close()
             Exit Function
         End If
