@@ -187,9 +187,9 @@ Partial Public Class ReportEssReport2Net
         For sno1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If (CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 1)) = 1) Then
                 If bcode = "" Then
-                    bcode = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2) & "'"
+                    bcode = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2), "'", "''") & "'"
                 Else
-                    bcode = bcode & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2) & "'"
+                    bcode = bcode & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2), "'", "''") & "'"
                 End If
                 cnt4 += 1
                 totitem = totitem + 1
@@ -201,9 +201,9 @@ Partial Public Class ReportEssReport2Net
         If totitem = 0 Then
             For sno1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If bcode = "" Then
-                    bcode = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2) & "'"
+                    bcode = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2), "'", "''") & "'"
                 Else
-                    bcode = bcode & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2) & "'"
+                    bcode = bcode & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(sno1, 2), "'", "''") & "'"
                 End If
                 cnt4 += 1
 

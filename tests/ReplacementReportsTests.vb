@@ -102,6 +102,14 @@ Public Class ReplacementReportsTests
                    AnswerSelection(2, 2)
                    Call New ReportEssReport2Net().Sk_RplOutReport_Fast_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"TOTAL : ", "10", "4", "3", "17", "118.00", "14", "96.00", "-3", "-22.00"}, win.RowCells(5))
+                   ' A party name with an apostrophe, ticked: its rows are listed as before.
+                   db.Exec("update party set pname = 'ALPHA''S MEDICALS' where pcode = 4;")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 1)
+                   AnswerSelection(1, 1, 2, 1)
+                   Call New ReportEssReport2Net().Sk_RplOutReport_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("ALPHA'S MEDICALS", win.Cell(2, 0))
+                   Assert.Equal({"TOTAL : ", "10", "4", "3", "17", "98.00", "14", "80.00", "-3", "-18.00"}, win.RowCells(5))
                End Sub)
     End Sub
 
