@@ -253,7 +253,8 @@ Partial Public Class ReportEssReport2Net
 
             ps = 0
 
-            If prodname = "" And Suppname = "" Then
+            If prodname = "" Or Suppname = "" Then
+                conn.Close()
                 Exit Sub
             End If
 
@@ -449,7 +450,7 @@ Partial Public Class ReportEssReport2Net
 
                     Dim PurRetSql As String
                     If PurRet = True Then
-                        PurRetSql = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " _
+                        PurRetSql = "Union All SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " _
                         & " PurReturnDetail.quantity AS TotalQty, PurReturnDetail.amount AS TotalAmount, " _
                         & " PurReturnDetail.quantityfree AS TotalFree, PurReturnDetail.status, party.pname AS SuppName" _
                         & " FROM  ((party RIGHT OUTER JOIN Purchase ON party.pcode = Purchase.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN PurReturnDetail ON product.pno1 = PurReturnDetail.pno1) " _
@@ -461,7 +462,7 @@ Partial Public Class ReportEssReport2Net
                     Dim tinretSql As String
                     If tinret = True Then
 
-                        tinretSql = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " _
+                        tinretSql = "Union All SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " _
                         & " TinReturnDetail.quantity AS TotalQty, TinReturnDetail.amount AS TotalAmount, " _
                         & " TinReturnDetail.quantityfree AS TotalFree, TinReturnDetail.status, party.pname AS SuppName" _
                         & " FROM  ((party RIGHT OUTER JOIN Transferin ON party.pcode = Transferin.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN TinReturnDetail ON product.pno1 = TinReturnDetail.pno1) " _

@@ -594,6 +594,15 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().AS_ProductWiseDebitNoteRegister_090311_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("PARACETAMOL|PURRET-7|2|20.00", Row(win, 6, 0, 3, 6, 8))
                    Assert.Equal("TOTAL PURCHASE RETURN : 3|9|1|90.00|10.80", Row(win, 7, 0, 6, 7, 8, 12))
+                   ' SUPPLIER WISE with purchase returns (245), on the selection the host gives it: the two like return lines add 4 to the 5.
+                   Dim cn As New ADODB.Connection
+                   cn.Open(db.ConnectionString)
+                   AnswerSelection()
+                   Sk_LoadCusparty("select pname, pcode from party where pcode = 4", 0, "", "", "", 1, cn, 0, "", "", "select pname, pno1 from product", 0, "", "", "", 0, cn, "PURCHASE RETURN,BREKAGE,EXPIRED", 1)
+                   Call New ReportEssReport2Net().AS_ProductWiseDebitNoteRegisterSuppWise_WithoutINVGroup_120311(win, db.ConnectionString, True, False, True)
+                   cn.Close()
+                   Assert.Equal("PARACETAMOL|P1|9|1|90.00", Row(win, 4, 0, 1, 3, 4, 5))
+                   Assert.Equal("G TOTAL : 1|9|1|90.00", Row(win, 7, 0, 3, 4, 5))
                End Sub)
     End Sub
 
