@@ -101,7 +101,7 @@ Partial Public Class ReportEssReport2Net
                 End If
             intorest = Tot_interval
             ' This is the interest plus whatever principal is still owed.
-            R_amt = intorest + P_Amt
+            If INTEREST_TYPE = 1 Then R_amt = intorest + P_Amt Else R_amt = P_Amt
         Else
             ' There are no adjustments, so interest runs on the full amount from the due date to
             ' cdt2.

@@ -332,6 +332,10 @@ Public Class HelperFunctionsTests
                    ' No payment: simple 73 days = 360.00; compound 25% for 365 days = 2500.00.
                    Assert.Equal(360.0, r.nk_RetuRNPURINST("P2", #6/13/2024#, #4/1/2024#, 10000, 18, 1, 0, cs))
                    Assert.Equal(2500.0, r.nk_RetuRNPURINST("P2", #4/1/2025#, #4/1/2024#, 10000, 25, 2, 0, cs))
+                   ' Compound: 500.00 to the payment goes into the principal once, 6500.00 then earns 325.00; the total owed is 6825.00.
+                   Dim total As Object = 0
+                   Assert.Equal(825.0, r.nk_RetuRNPURINST("P1", #8/25/2024#, #4/1/2024#, 10000, 25, 2, total, cs))
+                   Assert.Equal(6825.0, total)
                End Sub)
     End Sub
 
