@@ -62,7 +62,7 @@ Partial Public Class ReportEssReport2Net
         SC1 = "SELECT DISTINCT party.pname, sale.pcode FROM (sale INNER JOIN party ON sale.pcode = party.pcode) Where (sale.invdate >= #" & Format(cdt1, "MM\/dd\/yyyy") & "#) And (sale.invdate <= #" & Format(cdt2, "MM\/dd\/yyyy") & "#)"
         SC2 = "SELECT DISTINCT party.pname, transferout.pcode FROM (transferout INNER JOIN party ON transferout.pcode = party.pcode) Where (transferout.invdate >= #" & Format(cdt1, "MM\/dd\/yyyy") & "#) And (transferout.invdate <= #" & Format(cdt2, "MM\/dd\/yyyy") & "#)"
         Dim SCA As String = ""
-        SCA = SC & " union All " & SC1 & " union All " & SC2
+        SCA = SC & " union " & SC1 & " union " & SC2
         t = Nothing
         t = New ADODB.Recordset
         t.Open(SCA, tc, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)

@@ -104,6 +104,16 @@ Public Class PurchaseReportsTests
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win2, db.ConnectionString, #5/1/2024#, #5/31/2024#)
                    Assert.Equal(-1, win2.FindRow(0, "ALPHA PHARMA"))
+                   ' ALPHA PHARMA with a sale beside its credit note in May: the party header counts the two parties listed.
+                   db.Exec("insert into sale(invno, invdate, pcode) values('S1', '2024-05-15 00:00:00', 4);")
+                   Dim header As String = ""
+                   Answer(Of FrmCusparty)(Sub(f)
+                                              header = f.MSHFlexGrid1.TextMatrix(0, 2)
+                                              f.cmdOK.PerformClick()
+                                          End Sub)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().AS_PartyWiseCreditNoteRegister_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#)
+                   Assert.Equal("PARTY NAME (2)", header)
                End Sub)
     End Sub
 
