@@ -391,11 +391,11 @@ Partial Public Class ReportEssReport2Net
                 If DayCount > 1 Then
 
                     mrow = .MSHFlexGrid1.Rows
-                    If LTrim(RTrim(Type1)) <> "L" Then .MSHFlexGrid1.Rows = mrow + 1
-                    If LTrim(RTrim(Type1)) = "L" Then mrow = mrow - 1
                     If LTrim(RTrim(Type1)) = "L" Then
+                        mrow = mrow - 1
                         .MSHFlexGrid1.set_TextMatrix(mrow, 1, "TOTAL : ")
                     Else
+                        .MSHFlexGrid1.Rows = mrow + 1
                         .MSHFlexGrid1.set_TextMatrix(mrow, 0, "TOTAL : ")
                     End If
 

@@ -554,19 +554,9 @@ p_Dt2 & "# ) group by pno1 order by pno1"
             ''''''''''''''CREDIT BREAKAGE
             nofreerep = 0
             consrepf = 0
-            noffrep.Filter = "pno1 = " & LTrim(Str(lastdate))
-            noffrepr.Filter = "pno1 = " & LTrim(Str(lastdate))
-            toutret.Filter = "pno1 = " & LTrim(Str(lastdate))
-            salep.Filter = "pno1 = " & LTrim(Str(lastdate))
-            purp.Filter = "pno1 = " & LTrim(Str(lastdate))
-            consfrepr.Filter = "pno1 = " & LTrim(Str(lastdate))
-            consfrep.Filter = "pno1 = " & LTrim(Str(lastdate))
-            saleexp.Filter = "pno1 = " & LTrim(Str(lastdate))
-            salefreerp.Filter = "pno1 = " & LTrim(Str(lastdate))
-            othd.Filter = "pno1 = " & LTrim(Str(lastdate))
-            breakdep.Filter = "pno1 = " & LTrim(Str(lastdate))
-            othdr.Filter = "pno1 = " & LTrim(Str(lastdate))
-            othdrr.Filter = "pno1 = " & LTrim(Str(lastdate))
+            For Each detail As ADODB.Recordset In {noffrep, noffrepr, toutret, salep, purp, consfrepr, consfrep, saleexp, salefreerp, othd, breakdep, othdr, othdrr}
+                detail.Filter = "pno1 = " & LTrim(Str(lastdate))
+            Next
             If (Not noffrep.EOF) And (noffrep.Fields("pno1").Value = lastdate) Then
                 nofreerep = nofreerep + noffrep.Fields("m4ss1").Value
                 consrepf = consrepf + noffrep.Fields("m4ss2").Value
