@@ -117,13 +117,13 @@ Public Sub SK_DiffSaleRateReport_090609_g24092018(ByVal myform As Object, ByVal 
                     ssf2 = rst.Fields("company").Value
                     If ssf2 <> Chkcompany Then
                         .MSHFlexGrid1.TextMatrix(I, 0) = rst.Fields("company").Value
+                        .MSHFlexGrid1.Row = I
+                        .MSHFlexGrid1.Col = 0
+                        .MSHFlexGrid1.CellFontBold = True
+                        .MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
+                        .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
+                        I = I + 1
                     End If
-                    .MSHFlexGrid1.Row = I
-                    .MSHFlexGrid1.Col = 0
-                    .MSHFlexGrid1.CellFontBold = True
-                    .MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
-                    .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
-                    I = I + 1
                     If ssf1 <> Chkproduct Then .MSHFlexGrid1.TextMatrix(I, 0) = rst.Fields("Product").Value
                     Chkproduct = rst.Fields("Product").Value
                     Chkcompany = rst.Fields("company").Value
