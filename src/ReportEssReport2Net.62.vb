@@ -188,6 +188,7 @@ Partial Public Class ReportEssReport2Net
         End If
         If s3 = "" Then
             MsgBox("NO Bill Selected!!, Exiting")
+            Cn.Close()
             Exit Function
         End If
 
