@@ -13,7 +13,7 @@ Partial Public Class ReportEssReport2Net
         Dim Amt, GrpAmt, PostDisc, AddDisc, Amt1, GrpAmt1, SurTax, TotalSur, TaxInQty, TaxCount As Object
         Dim GstTot0, GstTot1, GstTot2, GstTot4 As Object
         Dim TaxColNo, TaxIdx, GrandTax, LastItemRow As Object
-        Dim SaleCount, SaleQty, SaleAmt, ClQtyTot, ClAmtTot, PurQty, PurRate, BalQty, ClQty As Object
+        Dim SaleCount, SaleQty, SaleAmt, ClQtyTot, ClAmtTot, PurQty, PurRate, BalQty, ClQty, PurDate As Object
 
         Dim mycon As New ADODB.Connection
         mycon.Open(constring)
@@ -144,7 +144,7 @@ Partial Public Class ReportEssReport2Net
             ReDim TaxRateArr(colcount)
 
             i = 1
-            Do While Not rs8.EOF
+            Do While rs8.State = 1 AndAlso Not rs8.EOF
                 Col = Col + 1
                 .MSHFlexGrid1.set_Cols(Col + 1)
                 .MSHFlexGrid1.set_TextMatrix(0, Col, "TAX%")
@@ -238,21 +238,23 @@ Partial Public Class ReportEssReport2Net
             ItemCount = 0
 
             If RecCount > 0 Then
-                .MSHFlexGrid1.row = Col
-                .MSHFlexGrid1.col = 1
-                .MSHFlexGrid1.cellbackcolor = Color.Yellow
-                .MSHFlexGrid1.set_TextMatrix(Col, 1, rs3.Fields("pname").Value)
-                Col = .MSHFlexGrid1.rows
-                .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
-                .MSHFlexGrid1.row = Col
-                .MSHFlexGrid1.col = 1
-                .MSHFlexGrid1.cellbackcolor = Color.Yellow
-                .MSHFlexGrid1.set_TextMatrix(Col, 1, "Bill No:" & rs3.Fields("sno").Value & " Dated:" & rs3.Fields("sdate").Value)
-                Col = .MSHFlexGrid1.rows
-                .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
-                FirstItemRow = Col
-
                 Do While Not rs3.EOF
+                    If prevsn <> CStr(rs3.Fields("sno").Value) Then
+                        .MSHFlexGrid1.row = Col
+                        .MSHFlexGrid1.col = 1
+                        .MSHFlexGrid1.cellbackcolor = Color.Yellow
+                        .MSHFlexGrid1.set_TextMatrix(Col, 1, rs3.Fields("pname").Value)
+                        Col = .MSHFlexGrid1.rows
+                        .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
+                        .MSHFlexGrid1.row = Col
+                        .MSHFlexGrid1.col = 1
+                        .MSHFlexGrid1.cellbackcolor = Color.Yellow
+                        .MSHFlexGrid1.set_TextMatrix(Col, 1, "Bill No:" & rs3.Fields("sno").Value & " Dated:" & rs3.Fields("sdate").Value)
+                        Col = .MSHFlexGrid1.rows
+                        .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
+                        If prevsn = "" Then FirstItemRow = Col
+                    End If
+                    prevsn = CStr(rs3.Fields("sno").Value)
                     DCol = 0
                     .MSHFlexGrid1.set_TextMatrix(Col, DCol, rs3.Fields("pno1").Value)
                     DCol = DCol + 1
@@ -275,7 +277,7 @@ Partial Public Class ReportEssReport2Net
                     If rs8.RecordCount > 0 Then
                         rs8.MoveFirst()
                     End If
-                    Do While Not rs8.EOF
+                    Do While rs8.State = 1 AndAlso Not rs8.EOF
                         TaxAmtArr(i) = 0
                         i = i + 1
                         rs8.MoveNext()
@@ -316,6 +318,7 @@ Partial Public Class ReportEssReport2Net
                     rs2 = Nothing
                     rs2 = New ADODB.Recordset
                     rs2 = rs4.Clone(-1)
+                    rs2.Filter = rs4.Filter
                     PurchaseRate = 0
                     If ActRate1 > 0 Then
                         SchemeFound = False
@@ -459,11 +462,11 @@ Partial Public Class ReportEssReport2Net
                             rs9.Filter = "pcode=" & rs4.Fields("account").Value
                             TaxCount = 0
                             i = 1
-                            If rs1lstd.RecordCount > 0 Then
-                                rs1lstd.MoveFirst()
+                            If rs8.RecordCount > 0 Then
+                                rs8.MoveFirst()
                             End If
-                            Do While Not rs1lstd.EOF
-                                If rs9.Fields("pname").Value = rs1lstd.Fields("pname").Value Then
+                            Do While rs8.State = 1 AndAlso Not rs8.EOF
+                                If rs9.Fields("pname").Value = rs8.Fields("pname").Value And Val(rs8.Fields("percent").Value) = Val(rs4.Fields("percent").Value) Then
                                     If jrs.Fields("mr").Value > 0 Then
                                         If Not IsDBNull(rs4.Fields("GSTTYPE").Value) Then
                                             If Val(rs4.Fields("GSTTYPE").Value) = 0 Then
@@ -485,7 +488,7 @@ Partial Public Class ReportEssReport2Net
                                     TaxTotalArr(i) = TaxTotalArr(i) + CDbl(Format(Val(CurrentTax), "########0.00"))
                                 End If
                                 i = i + 1
-                                rs1lstd.MoveNext()
+                                rs8.MoveNext()
                             Loop
                         End If
                         rs4.MoveNext()
@@ -603,7 +606,11 @@ Partial Public Class ReportEssReport2Net
             .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
 
             For k = FirstItemRow To LastItemRow
-                sql = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rs3.Fields("sdate").Value), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
+                If .MSHFlexGrid1.get_TextMatrix(k, 0).ToString <> "" AndAlso Not rs3.EOF Then
+                    PurDate = rs3.Fields("sdate").Value
+                    rs3.MoveNext()
+                End If
+                sql = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(PurDate), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
                 rs6 = Nothing
                 rs6 = New ADODB.Recordset
                 rs6.Open(sql, mycon, 3, -1)
