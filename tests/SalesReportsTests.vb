@@ -196,6 +196,48 @@ Public Class SalesReportsTests
     End Sub
 
     <Fact>
+    Public Sub BillWisePurchaseAndSaleReport27062019PutsEachBillUnderItsHeaderAndTaxInItsColumn()
+        ' Two bills of two suppliers; CGST and SGST accounts each with a 2.5% and a 6% plan.
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into party(pcode, pname, accounttype) values(30, 'MEDI DISTRIBUTORS', 2);" &
+                "insert into party(pcode, pname, accounttype) values(31, 'SUN TRADERS', 2);" &
+                "insert into party(pcode, pname, accounttype) values(60, 'CGST', 20);" &
+                "insert into party(pcode, pname, accounttype) values(61, 'SGST', 20);" &
+                "insert into taxplan(account, taxname, applicablefor, percent, taxonrate, taxonfree, calculateon, lessperonamt, afterbefore, taxsur, orderby) values(60, '5', 2, 2.5, 1, 0, '2', 0, 0, 1, '1');" &
+                "insert into taxplan(account, taxname, applicablefor, percent, taxonrate, taxonfree, calculateon, lessperonamt, afterbefore, taxsur, orderby) values(61, '5', 2, 2.5, 1, 0, '2', 0, 0, 1, '2');" &
+                "insert into taxplan(account, taxname, applicablefor, percent, taxonrate, taxonfree, calculateon, lessperonamt, afterbefore, taxsur, orderby) values(60, '12', 2, 6, 1, 0, '2', 0, 0, 1, '3');" &
+                "insert into taxplan(account, taxname, applicablefor, percent, taxonrate, taxonfree, calculateon, lessperonamt, afterbefore, taxsur, orderby) values(61, '12', 2, 6, 1, 0, '2', 0, 0, 1, '4');" &
+                "insert into product(pno1, pname, PRODPACK) values(1, 'PARACIP', 3004);" &
+                "insert into product(pno1, pname, PRODPACK) values(2, 'ZINCOVIT', 3004);" &
+                "insert into purchase(sno, sdate, invno, invdate, pcode) values('P1', '2024-05-05 00:00:00', 'INV77', '2024-05-04 00:00:00', 30);" &
+                "insert into purchasedetail(sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, purchaserate, total, taxper, excise, CstSuffered) values('P1', 1, 'B1', 10, 0, 0, 10, 100, '5', '0', '0');" &
+                "insert into purchase(sno, sdate, invno, invdate, pcode) values('P2', '2024-05-20 00:00:00', 'INV90', '2024-05-19 00:00:00', 31);" &
+                "insert into purchasedetail(sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, purchaserate, total, taxper, excise, CstSuffered) values('P2', 2, 'Z1', 5, 0, 0, 20, 100, '12', '0', '0');" &
+                "insert into sale(invno, invdate, pcode) values('S1', '2024-05-15 00:00:00', 4);" &
+                "insert into saledetail(invno, pno1, batchno, quantity, amount) values('S1', 2, 'Z1', 2, 50);" &
+                "insert into sale(invno, invdate, pcode) values('S2', '2024-05-25 00:00:00', 4);" &
+                "insert into saledetail(invno, pno1, batchno, quantity, amount) values('S2', 2, 'Z1', 1, 25);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2)
+                   AnswerSelection(1, 1, 1, 2, 2, 1)
+                   Call New ReportEssReport2Net().MR_BillWisePurSale_Main_g27062019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   ' The second bill's item comes under its own supplier and bill.
+                   Dim r As Integer = win.FindRow(1, "ZINCOVIT")
+                   Assert.Equal("Bill No:P2", Left(win.Cell(r - 1, 1), 10))
+                   Assert.Equal("SUN TRADERS", win.Cell(r - 2, 1))
+                   ' Columns: CGST 2.5%, CGST 6%, SGST 2.5%, SGST 6%; each tax lands in its own account and rate.
+                   Assert.Equal({"2.5", "2.50", "6", "0.00", "2.5", "2.50", "6", "0.00", "5.00", "105.00"}, win.RowCells(win.FindRow(1, "PARACIP")).Skip(7).ToArray())
+                   Assert.Equal({"2.5", "0.00", "6", "6.00", "2.5", "0.00", "6", "6.00", "12.00", "112.00"}, win.RowCells(r).Skip(7).ToArray())
+                   ' Only the sale after the second bill's own date follows it.
+                   Assert.Equal(-1, win.FindRow(0, "S1"))
+                   Assert.Equal({"S2", "25/05/24", "ALPHA MEDICALS", "1", "20.00", "4", "80.00"}, win.RowCells(win.FindRow(0, "S2"), 7))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SaleOutstandingCompanyMonthWiseSumsUnpaidBillsPerPartyAndMonth()
         Dim db As TestDb = NewDb()
         db.Exec("insert into party(pcode, pname, accounttype) values(20, 'CIPLA LTD', 2);" &
