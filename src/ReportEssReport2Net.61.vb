@@ -165,7 +165,7 @@ Partial Public Class ReportEssReport2Net
             ReDim arrper(taxcount)
 
             j = 1
-            While Not Rst_tax2.EOF
+            While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
                 startcol = startcol + 1
                 .MSHFlexGrid1.set_Cols(startcol + 1)
                 .MSHFlexGrid1.set_TextMatrix(0, startcol, "TAX%")
@@ -347,7 +347,7 @@ Partial Public Class ReportEssReport2Net
 
                     j = 1
                     If Rst_tax2.RecordCount > 0 Then Rst_tax2.MoveFirst()
-                    While Not Rst_tax2.EOF
+                    While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
                         arramt(j) = 0
                         j = j + 1
                         Rst_tax2.MoveNext()
@@ -389,6 +389,7 @@ Partial Public Class ReportEssReport2Net
                     Rst_whatform = Nothing
                     Rst_whatform = New ADODB.Recordset
                     Rst_whatform = Rst_tax.Clone()
+                    Rst_whatform.Filter = Rst_tax.Filter
                     pboxrate2 = 0
                     If srate_f > 0 Then
                         schemeFound = False
@@ -550,10 +551,10 @@ Partial Public Class ReportEssReport2Net
                             rs_party.Filter = "pcode=" & Rst_tax.Fields("account").Value
                             cal11 = 0
                             j = 1
-                            If rs_pp.RecordCount > 0 Then rs_pp.MoveFirst()
+                            If Rst_tax2.RecordCount > 0 Then Rst_tax2.MoveFirst()
 
-                            While Not rs_pp.EOF
-                                If rs_party.Fields("pname").Value = rs_pp.Fields("pname").Value Then
+                            While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
+                                If rs_party.Fields("pname").Value = Rst_tax2.Fields("pname").Value And Val(Rst_tax2.Fields("percent").Value) = Val(Rst_tax.Fields("percent").Value) Then
                                     If rs.Fields("mr").Value > 0 Then
                                         If Not IsDBNull(Rst_tax.Fields("GSTTYPE").Value) Then
                                             If Val(Rst_tax.Fields("GSTTYPE").Value) = 0 Then
@@ -583,7 +584,7 @@ Partial Public Class ReportEssReport2Net
                                 End If
 
                                 j = j + 1
-                                rs_pp.MoveNext()
+                                Rst_tax2.MoveNext()
                             End While
 
                         End If
