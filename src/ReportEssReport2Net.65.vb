@@ -104,6 +104,7 @@ Partial Public Class ReportEssReport2Net
             Else
                 If pmsProcessStatus(opStock, "") Then
                     Call pmsCloseProcess(opStock)
+                    RS6.Close()
                     Cn.Close()
                     Exit Sub
                 End If
