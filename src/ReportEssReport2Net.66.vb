@@ -70,6 +70,7 @@ Partial Public Class ReportEssReport2Net
         Sk_LoadCusparty(ss, 1, ll0, ll1, ll2, 1, Cn, 0, "", "", SSgroupname, 0, ss8, ss9, ss2, 1, Cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' When the reject box is ticked, no report opens and the history stack is left unchanged.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Cn.Close()
         Else
             ' Ticking both type rows or neither gives 3. Row 1 alone gives 1, and row 2 alone
             ' gives 2.
