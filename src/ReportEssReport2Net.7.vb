@@ -74,6 +74,7 @@ Partial Public Class ReportEssReport2Net
             If (Not (IsDate(ReportFromDate))) Or (ReportFromDate = "12:00:00 AM") Or (Not (IsDate(EndDate))) Or (EndDate = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then  ''invoke the date dialog	
                     ''cancel button was pressed. Simply Exit Function							
+                    cn.Close()
                     Exit Function
                 End If									    ''end of if  block just following date dialog					
             End If
