@@ -266,17 +266,17 @@ Partial Public Class ReportEssReport2Net
                     myform.MSHFlexGrid1.set_TextMatrix(r3, 0, Format(cn3.Fields("Sdate").Value, "dd/MM/yy"))
 
                     myform.MSHFlexGrid1.set_TextMatrix(r3, 1, cn3.Fields("Sno").Value)
-                    If cn3.Fields("Qty").Value > 0 Then
+                    If IIf(IsDBNull(cn3.Fields("Qty").Value), 0, cn3.Fields("Qty").Value) > 0 Then
                         pr_qty = Format(Val(cn3.Fields("Qty").Value), "########0.0###")
                     Else
                         pr_qty = 0
                     End If
-                    If cn3.Fields("Free").Value > 0 Then
+                    If IIf(IsDBNull(cn3.Fields("Free").Value), 0, cn3.Fields("Free").Value) > 0 Then
                         pr_free = Format(Val(cn3.Fields("Free").Value), "########0.0###")
                     Else
                         pr_free = 0
                     End If
-                    If cn3.Fields("Rpl").Value > 0 Then
+                    If IIf(IsDBNull(cn3.Fields("Rpl").Value), 0, cn3.Fields("Rpl").Value) > 0 Then
                         pr_repl = Format(Val(cn3.Fields("Rpl").Value), "########0.0###")
                     Else
                         pr_repl = 0
