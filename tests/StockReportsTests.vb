@@ -288,6 +288,22 @@ Public Class StockReportsTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub GodownTransactionCountsAnEmptyReplacementAsNone()
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into godown(godownno, godownname) values(1, 'MAIN');" &
+                "insert into purchase(sno, sdate) values('S7', '2024-04-05 00:00:00');" &
+                "insert into purchasedetail(sno, pno1, godownname, qtybilled, qtyfree, qtyrepl) values('S7', 1, 'MAIN', 20, 2, 3);" &
+                "insert into sale(invno, invdate) values('A9', '2024-04-10 00:00:00');" &
+                "insert into saledetail(invno, pno1, godownname, quantity, freequantity) values('A9', 1, 'MAIN', 8, 1);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   ' The sale has no replacement quantity: it goes out as 8 + 1, not with the purchase's 3.
+                   Call New ReportEssReport2Net().Sk_GodownTransactionProductWise_g(win, db.ConnectionString, "04/01/2024", "04/30/2024", #4/1/2024#, #4/30/2024#, "1", "OP")
+                   Assert.Equal({"10/04/24", "SALE-A9", "8", "1", "0", "9", "16"}, {0, 1, 7, 8, 9, 10, 11}.Select(Function(c) win.Cell(5, c)).ToArray())
+               End Sub)
+    End Sub
+
     ' Shortages 1 (3 May: ASPIRIN 10 at 5, BETADINE 2 at 20) and 3 (25 May: BETADINE 1 at 20), surplus 1 (8 May:
     ' ASPIRIN 4 at 5); shortage 2 falls in June, outside the period.
     Private Shared Function ShortageDb() As TestDb
