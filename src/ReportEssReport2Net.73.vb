@@ -263,7 +263,7 @@ Partial Public Class ReportEssReport2Net
                     netrate = ((amt + sp - ad) / (qty + free))
                     ' Only the first stock row for the product and batch is compared. A line is
                     ' listed only when its net rate is strictly below the stock net rate.
-                    If netrate < rec6.Fields("netrate").Value Then
+                    If rec6.RecordCount > 0 AndAlso netrate < rec6.Fields("netrate").Value Then
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 0, "Dist-" & LTrim(RTrim(rec3.Fields("invno").Value)))
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 1, Format(rec3.Fields("invdate").Value, "dd/MM/yy"))
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 2, rec3.Fields("pname1").Value)
@@ -451,7 +451,7 @@ Partial Public Class ReportEssReport2Net
                     Dim sp As Double
                     sp = 0
                     netrate = ((amt + sp - ad) / (qty + free))
-                    If netrate < rec6.Fields("netrate").Value Then
+                    If rec6.RecordCount > 0 AndAlso netrate < rec6.Fields("netrate").Value Then
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 0, rec5.Fields("toutreportword").Value + "-" + LTrim(RTrim(Str(rec4.Fields("invno").Value))))
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 1, rec4.Fields("invdate").Value)
                         .MSHFlexGrid1.set_TextMatrix(p_IntPoint, 2, rec4.Fields("pname1").Value)
