@@ -240,6 +240,7 @@ Partial Public Class ReportEssReport2Net
                         TQ2 = 0
                         v_Repl2 = 0
                         v_Amt = 0
+                        v_Diff = 0
                         ' Invoice number, date and party are written only on an invoice's first
                         ' line, so later lines leave columns 0 to 2 blank.
                         .MSHFlexGrid1.set_TextMatrix(JRow, 0, InvNoType)
@@ -260,16 +261,22 @@ Partial Public Class ReportEssReport2Net
                     .MSHFlexGrid1.set_TextMatrix(JRow, 3, rstr.Fields("Product").Value)
                     If rstr.Fields("Qty").Value.ToString <> "" Then
                         v_qty = rstr.Fields("Qty").Value
+                    Else
+                        v_qty = 0
                     End If
                     vt_qty = Val(vt_qty) + Val(v_qty)
                     TQ1 = Val(TQ1) + Val(v_qty)
                     If rstr.Fields("Free").Value.ToString <> "" Then
                         v_free = rstr.Fields("Free").Value
+                    Else
+                        v_free = 0
                     End If
                     TQ2 = Val(TQ2) + Val(v_free)
                     v_Amt2 = Val(v_Amt2) + Val(v_free)
                     If rstr.Fields("Repl").Value.ToString <> "" Then
                         v_Repl = rstr.Fields("Repl").Value
+                    Else
+                        v_Repl = 0
                     End If
                     v_Repl2 = Val(v_Repl2) + Val(v_Repl)
                     vt_Rqty = Val(vt_Rqty) + Val(v_Repl)
@@ -287,8 +294,8 @@ Partial Public Class ReportEssReport2Net
                     End If
 
                     .MSHFlexGrid1.set_TextMatrix(JRow, 5, Format(rstr.Fields("Rate").Value, "########0.00"))
-                    .MSHFlexGrid1.set_TextMatrix(JRow, 6, Val(.MSHFlexGrid1.get_TextMatrix(JRow, 1)) * Val(.MSHFlexGrid1.get_TextMatrix(JRow, 4)))
-                    .MSHFlexGrid1.set_TextMatrix(JRow, 6, Format(Val(.MSHFlexGrid1.get_TextMatrix(JRow, 5)), "########0.00"))
+                    .MSHFlexGrid1.set_TextMatrix(JRow, 6, Val(.MSHFlexGrid1.get_TextMatrix(JRow, 5)) * Val(v_qty))
+                    .MSHFlexGrid1.set_TextMatrix(JRow, 6, Format(Val(.MSHFlexGrid1.get_TextMatrix(JRow, 6)), "########0.00"))
                     v_Amt = Val(v_Amt) + Val(.MSHFlexGrid1.get_TextMatrix(JRow, 6))
                     vt_Amt = Val(vt_Amt) + Val(.MSHFlexGrid1.get_TextMatrix(JRow, 6))
 
@@ -340,7 +347,7 @@ Partial Public Class ReportEssReport2Net
                     .MSHFlexGrid1.Row = JRow
                     .MSHFlexGrid1.Col = 11
                     .MSHFlexGrid1.cellfontbold = True
-                    .MSHFlexGrid1.set_TextMatrix(JRow, 11, Format(Val(vt_Diff), "########0.00"))
+                    .MSHFlexGrid1.set_TextMatrix(JRow, 11, Format(Val(v_Diff), "########0.00"))
                 End If
 
                 'grand total
@@ -379,7 +386,7 @@ Partial Public Class ReportEssReport2Net
                     .MSHFlexGrid1.Col = 11
                     .MSHFlexGrid1.cellfontbold = True
                     .MSHFlexGrid1.cellbackcolor = Color.Yellow
-                    .MSHFlexGrid1.set_TextMatrix(JRow, 11, Format(Val(v_Diff), "########0.00"))
+                    .MSHFlexGrid1.set_TextMatrix(JRow, 11, Format(Val(vt_Diff), "########0.00"))
                 End If
 
                 If Not IsNothing(rstr) Then
