@@ -307,7 +307,7 @@ Public Class ProductListsTests
                    Assert.Equal("4.00", win.Cell(2, 11))
                    Assert.Equal("GRAND TOTAL : ", win.Cell(4, 3))
                    Assert.Equal("12+2", win.Cell(4, 4))
-                   Assert.Equal("72.50", win.Cell(4, 6))
+                   Assert.Equal("229.00", win.Cell(4, 6))
                    Assert.Equal("9.00", win.Cell(4, 11))
 
                    ' Neither type ticked takes both: transfer-out 7 adds 4 x (50 - 60) = -40.00.
@@ -317,6 +317,39 @@ Public Class ProductListsTests
                    Call New ReportEssReport2Net().Form11RateList_Main(win2, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP", "", "", 0, 4)
                    Assert.Equal("TOUT-7", win2.Cell(3, 0))
                    Assert.Equal("-31.00", win2.Cell(win2.FindRow(3, "GRAND TOTAL :"), 11))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SaleOnDifferenceRateTotalsEachInvoiceOnItsOwn()
+        Dim db As TestDb = NewDb()
+        db.Exec("insert into sale(invno, invdate, pcode, csno, Type) values('S5', '2024-05-20 00:00:00', 9, '5', 'CREDIT');" &
+                "insert into sale(invno, invdate, pcode, csno, Type) values('S6', '2024-05-21 00:00:00', 4, '6', 'CASH');" &
+                "insert into saledetail(invno, pno1, batchno, rate, quantity, freequantity, repqty) values('S5', 1, 'B1', 11, 4, 0, 1);" &
+                "insert into saledetail(invno, pno1, batchno, rate, quantity, freequantity, repqty) values('S5', 2, 'C1', 61, 3, 0, 1);" &
+                "insert into saledetail(invno, pno1, batchno, rate, quantity, freequantity, repqty) values('S6', 1, 'B1', 10.5, 2, 0, NULL);" &
+                "insert into saledetail(invno, pno1, batchno, rate, quantity, freequantity, repqty) values('S6', 2, 'C1', 59, 1, 0, NULL);")
+        Ui.Run(Sub()
+                   Module1.AdoConnectionString = db.ConnectionString
+                   Dim win As New ReportWindow
+                   Dim DispRecord(10, 30) As Object
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().Form11RateList_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP", "", "", 0, 4)
+                   ' S5: 4 x 11.00 + 3 x 61.00 = 227.00, differences 4.00 + 3.00.
+                   Dim s5 As Integer = win.FindRow(3, "INV TOTAL")
+                   Assert.Equal("7+0+2", win.Cell(s5, 4))
+                   Assert.Equal("227.00", win.Cell(s5, 6))
+                   Assert.Equal("7.00", win.Cell(s5, 11))
+                   ' S6, the last invoice, has no replacement: 2 x 10.50 + 1 x 59.00, differences 1.00 - 1.00.
+                   Dim s6 As Integer = win.FindRow(3, "INV TOTAL :")
+                   Assert.Equal("3", win.Cell(s6, 4))
+                   Assert.Equal("80.00", win.Cell(s6, 6))
+                   Assert.Equal("0.00", win.Cell(s6, 11))
+                   Dim grand As Integer = win.FindRow(3, "GRAND TOTAL :")
+                   Assert.Equal("22+2+2", win.Cell(grand, 4))
+                   Assert.Equal("536.00", win.Cell(grand, 6))
+                   Assert.Equal("16.00", win.Cell(grand, 11))
                End Sub)
     End Sub
 
