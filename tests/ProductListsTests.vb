@@ -252,6 +252,8 @@ Public Class ProductListsTests
     <Fact>
     Public Sub RateDifferenceListsLinesBilledBelowTheStockNetRate()
         Dim db As TestDb = NewDb()
+        ' CROCIN has no stock row, so its line has no stock net rate to fall below.
+        db.Exec("insert into saledetail(invno, pno1, batchno, rate, quantity, freequantity, discountper, discountrs, discount, repqty, scheme, taxper, recpos) values('S1', 3, 'X1', 20, 1, 0, 0, 0, 0, 0, '', 12, '2');")
         Ui.Run(Sub()
                    Dim win As New ReportWindow
                    Dim DispRecord(10, 30) As Object
@@ -271,6 +273,7 @@ Public Class ProductListsTests
                    Assert.Equal("6.00", win.Cell(1, 12))
                    Assert.Equal("Pur-P1", win.Cell(1, 18))
                    Assert.Equal("INV77", win.Cell(1, 20))
+                   Assert.Equal(-1, win.FindRow(3, "CROCIN"))
                    Assert.Equal("TOTAL AMT : ", win.Cell(3, 11))
                    Assert.Equal("6.00", win.Cell(3, 12))
                    ' Transfer-out 7: 4 x 50.00 against 55.00.
