@@ -161,6 +161,8 @@ Partial Public Class ReportEssReport2Net
 
 
         If CP_str = "" Then
+            SK_FrmCusparty.Close()
+            Mcn.Close()
             Exit Function
         End If
 
