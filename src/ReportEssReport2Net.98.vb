@@ -229,6 +229,8 @@ Partial Public Class ReportEssReport2Net
 			End If
 
 			If xpno3 = "" Then
+				Sk_ModCusparty.SK_FrmCusparty.Close()
+				cn19.Close()
 				Exit Function
 			End If
 			' Val yields 0 for non-numeric text. The form must still be open here, because it
