@@ -245,7 +245,7 @@ Partial Public Class ReportEssReport2Net
                     ElseIf rs.Fields("Type1").Value = 2 Then
                         Dim cqty1 As Double = Val(cqty)
                         cqty = cqty1 + Val(.MSHFlexGrid1.get_TextMatrix(rcno, 3))
-                        pack2 = rs.Fields("Pack2").Value
+                        pack2 = IIf(IsDBNull(rs.Fields("Pack2").Value), 0, rs.Fields("Pack2").Value)
                         totcs = Val(.MSHFlexGrid1.get_TextMatrix(rcno, 3)) * Val(pack2)
                         tordval = Val(tordval) + Val(totcs)
                     End If
@@ -258,10 +258,11 @@ Partial Public Class ReportEssReport2Net
                         product = " "
                     End If
                     .MSHFlexGrid1.set_TextMatrix(rcno, 7, product)
+                    ncase = ""
                     If rs.Fields("Type1").Value = 2 Then
                         ncase = rs.Fields("Ncase").Value
                     End If
-                    dpack = rs.Fields("DPack").Value
+                    dpack = IIf(IsDBNull(rs.Fields("DPack").Value), 0, rs.Fields("DPack").Value)
                     pack = rs.Fields("Pack2").Value
                     Dim tcase1 As Double = 0
                     Dim tdpk1 As Double = 0
@@ -385,7 +386,6 @@ Partial Public Class ReportEssReport2Net
             Else
                 myform.Hide()
             End If
-            myform.Show()
         End With
         con.Close()
         rs = Nothing
