@@ -320,12 +320,18 @@ Public Class ReplacementReportsTests
                    Assert.Equal({"BALANCE QTY", "-112.0"}, {win.Cell(12, 0), win.Cell(12, 1)})
                    Assert.Equal({"TOTAL CHARGE", "20.0"}, {win.Cell(13, 0), win.Cell(13, 1)})
                    ' nothing ticked: every party and product; ALPHA's two lines in sum up
+                   db.Exec("update product set dpack = 1 where pno1 = 2;")
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection()
                    Call New ReportEssReport2Net().Sk_RplInOutReport_071009_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Dim total As Integer = win.FindRow(0, "TOTAL")
                    Assert.Equal({"13.0", "80.00"}, {win.Cell(total, 3), win.Cell(total, 4)})
+                   ' PARACET 500 has no pack: only AMOXY's 10 x 12 counts
+                   Assert.Equal({"TOTAL QTY IN", "13.0 (120.0)"}, {win.Cell(total + 3, 0), win.Cell(total + 3, 1)})
                    Assert.Equal("BETA PHARMA", win.Cell(total + 9, 0))
+                   ' an out line takes no case size (not the last in line's): BETA's cases are its 5 in / 0.25 = 20
+                   Assert.Equal({"22", "25/05/24", "PARACET 500", "4.0", "48.00", "0", "0", "P2"}, win.RowCells(total + 11))
+                   Assert.Equal({"NO OF CASES", "20 (0.0)"}, {win.Cell(total + 17, 0), win.Cell(total + 17, 1)})
                End Sub)
     End Sub
 
