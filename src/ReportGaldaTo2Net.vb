@@ -227,6 +227,7 @@ Partial Public Class ReportEssReport2Net
                                         Case True
                                             .Redraw = True
                                     End Select
+                                    pmsRs.Close()
                                     pmsCloseProcess(pmsLoopRec)
                                     PmsMainCon.Close()
                                     Exit Sub
@@ -328,7 +329,6 @@ ChkPoint:
                                 .Row = .Rows - 1 'PNAME
                                 .col = 0
                                 .CellFontItalic = True
-                                .CellFontItalic = .Cellfontbold
                                 .Cellfontbold = True
                                 .col = 2
                                 .CellFontItalic = True
