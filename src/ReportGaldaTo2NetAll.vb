@@ -361,6 +361,13 @@ Partial Public Class ReportEssReport2Net
                         If pmsUseFastMode Then
                             myform.MSHFlexGrid1.Redraw = True
                         End If
+                        rptRecSet.Close()
+                        rptRecSet8.Close()
+                        rptRecSet1.Close()
+                        rptRecSet3.Close()
+                        rptRecSet12.Close()
+                        rptRecSet13.Close()
+                        rptRecSet14.Close()
                         SK_ModGlobal.pmsCloseProcess(Pbar)
                         sCn.Close()
                         Exit Sub
@@ -378,7 +385,7 @@ Partial Public Class ReportEssReport2Net
             amt1 = 0
             qty11 = 0
             pno1 = rptRecSet.Fields("pno1").Value
-            bc = rptRecSet.Fields("batchno").Value
+            bc = IIf(IsDBNull(rptRecSet.Fields("batchno").Value), "", rptRecSet.Fields("batchno").Value)
             myform.MSHFlexGrid1.TextMatrix(mpno, 0) = Str(rptRecSet.Fields("pno1").Value)
             myform.MSHFlexGrid1.TextMatrix(mpno, 1) = rptRecSet.Fields("pname").Value
             myform.MSHFlexGrid1.TextMatrix(mpno, 2) = rptRecSet.Fields("batchno").Value
@@ -449,6 +456,9 @@ Partial Public Class ReportEssReport2Net
             'Credit Breakage
             qty1 = 0
             amt11 = 0
+            For Each detail As ADODB.Recordset In {rptRecSet8, rptRecSet12, rptRecSet14, rptRecSet4, rptRecSet16, rptRecSet10, rptRecSet13, rptRecSet6, rptRecSet20, rptRecSet9, rptRecSet3, rptRecSet1, rptRecSet23}
+                detail.Filter = "pno1 = " & LTrim(Str(pno1)) & " and batchno = '" & Replace(bc, "'", "''") & "'"
+            Next
             If Not rptRecSet8.EOF And rptRecSet8.Fields("pno1").Value = pno1 And rptRecSet8.Fields("batchno").Value = bc Then
                 qty1 = qty1 + rptRecSet8.Fields("m4ss1").Value
                 amt11 = amt11 + rptRecSet8.Fields("m4ss2").Value
@@ -569,8 +579,8 @@ Partial Public Class ReportEssReport2Net
                     qty1 = rptRecSet3.Fields("m15ss1").Value
 
                     If rptRecSet3.Fields("m15ss3").Value > 0 Then
-                        If Int(rptRecSet3.Fields("m15ss1").Value) <> rptRecSet3.Fields("m15ss1").Value Then
-                            myform.MSHFlexGrid1.TextMatrix(mpno, 10) = Format(rptRecSet3.Fields("m15ss3").Value, "########0.0")
+                        If Int(rptRecSet3.Fields("m15ss3").Value) <> rptRecSet3.Fields("m15ss3").Value Then
+                            myform.MSHFlexGrid1.TextMatrix(mpno, 10) = Format(rptRecSet3.Fields("m15ss3").Value, "########0.00")
                         Else
                             myform.MSHFlexGrid1.TextMatrix(mpno, 10) = rptRecSet3.Fields("m15ss3").Value
                         End If
