@@ -193,6 +193,28 @@ Public Class StockReportsTests
     End Sub
 
     <Fact>
+    Public Sub BreakageReconciliationCompanyBatchWiseMatchesEachBatchsCredits()
+        Dim db As TestDb = BreakageDb()
+        ' CROCIN (4, batch K1) of CIPLA comes after ZYDUS's ZINCOVIT (3) in the period's credits; DOLO (5) has no stock row.
+        db.Exec("insert into product(pno1, pname, groupname, company, pack1, pack2, producttype) values(4, 'CROCIN', 'TABLETS', 50, 10, 1, 'G');" &
+                "insert into product(pno1, pname, groupname, company, pack1, pack2, producttype) values(5, 'DOLO', 'TABLETS', 50, 10, 1, 'G');" &
+                "insert into stock(pno1, batchno, quantity) values(4, 'K1', 6);" &
+                "insert into credit(creditno, creditdate, pcode) values('C3', '2024-05-20 00:00:00', 50);" &
+                "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 3, 'Z1', 'B', 1, 0, 10);" &
+                "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 4, 'K1', 'B', 2, 0, 24);" &
+                "insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 5, 'K1', 'B', 7, 0, 70);")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_Batch(win, db.ConnectionString, "04/04/2024", "12/12/2024", PeriodFrom, PeriodTo, "50", True, "OP")
+                   Assert.Equal({"CIPLA", "ASPIRIN", "BETADINE", "CROCIN"}, {1, 2, 3, 4}.Select(Function(r) win.Cell(r, 1)).ToArray())
+                   ' CROCIN K1: credit br 2 / 24.00, closing 2 / 24.00.
+                   Assert.Equal({"K1", "2", "24.00", "2.0", "24.00"}, {2, 6, 8, 18, 19}.Select(Function(c) win.Cell(4, c)).ToArray())
+                   ' DOLO's row has no batch, so CROCIN's batch K1 is not matched for it.
+                   Assert.Equal({"DOLO", "", "0", "0.00"}, {1, 2, 6, 8}.Select(Function(c) win.Cell(5, c)).ToArray())
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub GroupWiseStockReportMovesEachGroupFromOpeningToClosing()
         Dim db As TestDb = NewDb()
         db.Exec("insert into prodstockopening(pno1, quantity) values(1, 100);" &
