@@ -856,6 +856,7 @@ CREATE TABLE taxplan (
   lessperonamt REAL,
   orderby TEXT,
   percent REAL,
+  schemewisetaxplan INTEGER,
   TAXINQTY REAL,
   taxname TEXT,
   taxonfree REAL,
