@@ -264,6 +264,7 @@ Partial Public Class ReportEssReport2Net
                 Else
                     If pmsProcessStatus(p_iProgressNo, "") = True Then
                         pmsCloseProcess(p_iProgressNo)
+                        RsProd.Close()
                         RsDist.Close()
                         p_CN.Close()
                         Exit Sub
@@ -626,20 +627,20 @@ Partial Public Class ReportEssReport2Net
                         strcaseqty = myform.MSHFlexGrid1.get_TextMatrix(vdb, myform.MSHFlexGrid1.get_Cols - 1)
                         'Split the values at from first "-" sign and assign
                         ' Get the cases symbol position
-                        If Information.IsDBNull("-") = True Then
-                            TOTqtyexcess = TOTqtyexcess + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
+                        If InStr(strcaseqty, "-", CompareMethod.Binary) > 1 Then
+                            TOTqtyexcess = TOTqtyexcess + Val(Mid(strcaseqty, 1, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
                         End If
 
                         TOTqtyshort = TOTqtyshort + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) + 1))
 
-                        If Information.IsDBNull("-") = True Then
-                            vqtyexcess = vqtyexcess + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
+                        If InStr(strcaseqty, "-", CompareMethod.Binary) > 1 Then
+                            vqtyexcess = vqtyexcess + Val(Mid(strcaseqty, 1, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
                         End If
 
                         vqtyshort = vqtyshort + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) + 1))
 
-                        If Information.IsDBNull("-") = True Then
-                            vdistqtyexcess = vdistqtyexcess + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
+                        If InStr(strcaseqty, "-", CompareMethod.Binary) > 1 Then
+                            vdistqtyexcess = vdistqtyexcess + Val(Mid(strcaseqty, 1, InStr(strcaseqty, "-", CompareMethod.Binary) - 1))
                         End If
 
                         vdistqtyshort = vdistqtyshort + Val(Mid(strcaseqty, InStr(strcaseqty, "-", CompareMethod.Binary) + 1))
