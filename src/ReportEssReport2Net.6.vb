@@ -573,16 +573,16 @@ Partial Public Class ReportEssReport2Net
                         [myform].MSHFlexGrid1.TextMatrix(cols, 14) = CaseConv(noofcase, totss, 0)
                         tstr = [myform].MSHFlexGrid1.TextMatrix(cols, ([myform].MSHFlexGrid1.Cols - 2))
 
-                        If IsDBNull("-") Then
-                            TribTotRoundin = TribTotRoundin + Val(Mid(tstr, InStr(tstr, "-") - 1))
+                        If InStr(tstr, "-") > 1 Then
+                            TribTotRoundin = TribTotRoundin + Val(Mid(tstr, 1, InStr(tstr, "-") - 1))
                         End If
                         TribTotCase = TribTotCase + Val(Mid(tstr, InStr(tstr, "-") + 1))
-                        If IsDBNull("-") Then
-                            tottribV = tottribV + Val(Mid(tstr, InStr(tstr, "-") - 1))
+                        If InStr(tstr, "-") > 1 Then
+                            tottribV = tottribV + Val(Mid(tstr, 1, InStr(tstr, "-") - 1))
                         End If
                         tottribP = tottribP + Val(Mid(tstr, InStr(tstr, "-") + 1))
-                        If IsDBNull("-") Then
-                            tottribas = tottribas + Val(Mid(tstr, InStr(tstr, "-") - 1))
+                        If InStr(tstr, "-") > 1 Then
+                            tottribas = tottribas + Val(Mid(tstr, 1, InStr(tstr, "-") - 1))
                         End If
                         tottribvt = tottribvt + Val(Mid(tstr, InStr(tstr, "-") + 1))
 

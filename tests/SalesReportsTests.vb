@@ -43,7 +43,7 @@ Public Class SalesReportsTests
                    ' net qty 50 + 2 + 1 - 3; 50 in cases of 12; gross 94.5 + 157.5
                    Assert.Equal({"7", "PARACIP", "50", "2", "1", "10.00", "250.00", "10.00", "240.00", "12.00", "3.00", "0.00", "15.00", "50.00", "4-2", "252.00"}, win.RowCells(r, 16))
                    Assert.Equal("TOTAL :", Trim(win.Cell(r + 1, 1)))
-                   Assert.Equal("0-2", win.Cell(r + 1, 14))
+                   Assert.Equal("4-2", win.Cell(r + 1, 14))
                    Dim grand As Integer = win.FindRow(1, "GRAND TOTAL :")
                    Assert.Equal("250.00", win.Cell(grand, 6))
                    Assert.Equal("252.00", win.Cell(grand, 15))
