@@ -60,7 +60,7 @@ Partial Public Class ReportEssReport2Net
         Dim arrper(5) As Double
         Dim fno() As Double
         Dim j1 As Integer
-        Dim rs, rs_pp As New ADODB.Recordset
+        Dim rs As New ADODB.Recordset
 
         j1 = 0
 
@@ -245,11 +245,6 @@ Partial Public Class ReportEssReport2Net
             rs_party = New ADODB.Recordset
             qry = "select Pname,pcode from party "
             rs_party.Open(qry, purconn, 3)
-
-            rs_pp = Nothing
-            rs_pp = New ADODB.Recordset
-            qry = "select party.* from party where accounttype=20 AND PARTY.PCODE IN(" & strid & ") order by pcode"
-            rs_pp.Open(qry, purconn, 3)
 
             ' Purchase
             qry = "select 'PUR' as doctype,Purchase.sno,sdate,invno,invdate,Purchase.pcode as pcodee,gross,purchase.total,kotamt,proddis,frieght,remarks,roundedoff,iif(isnull(Purchase.type),'PUR',Purchase.type) as type,cashdiscountamount,exciseamt,otheradj,noitem," & _

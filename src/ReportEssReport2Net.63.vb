@@ -38,7 +38,6 @@ Partial Public Class ReportEssReport2Net
         Dim TaxTotalArr(5) As Double
         Dim TaxRateArr(5) As Double
         Dim jrs As New ADODB.Recordset
-        Dim rs1lstd As New ADODB.Recordset
         Dim ProdAmt() As Double
         Dim SchemeFound As Boolean
         Dim BillNos As String = BillNumberList(billnum)
@@ -200,11 +199,6 @@ Partial Public Class ReportEssReport2Net
             rs9 = New ADODB.Recordset
             sql = "select Pname,pcode from party "
             rs9.Open(sql, mycon, 3, -1)
-
-            rs1lstd = Nothing
-            rs1lstd = New ADODB.Recordset
-            sql = "select party.* from party where accounttype=20 AND PARTY.PCODE IN(" & prepstr & ") order by pcode"
-            rs1lstd.Open(sql, mycon, 3, -1)
 
             sql = "select 'PUR' as doctype,Purchase.sno,sdate,invno,invdate,Purchase.pcode as pcodee,gross,purchase.total,kotamt,proddis,frieght" _
             & ",remarks,roundedoff,iif(isnull(Purchase.type),'PUR',Purchase.type) as type,cashdiscountamount,exciseamt,otheradj,noitem,PurchaseType.PurchaseType" _
