@@ -35,7 +35,7 @@ Namespace ADODB
 
         ' Opens the file named by "Data Source=" (the Provider and the rest are ignored). A path
         ' written with "\" is read with "/", and a path that does not exist as written is looked
-        ' up without regard to case (ReportEssReport2Net.3.vb lowercases it).
+        ' up without regard to case (WriteUserlog lowercases it).
         Friend Function OpenDb(connectionString As String) As SqliteConnection
             If Not registered Then
                 For Each t In GetType(JetSql).GetNestedTypes(Reflection.BindingFlags.NonPublic)

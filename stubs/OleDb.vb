@@ -1,6 +1,7 @@
 ' Stands in for System.Data.OleDb (whose ACE provider Mono can't reach) as the report files use
-' it: WriteUserlog (ReportEssReport2Net.3.vb) and the DataTable fills in .37.vb, .39.vb, .114.vb
-' and .194.vb. It reaches the same SQLite file and Jet SQL translation as the ADODB stand-in.
+' it: WriteUserlog and the DataTable fills of pmsCheckPharmaRetail, pmsStockChangeWithStripAndTAb,
+' FnProductionConversionReport_Detailsub and ProductLedgerBySalesMan_Time_Main. It reaches the same
+' SQLite file and Jet SQL translation as the ADODB stand-in.
 ' The files name it as OleDb.X from inside namespace NorneNor, or through Imports NorneNor.OleDb.
 Imports System.Collections.Generic
 Imports ADODB

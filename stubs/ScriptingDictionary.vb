@@ -1,5 +1,6 @@
 ' Stands in for the COM class Scripting.Dictionary (scrrun.dll) that CreateObject asks for in
-' ReportEssReport2Net.105.vb, .176.vb and .192.vb. Mono's CreateObject finds it by its ProgId.
+' NK_PRODUCT_WISE_RETURN_SUPPLIER, AS_CompanyWise_PendingPurchaseOrder_withbat and
+' SK_DailySaleTransferReport. Mono's CreateObject finds it by its ProgId.
 ' Only Exists and the default Item are here.
 Namespace Scripting
 

@@ -1,5 +1,5 @@
 ' Stands in for Microsoft.VisualBasic.Compatibility (the VB6 compatibility library, which Mono
-' does not ship): only VB6.Format, which ReportEssReport2Net.34.vb calls, handing on to
+' does not ship): only VB6.Format, which SK_SaleTransferInvLossReport calls, handing on to
 ' Microsoft.VisualBasic's Format.
 Namespace Microsoft.VisualBasic.Compatibility.VB6
 
