@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>The public helper functions (issue 17), called with values as a host calls them.</summary>
+''' <summary>The public helper functions, called with values as a host calls them.</summary>
 Public Class HelperFunctionsTests
 
     <Fact>

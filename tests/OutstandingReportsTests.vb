@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Outstanding, interest and ledger reports (issue 14), each through its entry point as the host calls it.</summary>
+''' <summary>Outstanding, interest and ledger reports, each through its entry point as the host calls it.</summary>
 Public Class OutstandingReportsTests
 
     Private Shared Function NewDb() As TestDb

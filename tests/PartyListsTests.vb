@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Party lists (issue 16), each through its entry point as the host calls it.</summary>
+''' <summary>Party lists, each through its entry point as the host calls it.</summary>
 Public Class PartyListsTests
 
     ' ALPHA (4, Pune) and BETA (9, Nasik) are customers (group 1); GAMMA BANK (11, no HQtr) and AXIS BANK (12, no HQtr)

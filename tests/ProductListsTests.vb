@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Product lists and rate analysis (issue 13), each through its entry point as the host calls it.</summary>
+''' <summary>Product lists and rate analysis, each through its entry point as the host calls it.</summary>
 Public Class ProductListsTests
 
     ' Three products of two companies, their stock batches, three sales and a transfer-out in May 2024.

@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Purchase, return and order reports (issue 10), each through its entry point as the host calls it.</summary>
+''' <summary>Purchase, return and order reports, each through its entry point as the host calls it.</summary>
 Public Class PurchaseReportsTests
 
     Private Shared Function NewDb() As TestDb

@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Replacement reports (issue 11), each through its entry point as the host calls it.</summary>
+''' <summary>Replacement reports, each through its entry point as the host calls it.</summary>
 Public Class ReplacementReportsTests
 
     Private Shared Function NewDb() As TestDb

@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Sales reports (issue 9, part A), each through its entry point as the host calls it.</summary>
+''' <summary>Sales reports, each through its entry point as the host calls it.</summary>
 Public Class SalesReportsTests
 
     Private Shared Function NewDb() As TestDb

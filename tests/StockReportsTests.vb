@@ -1,6 +1,6 @@
 Imports NorneNor
 
-''' <summary>Stock reports (issue 12), each through its entry point as the host calls it.</summary>
+''' <summary>Stock reports, each through its entry point as the host calls it.</summary>
 Public Class StockReportsTests
 
     ' Company CIPLA (code 50) makes ASPIRIN (1) and BETADINE (2); ZYDUS (60) makes ZINCOVIT (3).

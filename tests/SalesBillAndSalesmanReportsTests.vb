@@ -1,7 +1,7 @@
 Imports NorneNor
 
-''' <summary>Sales reports of issue 9, part B, each through its entry point as the host calls it.</summary>
-Public Class SalesReports2Tests
+''' <summary>Sales reports by area, bill, day and salesman, each through its entry point as the host calls it.</summary>
+Public Class SalesBillAndSalesmanReportsTests
 
     ' Two areas with one HQtr each, two customers (one per HQtr) and two manufacturers.
     Private Shared Function NewDb() As TestDb
