@@ -59,7 +59,7 @@ Namespace ADODB
         End Property
 
         ' Opens the file named by "Data Source=" in the ADO connection string.
-        Public Sub Open(Optional ConnectionString As String = "", Optional UserID As String = "", Optional Password As String = "", Optional Options As Integer = -1)
+        Public Sub Open(Optional ConnectionString As String = "", Optional UserID As String = "", Optional Password As String = "", Optional Options As Integer = ConnectOptionEnum.adConnectUnspecified)
             If Db IsNot Nothing Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
             If ConnectionString <> "" Then Me.ConnectionString = ConnectionString
             Db = JetSql.OpenDb(Me.ConnectionString)
@@ -72,7 +72,7 @@ Namespace ADODB
         End Sub
 
         ' Runs a statement; a row-returning one comes back as an open Recordset, others as a closed one.
-        Public Function Execute(CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional Options As Integer = -1) As Recordset
+        Public Function Execute(CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional Options As Integer = CommandTypeEnum.adCmdUnspecified) As Recordset
             Dim rs As New Recordset
             RecordsAffected = rs.Run(CommandText, Nothing, Me)
             Return rs
@@ -285,7 +285,7 @@ Namespace ADODB
         End Property
 
         ' Source is SQL text or a Command; ActiveConnection a Connection or a connection string.
-        Public Sub Open(Optional Source As Object = Nothing, Optional ActiveConnection As Object = Nothing, Optional CursorType As CursorTypeEnum = CursorTypeEnum.adOpenUnspecified, Optional LockType As LockTypeEnum = LockTypeEnum.adLockUnspecified, Optional Options As Integer = -1)
+        Public Sub Open(Optional Source As Object = Nothing, Optional ActiveConnection As Object = Nothing, Optional CursorType As CursorTypeEnum = CursorTypeEnum.adOpenUnspecified, Optional LockType As LockTypeEnum = LockTypeEnum.adLockUnspecified, Optional Options As Integer = CommandTypeEnum.adCmdUnspecified)
             If isOpen Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
             Dim cn As Connection = TryCast(ActiveConnection, Connection)
             Dim args As List(Of Object) = Nothing
