@@ -98,7 +98,7 @@ Partial Public Class ReportEssReport2Net
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
             SK_FrmCusparty.Close()
-            If RecAdoPrint.State = 1 Then
+            If RecAdoPrint.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RecAdoPrint.Close()
             End If
             Exit Function
@@ -242,7 +242,7 @@ Partial Public Class ReportEssReport2Net
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
             SK_FrmCusparty.Close()
-            If RecAdoPrint.State = 1 Then
+            If RecAdoPrint.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RecAdoPrint.Close()
             End If
             Exit Function

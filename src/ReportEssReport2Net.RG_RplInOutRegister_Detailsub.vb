@@ -134,9 +134,9 @@ Partial Public Class ReportEssReport2Net
                         If pmsProcessStatus(processId, "") Then
                             If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = True
                             Call pmsCloseProcess(processId)
-                            If rs1.State = 1 Then rs1.Close()
-                            If recopen.State = 1 Then recopen.Close()
-                            If dbConnection.State = 1 Then dbConnection.Close()
+                            If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
+                            If recopen.State = ADODB.ObjectStateEnum.adStateOpen Then recopen.Close()
+                            If dbConnection.State = ADODB.ObjectStateEnum.adStateOpen Then dbConnection.Close()
                             Exit Sub
                         End If
                     End If
@@ -218,7 +218,7 @@ Partial Public Class ReportEssReport2Net
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                 rs1.MoveNext()
             End While
-            If rs1.State = 1 Then rs1.Close()
+            If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
 
             Call pmsCloseProcess(processId)
 
@@ -275,7 +275,7 @@ Partial Public Class ReportEssReport2Net
                 recopen = Nothing
             End If
         End If
-        If dbConnection.State = 1 Then dbConnection.Close()
+        If dbConnection.State = ADODB.ObjectStateEnum.adStateOpen Then dbConnection.Close()
 
         If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = True
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)

@@ -95,9 +95,9 @@ Partial Public Class ReportEssReport2Net
         ' When no party matches, nothing is computed and ReturnDiscount is never assigned, so the
         ' caller gets Nothing.
         If rspartybank.RecordCount = 0 Then
-            If rspartybank.State = 1 Then rspartybank.Close()
-            If rsbilltdstot.State = 1 Then rsbilltdstot.Close()
-            If ACon.State = 1 Then ACon.Close()
+            If rspartybank.State = ADODB.ObjectStateEnum.adStateOpen Then rspartybank.Close()
+            If rsbilltdstot.State = ADODB.ObjectStateEnum.adStateOpen Then rsbilltdstot.Close()
+            If ACon.State = ADODB.ObjectStateEnum.adStateOpen Then ACon.Close()
         Else
             dapto = cdtt2
             datefrom = CDate(rsbilltdstot.Fields("yearfrom").Value)
@@ -106,9 +106,9 @@ Partial Public Class ReportEssReport2Net
             If (datefrom > cdtt) Then
                 cashcreditdiscountp = discount
                 ReturnDiscount = cashcreditdiscountp
-                If rspartybank.State = 1 Then rspartybank.Close()
-                If rsbilltdstot.State = 1 Then rsbilltdstot.Close()
-                If ACon.State = 1 Then ACon.Close()
+                If rspartybank.State = ADODB.ObjectStateEnum.adStateOpen Then rspartybank.Close()
+                If rsbilltdstot.State = ADODB.ObjectStateEnum.adStateOpen Then rsbilltdstot.Close()
+                If ACon.State = ADODB.ObjectStateEnum.adStateOpen Then ACon.Close()
                 Exit Function
             End If
             ' From here on, both ends of cdtt..cdtt2 are included, because every query uses

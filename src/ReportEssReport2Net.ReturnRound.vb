@@ -58,9 +58,9 @@ Partial Public Class ReportEssReport2Net
         ' An unknown pcode ends the function before any assignment, so the caller gets Nothing,
         ' not zero.
         If partyRs.RecordCount = 0 Then
-            If partyRs.State = 1 Then partyRs.Close()
-            If companyRs.State = 1 Then companyRs.Close()
-            If pCn.State = 1 Then pCn.Close()
+            If partyRs.State = ADODB.ObjectStateEnum.adStateOpen Then partyRs.Close()
+            If companyRs.State = ADODB.ObjectStateEnum.adStateOpen Then companyRs.Close()
+            If pCn.State = ADODB.ObjectStateEnum.adStateOpen Then pCn.Close()
             Exit Function
         End If
 
@@ -72,9 +72,9 @@ Partial Public Class ReportEssReport2Net
         If mprs > cdtt Then
             prtot = inter
             ReturnRound = prtot
-            If partyRs.State = 1 Then partyRs.Close()
-            If companyRs.State = 1 Then companyRs.Close()
-            If pCn.State = 1 Then pCn.Close()
+            If partyRs.State = ADODB.ObjectStateEnum.adStateOpen Then partyRs.Close()
+            If companyRs.State = ADODB.ObjectStateEnum.adStateOpen Then companyRs.Close()
+            If pCn.State = ADODB.ObjectStateEnum.adStateOpen Then pCn.Close()
             Exit Function
         Else
             mprs = cdtt

@@ -328,7 +328,7 @@ Partial Public Class ReportEssReport2Net
                     If pmsProcessStatus(PRcount, "") Then
                         dr.Close()
                         pmsCloseProcess(PRcount)
-                        If cn.State = 1 Then
+                        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then
                             cn.Close()
                         End If
                         Exit Sub

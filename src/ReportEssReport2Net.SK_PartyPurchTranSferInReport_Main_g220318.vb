@@ -72,12 +72,12 @@ Partial Public Class ReportEssReport2Net
             cddt1 = ReportFromDate
             cddt2 = EndDate
             If IsDate(ReportFromDate) = False Then
-                If cnt.State = 1 Then cnt.Close()
+                If cnt.State = ADODB.ObjectStateEnum.adStateOpen Then cnt.Close()
                 Exit Sub
             End If
 
             If IsDate(EndDate) = False Then
-                If cnt.State = 1 Then cnt.Close()
+                If cnt.State = ADODB.ObjectStateEnum.adStateOpen Then cnt.Close()
                 Exit Sub
             End If
 
@@ -94,7 +94,7 @@ Partial Public Class ReportEssReport2Net
             ' A rejected selection dialog ends the method without running the report.
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
 
-                If cnt.State = 1 Then cnt.Close()
+                If cnt.State = ADODB.ObjectStateEnum.adStateOpen Then cnt.Close()
                 Exit Sub
 
             End If
@@ -102,7 +102,7 @@ Partial Public Class ReportEssReport2Net
 
             ' A single row is only the header, so there is no option to read.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                If cnt.State = 1 Then cnt.Close()
+                If cnt.State = ADODB.ObjectStateEnum.adStateOpen Then cnt.Close()
                 Exit Sub
             End If
             status = "0"

@@ -98,7 +98,7 @@ Partial Public Class ReportEssReport2Net
         ' row.
         If SK_FrmCusparty.cbCheckReject.Checked = True OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = -1 OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 OrElse SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
             SK_FrmCusparty.Close()
-            If myconn.State = 1 Then myconn.Close()
+            If myconn.State = ADODB.ObjectStateEnum.adStateOpen Then myconn.Close()
             Exit Function
         End If
         ' currino becomes 5 when at least one party is ticked. Otherwise it stays 0 and every

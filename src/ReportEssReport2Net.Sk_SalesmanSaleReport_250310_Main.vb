@@ -250,12 +250,12 @@ Partial Public Class ReportEssReport2Net
                         If SK_FrmCusparty.cbCheckReject.Checked = True Then
                             ' Cancelling here or getting an empty grid leaves without running the
                             ' report or returning a value.
-                            If rsinvodet.State = 1 Then rsinvodet.Close()
+                            If rsinvodet.State = ADODB.ObjectStateEnum.adStateOpen Then rsinvodet.Close()
                             GoTo Lab1
                         Else
 
                             If (SK_FrmCusparty.MSHFlexGrid1.Rows) = 1 Then
-                                If rsinvodet.State = 1 Then rsinvodet.Close()
+                                If rsinvodet.State = ADODB.ObjectStateEnum.adStateOpen Then rsinvodet.Close()
                                 GoTo Lab1
                             Else
                                 wordyes = 0

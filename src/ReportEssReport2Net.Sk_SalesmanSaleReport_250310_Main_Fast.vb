@@ -129,9 +129,9 @@ Partial Public Class ReportEssReport2Net
         orderRs2.Open(qstr2, cn, 3, -1)
         Dim yrfromdate As Date
         yrfromdate = CDate(orderRs2.Fields("yearfrom").Value).AddDays(-1)
-        If orderRs2.State = 1 Then orderRs2.Close()
+        If orderRs2.State = ADODB.ObjectStateEnum.adStateOpen Then orderRs2.Close()
         If yrfromdate > cdt_2 Then
-            If cn.State = 1 Then cn.Close()
+            If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
             Return openbalance
         End If
         Dim cdt1 As String
@@ -219,14 +219,14 @@ Partial Public Class ReportEssReport2Net
         RsCount = OrderRs1.RecordCount
         If Val(RsCount) = 0 Then
             OrderRs1.Close()
-            If Cn.State = 1 Then Cn.Close()
+            If Cn.State = ADODB.ObjectStateEnum.adStateOpen Then Cn.Close()
             Return ""
         Else
             scrno = "Select Invoice Type"
             Sk_LoadCusparty(Qstr2, 0, "Select Sno", "4000", "1", 1, Cn, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, scrno, "", "", False)
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                If OrderRs1.State = 1 Then OrderRs1.Close()
-                If Cn.State = 1 Then Cn.Close()
+                If OrderRs1.State = ADODB.ObjectStateEnum.adStateOpen Then OrderRs1.Close()
+                If Cn.State = ADODB.ObjectStateEnum.adStateOpen Then Cn.Close()
                 Return ""
             End If
             Dim JJ As Integer = 0

@@ -95,7 +95,7 @@ Partial Public Class ReportEssReport2Net
             .Label3.Text = "Shortage / Surplus Report (Product wise) from: " & ReportFromDate & " To: " & EndDate
             .Text = "Shortage / Surplus Report (Product wise)"
         End With
-        If Cn.State = 1 Then Cn.Close()
+        If Cn.State = ADODB.ObjectStateEnum.adStateOpen Then Cn.Close()
         Cn = New ADODB.Connection
         Rs1 = New ADODB.Recordset
         Rs = New ADODB.Recordset

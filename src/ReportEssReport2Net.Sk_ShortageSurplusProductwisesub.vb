@@ -95,7 +95,7 @@ Partial Public Class ReportEssReport2Net
                         ' When this returns True, the report stops here, with no totals row and no
                         ' user log entry.
                         If pmsProcessStatus(processId, "") = True Then
-                            If ess_rs2.State = 1 Then ess_rs2.Close()
+                            If ess_rs2.State = ADODB.ObjectStateEnum.adStateOpen Then ess_rs2.Close()
                             Call pmsCloseProcess(processId)
                             ess_MainCon.Close()
                             Exit Sub

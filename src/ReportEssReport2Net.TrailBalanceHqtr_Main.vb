@@ -196,7 +196,7 @@ Partial Public Class ReportEssReport2Net
                 Return retval11
             End If
         End If
-        If con1.State = 1 Then con1.Close()
+        If con1.State = ADODB.ObjectStateEnum.adStateOpen Then con1.Close()
 
     End Function
 

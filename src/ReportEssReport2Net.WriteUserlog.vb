@@ -131,7 +131,7 @@ Partial Public Class ReportEssReport2Net
         End If
         ' An unknown prefix returns Nothing, not "0-0".
         If sqlvt = "" Then
-            If GCONN.State = 1 Then
+            If GCONN.State = ADODB.ObjectStateEnum.adStateOpen Then
                 GCONN.Close()
             End If
             Return Nothing

@@ -371,7 +371,7 @@ Partial Public Class ReportEssReport2Net
         End With
 
 CloseCn:
-        If Cn.State = 1 Then Cn.Close()
+        If Cn.State = ADODB.ObjectStateEnum.adStateOpen Then Cn.Close()
     End Function
 
 End Class

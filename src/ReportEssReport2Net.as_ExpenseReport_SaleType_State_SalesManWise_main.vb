@@ -80,13 +80,13 @@ Partial Public Class ReportEssReport2Net
             RsCompyear.Close()
             ' A return of 5 ends the function before any filter is asked for.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                If cON.State = 1 Then cON.Close()
+                If cON.State = ADODB.ObjectStateEnum.adStateOpen Then cON.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or Not IsDate(EndDate) Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    If cON.State = 1 Then cON.Close()
+                    If cON.State = ADODB.ObjectStateEnum.adStateOpen Then cON.Close()
                     Exit Function
                 End If
             End If
@@ -153,12 +153,12 @@ Partial Public Class ReportEssReport2Net
         , 0, LGRIDLISTNAME2, LGridCols2, LGRIDSTR22, 1, cON, LSQLSTRING3, 0, LGRIDLISTNAME3, LGridCols3, LGRIDSTR23, 1, cON, "", 0, 0, 0, 0, 0, 0, 0, False, LgridTitle, "", "", False)
         ' A ticked reject box on the dialog cancels the report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            If cON.State = 1 Then cON.Close()
+            If cON.State = ADODB.ObjectStateEnum.adStateOpen Then cON.Close()
             Exit Function
         End If
         ' A grid with only its header row offers nothing to choose, so the report stops.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            If cON.State = 1 Then cON.Close()
+            If cON.State = ADODB.ObjectStateEnum.adStateOpen Then cON.Close()
             Exit Function
         End If
         Dim FOUND As Integer
@@ -321,7 +321,7 @@ Partial Public Class ReportEssReport2Net
         Call Sk_LoadCusparty(LgridStr, 1, "", Lheight, "1", 2, cON, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            If cON.State = 1 Then cON.Close()
+            If cON.State = ADODB.ObjectStateEnum.adStateOpen Then cON.Close()
             Exit Function
         End If
 

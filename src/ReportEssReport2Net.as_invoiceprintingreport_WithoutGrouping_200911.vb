@@ -266,7 +266,7 @@ Partial Public Class ReportEssReport2Net
                 ' No kind matched, so the method leaves with only the header row in the grid and
                 ' no title set.
                 If StrSql = "" Then
-                    If oclscon.State = 1 Then oclscon.Close()
+                    If oclscon.State = ADODB.ObjectStateEnum.adStateOpen Then oclscon.Close()
                     Exit Sub
                 End If
                 Dim StrSQL3 As String
@@ -302,8 +302,8 @@ Partial Public Class ReportEssReport2Net
                     iFileNo = pmsSetProcess("Please Wait !!! Preparing Report.....", strDesc)
                 Else
                     If pmsProcessStatus(iFileNo, "") Then
-                        If rsReg.State = 1 Then rsReg.Close()
-                        If oclscon.State = 1 Then oclscon.Close()
+                        If rsReg.State = ADODB.ObjectStateEnum.adStateOpen Then rsReg.Close()
+                        If oclscon.State = ADODB.ObjectStateEnum.adStateOpen Then oclscon.Close()
                         Exit Sub
                     End If
                 End If

@@ -262,7 +262,7 @@ Partial Public Class ReportEssReport2Net
                 ' If no name in FromTbl matched a branch, there is nothing to query. The sub ends
                 ' here with only the header rows, before the title is set and the form is shown.
                 If wstr = "" Then
-                    If cn.State = 1 Then cn.Close()
+                    If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                     Exit Sub
                 End If
                 Dim ts As String : ts = ""
