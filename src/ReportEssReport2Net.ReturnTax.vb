@@ -189,21 +189,21 @@ Partial Public Class ReportEssReport2Net
                 ' The date literal is written month first between # marks, #MM/dd/yyyy#, whatever
                 ' the culture. Every query below uses the same pattern, and BETWEEN includes both
                 ' end dates.
-                rp5.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp5.Open("select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp7 = Nothing
                 rp7 = New ADODB.Recordset
-                rp7.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp7.Open("select sum(voucherdetail.cramount) as vfromtot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp8 = Nothing
                 rp8 = New ADODB.Recordset
                 ' This total and the mjournal total below share the alias vfromtot. Each is read
                 ' from its own recordset, so the names do not clash.
-                rp8.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp8.Open("select sum(journaldetail.cramount) as vfromtot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp6 = Nothing
                 rp6 = New ADODB.Recordset
-                rp6.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp6.Open("select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                 sCst = 0
@@ -214,7 +214,7 @@ Partial Public Class ReportEssReport2Net
                 rw8 = New ADODB.Recordset
                 ' Only detail lines whose taxper names a tax mapped to this account in taxplan are
                 ' counted.
-                rw8.Open("select saledetail.rate,saledetail.quantity,saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper,saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp  from saledetail where invno in (select sale.invno  from sale where invdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# ) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select saledetail.rate,saledetail.quantity,saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper,saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp  from saledetail where invno in (select sale.invno  from sale where invdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# ) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -252,7 +252,7 @@ Partial Public Class ReportEssReport2Net
                 ' Unlike sales, transfers out count only when their header has postinginaccount
                 ' set. Debit notes, credit notes and transfers in follow the same rule, while
                 ' purchases have no such filter.
-                rw8.Open("select transferoutdetail.rate,transferoutdetail.quantity,transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper,transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp  from transferoutdetail where invno in (select transferout.invno  from transferout where invdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount=true) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select transferoutdetail.rate,transferoutdetail.quantity,transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper,transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp  from transferoutdetail where invno in (select transferout.invno  from transferout where invdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and postinginaccount=true) and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -284,7 +284,7 @@ Partial Public Class ReportEssReport2Net
                 rw8 = New ADODB.Recordset
                 ' Debit and credit note lines name their tax in taxtype rather than taxper, and
                 ' their free quantity is read from quantityfree.
-                rw8.Open("select debitdetail.*  from debitdetail where creditno in (select debit.creditno  from debit where creditdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select debitdetail.*  from debitdetail where creditno in (select debit.creditno  from debit where creditdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -381,19 +381,19 @@ Partial Public Class ReportEssReport2Net
 
                 rp1 = Nothing
                 rp1 = New ADODB.Recordset
-                rp1.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp1.Open("select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from money where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp2 = Nothing
                 rp2 = New ADODB.Recordset
-                rp2.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp2.Open("select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp3 = Nothing
                 rp3 = New ADODB.Recordset
-                rp3.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp3.Open("select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rp4 = Nothing
                 rp4 = New ADODB.Recordset
-                rp4.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rp4.Open("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail where mno in (select mjournal.mno from mjournal where mdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and pcode = " & LTrim(Str(acc)), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                 cb = 0
@@ -401,7 +401,7 @@ Partial Public Class ReportEssReport2Net
 
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select creditdetail.*  from creditdetail where creditno in (select credit.creditno  from credit where creditdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select creditdetail.*  from creditdetail where creditno in (select credit.creditno  from credit where creditdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -458,7 +458,7 @@ Partial Public Class ReportEssReport2Net
                 rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise,purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "#) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise,purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "#) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
@@ -492,7 +492,7 @@ Partial Public Class ReportEssReport2Net
                 rw8.Close()
                 rw8 = Nothing
                 rw8 = New ADODB.Recordset
-                rw8.Open("select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise,transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(CDate(StartDate), "MM\/dd\/yyyy") & "# and #" & Format(CDate(EndDate), "MM\/dd\/yyyy") & "# and postinginaccount = true) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rw8.Open("select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise,transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(StartDate, "MM\/dd\/yyyy") & "# and #" & Format(EndDate, "MM\/dd\/yyyy") & "# and postinginaccount = true) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 If rw8.RecordCount > 0 Then rw8.MoveFirst()
                 Do While Not rw8.EOF
