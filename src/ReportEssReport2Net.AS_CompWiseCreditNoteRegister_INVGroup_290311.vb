@@ -405,7 +405,7 @@ ProcLoop:
                             End If
                         End If
                     End If
-                    If ds.State = 1 Then ds.Close()
+                    If ds.State = ADODB.ObjectStateEnum.adStateOpen Then ds.Close()
                     PartyWeight = PartyWeight + Val(.get_TextMatrix(.Rows - 1, 14))
                     GrandTotalWeight = GrandTotalWeight + Val(.get_TextMatrix(.Rows - 1, 14))
                     CompanyWeight = CompanyWeight + Val(.get_TextMatrix(.Rows - 1, 14))

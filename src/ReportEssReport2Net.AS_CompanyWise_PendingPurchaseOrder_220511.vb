@@ -94,7 +94,7 @@ Partial Public Class ReportEssReport2Net
                     Else
                         If pmsProcessStatus(p, "") Then
                             pmsCloseProcess(p)
-                            If rsc.State = 1 Then rsc.Close()
+                            If rsc.State = ADODB.ObjectStateEnum.adStateOpen Then rsc.Close()
                             cn.Close()
                             rsc = Nothing
                             Exit Sub

@@ -630,7 +630,7 @@ Skip1:              sProcess = "Gathering Information....."
 
             ' MyRec2 is reopened for every row after closing the previous one; the last one is closed here.
             If Not IsNothing(MyRec2) Then
-                If MyRec2.State = 1 Then MyRec2.Close()
+                If MyRec2.State = ADODB.ObjectStateEnum.adStateOpen Then MyRec2.Close()
                 MyRec2 = Nothing
             End If
             ' The grand total needs more than one detail row and more than one party. Three rows

@@ -608,7 +608,7 @@ Partial Public Class ReportEssReport2Net
                 ' Only the recordset from the last supplier pass is still held here. Earlier ones
                 ' were replaced at 358.
                 If Not IsNothing(rsrecset) Then
-                    If rsrecset.State = 1 Then rsrecset.Close()
+                    If rsrecset.State = ADODB.ObjectStateEnum.adStateOpen Then rsrecset.Close()
                     rsrecset = Nothing
                 End If
                 'Grand total

@@ -661,7 +661,7 @@ Partial Public Class ReportEssReport2Net
             Next
 
             If Not IsNothing(myrecordset) Then
-                If myrecordset.State = 1 Then
+                If myrecordset.State = ADODB.ObjectStateEnum.adStateOpen Then
                     myrecordset.Close()
                 End If
                 myrecordset = Nothing

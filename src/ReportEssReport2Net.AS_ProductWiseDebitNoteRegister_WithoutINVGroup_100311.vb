@@ -972,7 +972,7 @@ Partial Public Class ReportEssReport2Net
 
             If Not IsNothing(recct1) Then
 
-                If recct1.State = 1 Then recct1.Close()
+                If recct1.State = ADODB.ObjectStateEnum.adStateOpen Then recct1.Close()
 
                 recct1 = Nothing
 

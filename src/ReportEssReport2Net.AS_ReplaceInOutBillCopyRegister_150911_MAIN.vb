@@ -162,7 +162,7 @@ Partial Public Class ReportEssReport2Net
         Return retval11
 Lineprint:
         SK_FrmCusparty.Close()
-        If cn.State = 1 Then cn.Close()
+        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
         Exit Function
     End Function
 #End Region

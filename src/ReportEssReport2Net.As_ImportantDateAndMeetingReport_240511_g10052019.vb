@@ -123,7 +123,7 @@ Partial Public Class ReportEssReport2Net
                         bytProcType = pmsSetProcess("Please Wait !!! Preparing Report.....", titleData)
                     Else
                         If pmsProcessStatus(bytProcType, "") Then
-                            If rstSource.State = 1 Then rstSource.Close()
+                            If rstSource.State = ADODB.ObjectStateEnum.adStateOpen Then rstSource.Close()
                             If cn.State = 1 Then cn.Close()
                             pmsCloseProcess(bytProcType)
                             Exit Sub
@@ -225,7 +225,7 @@ Partial Public Class ReportEssReport2Net
         End If
 
 
-        If cn.State = 1 Then cn.Close()
+        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 
         MyGrid.Label3.Font = New System.Drawing.Font(MyGrid.Label3.Font.name.ToString, MyGrid.Label3.Font.size, System.Drawing.FontStyle.Bold)
         MyGrid.Label3.Text = "Important Date && Meeting Report  [" & bg_tagtype & "]  From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")

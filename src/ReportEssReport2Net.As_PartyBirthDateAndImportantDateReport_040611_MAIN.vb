@@ -242,7 +242,7 @@ Partial Public Class ReportEssReport2Net
         Return retval11
 
 a1:
-        If con.State = 1 Then con.Close()
+        If con.State = ADODB.ObjectStateEnum.adStateOpen Then con.Close()
         Exit Function
 
     End Function

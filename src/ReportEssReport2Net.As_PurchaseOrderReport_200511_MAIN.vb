@@ -57,7 +57,7 @@ Partial Public Class ReportEssReport2Net
             ' A result of 5 from the date dialog ends the routine with no report and no stack
             ' entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                If cn.State = 1 Then cn.Close()
+                If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                 Exit Function
             End If
 
@@ -65,7 +65,7 @@ Partial Public Class ReportEssReport2Net
             ' With UseReportDateUniv set, the dialog is shown only when a date is missing.
             If IsDate(ReportFromDate) = False Or ReportFromDate = "12:00:00 AM" Or IsDate(EndDate) = False Or EndDate = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    If cn.State = 1 Then cn.Close()
+                    If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                     Exit Function
                 End If
             End If
@@ -79,11 +79,11 @@ Partial Public Class ReportEssReport2Net
 		cddt1 = ReportFromDate
 		cddt2 = EndDate
 		If IsDate(ReportFromDate) = False Then
-			If cn.State = 1 Then cn.Close()
+			If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 			Exit Function
 		End If
 		If IsDate(EndDate) = False Then
-			If cn.State = 1 Then cn.Close()
+			If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 			Exit Function
 		End If
 		Dim cp As New Recordset
@@ -150,7 +150,7 @@ Partial Public Class ReportEssReport2Net
 		Else
 			' One row is only the header, so there is nothing to choose.
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                If cn.State = 1 Then cn.Close()
+                If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                 Exit Function
 			End If
 			Dim xyz1 As Integer
@@ -289,7 +289,7 @@ Partial Public Class ReportEssReport2Net
 			
 			If ProductCode = vbNullString Then
 				MsgBox("Product Not Found...Exiting...!!!")
-				If cn.State = 1 Then cn.Close()
+				If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 				Exit Function
 			Else
 				' Row 1 of the option grid sets bill-wise and row 2 sets batch-wise.
@@ -342,7 +342,7 @@ Partial Public Class ReportEssReport2Net
 			SK_FrmCusparty.Close()
 			GoTo FunctionExit
 		End If
-		If cn.State = 1 Then cn.Close()
+		If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 		Exit Function
 		
 FunctionExit: 

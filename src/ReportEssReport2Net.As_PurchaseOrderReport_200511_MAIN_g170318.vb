@@ -211,7 +211,7 @@ Partial Public Class ReportEssReport2Net
             End If
             SK_FrmCusparty.Close()
 skjskj:
-            If cn.State = 1 Then cn.Close()
+            If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
         End With
     End Sub
 

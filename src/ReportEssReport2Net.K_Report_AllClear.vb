@@ -309,8 +309,8 @@ Partial Public Class ReportEssReport2Net
                             End If
 
                         End If
-                        If rspc.State = 1 Then rspc.Close()
-                        If rsc.State = 1 Then rsc.Close()
+                        If rspc.State = ADODB.ObjectStateEnum.adStateOpen Then rspc.Close()
+                        If rsc.State = ADODB.ObjectStateEnum.adStateOpen Then rsc.Close()
 
                         .MSHFlexGrid1.set_TextMatrix(i11, 7, rsm.Fields("mopbank").Value)
 
@@ -411,8 +411,8 @@ Partial Public Class ReportEssReport2Net
                             End If
 
                         End If
-                        If rspc.State = 1 Then rspc.Close()
-                        If rsc.State = 1 Then rsc.Close()
+                        If rspc.State = ADODB.ObjectStateEnum.adStateOpen Then rspc.Close()
+                        If rsc.State = ADODB.ObjectStateEnum.adStateOpen Then rsc.Close()
 
                         .MSHFlexGrid1.set_TextMatrix(i11, 7, rsv.Fields("mopbank").Value)
 
@@ -484,7 +484,7 @@ Partial Public Class ReportEssReport2Net
                                 .MSHFlexGrid1.set_TextMatrix(i11, 5, "")
                             End If
                         End If
-                        If rspc.State = 1 Then rspc.Close()
+                        If rspc.State = ADODB.ObjectStateEnum.adStateOpen Then rspc.Close()
                         If Not IsNothing(rsc) Then
                             If rsc.State = 1 Then
                                 rsc.Close()

@@ -165,7 +165,7 @@ Partial Public Class ReportEssReport2Net
             ReDim arrper(taxcount)
 
             j = 1
-            While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
+            While Rst_tax2.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not Rst_tax2.EOF
                 startcol = startcol + 1
                 .MSHFlexGrid1.set_Cols(startcol + 1)
                 .MSHFlexGrid1.set_TextMatrix(0, startcol, "TAX%")
@@ -342,7 +342,7 @@ Partial Public Class ReportEssReport2Net
 
                     j = 1
                     If Rst_tax2.RecordCount > 0 Then Rst_tax2.MoveFirst()
-                    While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
+                    While Rst_tax2.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not Rst_tax2.EOF
                         arramt(j) = 0
                         j = j + 1
                         Rst_tax2.MoveNext()
@@ -548,7 +548,7 @@ Partial Public Class ReportEssReport2Net
                             j = 1
                             If Rst_tax2.RecordCount > 0 Then Rst_tax2.MoveFirst()
 
-                            While Rst_tax2.State = 1 AndAlso Not Rst_tax2.EOF
+                            While Rst_tax2.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not Rst_tax2.EOF
                                 If rs_party.Fields("pname").Value = Rst_tax2.Fields("pname").Value And Val(Rst_tax2.Fields("percent").Value) = Val(Rst_tax.Fields("percent").Value) Then
                                     If rs.Fields("mr").Value > 0 Then
                                         If Not IsDBNull(Rst_tax.Fields("GSTTYPE").Value) Then

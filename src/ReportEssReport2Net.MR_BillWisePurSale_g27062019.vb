@@ -143,7 +143,7 @@ Partial Public Class ReportEssReport2Net
             ReDim TaxRateArr(colcount)
 
             i = 1
-            Do While rs8.State = 1 AndAlso Not rs8.EOF
+            Do While rs8.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs8.EOF
                 Col = Col + 1
                 .MSHFlexGrid1.set_Cols(Col + 1)
                 .MSHFlexGrid1.set_TextMatrix(0, Col, "TAX%")
@@ -271,7 +271,7 @@ Partial Public Class ReportEssReport2Net
                     If rs8.RecordCount > 0 Then
                         rs8.MoveFirst()
                     End If
-                    Do While rs8.State = 1 AndAlso Not rs8.EOF
+                    Do While rs8.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs8.EOF
                         TaxAmtArr(i) = 0
                         i = i + 1
                         rs8.MoveNext()
@@ -459,7 +459,7 @@ Partial Public Class ReportEssReport2Net
                             If rs8.RecordCount > 0 Then
                                 rs8.MoveFirst()
                             End If
-                            Do While rs8.State = 1 AndAlso Not rs8.EOF
+                            Do While rs8.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs8.EOF
                                 If rs9.Fields("pname").Value = rs8.Fields("pname").Value And Val(rs8.Fields("percent").Value) = Val(rs4.Fields("percent").Value) Then
                                     If jrs.Fields("mr").Value > 0 Then
                                         If Not IsDBNull(rs4.Fields("GSTTYPE").Value) Then

@@ -119,7 +119,7 @@ Partial Public Class ReportEssReport2Net
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_CloseProgressbar()
-                If rsmrreg.State = 1 Then rsmrreg.Close()
+                If rsmrreg.State = ADODB.ObjectStateEnum.adStateOpen Then rsmrreg.Close()
                 tcon.Close()
                 Exit Sub
             End If
@@ -293,7 +293,7 @@ Partial Public Class ReportEssReport2Net
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_CloseProgressbar()
-                If rsmrreg.State = 1 Then rsmrreg.Close()
+                If rsmrreg.State = ADODB.ObjectStateEnum.adStateOpen Then rsmrreg.Close()
                 tcon.Close()
                 Exit Sub
             End If
@@ -374,7 +374,7 @@ Partial Public Class ReportEssReport2Net
 
         Call JK_CloseProgressbar()
 
-        If rsmrreg.State = 1 Then rsmrreg.Close()
+        If rsmrreg.State = ADODB.ObjectStateEnum.adStateOpen Then rsmrreg.Close()
         If tcon.State = 1 Then tcon.Close()
 
     End Sub

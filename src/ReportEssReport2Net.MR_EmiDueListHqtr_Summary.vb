@@ -101,7 +101,7 @@ Partial Public Class ReportEssReport2Net
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
             If rsemi.State = 1 Then rsemi.Close()
-            If rsemi1.State = 1 Then rsemi1.Close()
+            If rsemi1.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi1.Close()
             oconn.Close()
             Exit Sub
         End If
@@ -120,8 +120,8 @@ Partial Public Class ReportEssReport2Net
         rsemi.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
-            If rsemi.State = 1 Then rsemi.Close()
-            If rsemi1.State = 1 Then rsemi1.Close()
+            If rsemi.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi.Close()
+            If rsemi1.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi1.Close()
             oconn.Close()
             Exit Sub
         End If
@@ -135,8 +135,8 @@ Partial Public Class ReportEssReport2Net
         While Not rsemi.EOF
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_Modprogress.JK_CloseProgressbar()
-                If rsemi.State = 1 Then rsemi.Close()
-                If rsemi1.State = 1 Then rsemi1.Close()
+                If rsemi.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi.Close()
+                If rsemi1.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi1.Close()
                 oconn.Close()
                 Exit Sub
             End If
@@ -214,8 +214,8 @@ Partial Public Class ReportEssReport2Net
             End If
             If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 JK_Modprogress.JK_CloseProgressbar()
-                If rsemi.State = 1 Then rsemi.Close()
-                If rsemi1.State = 1 Then rsemi1.Close()
+                If rsemi.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi.Close()
+                If rsemi1.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi1.Close()
                 oconn.Close()
                 Exit Sub
             End If
@@ -271,7 +271,7 @@ Partial Public Class ReportEssReport2Net
         j = myform.MSHFlexGrid1.Rows
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         JK_Modprogress.JK_CloseProgressbar()
-        If rsemi.State = 1 Then rsemi.Close()
+        If rsemi.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi.Close()
         If oconn.State = 1 Then oconn.Close()
     End Sub
 

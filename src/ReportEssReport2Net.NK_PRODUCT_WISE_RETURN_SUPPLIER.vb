@@ -125,7 +125,7 @@ Partial Public Class ReportEssReport2Net
                             If pmsUseFastMode = True Then
                                 .MSHFlexGrid1.Redraw = True
                             End If
-                            If rsparty.State = 1 Then rsparty.Close()
+                            If rsparty.State = ADODB.ObjectStateEnum.adStateOpen Then rsparty.Close()
                             pmsCloseProcess(pmsProgressStatusVar)
                             SQLConn.Close()
                             Exit Sub

@@ -70,7 +70,7 @@ Partial Public Class ReportEssReport2Net
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    If mycn.State = 1 Then mycn.Close()
+                    If mycn.State = ADODB.ObjectStateEnum.adStateOpen Then mycn.Close()
                     Exit Function
                 End If
             End If
@@ -110,7 +110,7 @@ Partial Public Class ReportEssReport2Net
         ' If the user rejects the picker, nothing is recorded and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             SK_FrmCusparty.Close()
-            If mycn.State = 1 Then mycn.Close()
+            If mycn.State = ADODB.ObjectStateEnum.adStateOpen Then mycn.Close()
         Else
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
@@ -192,14 +192,14 @@ Partial Public Class ReportEssReport2Net
             ' without recording anything.
             If selpartycodes = "" Then
                 SK_FrmCusparty.Close()
-                If mycn.State = 1 Then mycn.Close()
+                If mycn.State = ADODB.ObjectStateEnum.adStateOpen Then mycn.Close()
                 Exit Function
             End If
 
             SK_FrmCusparty.Close()
             curr = Nothing
             ' The connection closes before the report runs, and the report gets only constring.
-            If mycn.State = 1 Then mycn.Close()
+            If mycn.State = ADODB.ObjectStateEnum.adStateOpen Then mycn.Close()
             ' Slots 1 to 10 hold the same values passed to NK_ReplaceInOutBillCopy_status below,
             ' so keep them in step if that call changes.
             DispStack = DispStack + 1

@@ -90,7 +90,7 @@ Partial Public Class ReportEssReport2Net
         End If
 
         If Not IsDate(EndDate) Then
-            If cn.State = 1 Then cn.Close()
+            If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
             Exit Sub
         End If
 
@@ -125,11 +125,11 @@ Partial Public Class ReportEssReport2Net
             "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             SK_FrmCusparty.Close()
-            If cn.State = 1 Then cn.Close()
+            If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
         Else
 
             If SK_FrmCusparty.MSHFlexGrid1.rows = -1 Then
-                If cn.State = 1 Then cn.Close()
+                If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                 Exit Sub
             End If
             Dim pcode As String
@@ -222,14 +222,14 @@ Partial Public Class ReportEssReport2Net
             If pcode = "" Then
                 ' An empty party list means there is nothing to report.
                 SK_FrmCusparty.Close()
-                If cn.State = 1 Then cn.Close()
+                If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
                 Exit Sub
             End If
 
             SK_FrmCusparty.Close()
             form1 = Nothing
 
-            If cn.State = 1 Then cn.Close()
+            If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 
             NK_ReplaceInOutBillCopy_status_g160318(myform, constring, ReportFromDate, EndDate, g, o, pcode, les, statusval, bm, LoginOperator)
         End If

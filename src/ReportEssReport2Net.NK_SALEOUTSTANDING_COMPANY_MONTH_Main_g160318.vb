@@ -186,7 +186,7 @@ A1:
 
         End If
 A2:
-        If cnn.State = 1 Then
+        If cnn.State = ADODB.ObjectStateEnum.adStateOpen Then
             cnn.Close()
         End If
     End Sub

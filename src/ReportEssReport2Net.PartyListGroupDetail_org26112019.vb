@@ -319,7 +319,7 @@ Partial Public Class ReportEssReport2Net
                     ' entry below are then never reached.
                     If pmsProcessStatus(showprocessid, "") Then
                         Call pmsCloseProcess(showprocessid)
-                        If rs.State = 1 Then rs.Close()
+                        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
                         If rs1.State = 1 Then rs1.Close()
                         cn.Close()
                         Exit Sub
@@ -387,7 +387,7 @@ Partial Public Class ReportEssReport2Net
         ' State 1 means the recordset is open. The group and grand totals below use only rec and
         ' l, not rs1.
         If Not IsNothing(rs1) Then
-            If rs1.State = 1 Then rs1.Close()
+            If rs1.State = ADODB.ObjectStateEnum.adStateOpen Then rs1.Close()
             rs1 = Nothing
         End If
         ' This closes the last group, which the loop never reaches because no further group name

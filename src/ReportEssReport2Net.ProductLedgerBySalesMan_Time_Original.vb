@@ -187,7 +187,7 @@ Partial Public Class ReportEssReport2Net
 				End If
 				CBStock = 0
 				'*********START STOCK
-				If (rs4.State = 1) Then rs4.Close()
+				If (rs4.State = ADODB.ObjectStateEnum.adStateOpen) Then rs4.Close()
 				rs4 = Nothing
 				rs4 = New ADODB.Recordset
 				rs4.Open("select " & selectrate & " as Rate from stock where pno1 = " & LTrim(Str(cno)) & " order by entdate desc", cn, 3, -1)
@@ -200,7 +200,7 @@ Partial Public Class ReportEssReport2Net
 				SaleQtyFull = "select distinct Mrp as M_Val from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
 				
 				RetQtyFull = "select distinct Mrp as M_Val  from transferoutdetail where ((invno in (select transferout.invno from transferout where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
-				If (rs3.State = 1) Then rs3.Close()
+				If (rs3.State = ADODB.ObjectStateEnum.adStateOpen) Then rs3.Close()
 				rs3 = Nothing
 				rs3 = New ADODB.Recordset
 				If hhsale = "" Then
@@ -213,7 +213,7 @@ Partial Public Class ReportEssReport2Net
 				End If
 				
 				pqr5 = 0
-				If (rs.State = 1) Then rs.Close()
+				If (rs.State = ADODB.ObjectStateEnum.adStateOpen) Then rs.Close()
 				rs = Nothing
 				rs = New ADODB.Recordset
 				If hhsale = "" Then

@@ -357,7 +357,7 @@ Partial Public Class ReportEssReport2Net
             Return retval11
 
         End If
-        If dbConnection.State = 1 Then dbConnection.Close()
+        If dbConnection.State = ADODB.ObjectStateEnum.adStateOpen Then dbConnection.Close()
 
     End Function
 End Class
