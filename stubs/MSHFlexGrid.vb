@@ -437,7 +437,7 @@ Namespace AxMSHierarchicalFlexGridLib
             g.DrawRectangle(SystemPens.ControlDark, box.X, box.Y, box.Width - 1, box.Height - 1)
             ' 0-2 left, 3-5 centre, 6-8 right (top, centre, bottom); 9 general: numbers right, text left.
             Dim a = If(cell.Align >= 0, cell.Align, If(r < FixedRows, colList(c).AlignFixed, colList(c).Align))
-            If a = MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignGeneral Then a = If(IsNumeric(cell.Text), 7, 1)
+            If a = MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignGeneral Then a = If(IsNumeric(cell.Text), MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
             Dim flags = TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix Or TextFormatFlags.EndEllipsis
             flags = flags Or If(a \ 3 = 0, TextFormatFlags.Left, If(a \ 3 = 1, TextFormatFlags.HorizontalCenter, TextFormatFlags.Right))
             flags = flags Or If(a Mod 3 = 0, TextFormatFlags.Top, If(a Mod 3 = 1, TextFormatFlags.VerticalCenter, TextFormatFlags.Bottom))
