@@ -311,9 +311,9 @@ Namespace AxMSHierarchicalFlexGridLib
         ' Clip fills the selection: tabs part the columns, carriage returns the rows.
         Public WriteOnly Property Clip As String
             Set(value As String)
-                Dim lines = value.Split(ChrW(13))
+                Dim lines = value.Split(ControlChars.Cr)
                 For r = 0 To Math.Min(lines.Length, Math.Abs(RowSel - curRow) + 1) - 1
-                    Dim parts = lines(r).Split(ChrW(9))
+                    Dim parts = lines(r).Split(ControlChars.Tab)
                     For c = 0 To Math.Min(parts.Length, Math.Abs(ColSel - curCol) + 1) - 1
                         TextMatrix(Math.Min(curRow, RowSel) + r, Math.Min(curCol, ColSel) + c) = parts(c)
                     Next
@@ -344,7 +344,7 @@ Namespace AxMSHierarchicalFlexGridLib
         ' Inserts a row at index (or adds one at the end), its cells taken from the tab-parted item.
         Public Sub AddItem(ByVal item As String, Optional ByVal index As Object = Nothing)
             Dim r = NewRow()
-            Dim parts = item.Split(ChrW(9))
+            Dim parts = item.Split(ControlChars.Tab)
             For c = 0 To Math.Min(parts.Length, r.Cells.Count) - 1
                 r.Cells(c).Text = parts(c)
             Next
