@@ -1,5 +1,6 @@
 ' The report numbers put after "|PMS|" in the display stack's title slot. Their real values are not known;
-' the sibling reports of both (R.46 for the breakage reconciliation, the product-wise reports) put 5 there.
+' the sibling reports of both (StockReconciliationAllBreakageComp_main for the breakage reconciliation, the
+' product-wise reports) put 5 there.
 Public Enum PmsReportMenuItems
     StockReconciliationAllBreakage = 5
 End Enum

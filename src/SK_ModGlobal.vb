@@ -55,8 +55,8 @@ Public Module SK_ModGlobal
         If cn4.State <> 1 AndAlso G_con.State = 1 Then cn4.Open(G_con.ConnectionString)
     End Sub
 
-    ' R.60 calls it after closing the picker; what it did is not known, and its sibling R.62 pushes the
-    ' display stack itself, so there is nothing for it to do.
+    ' MR_BillWisePurSale_Main calls it after closing the picker; what it did is not known, and its sibling
+    ' MR_BillWisePurSale_Main_g27062019 pushes the display stack itself, so there is nothing for it to do.
     Public Sub mDispStack(ByVal kind As Integer, ByVal push As Boolean, ByVal cn As Object, ByVal n As Integer, ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String)
     End Sub
 

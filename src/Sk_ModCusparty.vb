@@ -47,7 +47,8 @@ Public Module Sk_ModCusparty
             Next
         ElseIf src <> "" Then
             Dim rs As New ADODB.Recordset
-            ' A trailing "::n=m" (the account list of J60) is a mark for the form, not SQL: it is left out.
+            ' A trailing "::n=m" (the account list of As_ImportantDateAndMeetingReport_240511_Main) is a mark
+            ' for the form, not SQL: it is left out.
             rs.Open(System.Text.RegularExpressions.Regex.Replace(src, "::\d+=\d+\s*$", ""), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             n = rs.Fields.Count
             Do While Not rs.EOF
