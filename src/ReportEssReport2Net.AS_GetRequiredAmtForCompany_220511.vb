@@ -22,7 +22,7 @@ Partial Public Class ReportEssReport2Net
         cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, ReportFromDate))
         cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, EndDate))
         Dim rstemp As New ADODB.Recordset
-        rstemp.Open(cmd, , 3, -1)
+        rstemp.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ' SUM over no bills is Null, which leaves 0.
         If rstemp.RecordCount > 0 Then
             If Not IsDBNull(rstemp.Fields("RetVal").Value) Then retval = CDbl(rstemp.Fields("RetVal").Value)

@@ -49,7 +49,7 @@ Partial Public Class ReportEssReport2Net
         Dim retAmt As New Dictionary(Of Long, Double)
         Dim rs As New ADODB.Recordset
         If useRet(0) Or useRet(1) Then
-            rs.Open("Delete From Temp", cn, 3, -1)
+            rs.Open("Delete From Temp", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             For t = 0 To 1
                 If useRet(t) Then
                     Dim tc As New ADODB.Command
@@ -59,7 +59,7 @@ Partial Public Class ReportEssReport2Net
                     tc.Parameters.Append(tc.CreateParameter("", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, 0, cdt2))
                     AppendPartyParams(tc, codes)
                     rs = New ADODB.Recordset
-                    rs.Open(tc, , 3, -1)
+                    rs.Open(tc, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     PmsLoadSalesmanProductReturnTotals(cn, "SELECT r.pno1 AS pno1, Sum(r.quantity) AS ss, Sum(r.amount) AS sss FROM " & retTbl(t) & " AS r WHERE r.creditno In (SELECT temp.dstring FROM temp WHERE temp.dlong = " & (t + 1) & ") GROUP BY r.pno1", retQty, retAmt)
                 End If
             Next
@@ -106,12 +106,12 @@ Partial Public Class ReportEssReport2Net
         Next
 
         rs = New ADODB.Recordset
-        rs.Open(cmd, , 3, -1)
+        rs.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Dim v(9), tot(9), gt(9) As Double
         Dim head As String = Nothing
         Dim h As String
         If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = False
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If letterformat = 0 Then
                 If rs.AbsolutePosition = 1 Then
                     Pbar = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)

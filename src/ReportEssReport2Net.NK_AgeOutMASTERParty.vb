@@ -21,7 +21,7 @@ Partial Public Class ReportEssReport2Net
         Dim bal As Double
         Dim ptot(9), gtot(9) As Double
 
-        rs.Open("select outstandingage1, outstandingage2, outstandingage3 from parameter", cn, 3, -1)
+        rs.Open("select outstandingage1, outstandingage2, outstandingage3 from parameter", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         age1 = Val(rs.Fields("outstandingage1").Value & "")
         age2 = Val(rs.Fields("outstandingage2").Value & "")
         age3 = Val(rs.Fields("outstandingage3").Value & "")

@@ -21,7 +21,7 @@ Partial Public Class ReportEssReport2Net
         If UseReportDateUniv = False Then
             Dim rsc As New ADODB.Recordset
             sSql = "SELECT yearfrom, yearto,prefix From company"
-            rsc.Open(sSql, cn, 3, -1)
+            rsc.Open(sSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             ' An unset Date shows as "12:00:00 AM", so a missing date falls back to the company's year.
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
                 ReportFromDate = CDate(rsc.Fields("yearfrom").Value)
@@ -31,10 +31,10 @@ Partial Public Class ReportEssReport2Net
                 EndDate = cddt2
             End If
             rsc.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
+            If Sk_CallDateDialog(constring, 0) = DialogResult.Ignore Then cn.Close() : Exit Function
         Else
             If Not IsDate(ReportFromDate) Or ReportFromDate = "12:00:00 AM" Or (Not IsDate(EndDate) Or EndDate = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
+                If Sk_CallDateDialog(constring, 0) = DialogResult.Ignore Then cn.Close() : Exit Function
             End If
         End If
         sdate = Format(CDate(ReportFromDate), "MM\/dd\/yyyy")

@@ -99,9 +99,9 @@ Partial Public Class ReportEssReport2Net
 
         Dim v(19), gt(19) As Double
         rs = New ADODB.Recordset
-        rs.Open("select distinct product.pno1 as pno1, product.pname as pname, product.pack1 as pack1, product.pack2 as pack2, stock.batchno as batchno from product left join stock on product.pno1 = stock.pno1 order by product.pname, product.pno1, stock.batchno", cn, 3, -1)
+        rs.Open("select distinct product.pno1 as pno1, product.pname as pname, product.pack1 as pack1, product.pack2 as pack2, stock.batchno as batchno from product left join stock on product.pno1 = stock.pno1 order by product.pname, product.pno1, stock.batchno", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         If pmsUseFastMode Then myform.MSHFlexGrid1.Redraw = False
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If letterformat = 0 Then
                 If rs.AbsolutePosition = 1 Then
                     Pbar = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)

@@ -52,7 +52,7 @@ Public Module SK_ModGlobal
 
     ' Opens cn4 on the database the host opened G_con on.
     Public Sub Set_clientid()
-        If cn4.State <> 1 AndAlso G_con.State = 1 Then cn4.Open(G_con.ConnectionString)
+        If cn4.State <> ADODB.ObjectStateEnum.adStateOpen AndAlso G_con.State = ADODB.ObjectStateEnum.adStateOpen Then cn4.Open(G_con.ConnectionString)
     End Sub
 
     ' MR_BillWisePurSale_Main calls it after closing the picker; what it did is not known, and its sibling
