@@ -174,7 +174,7 @@ Partial Public Class ReportEssReport2Net
         End With
         rs.Close()
         pmsCloseProcess(xitemno)
-        WriteUserlog(myform.Text, Mid(CStr(myform.Label3.Text), 1, 200), constring, LoginOperator)
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         cn.Close()
         rs = Nothing
         GC.Collect()

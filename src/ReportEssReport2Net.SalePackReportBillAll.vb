@@ -37,8 +37,8 @@ Partial Public Class ReportEssReport2Net
                 If Sk_CallDateDialog(constring, 0) = DialogResult.Ignore Then cn.Close() : Exit Function
             End If
         End If
-        sdate = Format(CDate(ReportFromDate), "MM\/dd\/yyyy")
-        edate = Format(CDate(EndDate), "MM\/dd\/yyyy")
+        sdate = Format(ReportFromDate, "MM\/dd\/yyyy")
+        edate = Format(EndDate, "MM\/dd\/yyyy")
 
         ' Row 1 of the type grid is SALE, row 2 PACKING.
         Sk_LoadCusparty("|SL|SALE,PACKING", 1, "", "3000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
