@@ -14,9 +14,11 @@
 ' What the translation changes, outside quoted text and [names]: #date# literals; & and a + next
 ' to quoted text (string joins) to ||; / to a division that keeps decimals as Jet's does;
 ' "delete * from" to "delete from"; "t.* as x" to "t.*"; "double-quoted text" to 'text';
-' True/False; x <> Null to x IS NOT NULL (as Jet reads it); IsNull(, Right( and Date() (SQLite keywords) to the functions below; a UNION sorted by
-' output column names is sorted from outside (see SortUnion); a UNION subquery beside a RIGHT JOIN is kept whole (see KeepUnionWhole). The rest goes to SQLite as it is. Text compares by case in SQLite: declare text columns COLLATE NOCASE for
-' Jet's comparisons without case.
+' True/False; x <> Null to x IS NOT NULL (as Jet reads it); IsNull(, Right( and Date() (SQLite
+' keywords) to the functions below; a UNION sorted by output column names is sorted from outside
+' (see SortUnion); a UNION subquery beside a RIGHT JOIN is kept whole (see KeepUnionWhole). The
+' rest goes to SQLite as it is. Text compares by case in SQLite: declare text columns COLLATE
+' NOCASE for Jet's comparisons without case.
 Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
