@@ -104,6 +104,24 @@ Partial Public Class ReportEssReport2Net
             .set_ColWidth(19, 1200)
             .set_ColAlignment(19, 1)
 
+            Dim partyValues As System.Collections.Generic.List(Of Object)
+            partyValues = PartyCodeValues(PartyCode)
+            Dim statusValues As System.Collections.Generic.List(Of Object)
+            statusValues = PartyCodeValues(STATUSS)
+            Dim partyIn, statusIn As String
+            partyIn = ""
+            statusIn = ""
+            Dim P As Integer
+            ' One "?" per value, e.g. three values give "?,?,?".
+            For P = 0 To partyValues.Count - 1
+                If P > 0 Then partyIn = partyIn & ","
+                partyIn = partyIn & "?"
+            Next
+            For P = 0 To statusValues.Count - 1
+                If P > 0 Then statusIn = statusIn & ","
+                statusIn = statusIn & "?"
+            Next
+
             Dim sql As String = "SELECT 'Replacement IN' as TblType,replacein.creditno , replacein.creditdate, party.pname, party.city, " & _
                      " [product].[pname] AS ProductName, [Company].[pname] AS CompanyName, " & _
                      " replaceindetail.batchno, replaceindetail.scheme, replaceindetail.quantity, replaceindetail.quantityfree, " & _
@@ -111,7 +129,7 @@ Partial Public Class ReportEssReport2Net
                      " replaceindetail.taxtype, replaceindetail.taxamount,replaceindetail.[STATUS], replaceindetail.amount" & _
                      " FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail" & _
                      " ON [product].[pno1] = replaceindetail.pno1) RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode)" & _
-                     " ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and replacein.pcode in (" & PartyCode & ") AND replaceindetail.[STATUS] IN(" & STATUSS & ")"
+                     " ON replaceindetail.creditno = replacein.creditno) where replacein.creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and replacein.pcode in (" & partyIn & ") AND replaceindetail.[STATUS] IN(" & statusIn & ")"
 
             Dim grouping As String
             If grp Then
@@ -125,9 +143,17 @@ Partial Public Class ReportEssReport2Net
             s1 = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount,STATUS from( " & sql & " ) " & grouping
 
 
+            Dim cmd As New ADODB.Command
+            cmd.ActiveConnection = ss
+            cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
+            cmd.CommandText = s1
+            ' Jet binds "?" markers by position: the party values first, then the status values.
+            AppendPartyParams(cmd, partyValues)
+            AppendPartyParams(cmd, statusValues)
+
             Dim Rs As New Recordset
 
-            Rs.Open(s1, ss, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            Rs.Open(cmd, Type.Missing, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If Rs.RecordCount > 0 Then
 
                 Dim intRows As Integer
