@@ -62,20 +62,47 @@ Partial Public Class ReportEssReport2Net
             .MSHFlexGrid1.set_ColWidth(7, 1500)
             .MSHFlexGrid1.set_ColAlignment(7, 1)
             .MSHFlexGrid1.set_ColAlignmentFixed(7, 1)
+            Dim partyValues As System.Collections.Generic.List(Of Object)
+            partyValues = PartyCodeValues(P_TCOM)
+            Dim prodValues As System.Collections.Generic.List(Of Object)
+            prodValues = PartyCodeValues(P_TPROD1)
+            Dim partyIn, prodIn As String
+            partyIn = ""
+            prodIn = ""
+            Dim P As Integer
+            ' One "?" per value, e.g. three values give "?,?,?".
+            For P = 0 To partyValues.Count - 1
+                If P > 0 Then partyIn = partyIn & ","
+                partyIn = partyIn & "?"
+            Next
+            For P = 0 To prodValues.Count - 1
+                If P > 0 Then prodIn = prodIn & ","
+                prodIn = prodIn & "?"
+            Next
             str1 = "SELECT 'RPL-OUT' As Type,'1' As Type1, party.pname As Party, replaceout.invno As Invno,  " & _
                     " replaceout.invdate As Invdate  , product.pname As Product, Sum(replaceoutdetail.quantity) AS Qty, Sum(replaceoutdetail.amount) AS Amt, product.noofcase As NCase, product.DPack As DPack, product.pack2 As Pack2, product.pno As Pno " & _
                     "FROM ((replaceout INNER JOIN replaceoutdetail ON replaceout.invno = replaceoutdetail.invno) INNER JOIN product ON replaceoutdetail.pno1 = product.pno1) INNER JOIN party ON replaceout.pcode = party.pcode " & _
-                    "Where Replaceout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.Pcode In (" & P_TCOM & ") And Val(Product.Pno1) In (" & P_TPROD1 & ") Or Replaceout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.Pcode In (" & P_TCOM & ") And Val(Product.saleableno) In (" & P_TPROD1 & ") " & _
+                    "Where Replaceout.Invdate Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# And Party.Pcode In (" & partyIn & ") And Val(Product.Pno1) In (" & prodIn & ") Or Replaceout.Invdate Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# And Party.Pcode In (" & partyIn & ") And Val(Product.saleableno) In (" & prodIn & ") " & _
                     "GROUP BY party.pname, replaceout.invno, replaceout.invdate, product.pname, product.noofcase, product.DPack, product.pack2, product.pno"
 
             str4 = "SELECT 'RPL-IN' As Type ,'2' As Type1, party.pname As Party, replacein.creditno As Invno, replacein.creditdate As Invdate, product.pname As Product, Sum(replaceindetail.quantity) AS Qty,  Sum(replaceindetail.amount) AS  Amt, product.noofcase As NCase, product.DPack As DPack, product.pack2 As Pack2, product.pno As Pno " & _
                     "FROM (replacein INNER JOIN (replaceindetail INNER JOIN product ON replaceindetail.pno1 = product.pno1) ON replacein.creditno = replaceindetail.creditno) INNER JOIN party ON replacein.pcode = party.pcode " & _
-                    "Where Replacein.Creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.Pcode In (" & P_TCOM & ") And Val(Product.Pno1) In (" & P_TPROD1 & ") Or Replacein.Creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.Pcode In (" & P_TCOM & ") And Val(Product.saleableno) In (" & P_TPROD1 & ") " & _
+                    "Where Replacein.Creditdate Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# And Party.Pcode In (" & partyIn & ") And Val(Product.Pno1) In (" & prodIn & ") Or Replacein.Creditdate Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "# And Party.Pcode In (" & partyIn & ") And Val(Product.saleableno) In (" & prodIn & ") " & _
                     "GROUP BY party.pname, replacein.creditno, replacein.creditdate, product.pname, product.noofcase, product.DPack, product.pack2, product.pno"
 
+            Dim cmd As New ADODB.Command
+            cmd.ActiveConnection = con
+            cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
+            cmd.CommandText = str1 & " UNION " & str4 & " Order By Party,Type1,Invdate,Invno,Product"
+            ' Jet binds "?" markers by position: each of the four Where branches holds the
+            ' party list, then the product list.
+            For P = 1 To 4
+                AppendPartyParams(cmd, partyValues)
+                AppendPartyParams(cmd, prodValues)
+            Next
             rs = Nothing
             rs = New Recordset
-            rs.Open(str1 & " UNION " & str4 & " Order By Party,Type1,Invdate,Invno,Product", con, 3)
+            rs.Open(cmd, , 3)
             rcount = rs.RecordCount
             If rcount > 0 Then
                 Dim xcno As Long = rs.RecordCount
