@@ -61,6 +61,8 @@ Partial Public Class ReportEssReport2Net
         cusstring = "Select Party Wise Report"
         Call Sk_LoadCusparty(Ourstr, 0, "PARTY NAME,PARTY PCODE,SNO,CITY", "3000,2000", "1,1", 1, Cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cusstring, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Cn.Close()
+            Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 Cn.Close()

@@ -690,6 +690,10 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().NK_AgeOutMASTERParty_MAIN(win2, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("80.00", win2.Cell(win2.FindRow(1, "T-T1"), 5))
                    Assert.Equal("380.00", win2.Cell(win2.FindRow(2, "G. Total"), 9))
+                   ' The selection rejected: no report, Nothing returned.
+                   AnswerDates(#4/1/2024#, #5/31/2024#)
+                   Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
+                   Assert.Null(New ReportEssReport2Net().NK_AgeOutMASTERParty_MAIN(New ReportWindow, db.ConnectionString, False, #4/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
                End Sub)
     End Sub
 
