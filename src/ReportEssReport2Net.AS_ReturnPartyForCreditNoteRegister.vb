@@ -25,7 +25,7 @@ Partial Public Class ReportEssReport2Net
         t3 = New ADODB.Recordset
         t3.Open(SCA, tc, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Dim sa As String = ""
-        If t3.RecordCount > 0 Then
+        If t3.State = 1 AndAlso t3.RecordCount > 0 Then
             While t3.EOF = False
                 If sa = "" Then
                     sa = t3.Fields("pcode").Value
@@ -106,7 +106,7 @@ Partial Public Class ReportEssReport2Net
         t = Nothing
         t = New ADODB.Recordset
         t.Open(SC, tc, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        If t.RecordCount > 0 Then
+        If t.State = 1 AndAlso t.RecordCount > 0 Then
             While t.EOF = False
                 If sa = "" Then
                     sa = t.Fields("product_no").Value
