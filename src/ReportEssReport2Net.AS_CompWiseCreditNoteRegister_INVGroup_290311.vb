@@ -394,7 +394,7 @@ ProcLoop:
                     If ds.State = 1 Then ds.Close()
                     ds.Open(strSql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     If ds.RecordCount > 0 Then
-                        If ds.Fields("noofcase").Value > 0 Then
+                        If IIf(IsDBNull(ds.Fields("noofcase").Value), 0, ds.Fields("noofcase").Value) > 0 Then
                             Dim int1 As Integer
                             Dim Int2 As Integer
                             int1 = rs.Fields("quantity").Value \ ds.Fields("noofcase").Value

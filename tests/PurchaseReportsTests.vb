@@ -616,4 +616,21 @@ Public Class PurchaseReportsTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub CompanyWiseCreditNoteRegisterLeavesCasesEmptyForAProductWithoutCaseSize()
+        Dim db As TestDb = NewDb()
+        AddCreditNotes(db)
+        db.Exec("update product set noofcase = 4 where pno1 = 102;" &
+                "update product set noofcase = null where pno1 = 101;")
+        Ui.Run(Sub()
+                   Dim win As New ReportWindow
+                   AnswerSelection()
+                   Sk_LoadCusparty("SALE RETURN,BREAKAGE,EXPIRED", 1)
+                   Call New ReportEssReport2Net().AS_CompWiseCreditNoteRegister_INVGroup_290311(win, db.ConnectionString, #5/1/2024#, #5/31/2024#, False, False, "4,9", "", False, False, "101,102", "", "20")
+                   ' COUGH SYRUP: 5 in cases of 4; PARACETAMOL has no case size, so no cases.
+                   Assert.Equal("1-1", win.Cell(win.FindRow(0, "COUGH SYRUP-102"), 13))
+                   Assert.Equal("", win.Cell(win.FindRow(0, "PARACETAMOL-101"), 13))
+               End Sub)
+    End Sub
+
 End Class
