@@ -48,11 +48,25 @@ Partial Public Class ReportEssReport2Net
 			myform.Hide()
 		End If
 
+		Dim partyValues As System.Collections.Generic.List(Of Object)
+		partyValues = PartyCodeValues(P_TCOM)
+		Dim partyIn As String
+		partyIn = ""
+		' One "?" per party value, e.g. three values give "?,?,?".
+		For i = 0 To partyValues.Count - 1
+			If i > 0 Then partyIn = partyIn & ","
+			partyIn = partyIn & "?"
+		Next
 		'18.03.08 Changed from Product.Pno to Pno1
-		str_Renamed = "select product.pname, replaceoutdetail.pno1,sum(quantity) as ss, sum(freequantity) as ssfree, sum(replaceoutdetail.amount) as ssamt from (replaceoutdetail left join replaceout on replaceout.invno=replaceoutdetail.invno)left join product on product.pno1=replaceoutdetail.pno1 where replaceout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and replaceout.pcode in(" & P_TCOM & ") group by product.pname,replaceoutdetail.pno1 order by product.pname, replaceoutdetail.pno1"
+		str_Renamed = "select product.pname, replaceoutdetail.pno1,sum(quantity) as ss, sum(freequantity) as ssfree, sum(replaceoutdetail.amount) as ssamt from (replaceoutdetail left join replaceout on replaceout.invno=replaceoutdetail.invno)left join product on product.pno1=replaceoutdetail.pno1 where replaceout.invdate between # " & Format(cdt1, "MM\/dd\/yyyy") & "# and # " & Format(cdt2, "MM\/dd\/yyyy") & "#  and replaceout.pcode in(" & partyIn & ") group by product.pname,replaceoutdetail.pno1 order by product.pname, replaceoutdetail.pno1"
 		rsD = Nothing
 		rsD = New ADODB.Recordset
-		rsD.Open(str_Renamed, cn, ADODB.CursorTypeEnum.adOpenStatic)
+		Dim cmd As New ADODB.Command
+		cmd.ActiveConnection = cn
+		cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
+		cmd.CommandText = str_Renamed
+		AppendPartyParams(cmd, partyValues)
+		rsD.Open(cmd, Type.Missing, ADODB.CursorTypeEnum.adOpenStatic)
 
 		xForm.MSHFlexGrid1.Rows = 2
 		xForm.MSHFlexGrid1.set_Cols(5)
