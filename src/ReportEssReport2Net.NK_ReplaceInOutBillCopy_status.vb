@@ -355,7 +355,7 @@ Partial Public Class ReportEssReport2Net
                 FreeQtyP = FreeQtyP + rs.Fields("quantityfree").Value
                 FreeG = FreeG + rs.Fields("quantityfree").Value
                 FreeQtyPg = FreeQtyPg + rs.Fields("quantityfree").Value
-                myform.MSHFlexGrid1.TextMatrix(rowno, 10) = rs.Fields("quantity").Value + rs.Fields("quantityfree").Value
+                myform.MSHFlexGrid1.TextMatrix(rowno, 10) = rs.Fields("quantity").Value + IIf(IsDBNull(rs.Fields("quantityfree").Value) = True, 0, rs.Fields("quantityfree").Value)
                 If CInt(Val(myform.MSHFlexGrid1.TextMatrix(rowno, 10))) <> Val(myform.MSHFlexGrid1.TextMatrix(rowno, 10)) Then
                     myform.MSHFlexGrid1.TextMatrix(rowno, 10) = Format(Val(myform.MSHFlexGrid1.TextMatrix(rowno, 10)), "#0.0###")
                 End If
@@ -365,7 +365,7 @@ Partial Public Class ReportEssReport2Net
                 totqtyPg = totqtyPg + Val(myform.MSHFlexGrid1.TextMatrix(rowno, 10))
 
                 myform.MSHFlexGrid1.TextMatrix(rowno, 11) = Format(rs.Fields("mrp").Value, "#0.00")
-                myform.MSHFlexGrid1.TextMatrix(rowno, 12) = Format((rs.Fields("quantity").Value + rs.Fields("quantityfree").Value) * rs.Fields("mrp").Value, "#0.00")
+                myform.MSHFlexGrid1.TextMatrix(rowno, 12) = Format((rs.Fields("quantity").Value + IIf(IsDBNull(rs.Fields("quantityfree").Value) = True, 0, rs.Fields("quantityfree").Value)) * rs.Fields("mrp").Value, "#0.00")
                 ValAP = ValAP + Val(myform.MSHFlexGrid1.TextMatrix(rowno, 12))
                 ValG = ValG + Val(myform.MSHFlexGrid1.TextMatrix(rowno, 12))
                 ValAPg = ValAPg + Val(myform.MSHFlexGrid1.TextMatrix(rowno, 12))

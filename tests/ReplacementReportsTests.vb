@@ -405,6 +405,13 @@ Public Class ReplacementReportsTests
                    Call New ReportEssReport2Net().NK_ReplaceInOutBillCopy_status_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Dim total As Integer = win.FindRow(4, "Grand Total: 3")
                    Assert.Equal({"18", "3", "21", "180.00", "1.00", "7.00", "140.00"}, {win.Cell(total, 8), win.Cell(total, 9), win.Cell(total, 10), win.Cell(total, 12), win.Cell(total, 15), win.Cell(total, 17), win.Cell(total, 18)})
+                   ' a line with no free quantity entered (Null) still counts its quantity in TOT QTY and MRP VALUE
+                   db.Exec("update replaceindetail set quantityfree = null where creditno = '6';")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 2)
+                   Call New ReportEssReport2Net().NK_ReplaceInOutBillCopy_status_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"5", "5", "60.00"}, {win.Cell(3, 8), win.Cell(3, 10), win.Cell(3, 12)})
+                   Assert.Equal({"Grand Total: 2", "17", "132.00"}, {win.Cell(6, 2), win.Cell(6, 10), win.Cell(6, 12)})
                End Sub)
     End Sub
 
