@@ -397,7 +397,7 @@ Partial Public Class ReportEssReport2Net
                 tfree = tfree + rs.Fields("quantityfree").Value
                 tsfree = tsfree + rs.Fields("quantityfree").Value
                 tpfree = tpfree + rs.Fields("quantityfree").Value
-                myform.MSHFlexGrid1.set_TextMatrix(I, 10, rs.Fields("quantity").Value + rs.Fields("quantityfree").Value)
+                myform.MSHFlexGrid1.set_TextMatrix(I, 10, rs.Fields("quantity").Value + IIf(IsDBNull(rs.Fields("quantityfree").Value) = True, 0, rs.Fields("quantityfree").Value))
                 ' The total quantity is read back from its cell so that the sums below add the
                 ' same figure the row shows.
                 If CInt(Val(myform.MSHFlexGrid1.get_TextMatrix(I, 10))) <> Val(myform.MSHFlexGrid1.get_TextMatrix(I, 10)) Then
@@ -408,7 +408,7 @@ Partial Public Class ReportEssReport2Net
                 tptotqty = tptotqty + Val(myform.MSHFlexGrid1.get_TextMatrix(I, 10))
                 myform.MSHFlexGrid1.set_TextMatrix(I, 11, Format(rs.Fields("mrp").Value, "#0.00"))
                 ' MRP value is (quantity + free) × MRP, e.g. (10 + 2) × 5.50 gives 66.00.
-                myform.MSHFlexGrid1.set_TextMatrix(I, 12, Format((rs.Fields("quantity").Value + rs.Fields("quantityfree").Value) * rs.Fields("mrp").Value, "#0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix(I, 12, Format((rs.Fields("quantity").Value + IIf(IsDBNull(rs.Fields("quantityfree").Value) = True, 0, rs.Fields("quantityfree").Value)) * rs.Fields("mrp").Value, "#0.00"))
                 ' Totals add the cell text after rounding to two places, so they match the sum of
                 ' the shown amounts. For example, 3 × 1.333 shows 4.00 and adds 4.00, not 3.999.
                 tmrpval = tmrpval + Val(myform.MSHFlexGrid1.get_TextMatrix(I, 12))

@@ -408,7 +408,7 @@ Partial Public Class ReportEssReport2Net
                     QtyFreeTotal = QtyFreeTotal + rs1.Fields("quantityfree").Value
                     dblQtyFreeTotal = dblQtyFreeTotal + rs1.Fields("quantityfree").Value
 
-                    .TextMatrix(lstRow, 10) = rs1.Fields("quantity").Value + rs1.Fields("quantityfree").Value
+                    .TextMatrix(lstRow, 10) = rs1.Fields("quantity").Value + IIf(IsDBNull(rs1.Fields("quantityfree").Value) = True, 0, rs1.Fields("quantityfree").Value)
                     If CInt(Val(.TextMatrix(lstRow, 10))) <> Val(.TextMatrix(lstRow, 10)) Then
                         .TextMatrix(lstRow, 10) = Format(Val(.TextMatrix(lstRow, 10)), "#0.0###")
                     End If
@@ -419,7 +419,7 @@ Partial Public Class ReportEssReport2Net
 
                     .TextMatrix(lstRow, 11) = Format(rs1.Fields("mrp").Value, "#0.00")
 
-                    .TextMatrix(lstRow, 12) = Format((rs1.Fields("quantity").Value + rs1.Fields("quantityfree").Value) * rs1.Fields("mrp").Value, "#0.00")
+                    .TextMatrix(lstRow, 12) = Format((rs1.Fields("quantity").Value + IIf(IsDBNull(rs1.Fields("quantityfree").Value) = True, 0, rs1.Fields("quantityfree").Value)) * rs1.Fields("mrp").Value, "#0.00")
                     grpTotMRPTotal = grpTotMRPTotal + Val(.TextMatrix(lstRow, 12))
                     MRPValueTotal = MRPValueTotal + Val(.TextMatrix(lstRow, 12))
                     dblMRPTotal = dblMRPTotal + Val(.TextMatrix(lstRow, 12))

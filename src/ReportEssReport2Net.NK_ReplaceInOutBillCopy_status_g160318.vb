@@ -417,7 +417,7 @@ Partial Public Class ReportEssReport2Net
                     PTRANTOTFREEQUANTITY += Rs.Fields("quantityfree").Value
                     TOTFREEQUANTITY += Rs.Fields("quantityfree").Value
                     TRANTOTFREEQUANTITY += Rs.Fields("quantityfree").Value
-                    .set_TextMatrix(intRows, 10, Rs.Fields("quantity").Value + Rs.Fields("quantityfree").Value)
+                    .set_TextMatrix(intRows, 10, Rs.Fields("quantity").Value + IIf(IsDBNull(Rs.Fields("quantityfree").Value) = True, 0, Rs.Fields("quantityfree").Value))
                     If CInt(Val(.get_TextMatrix(intRows, 10))) <> Val(.get_TextMatrix(intRows, 10)) Then
                         .set_TextMatrix(intRows, 10, Format(Val(.get_TextMatrix(intRows, 10)), "#0.0###"))
                     End If
@@ -427,7 +427,7 @@ Partial Public Class ReportEssReport2Net
                     TRANTOTAMOUNT = (TRANTOTAMOUNT + Val(.get_TextMatrix(intRows, 10)))
 
                     .set_TextMatrix(intRows, 11, Format(Rs.Fields("mrp").Value, "#0.00"))
-                    .set_TextMatrix(intRows, 12, Format((Rs.Fields("quantity").Value + Rs.Fields("quantityfree").Value) * Rs.Fields("mrp").Value, "#0.00"))
+                    .set_TextMatrix(intRows, 12, Format((Rs.Fields("quantity").Value + IIf(IsDBNull(Rs.Fields("quantityfree").Value) = True, 0, Rs.Fields("quantityfree").Value)) * Rs.Fields("mrp").Value, "#0.00"))
 
                     PTRANTOTMRPVALUE = (PTRANTOTMRPVALUE + Val(.get_TextMatrix(intRows, 12)))
                     TOTMRPVALUE = (TOTMRPVALUE + Val(.get_TextMatrix(intRows, 12)))

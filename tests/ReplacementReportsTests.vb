@@ -375,6 +375,18 @@ Public Class ReplacementReportsTests
                    Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    total = win.FindRow(2, "Grand Total: 2")
                    Assert.Equal({"24", "27", "198.00", "150.00"}, {win.Cell(total, 8), win.Cell(total, 10), win.Cell(total, 12), win.Cell(total, 18)})
+                   ' a line with no free quantity entered (Null) still counts in TOT QTY and MRP VALUE, in both bodies
+                   db.Exec("update replaceindetail set quantityfree = null where creditno = '5' and pno1 = 1;")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   total = win.FindRow(2, "Grand Total: 2")
+                   Assert.Equal({"25", "186.00"}, {win.Cell(total, 10), win.Cell(total, 12)})
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   total = win.FindRow(2, "Grand Total: 2")
+                   Assert.Equal({"25", "186.00"}, {win.Cell(total, 10), win.Cell(total, 12)})
                End Sub)
     End Sub
 
@@ -412,6 +424,14 @@ Public Class ReplacementReportsTests
                    Call New ReportEssReport2Net().NK_ReplaceInOutBillCopy_status_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"5", "5", "60.00"}, {win.Cell(3, 8), win.Cell(3, 10), win.Cell(3, 12)})
                    Assert.Equal({"Grand Total: 2", "17", "132.00"}, {win.Cell(6, 2), win.Cell(6, 10), win.Cell(6, 12)})
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   Answer(Of FrmCusparty)(Sub(f)
+                                              f.Check1.Checked = True
+                                              f.cmdOK.PerformClick()
+                                          End Sub)
+                   Call New ReportEssReport2Net().NK_ReplaceInOutBillCopy_status_MAIN_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   total = win.FindRow(4, "Grand Total: 3")
+                   Assert.Equal({"20", "168.00"}, {win.Cell(total, 10), win.Cell(total, 12)})
                End Sub)
     End Sub
 
