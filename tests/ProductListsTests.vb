@@ -246,6 +246,15 @@ Public Class ProductListsTests
                    Assert.Equal("S2", win2.Cell(2, 8))
                    Assert.Equal("BENADRYL", win2.Cell(3, 1))
                    Assert.Equal("S2", win2.Cell(3, 8))
+
+                   ' A latest line with no batch, scheme or tax (Null) still lists its product.
+                   db.Exec("update saledetail set batchno = null, scheme = null, taxper = null where invno = 'S2' and pno1 = 2")
+                   Dim win3 As New ReportWindow
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().Form11RateList_Main(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP", "", "", 0, 2)
+                   Assert.Equal(4, win3.MSHFlexGrid1.Rows)
+                   Assert.Equal("BENADRYL", win3.Cell(3, 1))
+                   Assert.Equal("S2", win3.Cell(3, 8))
                End Sub)
     End Sub
 
