@@ -216,6 +216,14 @@ Public Class ProductListsTests
                    Assert.Equal("62.00", win.Cell(3, 4))
                    Assert.Equal(4, win.MSHFlexGrid1.Rows)
 
+                   ' A latest line with no batch, scheme or tax (Null) still lists its product.
+                   db.Exec("update saledetail set batchno = null, scheme = null, taxper = null where invno = 'S2' and pno1 = 2")
+                   Dim win2 As New ReportWindow
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().Form11RateList_Main(win2, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(4, win2.MSHFlexGrid1.Rows)
+                   Assert.Equal("BENADRYL", win2.Cell(3, 1))
+
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().Form11RateList_Main(New ReportWindow, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
                End Sub)
