@@ -226,12 +226,12 @@ Partial Public Class ReportEssReport2Net
                         "Where Format(Transferout.invdate,'dd/MM/yyyy') = '" & FromDate & "' Order By Transferout.Invdate,Len(Transferout.Invno),Transferout.Invno"
             ElseIf P_RTYPE = 3 Then
                 ' LInv lets the merged rows be ordered by number length before the text. This puts
-                ' 9 before 10, which plain text order would not do. UNION also drops rows that are
-                ' the same in every field.
-                SQL1 = "Select " & InvoiceNo & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType, Party.Pname As Party,Party.City As City,Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
+                ' 9 before 10, which plain text order would not do. Src keeps a sale row and a
+                ' transfer row apart even when every other field matches.
+                SQL1 = "Select " & InvoiceNo & " + Sale.Invno As Invno1,Sale.Invno As Invno,Len(Sale.Invno) As LInv,Sale.Type As Type,Sale.InvoiceType As InvType,1 As Src, Party.Pname As Party,Party.City As City,Sale.Cashdiscount As CSDisc , Sale.Otheradj As Adj , " & _
                         "Sale.Roundedoff As Rounded,Sale.Gross As Gross,Sale.Remarks As Remarks From Sale INNER JOIN Party On Sale.Pcode = Party.Pcode " & _
                         "Where Format(Sale.invdate,'dd/MM/yyyy') = '" & FromDate & "' " & _
-                        "Union Select " & InvoiceNo1 & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType, Party.Pname As Party,Party.City As City,Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
+                        "Union Select " & InvoiceNo1 & " + Transferout.Invno As Invno1,Transferout.Invno As Invno,Len(Transferout.Invno) As LInv,Transferout.Type As Type,Transferout.InvoiceType As InvType,2 As Src, Party.Pname As Party,Party.City As City,Transferout.Cashdiscount As CSDisc , Transferout.Otheradj As Adj , " & _
                         "Transferout.Roundedoff As Rounded,Transferout.Gross As Gross,Transferout.Remarks As Remarks From Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode " & _
                         "Where Format(Transferout.invdate,'dd/MM/yyyy') = '" & FromDate & "'" & _
                         "Order By Type,Linv,Invno"
@@ -351,8 +351,8 @@ Partial Public Class ReportEssReport2Net
                             rs.Close()
                         ElseIf P_RTYPE = 3 Then
                             If rs.State = 1 Then rs.Close()
-                            ' For both sources, each group cell adds the Sale lines and the
-                            ' Transferout lines that match this Invno and Type.
+                            ' For both sources, the Sale lines and the Transferout lines that
+                            ' match this Invno and Type are both read, and the row's Src picks one.
                             rs.Open("Select Sum(Saledetail.quantity) As Qty , Sum(Saledetail.quantity * Saledetail.Rate) As Amount,Sum(Saledetail.discount) As discount From Sale,Saledetail,Product Where Sale.Invno = Saledetail.Invno And Saledetail.Pno1 = Product.Pno1 And Product.Groupname = '" & Replace(SK_Product_GroupArr(S), "'", "''") & "' And Sale.Invno = '" & Replace(SK_Invno, "'", "''") & "' And Sale.Type = '" & Replace(SK_Type, "'", "''") & "'", cn, ADODB.CursorTypeEnum.adOpenStatic)
                             If rs.Fields("Qty").Value.ToString <> "" Then
                                 SK_Product_Free = rs.Fields("Qty").Value
@@ -391,9 +391,10 @@ Partial Public Class ReportEssReport2Net
                             End If
                             SK_Amt1 = Val(SK_Product_Val1) - Val(SK_Product_Dis1)
                             rs.Close()
-                            ' Quantity and net amount are the Sale part plus the Transferout part.
-                            SK_Product_Qty = Val(SK_Product_Free) + Val(SK_Product_Free1)
-                            SK_Amt = Val(SK_Amt2) + Val(SK_Amt1)
+                            ' Quantity and net amount come from the row's own source, Sale or
+                            ' Transferout.
+                            SK_Product_Qty = If(Val(rs1.Fields("Src").Value) = 1, Val(SK_Product_Free), Val(SK_Product_Free1))
+                            SK_Amt = If(Val(rs1.Fields("Src").Value) = 1, Val(SK_Amt2), Val(SK_Amt1))
                         End If
                         myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval, SK_Product_Qty)
                         ' Day quantity for the group, shown on the day TOTAL row.

@@ -329,6 +329,15 @@ Public Class SalesBillAndSalesmanReportsTests
                    Call New ReportEssReport2Net().SK_DailySaleTransferReport_g(win, db.ConnectionString, "05/03/2024", "05/04/2024", #5/3/2024#, #5/4/2024#, 1, "OP")
                    Assert.Equal("SYRUP(Q)", win.Cell(0, 4))
                    Assert.Equal("TABLET(Q)", win.Cell(0, 6))
+                   ' Both sources: a transfer-out sharing sale 1's number and type keeps its own lines.
+                   db.Exec("insert into transferout(type, invno, invdate, pcode, invoicetype) values('S', '1', '2024-05-04 00:00:00', 9, 2);" &
+                           "insert into transferoutdetail(invno, pno1, quantity, rate, discount) values('1', 1, 7, 5, 0);")
+                   Call New ReportEssReport2Net().SK_DailySaleTransferReport_g(win, db.ConnectionString, "05/03/2024", "05/04/2024", #5/3/2024#, #5/4/2024#, 3, "OP")
+                   Assert.Equal("S-1", win.Cell(3, 0))
+                   Assert.Equal("10", win.Cell(3, 6))
+                   Assert.Equal("48.00", win.Cell(3, 7))
+                   Assert.Equal("7", win.Cell(win.FindRow(0, "TO-1"), 6))
+                   Assert.Equal("35.00", win.Cell(win.FindRow(0, "TO-1"), 7))
 
                    ' Rejecting the type choice gives no report.
                    AnswerDates(#5/3/2024#, #5/4/2024#)
