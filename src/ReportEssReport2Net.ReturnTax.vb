@@ -239,7 +239,7 @@ Partial Public Class ReportEssReport2Net
                     ' Sale and transfer-out lines pass 0 as the eighth argument and disfornet plus
                     ' discountrs as the last. Purchase and transfer-in lines do the reverse:
                     ' excise plus CstSuffered as the eighth and 0 as the last.
-                    cb = TaxCal(constring, rw8.Fields("rate").Value, rxtmpmrp, rw8.Fields("quantity").Value, rw8.Fields("freequantity").Value, rw8.Fields("discountper").Value, rw8.Fields("taxper").Value, 0, acc, 0, rw8.Fields("disfornet").Value + rw8.Fields("discountrs").Value)
+                    cb = TaxCal(constring, rw8.Fields("rate").Value, rxtmpmrp, rw8.Fields("quantity").Value, rw8.Fields("freequantity").Value, rw8.Fields("discountper").Value, rw8.Fields("taxper").Value, 0, acc, 0, IIf(IsDBNull(rw8.Fields("disfornet").Value), 0, rw8.Fields("disfornet").Value) + IIf(IsDBNull(rw8.Fields("discountrs").Value), 0, rw8.Fields("discountrs").Value))
                     ' Each row's result is rounded to two decimals through Format and converted
                     ' back before it is added. The total is therefore a sum of rounded rows: two
                     ' rows of 1.004 add up to 2.00, not 2.01.
@@ -270,7 +270,7 @@ Partial Public Class ReportEssReport2Net
                         rxtmpmrp = rw8.Fields("mrp").Value
                     End If
 
-                    cb = TaxCal(constring, rw8.Fields("rate").Value, rxtmpmrp, rw8.Fields("quantity").Value, rw8.Fields("freequantity").Value, rw8.Fields("discountper").Value, rw8.Fields("taxper").Value, 0, acc, 0, rw8.Fields("disfornet").Value + rw8.Fields("discountrs").Value)
+                    cb = TaxCal(constring, rw8.Fields("rate").Value, rxtmpmrp, rw8.Fields("quantity").Value, rw8.Fields("freequantity").Value, rw8.Fields("discountper").Value, rw8.Fields("taxper").Value, 0, acc, 0, IIf(IsDBNull(rw8.Fields("disfornet").Value), 0, rw8.Fields("disfornet").Value) + IIf(IsDBNull(rw8.Fields("discountrs").Value), 0, rw8.Fields("discountrs").Value))
                     sale = sale + Format(cb, "##########0.00")
                     rw8.MoveNext()
                 Loop
@@ -483,7 +483,7 @@ Partial Public Class ReportEssReport2Net
                     Taxval = rw8.Fields("taxper").Value
                     ' Excise and CstSuffered are summed and passed as the eighth argument. The
                     ' last argument is 0 here, unlike the sale loops.
-                    cb = TaxCal(constring, rw8.Fields("purchaserate").Value, rxtmpmrp, rw8.Fields("qtybilled").Value, rw8.Fields("qtyfree").Value, rw8.Fields("discountper").Value, Taxval, rw8.Fields("excise").Value + rw8.Fields("cstsuffered").Value, acc, 0, 0)
+                    cb = TaxCal(constring, rw8.Fields("purchaserate").Value, rxtmpmrp, rw8.Fields("qtybilled").Value, rw8.Fields("qtyfree").Value, rw8.Fields("discountper").Value, Taxval, IIf(IsDBNull(rw8.Fields("excise").Value), 0, rw8.Fields("excise").Value) + IIf(IsDBNull(rw8.Fields("cstsuffered").Value), 0, rw8.Fields("cstsuffered").Value), acc, 0, 0)
                     BranchExpense = BranchExpense + Format(cb, "###########0.00")
 
                     rw8.MoveNext()
@@ -515,7 +515,7 @@ Partial Public Class ReportEssReport2Net
 
                     tmpPartyRef = rw8.Fields("Excise").Value + rw8.Fields("CstSuffered").Value
                     Taxval = rw8.Fields("taxper").Value
-                    cb = TaxCal(constring, rw8.Fields("purchaserate").Value, rxtmpmrp, rw8.Fields("qtybilled").Value, rw8.Fields("qtyfree").Value, rw8.Fields("discountper").Value, Taxval, rw8.Fields("excise").Value + rw8.Fields("cstsuffered").Value, acc, 0, 0)
+                    cb = TaxCal(constring, rw8.Fields("purchaserate").Value, rxtmpmrp, rw8.Fields("qtybilled").Value, rw8.Fields("qtyfree").Value, rw8.Fields("discountper").Value, Taxval, IIf(IsDBNull(rw8.Fields("excise").Value), 0, rw8.Fields("excise").Value) + IIf(IsDBNull(rw8.Fields("cstsuffered").Value), 0, rw8.Fields("cstsuffered").Value), acc, 0, 0)
                     BranchExpense = BranchExpense + Format(cb, "###########0.00")
                     rw8.MoveNext()
                 Loop

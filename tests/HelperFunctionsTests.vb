@@ -219,6 +219,9 @@ Public Class HelperFunctionsTests
                    ' A period starting before the year gives the number 0; an unknown party gives nothing.
                    Assert.Equal(0.0, r.ReturnRound(cs, 8, #3/1/2024#, d2, 1))
                    Assert.Null(r.ReturnDiscount(cs, 77, d1, d2, 1))
+                   ' A sale line with no rupee discount (Null) adds its own tax, 5% of 2 x 10.00, not the previous line's.
+                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, rate, mrp, orgmrp, discountper, disfornet, discountrs, taxper) values('S2', 1, 2, 0, 10, 12, 0, 0, 0, null, 5);")
+                   Assert.Equal("-106.00", r.ReturnTax(cs, 11, d1, d2, 2))
                End Sub)
     End Sub
 
