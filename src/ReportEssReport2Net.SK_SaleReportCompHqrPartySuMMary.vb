@@ -265,7 +265,7 @@ Partial Public Class ReportEssReport2Net
 
                 p_pcode = rs1.Fields("Party").Value
                 p_Compo = rs1.Fields("Compno").Value
-                If rs1("Amount").Value > 0 Then
+                If Not IsDBNull(rs1("Amount").Value) AndAlso rs1("Amount").Value > 0 Then
                     p_Amount = rs1("Amount").Value
                 Else
                     p_Amount = 0

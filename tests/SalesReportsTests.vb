@@ -404,6 +404,12 @@ Public Class SalesReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().SK_SaleReportCompHqrPartySuMMary_MAIN(New ReportWindow, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
+                   ' SUN's only line to BETA has no discount (Null), so its sum is Null: the cell stays 0.00 and does not take CIPLA's 30.00 before it.
+                   db.Exec("update saledetail set discount = null where invno = 'S2'")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2, 2, 1, 2, 2)
+                   Call New ReportEssReport2Net().SK_SaleReportCompHqrPartySuMMary_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"BETA PHARMA", "30.00", "0.00", "30.00"}, win.RowCells(win.FindRow(0, "BORIVALI") + 1, 4))
                End Sub)
     End Sub
 
