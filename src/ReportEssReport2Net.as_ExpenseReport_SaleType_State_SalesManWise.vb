@@ -37,17 +37,35 @@ Partial Public Class ReportEssReport2Net
             myform.hide()
         End If
 
+        ' The caller's lists are bound as parameters, one "?" per value.
+        Dim monthValues, saleTypeValues, stateValues, smValues As System.Collections.Generic.List(Of Object)
+        monthValues = PartyCodeValues(mName)
+        saleTypeValues = PartyCodeValues(asSaleTypeName)
+        stateValues = PartyCodeValues(asStateName)
+        smValues = PartyCodeValues(asSMName)
+        Dim monthIn, saleTypeIn, stateIn, smIn As String
+        monthIn = String.Join(",", System.Linq.Enumerable.Repeat("?", monthValues.Count))
+        saleTypeIn = String.Join(",", System.Linq.Enumerable.Repeat("?", saleTypeValues.Count))
+        stateIn = String.Join(",", System.Linq.Enumerable.Repeat("?", stateValues.Count))
+        smIn = String.Join(",", System.Linq.Enumerable.Repeat("?", smValues.Count))
+
         mQry = "SELECT distinct party.pname,party.pcode FROM (((journal INNER JOIN journaldetail AS CRParty ON journal.mno = CRParty.mno) INNER JOIN journaldetail AS DRParty ON journal.mno = DRParty.mno) INNER JOIN party AS SMParty ON CRParty.pcode = SMParty.pcode) INNER JOIN party ON DRParty.pcode = party.pcode" & " WHERE CRParty.acctype='Cr' and " & _
-                     " (((DRParty.acctype)='Dr') AND ((SMParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & mName & ")" & _
+                     " (((DRParty.acctype)='Dr') AND ((SMParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & monthIn & ")" & _
                      " union " & _
                       " SELECT distinct party.pname,party.pcode FROM (((voucher INNER JOIN voucherdetail AS CRParty ON voucher.mno = CRParty.mno) INNER JOIN voucherdetail AS DRParty ON voucher.mno = DRParty.mno) INNER JOIN party AS SMParty ON CRParty.pcode = SMParty.pcode) INNER JOIN party ON DRParty.pcode = party.pcode" & " WHERE  DRParty.acctype='Dr' and " & _
-                     " (((CRParty.acctype)='Cr') AND ((SMParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & mName & ")"
+                     " (((CRParty.acctype)='Cr') AND ((SMParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & monthIn & ")"
 
         mPartyCount = 0
 
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = cn
+        cmd.CommandText = mQry
+        ' Jet binds "?" by position: the months of the journal half, then of the voucher half.
+        AppendPartyParams(cmd, monthValues)
+        AppendPartyParams(cmd, monthValues)
         rs = Nothing
         rs = New ADODB.Recordset
-        rs.Open(mQry, cn, 3)
+        rs.Open(cmd, , 3)
         mPartyCount = rs.RecordCount
         ReDim myGrandArray(mPartyCount + 1)
         ReDim mySecGroupTotal(mPartyCount + 1)
@@ -97,11 +115,11 @@ Partial Public Class ReportEssReport2Net
 
         mstring1 = "SELECT Saletype.Saletype , state.statename, DRParty.pname AS SMName, DRParty.pcode AS SMCode, format(journal.mdate,'MMM yy') as MName, val(format(journal.mdate,'MM')) as MOnthNo,val(format(journal.mdate,'yyyy')) as YearNo, ExpenseAccountParty.pname AS ExpenseParty, sum(JournalDetailCRSide.cramount) as ExpAmount " & _
                 " FROM ((((((((journal LEFT JOIN journaldetail AS JournalDetailDRSide ON journal.mno = JournalDetailDRSide.mno) LEFT JOIN party AS DRParty ON JournalDetailDRSide.pcode = DRParty.pcode) LEFT JOIN district ON DRParty.partydistrict = district.districtno) LEFT JOIN area ON district.areano = area.areano) LEFT JOIN state ON area.stateno = state.stateno) INNER JOIN journaldetail AS JournalDetailCRSide ON journal.mno = JournalDetailCRSide.mno) LEFT JOIN party AS ExpenseAccountParty ON JournalDetailCRSide.pcode = ExpenseAccountParty.pcode) LEFT JOIN PartyDetail ON DRParty.pcode = PartyDetail.pcode) LEFT JOIN Saletype ON PartyDetail.saletype = Saletype.Sno " & _
-        "WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & mName & ") and saletype.saletype in (" & asSaleTypeName & ") and  state.statename in (" & asStateName & ") and drparty.pname in (" & asSMName & ") " & _
+        "WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & monthIn & ") and saletype.saletype in (" & saleTypeIn & ") and  state.statename in (" & stateIn & ") and drparty.pname in (" & smIn & ") " & _
         " group by Saletype.Saletype, state.statename, DRParty.pname, DRParty.pcode, format(journal.mdate,'MMM yy'), val(format(journal.mdate,'MM')),val(format(journal.mdate,'yyyy')), ExpenseAccountParty.pname"
         mstring1 = "SELECT Saletype.Saletype , state.statename, DRParty.pname AS SMName, DRParty.pcode AS SMCode, format(journal.mdate,'MMM yy') as MName, val(format(journal.mdate,'MM')) as MOnthNo,val(format(journal.mdate,'yyyy')) as YearNo, ExpenseAccountParty.pname AS ExpenseParty, Sum(JournalDetailDRSide.dramount) AS ExpAmount " & _
                     " FROM (((journal LEFT JOIN journaldetail AS JournalDetailDRSide ON journal.mno = JournalDetailDRSide.mno) INNER JOIN journaldetail AS JournalDetailCRSide ON journal.mno = JournalDetailCRSide.mno) LEFT JOIN party AS ExpenseAccountParty ON JournalDetailDRSide.pcode = ExpenseAccountParty.pcode) LEFT JOIN (((((party AS DRParty LEFT JOIN district ON DRParty.partydistrict = district.districtno) LEFT JOIN area ON district.areano = area.areano) LEFT JOIN state ON area.stateno = state.stateno) LEFT JOIN PartyDetail ON DRParty.pcode = PartyDetail.pcode) LEFT JOIN Saletype ON PartyDetail.saletype = Saletype.Sno) ON JournalDetailCRSide.pcode = DRParty.pcode " & _
-                    "WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & mName & ") and saletype.saletype in (" & asSaleTypeName & ") and  state.statename in (" & asStateName & ") and drparty.pname in (" & asSMName & ") " & _
+                    "WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(journal.mdate,'MMM yy')) in (" & monthIn & ") and saletype.saletype in (" & saleTypeIn & ") and  state.statename in (" & stateIn & ") and drparty.pname in (" & smIn & ") " & _
                     " group by Saletype.Saletype, state.statename, DRParty.pname, DRParty.pcode, format(journal.mdate,'MMM yy'), val(format(journal.mdate,'MM')),val(format(journal.mdate,'yyyy')), ExpenseAccountParty.pname"
 
         'Voucher part
@@ -109,8 +127,8 @@ Partial Public Class ReportEssReport2Net
 
         mstring2 = "SELECT Saletype.Saletype, state.statename, DRParty.pname AS SMName, DRParty.pcode AS SMCode, format(voucher.mdate,'MMM yy') as MName, val(format(voucher.mdate,'MM')) as MOnthNo,val(format(voucher.mdate,'yyyy')) as YearNo, ExpenseAccountParty.pname AS ExpenseParty, Sum(JournalDetailDRSide.dramount) AS ExpAmount " & _
                    " FROM (((voucher LEFT JOIN voucherdetail AS JournalDetailDRSide ON voucher.mno = JournalDetailDRSide.mno) INNER JOIN voucherdetail AS JournalDetailCRSide ON voucher.mno = JournalDetailCRSide.mno) LEFT JOIN (((((party AS DRParty LEFT JOIN district ON DRParty.partydistrict = district.districtno) LEFT JOIN area ON district.areano = area.areano) LEFT JOIN state ON area.stateno = state.stateno) LEFT JOIN PartyDetail ON DRParty.pcode = PartyDetail.pcode) LEFT JOIN Saletype ON PartyDetail.saletype = Saletype.Sno) ON JournalDetailCRSide.pcode = DRParty.pcode) LEFT JOIN party AS ExpenseAccountParty ON JournalDetailDRSide.pcode = ExpenseAccountParty.pcode" & _
-           " WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & mName & ") and saletype.saletype in (" & asSaleTypeName & ")" & _
-           " and  state.statename in (" & asStateName & ") and drparty.pname in (" & asSMName & ") " & _
+           " WHERE (((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & monthIn & ") and saletype.saletype in (" & saleTypeIn & ")" & _
+           " and  state.statename in (" & stateIn & ") and drparty.pname in (" & smIn & ") " & _
            " group by Saletype.Saletype, state.statename, DRParty.pname, DRParty.pcode, format(voucher.mdate,'MMM yy'), val(format(voucher.mdate,'MM')),val(format(voucher.mdate,'yyyy')), ExpenseAccountParty.pname"
 
 
@@ -137,9 +155,21 @@ Partial Public Class ReportEssReport2Net
         mQry = FirstGroup & ", smcode,monthno,yearno,ExpenseParty,sum(ExpAmount) as Amt" & _
         " from (" & mstring1 & " union all " & mstring2 & ")  group by saletype,statename,smname,smcode,mname,monthno,yearno, ExpenseParty " & mCondition1
 
+        cmd = New ADODB.Command
+        cmd.ActiveConnection = cn
+        cmd.CommandText = mQry
+        ' Each half (mstring1, then mstring2) takes the months, sale types, states and salesmen.
+        AppendPartyParams(cmd, monthValues)
+        AppendPartyParams(cmd, saleTypeValues)
+        AppendPartyParams(cmd, stateValues)
+        AppendPartyParams(cmd, smValues)
+        AppendPartyParams(cmd, monthValues)
+        AppendPartyParams(cmd, saleTypeValues)
+        AppendPartyParams(cmd, stateValues)
+        AppendPartyParams(cmd, smValues)
         rs = Nothing
         rs = New ADODB.Recordset
-        rs.Open(mQry, cn, 3)
+        rs.Open(cmd, , 3)
         mRunnoOfRecord = rs.RecordCount
         If mRunnoOfRecord > 0 Then
 

@@ -164,8 +164,8 @@ Partial Public Class ReportEssReport2Net
         Dim FOUND As Integer
         FOUND = 0
         ' Column 1 = 1 marks a ticked row. If nothing is ticked, every row is taken, so an empty
-        ' choice means all. Values from column 2 are quoted for an SQL list. Values from column 3
-        ' are joined without quotes.
+        ' choice means all. Values from column 2 are quoted for an SQL list; in the sale type, state
+        ' and salesman names apostrophes are doubled. Values from column 3 are joined without quotes.
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                 If LGRIDSALETYPENAME = "" Then
@@ -211,9 +211,9 @@ Partial Public Class ReportEssReport2Net
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1)) = 1 Then
                 If LGRIDSTATENAME1 = "" Then
-                    LGRIDSTATENAME1 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    LGRIDSTATENAME1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDSTATENAME1 = LGRIDSTATENAME1 & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    LGRIDSTATENAME1 = LGRIDSTATENAME1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 FOUND = 1
             End If
@@ -221,9 +221,9 @@ Partial Public Class ReportEssReport2Net
         If FOUND = 0 Then
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If LGRIDSTATENAME1 = "" Then
-                    LGRIDSTATENAME1 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    LGRIDSTATENAME1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDSTATENAME1 = LGRIDSTATENAME1 & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    LGRIDSTATENAME1 = LGRIDSTATENAME1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
             Next
         End If
@@ -253,9 +253,9 @@ Partial Public Class ReportEssReport2Net
         For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 1)) = 1 Then
                 If LGRIDSALESMANNAME1 = "" Then
-                    LGRIDSALESMANNAME1 = "'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    LGRIDSALESMANNAME1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDSALESMANNAME1 = LGRIDSALESMANNAME1 & ",'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    LGRIDSALESMANNAME1 = LGRIDSALESMANNAME1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 FOUND = 1
             End If
@@ -263,9 +263,9 @@ Partial Public Class ReportEssReport2Net
         If FOUND = 0 Then
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                 If LGRIDSALESMANNAME1 = "" Then
-                    LGRIDSALESMANNAME1 = "'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    LGRIDSALESMANNAME1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDSALESMANNAME1 = LGRIDSALESMANNAME1 & ",'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    LGRIDSALESMANNAME1 = LGRIDSALESMANNAME1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 End If
             Next
         End If
@@ -295,9 +295,9 @@ Partial Public Class ReportEssReport2Net
         For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 1)) = 1 Then
                 If LGRIDCODE = "" Then
-                    LGRIDCODE = "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    LGRIDCODE = "'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDCODE = LGRIDCODE & ",'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    LGRIDCODE = LGRIDCODE & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 FOUND = 1
             End If
@@ -305,9 +305,9 @@ Partial Public Class ReportEssReport2Net
         If FOUND = 0 Then
             For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                 If LGRIDCODE = "" Then
-                    LGRIDCODE = "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    LGRIDCODE = "'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    LGRIDCODE = LGRIDCODE & ",'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    LGRIDCODE = LGRIDCODE & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 End If
             Next
         End If
