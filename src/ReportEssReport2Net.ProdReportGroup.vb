@@ -35,14 +35,21 @@ Partial Public Class ReportEssReport2Net
         myform.text = "|| Product Report By Group Wise Listing ||"
         myform.Label3.TEXT = "List Of Product By Group Wise From : " & Format$(cdt1, "dd/MM/yy") & " To " & Format$(cdt2, "dd/MM/yy")
 
+        ' The group names in rr are bound as parameters, one "?" per name.
+        Dim groupValues As System.Collections.Generic.List(Of Object)
+        groupValues = PartyCodeValues(rr)
         Sql = "select product.*,party.pname as compan ,unit.unitname as unitname ,product.groupname as groupname " + _
         "from (product left join party on party.pcode=product.company) left join unit on unit.unitno = product.unit where " + _
-        "groupname in(" + rr + ") order by product.groupname ,company,product.pname"
+        "groupname in(" + String.Join(",", System.Linq.Enumerable.Repeat("?", groupValues.Count)) + ") order by product.groupname ,company,product.pname"
 
 
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = cn
+        cmd.CommandText = Sql
+        AppendPartyParams(cmd, groupValues)
         Rs = Nothing
         Rs = New ADODB.Recordset
-        Rs.Open(Sql, cn, 3)
+        Rs.Open(cmd, , 3)
 
         HCol = 1
         arrHead(HCol) = "NO"

@@ -159,12 +159,13 @@ Partial Public Class ReportEssReport2Net
 
                     If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 1) = 1 Then
                         If SGnoSelected = "" Then
-                            ' Group values come from column 2 and are quoted, as in "'4','7'".
+                            ' Group values come from column 2 and are quoted, as in "'4','7'", with
+                            ' any apostrophe in them doubled.
                             ' Company and composition values come from column 3 unquoted, as in
                             ' "12, 30".
-                            SGnoSelected = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2) & "'"
+                            SGnoSelected = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2), "'", "''") & "'"
                         Else
-                            SGnoSelected = SGnoSelected & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2) & "'"
+                            SGnoSelected = SGnoSelected & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2), "'", "''") & "'"
                         End If
                         incr = incr + 1
                         checkrecordsorno = checkrecordsorno + 1
@@ -174,9 +175,9 @@ Partial Public Class ReportEssReport2Net
                 If checkrecordsorno = 0 Then
                     For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If SGnoSelected = "" Then
-                            SGnoSelected = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2) & "'"
+                            SGnoSelected = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2), "'", "''") & "'"
                         Else
-                            SGnoSelected = SGnoSelected & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2) & "'"
+                            SGnoSelected = SGnoSelected & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2), "'", "''") & "'"
                         End If
                         incr = incr + 1
                     Next

@@ -129,6 +129,16 @@ Public Class ProductListsTests
                    Assert.Equal("SYRUP", win2.Cell(2, 1))
                    Assert.Equal("BENADRYL", win2.Cell(3, 1))
                    Assert.Equal("3", win2.Cell(win2.FindRow(1, "G TOTAL :"), 2))
+
+                   ' A group name with an apostrophe, ticked: its product is listed.
+                   db.Exec("update [group] set groupname = 'CHILDREN''S SYRUP' where gno = 2; update product set groupname = 'CHILDREN''S SYRUP' where pno1 = 2;")
+                   Dim win3 As New ReportWindow
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().ProductListing_Main(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("CHILDREN'S SYRUP", win3.Cell(2, 1))
+                   Assert.Equal("BENADRYL", win3.Cell(3, 1))
                End Sub)
     End Sub
 
