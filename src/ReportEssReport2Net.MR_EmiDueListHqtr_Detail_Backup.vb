@@ -76,6 +76,9 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_ColAlignment(columns, 7)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(columns, 7)
 
+        ' The party codes in pcode are bound as parameters, one "?" per code.
+        Dim partyValues As System.Collections.Generic.List(Of Object)
+        partyValues = PartyCodeValues(pcode)
         SQLstring = "select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT] AS DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH," & _
                "sum(EMIAMOUNT) AS TOTEMIAMT,SUM(PAID) AS TOTPAID, SUM(ADJAMT) AS TOTADJAMT, SUM(DUEAMT) AS TOTDUEAMT from (select EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY," & _
                "iif(DISTRICT.DISTRICTNAME is null or len(DISTRICT.DISTRICTNAME)<=0,'BLANK',DISTRICT.DISTRICTNAME) as [DISTRICT]," & _
@@ -85,16 +88,20 @@ Partial Public Class ReportEssReport2Net
                " from ((((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)" & _
                "left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno)" & _
                "LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno " & _
-               "Where emidetail.emimonth BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & pcode & ")  " & _
+               "Where emidetail.emimonth BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")  " & _
                " GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY," & _
                "DISTRICT.DISTRICTNAME,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID  " & _
                " order by EMI.PARTYNAME) GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT]," & _
                "MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT)>SUM(ADJAMT)" & _
                "  ORDER BY [DISTRICT],PARTYNAME"
 
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = cn1
+        cmd.CommandText = SQLstring
+        AppendPartyParams(cmd, partyValues)
         rs1 = Nothing
         rs1 = New Recordset
-        rs1.Open(SQLstring, cn1, 3, -1)
+        rs1.Open(cmd, , 3, -1)
 
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : rs1.Close() : cn1.Close() : GoTo EndProcess
 
