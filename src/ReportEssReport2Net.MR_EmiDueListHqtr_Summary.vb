@@ -87,17 +87,24 @@ Partial Public Class ReportEssReport2Net
         myform.MSHFlexGrid1.set_ColWidth(i, 1300)
         myform.MSHFlexGrid1.set_ColAlignment(i, 7)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(i, 7)
+        ' The party codes in pcode are bound as parameters, one "?" per code.
+        Dim partyValues As System.Collections.Generic.List(Of Object)
+        partyValues = PartyCodeValues(pcode)
         str = "select PARTYNAME,PCODE,DISTRICTNAME,COUNT(EMINO) AS EMICOUNT,SUM(TOTDUEAMT) AS TOTDUE FROM (select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT] AS DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH,sum(EMIAMOUNT) AS TOTEMIAMT,SUM(PAID) AS TOTPAID, SUM(ADJAMT) AS TOTADJAMT, SUM(DUEAMT) AS TOTDUEAMT " & _
                 " from (select EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,iif(district.districtname is null or len(district.districtname)<=0,'BLANK',district.districtname) as [DISTRICT],EMI.MOBILENO," & _
                 "STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID,SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT)) AS ADJAMT,(EMIDETAIL.EMIAMOUNT-SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT))) AS DUEAMT  " & _
                 " from ((((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno " & _
                 " Where emidetail.emimonth BETWEEN # " & firstdt & "# and # " & tilldt & " # " & _
-                "  and party.pcode in (" & pcode & ")  " & _
+                "  and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")  " & _
                 " GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,DISTRICT.DISTRICTNAME,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID  " & _
                 " order by EMI.PARTYNAME)  GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT],MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT)>SUM(ADJAMT)  ORDER BY PARTYNAME) GROUP BY PARTYNAME,PCODE,DISTRICTNAME ORDER BY DISTRICTNAME,PARTYNAME"
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = oconn
+        cmd.CommandText = str
+        AppendPartyParams(cmd, partyValues)
         rsemi1 = Nothing
         rsemi1 = New ADODB.Recordset
-        rsemi1.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
+        rsemi1.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
             If rsemi.State = 1 Then rsemi.Close()
@@ -111,13 +118,17 @@ Partial Public Class ReportEssReport2Net
             "EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT AS EMIAMOUNT2,EMIDETAIL.PAID as PAID2,SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT)) AS ADJAMT2,(EMIDETAIL.EMIAMOUNT-SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT))) AS DUEAMT2  " & _
             "from ((((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno " & _
             "Where emidetail.emimonth BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & " # " & _
-            "  and party.pcode in (" & pcode & ")  " & _
+            "  and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")  " & _
            " GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,DISTRICT.DISTRICTNAME,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID  " & _
            " order by EMI.PARTYNAME) GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT],MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT2)>SUM(ADJAMT2)  ORDER BY PARTYNAME) " & _
                 "GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT HAVING sum(TOTEMIAMT1)>SUM(TOTADJAMT1)  ORDER BY DISTRICTNAME,PARTYNAME "
+        cmd = New ADODB.Command
+        cmd.ActiveConnection = oconn
+        cmd.CommandText = str
+        AppendPartyParams(cmd, partyValues)
         rsemi = Nothing
         rsemi = New ADODB.Recordset
-        rsemi.Open(str, oconn, ADODB.CursorTypeEnum.adOpenStatic)
+        rsemi.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic)
         If JK_Modprogress.JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
             JK_Modprogress.JK_CloseProgressbar()
             If rsemi.State = ADODB.ObjectStateEnum.adStateOpen Then rsemi.Close()

@@ -36,14 +36,21 @@ Partial Public Class ReportEssReport2Net
         cellcnt = cellcnt + 1
         myform.MSHFlexGrid1.set_TextMatrix(0, cellcnt, "EMI AMT DUE") : myform.MSHFlexGrid1.set_ColWidth(cellcnt, 1500) : myform.MSHFlexGrid1.set_ColAlignment(cellcnt, 7) : myform.MSHFlexGrid1.set_ColAlignmentFixed(cellcnt, 7)
 
+        ' The party codes in pcode are bound as parameters, one "?" per code.
+        Dim partyValues As System.Collections.Generic.List(Of Object)
+        partyValues = PartyCodeValues(pcode)
         sqlstring = "select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH,sum(EMIAMOUNT) AS TOTEMIAMT,SUM(PAID) AS TOTPAID, SUM(ADJAMT) AS TOTADJAMT, SUM(DUEAMT) AS TOTDUEAMT from (select EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID,SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT)) AS ADJAMT,(EMIDETAIL.EMIAMOUNT-SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT))) AS DUEAMT " & _
                         " from (((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join party on emi.pcode=party.pcode)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno Where" & _
-                        " emidetail.emimonth BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & pcode & ")  " & _
+                        " emidetail.emimonth BETWEEN # " & p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")  " & _
                         " GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID  " & _
                         " order by EMI.PARTYNAME) GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT)>SUM(ADJAMT)  ORDER BY PARTYNAME"
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = cn
+        cmd.CommandText = sqlstring
+        AppendPartyParams(cmd, partyValues)
         r_Rs = Nothing
         r_Rs = New ADODB.Recordset
-        r_Rs.Open(sqlstring, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        r_Rs.Open(cmd, , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then JK_CloseProgressbar() : r_Rs.Close() : cn.Close() : Exit Sub
         curpartyname = ""
         lastpartyname = ""

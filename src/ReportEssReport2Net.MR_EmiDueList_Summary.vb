@@ -58,21 +58,28 @@ Partial Public Class ReportEssReport2Net
         i = i + 1 : myform.MSHFlexGrid1.set_TextMatrix(0, i, "PREV DUES") : myform.MSHFlexGrid1.set_ColWidth(i, 1300) : myform.MSHFlexGrid1.set_ColAlignment(i, 7) : myform.MSHFlexGrid1.set_ColAlignmentFixed(i, 7)
 
 
+        ' The party codes in pcode are bound as parameters, one "?" per code.
+        Dim partyValues As System.Collections.Generic.List(Of Object)
+        partyValues = PartyCodeValues(pcode)
         sqlstr = "select PARTYNAME,PCODE,COUNT(EMINO) AS EMICOUNT,SUM(TOTDUEAMT) AS TOTDUE " &
           "FROM (select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH,sum(EMIAMOUNT) AS TOTEMIAMT," &
           "SUM(PAID) AS TOTPAID, SUM(ADJAMT) AS TOTADJAMT, SUM(DUEAMT) AS TOTDUEAMT  " &
           "from (select EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT," &
           "EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID,SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT)) AS ADJAMT,(EMIDETAIL.EMIAMOUNT-SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT))) AS DUEAMT   " &
           "from (((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join party on emi.pcode=party.pcode)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno  " &
-          "Where emidetail.emimonth BETWEEN # " & DMODulefDT & "# and # " & DMODulefDTn & " #   and party.pcode in (" & pcode & ")   " &
+          "Where emidetail.emimonth BETWEEN # " & DMODulefDT & "# and # " & DMODulefDTn & " #   and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")   " &
           "GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID   " &
           "order by EMI.PARTYNAME)  " &
           "GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT)>SUM(ADJAMT)  " &
           "ORDER BY PARTYNAME) " &
           "GROUP BY PARTYNAME,PCODE"
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = bCn
+        cmd.CommandText = sqlstr
+        AppendPartyParams(cmd, partyValues)
         Rs2 = Nothing
         Rs2 = New ADODB.Recordset
-        Rs2.Open(sqlstr, bCn, 3)
+        Rs2.Open(cmd, , 3)
 
         sqlstr = "select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT," &
             "sum(TOTEMIAMT1) AS TOTEMIAMT,SUM(TOTPAID1) AS TOTPAID, SUM(TOTADJAMT1) AS TOTADJAMT, SUM(TOTDUEAMT1) AS TOTDUEAMT " &
@@ -81,15 +88,19 @@ Partial Public Class ReportEssReport2Net
             "from (select EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT," &
             "EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT AS EMIAMOUNT2,EMIDETAIL.PAID as PAID2,SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT)) AS ADJAMT2,(EMIDETAIL.EMIAMOUNT-SUM(IIF(adjustvalue.AMOUNT IS NULL,0,adjustvalue.AMOUNT))) AS DUEAMT2  " &
             "from (((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join party on emi.pcode=party.pcode)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE)left join adjustvalue on emidetail.jrlno=adjustvalue.TOno Where emidetail.emimonth BETWEEN # " &
-            p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & pcode & ")  " &
+            p_Dt1 & "# and # " & p_Dt2 & " #   and party.pcode in (" & String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count)) & ")  " &
             " GROUP BY EMI.EMINO,EMI.INVNO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,EMIDETAIL.EMIMONTH,EMIDETAIL.EMIAMOUNT,EMIDETAIL.PAID   " &
             "order by EMI.PARTYNAME) " &
             "GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH HAVING sum(EMIAMOUNT2)>SUM(ADJAMT2)  " &
             "ORDER BY PARTYNAME) " &
             "GROUP BY EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,MOBILENO,STATENAME,PCODE,LOANAMOUNT HAVING sum(TOTEMIAMT1)>SUM(TOTADJAMT1)  ORDER BY PARTYNAME "
+        cmd = New ADODB.Command
+        cmd.ActiveConnection = bCn
+        cmd.CommandText = sqlstr
+        AppendPartyParams(cmd, partyValues)
         Rs = Nothing
         Rs = New ADODB.Recordset
-        Rs.Open(sqlstr, bCn, 3)
+        Rs.Open(cmd, , 3)
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...",
               0, 0, "", -1) = True Then
             JK_CloseProgressbar()
