@@ -108,19 +108,9 @@ Partial Public Class ReportEssReport2Net
             partyValues = PartyCodeValues(PartyCode)
             Dim statusValues As System.Collections.Generic.List(Of Object)
             statusValues = PartyCodeValues(STATUSS)
-            Dim partyIn, statusIn As String
-            partyIn = ""
-            statusIn = ""
-            Dim P As Integer
             ' One "?" per value, e.g. three values give "?,?,?".
-            For P = 0 To partyValues.Count - 1
-                If P > 0 Then partyIn = partyIn & ","
-                partyIn = partyIn & "?"
-            Next
-            For P = 0 To statusValues.Count - 1
-                If P > 0 Then statusIn = statusIn & ","
-                statusIn = statusIn & "?"
-            Next
+            Dim partyIn As String = String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count))
+            Dim statusIn As String = String.Join(",", System.Linq.Enumerable.Repeat("?", statusValues.Count))
 
             Dim sql As String = "SELECT 'Replacement IN' as TblType,replacein.creditno , replacein.creditdate, party.pname, party.city, " & _
                      " [product].[pname] AS ProductName, [Company].[pname] AS CompanyName, " & _

@@ -50,13 +50,8 @@ Partial Public Class ReportEssReport2Net
 
 		Dim partyValues As System.Collections.Generic.List(Of Object)
 		partyValues = PartyCodeValues(P_TCOM)
-		Dim partyIn As String
-		partyIn = ""
 		' One "?" per party value, e.g. three values give "?,?,?".
-		For i = 0 To partyValues.Count - 1
-			If i > 0 Then partyIn = partyIn & ","
-			partyIn = partyIn & "?"
-		Next
+		Dim partyIn As String = String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count))
 		'18.03.08 Changed from Product.Pno to Pno1
 		str_Renamed = "select product.pname, replaceoutdetail.pno1,sum(quantity) as ss, sum(freequantity) as ssfree, sum(replaceoutdetail.amount) as ssamt from (replaceoutdetail left join replaceout on replaceout.invno=replaceoutdetail.invno)left join product on product.pno1=replaceoutdetail.pno1 where replaceout.invdate between # " & Format(cdt1, "MM\/dd\/yyyy") & "# and # " & Format(cdt2, "MM\/dd\/yyyy") & "#  and replaceout.pcode in(" & partyIn & ") group by product.pname,replaceoutdetail.pno1 order by product.pname, replaceoutdetail.pno1"
 		rsD = Nothing

@@ -66,19 +66,9 @@ Partial Public Class ReportEssReport2Net
             partyValues = PartyCodeValues(P_TCOM)
             Dim prodValues As System.Collections.Generic.List(Of Object)
             prodValues = PartyCodeValues(P_TPROD1)
-            Dim partyIn, prodIn As String
-            partyIn = ""
-            prodIn = ""
-            Dim P As Integer
             ' One "?" per value, e.g. three values give "?,?,?".
-            For P = 0 To partyValues.Count - 1
-                If P > 0 Then partyIn = partyIn & ","
-                partyIn = partyIn & "?"
-            Next
-            For P = 0 To prodValues.Count - 1
-                If P > 0 Then prodIn = prodIn & ","
-                prodIn = prodIn & "?"
-            Next
+            Dim partyIn As String = String.Join(",", System.Linq.Enumerable.Repeat("?", partyValues.Count))
+            Dim prodIn As String = String.Join(",", System.Linq.Enumerable.Repeat("?", prodValues.Count))
             str1 = "SELECT 'RPL-OUT' As Type,'1' As Type1, party.pname As Party, replaceout.invno As Invno,  " & _
                     " replaceout.invdate As Invdate  , product.pname As Product, Sum(replaceoutdetail.quantity) AS Qty, Sum(replaceoutdetail.amount) AS Amt, product.noofcase As NCase, product.DPack As DPack, product.pack2 As Pack2, product.pno As Pno " & _
                     "FROM ((replaceout INNER JOIN replaceoutdetail ON replaceout.invno = replaceoutdetail.invno) INNER JOIN product ON replaceoutdetail.pno1 = product.pno1) INNER JOIN party ON replaceout.pcode = party.pcode " & _
@@ -96,6 +86,7 @@ Partial Public Class ReportEssReport2Net
             cmd.CommandText = str1 & " UNION " & str4 & " Order By Party,Type1,Invdate,Invno,Product"
             ' Jet binds "?" markers by position: each of the four Where branches holds the
             ' party list, then the product list.
+            Dim P As Integer
             For P = 1 To 4
                 AppendPartyParams(cmd, partyValues)
                 AppendPartyParams(cmd, prodValues)
