@@ -121,9 +121,9 @@ Partial Public Class ReportEssReport2Net
                         " Transferoutdetail.discount As discount, Transferoutdetail.Tax As Tax ,Transferout.Cashdiscount As Cdisc , Transferout.Frieght As Frieght , Transferout.Roundedoff As Roundedoff , Transferout.Gross As Gross From Transferout,Transferoutdetail,Product,Party" & _
                         " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                 ' The closing Order By applies to the whole union and names the shared aliases,
-                ' because a Union can carry only one Order By. Union keeps only distinct rows
-                ' across both queries.
-                mSql1 = mSql & " Union " & mSql2 & " Order By Invdate, invno"
+                ' because a Union can carry only one Order By. Union All keeps every line, so two
+                ' like lines of one invoice both count.
+                mSql1 = mSql & " Union All " & mSql2 & " Order By Invdate, invno"
             End If
             If Not rSale Is Nothing Then
                 rSale = Nothing

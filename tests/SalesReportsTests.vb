@@ -320,9 +320,9 @@ Public Class SalesReportsTests
                    Assert.Equal("PARTYWISE BILL DETAIL|PMS|3", DispRecord(1, 0))
                    Assert.Equal("Sale And TransferOut Detail From : 01/05/24 To 31/05/24", win.Label3.Text)
                    Dim r As Integer = win.FindRow(3, "SL-S1")
-                   ' 10 x 5 - 2 = 48 plus tax 2.40; 4 x 20 = 80 plus tax 4
-                   Assert.Equal({"ALPHA MEDICALS", "MAIN ROAD, ", "TIN4", "SL-S1", "10/05/24", "PARACIP", "1", "10", "48.00", "2.40", "50.40"}, win.RowCells(r, 11))
-                   Assert.Equal({"ZINCOVIT", "2", "4", "80.00", "4.00", "84.00"}, win.RowCells(r + 1, 11).Skip(5).ToArray())
+                   Assert.Equal({"ALPHA MEDICALS", "MAIN ROAD, ", "TIN4", "SL-S1", "10/05/24"}, win.RowCells(r, 5))
+                   ' 10 x 5 - 2 = 48 plus tax 2.40; 4 x 20 = 80 plus tax 4. The lines of a bill come in no set order.
+                   Assert.Equal({"PARACIP 1 10 48.00 2.40 50.40", "ZINCOVIT 2 4 80.00 4.00 84.00"}, {r, r + 1}.Select(Function(x) String.Join(" ", win.RowCells(x, 11).Skip(5))).OrderBy(Function(x) x).ToArray())
                    Assert.Equal({"INV TOTAL : ", "", "", "", "", "14", "128.00", "6.40", "134.40", "1.00", "10.00", "0.40", "143.80"}, win.RowCells(r + 2, 15).Skip(2).ToArray())
                    ' A one-line invoice carries its own bill figures.
                    Assert.Equal({"BETA PHARMA", "STATION ROAD, ", "", "TO-T1", "12/05/24", "PARACIP", "1", "6", "30.00", "1.50", "31.50", "0.00", "0.00", "0.50", "32.00"}, win.RowCells(r + 3, 15))
@@ -335,6 +335,13 @@ Public Class SalesReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().SK_PartySaleTranSferOutReport_Main(New ReportWindow, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
+                   ' Two like lines of one transfer both count: 6 + 6.
+                   db.Exec("insert into transferoutdetail(invno, pno1, quantity, rate, discount, Tax) values('T1', 1, 6, 5, 0, 1.5);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2)
+                   Call New ReportEssReport2Net().SK_PartySaleTranSferOutReport_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim t As Integer = win.FindRow(3, "TO-T1")
+                   Assert.Equal({"12", "60.00"}, {win.Cell(t + 2, 7), win.Cell(t + 2, 8)})
                End Sub)
     End Sub
 
