@@ -301,6 +301,8 @@ Partial Public Class ReportEssReport2Net
                     End If
                     ' Colval walks the group pairs from column 4 and ends on the TOTAL(Q) column.
                     Colval = 4
+                    SK_Total_Q = 0
+                    SK_Total_Val = 0
                     For S = LBound(SK_Product_GroupArr) To UBound(SK_Product_GroupArr)
                         If P_RTYPE = 1 Then
                             If rs.State = 1 Then rs.Close()
@@ -412,8 +414,8 @@ Partial Public Class ReportEssReport2Net
                         Colval = Colval + 2
                     Next S
 
-                    ' This is TOTAL(Q) and its AMT for the invoice. Both are cleared only once per
-                    ' day, so after the first invoice these cells carry a running sum for the day.
+                    ' This is TOTAL(Q) and its AMT for the invoice. Both are cleared before each
+                    ' invoice's groups, so these cells carry the invoice's own sum.
                     myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval, SK_Total_Q)
                     myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval + 1, Format(Val(SK_Total_Val), "########0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval + 2, Format(rs1.Fields("CSDisc").Value, "########0.00"))
@@ -451,7 +453,7 @@ Partial Public Class ReportEssReport2Net
                     SK_Total_Val = 0
                     For S = LBound(SK_Product_GroupArr) To UBound(SK_Product_GroupArr)
                         myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval, SK_Product_QtyArr(S))
-                        ' The per-row running sums are thrown away here. The day totals come again
+                        ' The per-invoice sums are thrown away here. The day totals come again
                         ' from the per-group arrays.
                         SK_Total_Q = Val(SK_Total_Q) + Val(myform.MSHFlexGrid1.get_TextMatrix(Rowval, Colval))
                         myform.MSHFlexGrid1.set_TextMatrix(Rowval, Colval + 1, Format(Val(SK_Product_FreeArr(S)), "########0.00"))

@@ -329,6 +329,8 @@ Public Class SalesBillAndSalesmanReportsTests
                    Call New ReportEssReport2Net().SK_DailySaleTransferReport_g(win, db.ConnectionString, "05/03/2024", "05/04/2024", #5/3/2024#, #5/4/2024#, 1, "OP")
                    Assert.Equal("SYRUP(Q)", win.Cell(0, 4))
                    Assert.Equal("TABLET(Q)", win.Cell(0, 6))
+                   ' The second bill of a day totals its own lines.
+                   Assert.Equal({"4", "20.00"}, {win.Cell(win.FindRow(0, "S-2"), 8), win.Cell(win.FindRow(0, "S-2"), 9)})
                    ' Both sources: a transfer-out sharing sale 1's number and type keeps its own lines.
                    db.Exec("insert into transferout(type, invno, invdate, pcode, invoicetype) values('S', '1', '2024-05-04 00:00:00', 9, 2);" &
                            "insert into transferoutdetail(invno, pno1, quantity, rate, discount) values('1', 1, 7, 5, 0);")
