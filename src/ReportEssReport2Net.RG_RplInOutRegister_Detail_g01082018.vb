@@ -246,9 +246,9 @@ Partial Public Class ReportEssReport2Net
                     ' exactly these documents. An invoice number repeats once per detail line, and
                     ' the repeats do not change an IN match.
                     If TmpInvNoList = "" Then
-                        TmpInvNoList = MSHGrid.Fields("invno").Value
+                        TmpInvNoList = "'" & MSHGrid.Fields("invno").Value & "'"
                     Else
-                        TmpInvNoList = TmpInvNoList & "," & MSHGrid.Fields("invno").Value
+                        TmpInvNoList = TmpInvNoList & ",'" & MSHGrid.Fields("invno").Value & "'"
                     End If
 
                     myform.MSHFlexGrid1.set_TextMatrix(jCol, 0, MSHGrid.Fields("invno").Value)

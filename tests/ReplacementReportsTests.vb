@@ -508,6 +508,12 @@ Public Class ReplacementReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().RG_RplInOutRegister_Detail_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"Total : 2", "13", "80.00", "Total Balance Amt. : -35.00"}, {win.Cell(11, 2), win.Cell(11, 5), win.Cell(11, 6), win.Cell(19, 2)})
+                   ' _g01082018, out 21 numbered 0021: the replace-ins made against it are still found
+                   db.Exec("update replaceout set invno = '0021' where invno = '21'; update replaceoutdetail set invno = '0021' where invno = '21'; update replacein set Rploutno = '0021' where Rploutno = '21';")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().RG_RplInOutRegister_Detail_g01082018(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"0021", "Total : 2", "13", "80.00", "Total Balance Amt. : -35.00"}, {win.Cell(9, 0), win.Cell(11, 2), win.Cell(11, 5), win.Cell(11, 6), win.Cell(19, 2)})
                End Sub)
     End Sub
 
