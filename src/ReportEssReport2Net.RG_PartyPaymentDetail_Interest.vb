@@ -153,7 +153,7 @@ Partial Public Class ReportEssReport2Net
             pgstr = "Gathering Information....."
             PrName = rs_Ledger.Fields("PNAME").Value
             If UCase(PrName) <> UCase(OLDPARTY) Then
-                If rs_Ledger.Fields("intrate").Value > 0 Then
+                If IIf(IsDBNull(rs_Ledger.Fields("intrate").Value), 0, rs_Ledger.Fields("intrate").Value) > 0 Then
                     If PARTYNO > 1 Then
                         myform.MSHFlexGrid1.Col = 2
                         myform.MSHFlexGrid1.Row = ROW

@@ -280,6 +280,15 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().NK_interest_DueDate_Main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("2.52", win4.Cell(win4.FindRow(0, "6"), 7))
                    Assert.Equal("365.00", win4.Cell(win4.FindRow(2, "TOTAL : 2"), 4))
+                   ' A party with no interest rate (Null) is left out of the detail, as one with rate 0 is.
+                   db.Exec("insert into party(pcode, pname, address1, city, accounttype) values(12, 'CHARLIE CHEMISTS', 'FC ROAD', 'PUNE', 1);" &
+                           "insert into sale(invno, invdate, duedate, pcode, gross, paid, invoicetype) values('8', '2024-04-15 00:00:00', '2024-05-15 00:00:00', 12, 500, 0, 0);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 3, 1, 4, 1)
+                   Dim win5 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_DueDate_Main(win5, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(-1, win5.FindRow(2, "CHARLIE CHEMISTS"))
+                   Assert.Equal("ALPHA MEDICALS", win5.Cell(2, 2))
                End Sub)
     End Sub
 
