@@ -240,69 +240,69 @@ Partial Public Class ReportEssReport2Net
         mpno = 1
 
         'Credit Breakage / Expiry in the period
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail WHERE creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from creditdetail WHERE creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
         rptRecSet8 = Nothing
         rptRecSet8 = New ADODB.Recordset
         rptRecSet8.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 from creditdetail where creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 from creditdetail where creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
         rptRecSet10 = Nothing
         rptRecSet10 = New ADODB.Recordset
         rptRecSet10.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
         rptRecSet12 = Nothing
         rptRecSet12 = New ADODB.Recordset
         rptRecSet12.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
         rptRecSet13 = Nothing
         rptRecSet13 = New ADODB.Recordset
         rptRecSet13.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
         rptRecSet14 = Nothing
         rptRecSet14 = New ADODB.Recordset
         rptRecSet14.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
         rptRecSet6 = Nothing
         rptRecSet6 = New ADODB.Recordset
         rptRecSet6.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and convert=false) and (status = 'B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and convert=false) and (status = 'B') group by pno1,batchno order by pno1,batchno"
         rptRecSet4 = Nothing
         rptRecSet4 = New ADODB.Recordset
         rptRecSet4.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and convert=false) and (status = 'E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and convert=false) and (status = 'E') group by pno1,batchno order by pno1,batchno"
         rptRecSet20 = Nothing
         rptRecSet20 = New ADODB.Recordset
         rptRecSet20.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'B') group by pno1,batchno order by pno1,batchno"
         rptRecSet16 = Nothing
         rptRecSet16 = New ADODB.Recordset
         rptRecSet16.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status = 'E') group by pno1,batchno order by pno1,batchno"
         rptRecSet9 = Nothing
         rptRecSet9 = New ADODB.Recordset
         rptRecSet9.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
         'Debit Breakage / Expiry in the period
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status='B') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status='B') group by pno1,batchno order by pno1,batchno"
         rptRecSet1 = Nothing
         rptRecSet1 = New ADODB.Recordset
         rptRecSet1.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        SqlStr = "select pno1,batchno,sum(quantity+quantityfree) as m4013ss1,sum(amount) as m4013ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status='E') group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4013ss1,sum(amount) as m4013ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and (status='E') group by pno1,batchno order by pno1,batchno"
         rptRecSet23 = Nothing
         rptRecSet23 = New ADODB.Recordset
         rptRecSet23.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
         'Breakage in the period
-        SqlStr = "select pno1,batchno,sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) group by pno1,batchno order by pno1,batchno"
+        SqlStr = "select pno1,batchno,sum(quantity+iif(isnull(freequantity),0,freequantity)) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) group by pno1,batchno order by pno1,batchno"
         rptRecSet3 = Nothing
         rptRecSet3 = New ADODB.Recordset
         rptRecSet3.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -392,37 +392,37 @@ Partial Public Class ReportEssReport2Net
             myform.MSHFlexGrid1.TextMatrix(mpno, 3) = (LTrim(RTrim(Str(rptRecSet.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(rptRecSet.Fields("pack2").Value))))
 
             'Opening: movements before the period
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet17 = Nothing
             rptRecSet17 = New ADODB.Recordset
             rptRecSet17.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet18 = Nothing
             rptRecSet18 = New ADODB.Recordset
             rptRecSet18.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet21 = Nothing
             rptRecSet21 = New ADODB.Recordset
             rptRecSet21.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet15 = Nothing
             rptRecSet15 = New ADODB.Recordset
             rptRecSet15.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet19 = Nothing
             rptRecSet19 = New ADODB.Recordset
             rptRecSet19.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet2 = Nothing
             rptRecSet2 = New ADODB.Recordset
             rptRecSet2.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            SqlStr = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
+            SqlStr = "select sum(quantity+iif(isnull(freequantity),0,freequantity)) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno1)) & " and batchno='" & Replace(bc, "'", "''") & "'  group by batchno"
             rptRecSet22 = Nothing
             rptRecSet22 = New ADODB.Recordset
             rptRecSet22.Open(SqlStr, sCn, ADODB.CursorTypeEnum.adOpenStatic)

@@ -211,6 +211,10 @@ Public Class StockReportsTests
                    Assert.Equal({"K1", "2", "24.00", "2.0", "24.00"}, {2, 6, 8, 18, 19}.Select(Function(c) win.Cell(4, c)).ToArray())
                    ' DOLO's row has no batch, so CROCIN's batch K1 is not matched for it.
                    Assert.Equal({"DOLO", "", "0", "0.00"}, {1, 2, 6, 8}.Select(Function(c) win.Cell(5, c)).ToArray())
+                   ' A CROCIN K1 credit line with no free quantity (Null): its 1 / 12.00 is counted too.
+                   db.Exec("insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 4, 'K1', 'B', 1, null, 12);")
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_Batch(win, db.ConnectionString, "04/04/2024", "12/12/2024", PeriodFrom, PeriodTo, "50", True, "OP")
+                   Assert.Equal({"K1", "3", "36.00", "3.0", "36.00"}, {2, 6, 8, 18, 19}.Select(Function(c) win.Cell(4, c)).ToArray())
                End Sub)
     End Sub
 
