@@ -259,7 +259,7 @@ Partial Public Class ReportEssReport2Net
                     .MSHFlexGrid1.set_TextMatrix(l_row, l_col, Format(RsReport.Fields("DIS").Value, "########0.00"))
                     l_col = l_col + 1
                     NTOTAL2 = NTOTAL2 + RsReport.Fields("DIS").Value
-                    .MSHFlexGrid1.set_TextMatrix(l_row, l_col, Format(Val(RsReport.Fields("AMT").Value) - Val(RsReport.Fields("DIS").Value), "########0.00"))
+                    .MSHFlexGrid1.set_TextMatrix(l_row, l_col, Format(Val(RsReport.Fields("AMT").Value) - Val(IIf(IsDBNull(RsReport.Fields("DIS").Value), 0, RsReport.Fields("DIS").Value)), "########0.00"))
                     l_col = l_col + 1
                     .MSHFlexGrid1.set_TextMatrix(l_row, l_col, RsReport.Fields("PNAME").Value)
                     l_col = l_col + 1

@@ -258,6 +258,15 @@ Public Class SalesBillAndSalesmanReportsTests
                    Assert.Equal("12", win.Cell(2, 3))
                    Assert.Equal("60.00", win.Cell(2, 4))
                    Assert.Equal("100.00", win.Cell(5, 4))
+                   ' A product sold with no discount (Null) still shows its net amount.
+                   db.Exec("insert into product(pno1, pname, company, pack1, pack2, groupname) values(3, 'DOLO', 50, 1, 10, 'TABLET');" &
+                           "insert into saledetail(invno, pno1, quantity, amount) values('1', 3, 40, 20);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 2, 2, 1)
+                   Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim r As Integer = win.FindRow(0, "DOLO")
+                   Assert.Equal({"DOLO", "1x10", "01", "40", "20.00", "", "20.00"}, win.RowCells(r, 7))
                End Sub)
     End Sub
 
