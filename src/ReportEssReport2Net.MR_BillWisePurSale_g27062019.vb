@@ -203,7 +203,7 @@ Partial Public Class ReportEssReport2Net
             sql = "select 'PUR' as doctype,Purchase.sno,sdate,invno,invdate,Purchase.pcode as pcodee,gross,purchase.total,kotamt,proddis,frieght" _
             & ",remarks,roundedoff,iif(isnull(Purchase.type),'PUR',Purchase.type) as type,cashdiscountamount,exciseamt,otheradj,noitem,PurchaseType.PurchaseType" _
             & ",iif(purchase.invoicetype=1  , 'CASH' , 'CREDIT')  as invtype,party.pcode,party.pname,party.address1,party.city,party.bstno,party.cstno" _
-            & ",party.dlno, Party.STATECODE,StateMaster.StateName,purchasedetail.batchno,(purchasedetail.Qtybilled+purchasedetail.qtyfree+purchasedetail.qtyrepl)" _
+            & ",party.dlno, Party.STATECODE,StateMaster.StateName,purchasedetail.batchno,(purchasedetail.Qtybilled+iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree)+iif(isnull(purchasedetail.qtyrepl),0,purchasedetail.qtyrepl))" _
             & " as pqty,purchasedetail.purchaserate,purchasedetail.total as total2,purchasedetail.excisecstamt,purchasedetail.taxper" _
             & ",purchasedetail.qtyfree,purchasedetail.discountper,purchasedetail.orgmrp,purchasedetail.mrp,purchasedetail.Excise" _
             & ",purchasedetail.CstSuffered,purchasedetail.actualrate,purchasedetail.batchtoprint,purchasedetail.discountamount" _
@@ -298,7 +298,7 @@ Partial Public Class ReportEssReport2Net
                     Else
                         MRP = Val(rs3.Fields("mrp").Value.ToString)
                     End If
-                    ExciseCst = rs3.Fields("Excise").Value + rs3.Fields("CstSuffered").Value
+                    ExciseCst = IIf(IsDBNull(rs3.Fields("Excise").Value), 0, rs3.Fields("Excise").Value) + IIf(IsDBNull(rs3.Fields("CstSuffered").Value), 0, rs3.Fields("CstSuffered").Value)
                     FreeValue = FreeValue + PurchaseRate * FreeQty
                     rs4.Filter = "taxname ='" & LTrim(RTrim(CStr(TaxName))) & "'"
 
@@ -604,7 +604,7 @@ Partial Public Class ReportEssReport2Net
                     PurDate = rs3.Fields("sdate").Value
                     rs3.MoveNext()
                 End If
-                sql = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(PurDate), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
+                sql = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(PurDate), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and iif(isnull(saledetail.batchno),'',saledetail.batchno)='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
                 rs6 = Nothing
                 rs6 = New ADODB.Recordset
                 rs6.Open(sql, mycon, 3, -1)

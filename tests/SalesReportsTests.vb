@@ -236,6 +236,17 @@ Public Class SalesReportsTests
                    ' Only the sale after the second bill's own date follows it.
                    Assert.Equal(-1, win.FindRow(0, "S1"))
                    Assert.Equal({"S2", "25/05/24", "ALPHA MEDICALS", "1", "20.00", "4", "80.00"}, win.RowCells(win.FindRow(0, "S2"), 7))
+                   ' A line with no free quantity (Null) keeps its quantity and tax; one with no excise or CST (Null) takes no other line's excise;
+                   ' an item with no batch (Null) still finds its sales with no batch.
+                   db.Exec("update purchasedetail set qtyfree = null, excise = '1', CstSuffered = null where sno = 'P1'; update purchasedetail set excise = null, CstSuffered = null, batchno = null where sno = 'P2'; update saledetail set batchno = null;")
+                   win = New ReportWindow
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2)
+                   AnswerSelection(1, 1, 1, 2, 2, 1)
+                   Call New ReportEssReport2Net().MR_BillWisePurSale_Main_g27062019(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"10", "10.00", "100.00", "2.5", "2.75", "6", "0.00", "2.5", "2.75", "6", "0.00", "5.50", "105.50"}, win.RowCells(win.FindRow(1, "PARACIP")).Skip(4).ToArray())
+                   Assert.Equal({"6.00", "12.00", "112.00"}, win.RowCells(r).Skip(14).ToArray())
+                   Assert.Equal({"S2", "25/05/24", "ALPHA MEDICALS", "1", "20.00", "4", "80.00"}, win.RowCells(win.FindRow(0, "S2"), 7))
                End Sub)
     End Sub
 
