@@ -249,7 +249,7 @@ Partial Public Class ReportEssReport2Net
             ' Purchase
             qry = "select 'PUR' as doctype,Purchase.sno,sdate,invno,invdate,Purchase.pcode as pcodee,gross,purchase.total,kotamt,proddis,frieght,remarks,roundedoff,iif(isnull(Purchase.type),'PUR',Purchase.type) as type,cashdiscountamount,exciseamt,otheradj,noitem," & _
             "PurchaseType.PurchaseType,iif(purchase.invoicetype=1  , 'CASH' , 'CREDIT')  as invtype,party.pcode,party.pname,party.address1,party.city,party.bstno,party.cstno,party.dlno, Party.STATECODE,StateMaster.StateName," & _
-            "purchasedetail.batchno,(purchasedetail.Qtybilled+purchasedetail.qtyfree+purchasedetail.qtyrepl) as pqty," & _
+            "purchasedetail.batchno,(purchasedetail.Qtybilled+iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree)+iif(isnull(purchasedetail.qtyrepl),0,purchasedetail.qtyrepl)) as pqty," & _
             "purchasedetail.purchaserate,purchasedetail.total as total2,purchasedetail.excisecstamt,purchasedetail.taxper,purchasedetail.qtyfree," & _
             "purchasedetail.discountper,purchasedetail.orgmrp,purchasedetail.mrp,purchasedetail.Excise,purchasedetail.CstSuffered,purchasedetail.actualrate,purchasedetail.batchtoprint,purchasedetail.discountamount," & _
             "PRODUCT.PNO1,PRODUCT.PNAME as product,Product.prodpack," & _
@@ -371,7 +371,7 @@ Partial Public Class ReportEssReport2Net
                     Else
                         cal12 = Val(rsdailysale.Fields("mrp").Value.ToString)
                     End If
-                    cl_pexcise = rsdailysale.Fields("Excise").Value + rsdailysale.Fields("CstSuffered").Value
+                    cl_pexcise = IIf(IsDBNull(rsdailysale.Fields("Excise").Value), 0, rsdailysale.Fields("Excise").Value) + IIf(IsDBNull(rsdailysale.Fields("CstSuffered").Value), 0, rsdailysale.Fields("CstSuffered").Value)
                     freeval = freeval + (pboxrate2 * freeqty)
                     Rst_tax.Filter = "taxname ='" & LTrim(RTrim(taxname)) & "'"
                     cal14 = 0
@@ -743,7 +743,7 @@ Partial Public Class ReportEssReport2Net
                     rsFast.Filter = filterval
                     rsdailysale11 = rsFast
                 Else
-                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and saledetail.batchno='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
+                    qry = "Select sale.invno,sale.invdate,party.pname as party,party.pcode,saledetail.quantity,saledetail.amount from (sale left join saledetail on sale.invno=saledetail.invno)left join party on sale.pcode=party.pcode where sale.invdate > #" & Format(CDate(rsdailysale.Fields("sdate").Value), "MM\/dd\/yyyy") & "# and saledetail.pno1=" & Val(.MSHFlexGrid1.get_TextMatrix(k, 0).ToString) & " and iif(isnull(saledetail.batchno),'',saledetail.batchno)='" & Replace(.MSHFlexGrid1.get_TextMatrix(k, 2).ToString, "'", "''") & "'"
                     rsdailysale11 = Nothing
                     rsdailysale11 = New ADODB.Recordset
                     rsdailysale11.Open(qry, purconn, 3)

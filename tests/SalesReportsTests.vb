@@ -194,6 +194,17 @@ Public Class SalesReportsTests
                    Assert.Equal(11, win.MSHFlexGrid1.Cols)
                    Assert.Equal("106.00", win.Cell(win.FindRow(1, "PARACIP"), 10))
                    Assert.Equal("40.00", win.Cell(win.FindRow(0, "S1"), 4))
+                   ' Null free quantity, excise, CST and batch, in the report the entry runs.
+                   db.Exec("update purchasedetail set qtyfree = null, excise = 1, CstSuffered = 0 where pno1 = 1; update purchasedetail set excise = null, CstSuffered = null, batchno = null where pno1 = 2;" &
+                           "insert into saledetail(invno, pno1, quantity, amount) values('S1', 2, 1, 25);")
+                   win = New ReportWindow
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 1, 2, 1)
+                   Call New ReportEssReport2Net().MR_BillWisePurSale_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"10", "10.00", "100.00"}, win.RowCells(win.FindRow(1, "PARACIP"), 7).Skip(4).ToArray())
+                   Assert.Equal({"5", "20.00", "100.00", "5", "5.00", "5.00", "105.00"}, win.RowCells(win.FindRow(1, "ZINCOVIT"), 11).Skip(4).ToArray())
+                   Assert.Equal({"S1", "S1"}, Enumerable.Range(0, win.MSHFlexGrid1.Rows).Select(Function(x) win.Cell(x, 0)).Where(Function(x) x = "S1").ToArray())
                End Sub)
     End Sub
 
