@@ -299,71 +299,71 @@ Partial Public Class ReportEssReport2Net
 		' #03/05/2024#.
 		' BETWEEN includes both end dates. The same conversion is repeated in every query below,
 		' so a change to one must be made to all.
-		SQS1 = "select product.pname as Pname,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1  where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname  order by pname,creditdetail.pno1 "
+		SQS1 = "select product.pname as Pname,creditdetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1  where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname  order by pname,creditdetail.pno1 "
 		RScre = Nothing
 		RScre = New ADODB.Recordset
         RScre.Open(SQS1, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-		SQS2 = "select product.pname as Pname,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname order by pname,creditdetail.pno1"
+		SQS2 = "select product.pname as Pname,creditdetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname order by pname,creditdetail.pno1"
 		RScreFree = Nothing
 		RScreFree = New ADODB.Recordset
         RScreFree.Open(SQS2, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS3 = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (replaceindetail.status = 'B') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
+        SQS3 = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (replaceindetail.status = 'B') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
 		RSrepi = Nothing
 		RSrepi = New ADODB.Recordset
         RSrepi.Open(SQS3, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-		SQS4 = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
+		SQS4 = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
 		RSrepiFree = Nothing
 		RSrepiFree = New ADODB.Recordset
         RSrepiFree.Open(SQS4, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-		SQS5 = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
+		SQS5 = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
 		RSpurret = Nothing
 		RSpurret = New ADODB.Recordset
         RSpurret.Open(SQS5, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-		SQS6 = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
+		SQS6 = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
 		RSpurretFree = Nothing
 		RSpurretFree = New ADODB.Recordset
         RSpurretFree.Open(SQS6, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
         ' Pack returns count only where the pack row has convert = false, both here and in the
         ' opening query.
-        SQS6 = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1 = product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
+        SQS6 = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1 = product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
 		RSpac = Nothing
 		RSpac = New ADODB.Recordset
         RSpac.Open(SQS6, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS7 = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1= product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
+        SQS7 = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1= product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
 		RSpacFree = Nothing
 		RSpacFree = New ADODB.Recordset
         RSpacFree.Open(SQS7, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS8 = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
+        SQS8 = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
 		RStrout = Nothing
 		RStrout = New ADODB.Recordset
         RStrout.Open(SQS8, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS9 = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1= product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
+        SQS9 = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1= product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
 		RStroutFree = Nothing
 		RStroutFree = New ADODB.Recordset
         RStroutFree.Open(SQS9, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS10 = "select product.pname as Pname,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
+        SQS10 = "select product.pname as Pname,debitdetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
 		RSdeb = Nothing
 		RSdeb = New ADODB.Recordset
         RSdeb.Open(SQS10, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
-        SQS11 = "select product.pname as Pname,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
+        SQS11 = "select product.pname as Pname,debitdetail.pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
 		RSdebNG = Nothing
 		RSdebNG = New ADODB.Recordset
         RSdebNG.Open(SQS11, CN, ADODB.CursorTypeEnum.adOpenStatic)
 		
         ' In the period, breakage quantity includes free quantity, but its value is quantity *
         ' rate, so free units add no amount.
-        SQS12 = "select product.pname as Pname, breakagedetail.pno1, sum(quantity+freequantity) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) group by breakagedetail.pno1,pname order by pname,breakagedetail.pno1"
+        SQS12 = "select product.pname as Pname, breakagedetail.pno1, sum(quantity+iif(isnull(freequantity),0,freequantity)) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#) group by breakagedetail.pno1,pname order by pname,breakagedetail.pno1"
 		RSbreak = Nothing
 		RSbreak = New ADODB.Recordset
         RSbreak.Open(SQS12, CN, ADODB.CursorTypeEnum.adOpenStatic)
@@ -465,38 +465,38 @@ Partial Public Class ReportEssReport2Net
 			' together. Credits, replacements, sale, pack and transfer-out returns and breakage
 			' add to it, and debits subtract. Seven queries run for each product, so the run time
 			' grows with the product count.
-			sSql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RScons = Nothing
 			RScons = New ADODB.Recordset
 			RScons.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
-			sSql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RSReplContin = Nothing
 			RSReplContin = New ADODB.Recordset
 			RSReplContin.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
-			sSql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RSSaleRetContin = Nothing
 			RSSaleRetContin = New ADODB.Recordset
 			RSSaleRetContin.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
-			sSql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RSbreCont = Nothing
 			RSbreCont = New ADODB.Recordset
 			RSbreCont.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
-			sSql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RSTroutCont = Nothing
 			RSTroutCont = New ADODB.Recordset
 			RSTroutCont.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
-			sSql = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno))
 			RSDebitCont = Nothing
 			RSDebitCont = New ADODB.Recordset
 			RSDebitCont.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
 			
 			' The opening breakage quantity sums quantity and freequantity, as the period query does.
-			sSql = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno))
+			sSql = "select sum(quantity+iif(isnull(freequantity),0,freequantity)) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & "#) and pno1 = " & LTrim(Str(pno))
 			RSBreakageCont = Nothing
 			RSBreakageCont = New ADODB.Recordset
 			RSBreakageCont.Open(sSql, CN, ADODB.CursorTypeEnum.adOpenStatic)

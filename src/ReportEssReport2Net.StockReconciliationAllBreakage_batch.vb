@@ -36,9 +36,9 @@ Partial Public Class ReportEssReport2Net
             For per = 0 To 1
                 If s = 6 Then
                     ' The breakage counts quantity and freequantity, in the opening as in the period.
-                    sql = "select d.pno1 as pno1, d.batchno as batchno, 'B' as st, sum(d.quantity+d.freequantity) as q, sum(d.quantity*d.rate) as a"
+                    sql = "select d.pno1 as pno1, d.batchno as batchno, 'B' as st, sum(d.quantity+iif(isnull(d.freequantity),0,d.freequantity)) as q, sum(d.quantity*d.rate) as a"
                 Else
-                    sql = "select d.pno1 as pno1, d.batchno as batchno, d.status as st, sum(d.quantity+d.quantityfree) as q, sum(d.amount) as a"
+                    sql = "select d.pno1 as pno1, d.batchno as batchno, d.status as st, sum(d.quantity+iif(isnull(d.quantityfree),0,d.quantityfree)) as q, sum(d.amount) as a"
                 End If
                 sql = sql & " from " & src(s, 0) & " as d where d." & src(s, 4) & " in (select " & src(s, 1) & "." & src(s, 2) & " from " & src(s, 1) & " where (" & src(s, 1) & "." & src(s, 3) & IIf(per = 0, " < ?", " between ? and ?") & ")" & src(s, 5) & ")" & _
                       IIf(s = 6, " group by d.pno1, d.batchno", " and (d.status = 'B' or d.status = 'E') group by d.pno1, d.batchno, d.status")

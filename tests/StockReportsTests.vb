@@ -128,6 +128,17 @@ Public Class StockReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"BETADINE", "X9", "8", "70.00"}, {win.Cell(2, 1), win.Cell(2, 2), win.Cell(2, 4), win.Cell(2, 5)})
+
+                   ' An ASPIRIN breakage credit line with no free quantity (Null): its 1 is counted, with and without batch.
+                   db.Exec("insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C2', 1, 'B1', 'B', 1, null, 10);")
+                   AnswerDates(PeriodFrom, PeriodTo)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP")
+                   Assert.Equal({"ASPIRIN", "5", "56.00", "5", "36.00"}, {1, 5, 7, 17, 18}.Select(Function(c) win.Cell(1, c)).ToArray())
+                   AnswerDates(PeriodFrom, PeriodTo)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakage_Main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP")
+                   Assert.Equal({"ASPIRIN", "5", "56.00", "5", "36.00"}, {1, 6, 8, 18, 19}.Select(Function(c) win.Cell(1, c)).ToArray())
                End Sub)
     End Sub
 
