@@ -270,79 +270,79 @@ Partial Public Class ReportEssReport2Net
 
         sr = 1
 
-        mySql = "select pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
                 "from creditdetail WHERE creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & _
                  p_Dt2 & "# ) and (status = 'B') group by pno1 order by pno1"
         noffrep = Nothing
         noffrep = New ADODB.Recordset
         noffrep.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 " & _
     "from creditdetail where creditno in (select credit.creditno from credit where creditdate between # " & p_Dt1 & "# and # " & _
     p_Dt2 & "# ) and (status = 'E') group by pno1 order by pno1"
         consfrep = Nothing
         consfrep = New ADODB.Recordset
         consfrep.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
      "from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & _
      p_Dt2 & "# ) and (status = 'B') group by pno1 order by pno1"
         noffrepr = Nothing
         noffrepr = New ADODB.Recordset
         noffrepr.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 " & _
     "from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate between # " & p_Dt1 & "# and # " & _
     p_Dt2 & "# ) and (status = 'E') group by pno1 order by pno1"
         consfrepr = Nothing
         consfrepr = New ADODB.Recordset
         consfrepr.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
     "from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & _
     p_Dt2 & "# ) and (status = 'B') group by pno1 order by pno1"
         salep = Nothing
         salep = New ADODB.Recordset
         salep.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 " & _
    "from salesreturndetail where creditno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & _
    p_Dt2 & "# ) and (status = 'E') group by pno1 order by pno1"
         saleexp = Nothing
         saleexp = New ADODB.Recordset
         saleexp.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
     "from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & _
     p_Dt2 & "# ) and convert=false) and (status = 'B') group by pno1 order by pno1"
         purp = Nothing
         purp = New ADODB.Recordset
         purp.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 " & _
 "from packreturndetail where creditno in (select pack.invno from pack where (invdate between # " & p_Dt1 & "# and # " & _
 p_Dt2 & "# ) and convert=false) and (status = 'E') group by pno1 order by pno1"
         salefreerp = Nothing
         salefreerp = New ADODB.Recordset
         salefreerp.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
      "from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & _
      p_Dt2 & "# ) and (status = 'B') group by pno1 order by pno1"
         toutret = Nothing
         toutret = New ADODB.Recordset
         toutret.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m404ss1,sum(amount) as m404ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m404ss1,sum(amount) as m404ss2 " & _
        "from toutreturndetail where creditno in (select transferout.invno from transferout where invdate between # " & p_Dt1 & "# and # " & _
        p_Dt2 & "# ) and (status = 'E') group by pno1 order by pno1"
         othd = Nothing
         othd = New ADODB.Recordset
         othd.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m13ss1,sum(amount) as m13ss2 " & _
     "from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & _
     p_Dt2 & "# ) and (status='B') group by pno1 order by pno1"
         othdr = Nothing
         othdr = New ADODB.Recordset
         othdr.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+quantityfree) as m4013ss1,sum(amount) as m4013ss2 " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4013ss1,sum(amount) as m4013ss2 " & _
   "from debitdetail where creditno in (select debit.creditno from debit where creditdate between # " & p_Dt1 & "# and # " & _
   p_Dt2 & "# ) and (status='E') group by pno1 order by pno1"
         othdrr = Nothing
         othdrr = New ADODB.Recordset
         othdrr.Open(mySql, cn, 3, -1)
-        mySql = "select pno1,sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate between # " & p_Dt1 & "# and # " & _
+        mySql = "select pno1,sum(quantity+iif(isnull(freequantity),0,freequantity)) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate between # " & p_Dt1 & "# and # " & _
 p_Dt2 & "# ) group by pno1 order by pno1"
         breakdep = Nothing
         breakdep = New ADODB.Recordset
@@ -444,49 +444,49 @@ p_Dt2 & "# ) group by pno1 order by pno1"
 
             ''''''''''''''''''''''''OP QTY & AMT CALCU
 
-            mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
             "from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
                  "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp1 = Nothing
             rsdisp1 = New ADODB.Recordset
             rsdisp1.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
          "from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
               "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp2 = Nothing
             rsdisp2 = New ADODB.Recordset
             rsdisp2.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
            "from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
                 "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp3 = Nothing
             rsdisp3 = New ADODB.Recordset
             rsdisp3.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
                "from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
                     "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp4 = Nothing
             rsdisp4 = New ADODB.Recordset
             rsdisp4.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m4ss1,sum(amount) as m4ss2 " & _
              "from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
                   "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp5 = Nothing
             rsdisp5 = New ADODB.Recordset
             rsdisp5.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 " & _
+            mySql = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as m13ss1,sum(amount) as m13ss2 " & _
               "from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
                    "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(lastdate))
             rsdisp6 = Nothing
             rsdisp6 = New ADODB.Recordset
             rsdisp6.Open(mySql, cn, 3, -1)
 
-            mySql = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
+            mySql = "select sum(quantity+iif(isnull(freequantity),0,freequantity)) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM\/dd\/yyyy") & _
      "#) and pno1 = " & LTrim(Str(lastdate))
             rsdisp7 = Nothing
             rsdisp7 = New ADODB.Recordset

@@ -200,6 +200,13 @@ Public Class StockReportsTests
                    Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_main(win, db.ConnectionString, False, #7/7/2024#, #12/12/2024#, 0, DispRecord, "OP")
                    Dim betadine As Integer = win.FindRow(1, "BETADINE")
                    Assert.Equal({"8", "70.00"}, {win.Cell(betadine, 3), win.Cell(betadine, 4)})
+
+                   ' An ASPIRIN breakage credit line with no free quantity (Null): its 1 is counted.
+                   db.Exec("insert into creditdetail(creditno, pno1, batchno, status, quantity, quantityfree, amount) values('C3', 1, 'B1', 'B', 1, null, 10);")
+                   AnswerDates(PeriodFrom, PeriodTo)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().StockReconciliationAllBreakageComp_main(win, db.ConnectionString, False, PeriodFrom, PeriodTo, 0, DispRecord, "OP")
+                   Assert.Equal({"ASPIRIN", "5", "65.00"}, {1, 5, 7}.Select(Function(c) win.Cell(3, c)).ToArray())
                End Sub)
     End Sub
 
