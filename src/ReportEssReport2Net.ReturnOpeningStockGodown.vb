@@ -39,7 +39,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Str puts a leading space before a non-negative number, which LTrim removes. Opening
         ' stock counts both paid and free quantity.
-        mors.Open("select sum(quantity+quantityfree) as temp from prodstockopening where pno1 = " + LTrim(Str(pco)) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from prodstockopening where pno1 = " + LTrim(Str(pco)) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         mbtm = 0
         ' SUM over no rows gives Null, so a product with no opening rows starts at 0.
         If IsDBNull(mors.Fields("Temp").Value) = True Then
@@ -58,7 +58,7 @@ Partial Public Class ReportEssReport2Net
         ' Each date is written month first as #MM/dd/yyyy#, the order a # date literal is read in,
         ' whatever the culture. BETWEEN includes both end days. Purchases add billed, free and
         ' replacement quantity.
-        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -67,7 +67,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Only lines with status 'F' count. Lines with any other status are left out of the stock.
-        mors.Open("select sum(quantity+quantityfree) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -75,7 +75,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Transfers in count only when their header has postinginreport set.
-        mors.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -85,7 +85,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Hold quantity is taken out of stock. Release, further down, puts it back.
-        mors.Open("select sum(quantity+freequantity) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -93,7 +93,7 @@ Partial Public Class ReportEssReport2Net
         'surplus
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -102,7 +102,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Sales subtract billed, free and replacement quantity.
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -112,7 +112,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Samples and transfers out, like transfers in, count only when the header has
         ' postinginreport set.
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -120,7 +120,7 @@ Partial Public Class ReportEssReport2Net
         'transferout
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -128,7 +128,7 @@ Partial Public Class ReportEssReport2Net
         'debitnote fresh
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+quantityfree) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -137,7 +137,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Breakage and shortage have no posting flag, so every line in range is subtracted.
-        mors.Open("select sum(quantity+freequantity) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -145,7 +145,7 @@ Partial Public Class ReportEssReport2Net
         'shortage
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -153,7 +153,7 @@ Partial Public Class ReportEssReport2Net
         'replacein fresh
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+quantityfree) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -161,7 +161,7 @@ Partial Public Class ReportEssReport2Net
         'replacein out
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -169,7 +169,7 @@ Partial Public Class ReportEssReport2Net
         'release
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+freequantity) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -179,7 +179,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Converted quantity lowers the deduction. For example, 10 + 2 free + 0 replaced − 3
         ' converted subtracts 9.
-        mors.Open("select sum(quantity+freequantity+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -199,7 +199,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Returns are matched to sale.invno and dated by that sale's invoice date, not by a date
         ' of their own. A return counts only if the sale it refers to falls in the range.
-        mors.Open("select sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -208,7 +208,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Transfer-out returns are likewise dated by the transfer-out invoice they refer to.
-        mors.Open("select sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
