@@ -84,7 +84,7 @@ Partial Public Class ReportEssReport2Net
         If acc = 4 Then
 
             Dim stockrecd As New ADODB.Recordset
-            pcmd = "select sum((quantity+quantityfree) *purchaserate) as ss2 from prodstockopening "
+            pcmd = "select sum((quantity+iif(isnull(quantityfree),0,quantityfree)) *purchaserate) as ss2 from prodstockopening "
 
             stockrecd.Open(pcmd, leistrcrCN, 3, -1)
             If IsNumeric(stockrecd.Fields("ss2").Value) Then

@@ -148,6 +148,10 @@ Public Class HelperFunctionsTests
                    ' On the year's first day only the opening counts; an unknown party gives nothing.
                    Assert.Equal(100.0, CDbl(r.ReturnBalance(10, #4/1/2024#, cs)))
                    Assert.Null(r.ReturnBalance(77, #6/1/2024#, cs))
+                   ' Account 4 carries the opening stock at purchase rate: 10 with no free quantity (Null) at 5.00.
+                   db.Exec("insert into party(pcode, pname, accounttype, dropening, cropening) values(4, 'STOCK', 3, 0, 0);" &
+                           "insert into prodstockopening(pno1, quantity, quantityfree, purchaserate) values(1, 10, null, 5);")
+                   Assert.Equal(50.0, CDbl(r.ReturnBalance(4, #4/1/2024#, cs)))
                End Sub)
     End Sub
 
