@@ -58,7 +58,7 @@ Partial Public Class ReportEssReport2Net
         ' Each date is written month first as #MM/dd/yyyy#, the order a # date literal is read in,
         ' whatever the culture. BETWEEN includes both end days. Purchases add billed, free and
         ' replacement quantity.
-        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -75,7 +75,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Transfers in count only when their header has postinginreport set.
-        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm + mors.Fields("Temp").Value
@@ -102,7 +102,7 @@ Partial Public Class ReportEssReport2Net
         mors = Nothing
         mors = New Recordset
         ' Sales subtract billed, free and replacement quantity.
-        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -112,7 +112,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Samples and transfers out, like transfers in, count only when the header has
         ' postinginreport set.
-        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -120,7 +120,7 @@ Partial Public Class ReportEssReport2Net
         'transferout
         mors = Nothing
         mors = New Recordset
-        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value
@@ -179,7 +179,7 @@ Partial Public Class ReportEssReport2Net
         mors = New Recordset
         ' Converted quantity lowers the deduction. For example, 10 + 2 free + 0 replaced − 3
         ' converted subtracts 9.
-        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        mors.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Format(finst, "MM\/dd\/yyyy") + "# and #" + Format(cda, "MM\/dd\/yyyy") + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + gname + "'", adccn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(mors.Fields("Temp").Value) = True Then
         Else
             mbtm = mbtm - mors.Fields("Temp").Value

@@ -284,8 +284,8 @@ Public Class HelperFunctionsTests
                    Assert.Equal(9.0, CDbl(r.ReturnOpeningStockGodown(cs, 1, #4/10/2024#, "SIDE")))
                    ' On the year's first day, the opening stock alone.
                    Assert.Equal(12.0, CDbl(r.ReturnOpeningStockGodown(cs, 1, #4/1/2024#, "MAIN")))
-                   ' A MAIN sale line of 2 with no free quantity (Null) is taken off too.
-                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, repqty, godownname) values('S1', 1, 2, null, 0, 'MAIN');")
+                   ' A MAIN sale line of 2 with no free or replacement quantity (Null) is taken off too.
+                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, repqty, godownname) values('S1', 1, 2, null, null, 'MAIN');")
                    Assert.Equal(20.0, CDbl(r.ReturnOpeningStockGodown(cs, 1, #4/10/2024#, "MAIN")))
                End Sub)
     End Sub
