@@ -108,7 +108,7 @@ Partial Public Class ReportEssReport2Net
                "ON product.pno1=saledetail.pno1) LEFT JOIN party " & _
                "ON party.pcode=product.company WHERE " & _
                "product.company IN(" & P_TPROD2 & ")" & _
-                       " AND SALE.PCODE IN(" & P_TPROD1 & ")" & _
+                       " AND SALE.PCODE IN(" & P_TPROD1 & ") AND SALE.INVDATE BETWEEN ? AND ?" & _
                       " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & SORTING & " "
             ElseIf STYPE = 2 Then
                 If qtype = 1 Then
@@ -140,7 +140,7 @@ Partial Public Class ReportEssReport2Net
                "ON product.pno1=TRANSFEROUTdetail.pno1) LEFT JOIN party " & _
                "ON party.pcode=product.company WHERE " & _
                "product.company IN(" & P_TPROD2 & ")" & _
-                       " AND transferout.PCODE IN(" & P_TPROD1 & ")" & _
+                       " AND transferout.PCODE IN(" & P_TPROD1 & ") AND TRANSFEROUT.INVDATE BETWEEN ? AND ?" & _
                            " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & SORTING & " "
             Else
                 If qtype = 1 Then
@@ -172,7 +172,7 @@ Partial Public Class ReportEssReport2Net
 " ON product.pno1=saledetail.pno1) LEFT JOIN party" & _
 " ON party.pcode=product.company WHERE" & _
 " product.company IN(" & P_TPROD2 & ")" & _
-        " AND SALE.PCODE IN(" & P_TPROD1 & ")" & _
+        " AND SALE.PCODE IN(" & P_TPROD1 & ") AND SALE.INVDATE BETWEEN ? AND ?" & _
 " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname "
                 Qry2 = "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT," & _
                  "product.pack1, PRODUCT.PACK2,product.groupname, " & _
@@ -184,7 +184,7 @@ Partial Public Class ReportEssReport2Net
                  " ON product.pno1=TRANSFEROUTdetail.pno1) LEFT JOIN party" & _
                  " ON party.pcode=product.company WHERE" & _
                  " product.company IN(" & P_TPROD2 & ")" & _
-                         " AND transferout.PCODE IN(" & P_TPROD1 & ")" & _
+                         " AND transferout.PCODE IN(" & P_TPROD1 & ") AND TRANSFEROUT.INVDATE BETWEEN ? AND ?" & _
                         " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
                 QUERY = Qry1 & " UNION ALL " & Qry2
                 RSQUERY = "SELECT  PRODUCT,PNAME,PACK1,PACK2,groupname,SUM(AMT1) AS AMT,SUM(DIS1) AS DIS, " & _
@@ -193,7 +193,7 @@ Partial Public Class ReportEssReport2Net
             End If
             RsReport = Nothing
             RsReport = New ADODB.Recordset
-            RsReport.Open(RSQUERY, CN, 3)
+            RsReport = If(STYPE = 1 Or STYPE = 2, OpenWithParameters(CN, RSQUERY, cdt1, cdt2), OpenWithParameters(CN, RSQUERY, cdt1, cdt2, cdt1, cdt2))
             If RsReport.RecordCount > 0 Then
                 .MSHFlexGrid1.Rows = Val(RsReport.RecordCount + 2)
                 RsReport.MoveFirst()

@@ -112,7 +112,7 @@ Partial Public Class ReportEssReport2Net
                    "SUM(saledetail.quantity) AS QTY,COUNT(saledetail.pno1)AS NCOUNT FROM " + _
                    "((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)LEFT JOIN product ON product.pno1=saledetail.pno1) " + _
                    "LEFT JOIN party ON party.pcode=product.company " + _
-                   "WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") " + _
+                   "WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") AND SALE.INVDATE BETWEEN ? AND ? " + _
                    "GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & SearchOrder & " "
 
         ElseIf STYPE = 2 Then
@@ -143,7 +143,7 @@ Partial Public Class ReportEssReport2Net
                    "SUM(TRANSFEROUTdetail.quantity) AS QTY,COUNT(TRANSFEROUTdetail.pno1)AS NCOUNT FROM " + _
                    "((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) " + _
                    "LEFT JOIN party ON party.pcode=product.company " + _
-                   "WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") " + _
+                   "WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") AND TRANSFEROUT.INVDATE BETWEEN ? AND ? " + _
                    "GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & SearchOrder & " "
 
 
@@ -175,7 +175,7 @@ Partial Public Class ReportEssReport2Net
                    "SUM(saledetail.quantity) AS QTY1,COUNT(saledetail.pno1)AS NCOUNT1 FROM " + _
                    "((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)LEFT JOIN product ON product.pno1=saledetail.pno1) " + _
                    "LEFT JOIN party ON party.pcode=product.company " + _
-                   "WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") " + _
+                   "WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") AND SALE.INVDATE BETWEEN ? AND ? " + _
                    "GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname "
 
             SQL2 = "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT,product.pack1, PRODUCT.PACK2,product.groupname, " & _
@@ -184,14 +184,14 @@ Partial Public Class ReportEssReport2Net
                    "SUM(TRANSFEROUTdetail.quantity) AS QTY1,COUNT(TRANSFEROUTdetail.pno1)AS NCOUNT1 FROM " + _
                    "((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) " + _
                    "LEFT JOIN party ON party.pcode=product.company " + _
-                   "WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") " + _
+                   "WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") AND TRANSFEROUT.INVDATE BETWEEN ? AND ? " + _
                    "GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
 
             SQLU = SQL1 & " UNION ALL " & SQL2
             SQL1 = "SELECT  PRODUCT,PNAME,PACK1,PACK2,groupname,SUM(AMT1) AS AMT,SUM(DIS1) AS DIS, SUM(QTY1) AS QTY, SUM(NCOUNT1) AS NCOUNT FROM (" & SQLU & ") GROUP BY PRODUCT,PNAME,PACK1,PACK2,groupname " & SearchOrder & ""
         End If
 
-        adoaccess.Open(SQL1, Adocmd2, ADODB.CursorTypeEnum.adOpenStatic)
+        adoaccess = If(STYPE = 1 Or STYPE = 2, OpenWithParameters(Adocmd2, SQL1, cdt1, cdt2), OpenWithParameters(Adocmd2, SQL1, cdt1, cdt2, cdt1, cdt2))
         If adoaccess.RecordCount > 0 Then
             Dim j As Integer
             Dim kj As Long

@@ -267,6 +267,19 @@ Public Class SalesBillAndSalesmanReportsTests
                    Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Dim r As Integer = win.FindRow(0, "DOLO")
                    Assert.Equal({"DOLO", "1x10", "01", "40", "20.00", "", "20.00"}, win.RowCells(r, 7))
+                   ' A sale before the period is not counted.
+                   db.Exec("insert into sale(type, invno, invdate, pcode) values('S', '0', '2024-04-20 00:00:00', 4);" &
+                           "insert into saledetail(invno, pno1, quantity, amount, discount) values('0', 3, 5, 10, 0);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   AnswerSelection(1, 2, 2, 1)
+                   Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"DOLO", "1x10", "01", "40", "20.00"}, win.RowCells(win.FindRow(0, "DOLO"), 5))
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   AnswerSelection(1, 2, 2, 1)
+                   Call New ReportEssReport2Net().NK_MOST_FASTMOVINGREPORT_Main_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"DOLO", "1x10", "01", "40", "20.00"}, win.RowCells(win.FindRow(0, "DOLO"), 5))
                End Sub)
     End Sub
 
