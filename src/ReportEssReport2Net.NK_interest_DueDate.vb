@@ -150,7 +150,7 @@ Partial Public Class ReportEssReport2Net
                         tot = 0
                         totInst = 0
                         totDue = 0
-                        If MRS.Fields("intrate").Value > 0 Then
+                        If IIf(IsDBNull(MRS.Fields("intrate").Value), 0, MRS.Fields("intrate").Value) > 0 Then
                             .MSHFlexGrid1.Row = W : .MSHFlexGrid1.Col = 2
                             .MSHFlexGrid1.CellBackColor = Color.Yellow
                             .MSHFlexGrid1.set_TextMatrix(W, 2, MRS.Fields("PNAME").Value) : P = P + 1

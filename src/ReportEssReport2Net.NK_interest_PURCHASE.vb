@@ -176,7 +176,7 @@ Partial Public Class ReportEssReport2Net
                     ltot_advance = 0
 
                     'Print Account Heading
-                    If rsPurchase.Fields("intrate").Value > 0 Then
+                    If IIf(IsDBNull(rsPurchase.Fields("intrate").Value), 0, rsPurchase.Fields("intrate").Value) > 0 Then
                         myform.MSHFlexGrid1.Row = row
                         myform.MSHFlexGrid1.Col = 2
                         myform.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -217,7 +217,7 @@ Partial Public Class ReportEssReport2Net
                 Vacpmt = 0
                 ghtnet = Val(rsPurchase.Fields("GROSS").Value)
                 Dim iNTRATE As Double
-                iNTRATE = rsPurchase.Fields("intrate").Value
+                iNTRATE = IIf(IsDBNull(rsPurchase.Fields("intrate").Value), 0, rsPurchase.Fields("intrate").Value)
                 Vinst = 0
                 If iNTRATE > 0 Then
                     vpurdis = nk_RetuRNPURINST(rsPurchase.Fields("INVNO").Value, cdt2, rsPurchase.Fields("DUEDATE").Value, ghtnet, iNTRATE, INTEREST_TYPE, Vinst, constring)

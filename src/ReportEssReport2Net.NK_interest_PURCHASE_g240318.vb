@@ -156,7 +156,7 @@ Partial Public Class ReportEssReport2Net
                     PBAL = 0
                     PINST = 0
                     PDUE = 0
-                    If CLIENTDETAIL.Fields("intrate").Value > 0 Then
+                    If IIf(IsDBNull(CLIENTDETAIL.Fields("intrate").Value), 0, CLIENTDETAIL.Fields("intrate").Value) > 0 Then
                         myform.MSHFlexGrid1.Row = MS2
                         myform.MSHFlexGrid1.Col = 2
                         myform.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -188,7 +188,7 @@ Partial Public Class ReportEssReport2Net
                 INTOTAL = 0
 
                 PPARTY1 = Val(CLIENTDETAIL.Fields("GROSS").Value)
-                TRNO = CLIENTDETAIL.Fields("intrate").Value
+                TRNO = IIf(IsDBNull(CLIENTDETAIL.Fields("intrate").Value), 0, CLIENTDETAIL.Fields("intrate").Value)
                 CCDT1 = 0
                 If TRNO > 0 Then
 

@@ -289,6 +289,12 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().NK_interest_DueDate_Main(win5, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal(-1, win5.FindRow(2, "CHARLIE CHEMISTS"))
                    Assert.Equal("ALPHA MEDICALS", win5.Cell(2, 2))
+                   ' and out of the summary
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 3, 1, 4, 2)
+                   Dim win6 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_DueDate_Main(win6, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal(-1, win6.FindRow(2, "CHARLIE CHEMISTS"))
                End Sub)
     End Sub
 
@@ -348,6 +354,21 @@ Public Class OutstandingReportsTests
                    Assert.Equal("3686.00", win3.Cell(5, 8))
                    Assert.Equal("5418.40", win3.Cell(win3.FindRow(2, "G TOTAL: 3"), 8))
                    Assert.Equal("0.00", win3.Cell(win3.FindRow(0, "15"), 7))
+                   ' ZODIAC PHARMA, no interest rate (Null), after ZETA LABS at 12%: left out, as one with rate 0 is.
+                   db.Exec("insert into party(pcode, pname, address1, city, accounttype) values(23, 'ZODIAC PHARMA', 'FC ROAD', 'PUNE', 2);" &
+                           "insert into purchase(sno, sdate, duedate, pcode, gross, paid, invoicetype) values('16', '2024-04-01 00:00:00', '2024-05-01 00:00:00', 23, 3650, 0, 0);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 2, 3, 1)
+                   Dim win4 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_PURCHASE_Main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({-1, -1}, {win4.FindRow(2, "ZODIAC PHARMA"), win4.FindRow(0, "16")})
+                   Assert.Equal("5418.40", win4.Cell(win4.FindRow(2, "GRAND TOTAL : 3"), 8))
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 2, 2, 3, 1)
+                   Dim win5 As New ReportWindow
+                   Call New ReportEssReport2Net().NK_interest_PURCHASE_Main_g240318(win5, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({-1, -1}, {win5.FindRow(2, "ZODIAC PHARMA"), win5.FindRow(0, "16")})
+                   Assert.Equal("5418.40", win5.Cell(win5.FindRow(2, "G TOTAL: 3"), 8))
                End Sub)
     End Sub
 
