@@ -58,7 +58,7 @@ Partial Public Class ReportEssReport2Net
                 rs = Nothing
                 rs = New ADODB.Recordset
 
-                p_Query = "select debitdetail.pno1, debitdetail.status, sum(debitdetail.quantity+debitdetail.quantityfree) as qty from debitdetail left join debit on debit.creditno=debitdetail.creditno where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by debitdetail.pno1, debitdetail.status"
+                p_Query = "select debitdetail.pno1, debitdetail.status, sum(debitdetail.quantity+iif(isnull(debitdetail.quantityfree),0,debitdetail.quantityfree)) as qty from debitdetail left join debit on debit.creditno=debitdetail.creditno where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by debitdetail.pno1, debitdetail.status"
                 rs.Open(p_Query, SQLConn, ADODB.CursorTypeEnum.adOpenStatic, , -1)
                 With rs
                     Do While Not .EOF
@@ -161,7 +161,7 @@ Partial Public Class ReportEssReport2Net
 
                             p_TotInward = p_TotInward + p_Grp_Received_Ret
                         Else
-                            p_Query = "select sum(debitdetail.quantity+debitdetail.quantityfree) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='F'"
+                            p_Query = "select sum(debitdetail.quantity+iif(isnull(debitdetail.quantityfree),0,debitdetail.quantityfree)) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='F'"
                             rs = Nothing
                             rs = New ADODB.Recordset
                             rs.Open(p_Query, SQLConn, ADODB.CursorTypeEnum.adOpenStatic, , -1)
@@ -184,7 +184,7 @@ Partial Public Class ReportEssReport2Net
 
                             p_TotInward = p_TotInward + p_Grp_Balance_Ret
                         Else
-                            p_Query = "select sum(debitdetail.quantity+debitdetail.quantityfree) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='B'"
+                            p_Query = "select sum(debitdetail.quantity+iif(isnull(debitdetail.quantityfree),0,debitdetail.quantityfree)) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='B'"
                             rs = Nothing
                             rs = New ADODB.Recordset
                             rs.Open(p_Query, SQLConn, ADODB.CursorTypeEnum.adOpenStatic, , -1)
@@ -207,7 +207,7 @@ Partial Public Class ReportEssReport2Net
                             .MSHFlexGrid1.set_TextMatrix(S, r, Format(p_Grp_Expiry_Ret, "########0.00"))
                             r = r + 1
                         Else
-                            p_Query = "select sum(debitdetail.quantity+debitdetail.quantityfree) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='E'"
+                            p_Query = "select sum(debitdetail.quantity+iif(isnull(debitdetail.quantityfree),0,debitdetail.quantityfree)) as qty from (debitdetail left join debit on debit.creditno=debitdetail.creditno) where debit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND PNO1 IN (" & rsreport.Fields("PNO1").Value & ") and status='E'"
                             rs = Nothing
                             rs = New ADODB.Recordset
                             rs.Open(p_Query, SQLConn, ADODB.CursorTypeEnum.adOpenStatic, , -1)

@@ -282,6 +282,16 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("101|6|0|2.00|8.00|3|5", Row(win, 4, 0, 2, 3, 4, 5, 6, 7))
                    Assert.Equal("103|ZINC TABS|4|0|0.00|4.00|0|4", Row(win, 6, 0, 1, 2, 3, 4, 5, 6, 7))
+                   ' a breakage line of COUGH SYRUP with no free quantity (Null) still counts its 4
+                   db.Exec("insert into debitdetail(creditno, pno1, quantity, quantityfree, status) values('1', 102, 4, null, 'B');")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("102|7|7.00|7", Row(win, 3, 0, 3, 5, 7))
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN_Fast(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("102|7|7.00|7", Row(win, 3, 0, 3, 5, 7))
                End Sub)
     End Sub
 
