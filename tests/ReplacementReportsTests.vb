@@ -592,6 +592,13 @@ Public Class ReplacementReportsTests
                    AnswerSelection(1, 1, 2, 1, 2, 2)
                    Call New ReportEssReport2Net().NK_ReplacementStockLedger_main_g160318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"AMOXY 250", "1x10", "0.2", "4", "20.00", "0.8", "0-4", "12", "60.00", "2.4", "2-2", "9", "45.00", "1.8", "1-4", "7", "35.00", "1.4", "1-2"}, win.RowCells(1))
+                   ' lines with no free quantity (Null): an April out of 2 and a May in of 3, each at 5.00, still count
+                   db.Exec("insert into replaceoutdetail(invno, pno1, quantity, freequantity, rate) values('20', 1, 2, null, 5);" &
+                           "insert into replaceindetail(creditno, pno1, quantity, quantityfree, rate1) values('5', 1, 3, null, 5);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().NK_ReplacementStockLedger_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"AMOXY 250", "1x10", "2", "10.00", "15", "75.00", "9", "45.00", "8", "40.00"}, win.RowCells(1))
                End Sub)
     End Sub
 End Class
