@@ -105,29 +105,29 @@ Partial Public Class ReportEssReport2Net
         Dim sqty As Double
         Dim i As Integer
         If Left(invno, 3) = "SAL" Then
-            sqlvt = "select product.pname,product.noofcase,sum(saledetail.quantity+saledetail.freequantity) as qty from saledetail left join product on saledetail.pno1=product.pno1 where saledetail.invno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)) as qty from saledetail left join product on saledetail.pno1=product.pno1 where saledetail.invno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "PUR" Then
-            sqlvt = "select product.pname,product.noofcase,sum(purchasedetail.qtybilled+purchasedetail.qtyfree) as qty from purchasedetail left join product on purchasedetail.pno1=product.pno1 where purchasedetail.sno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(purchasedetail.qtybilled+iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree)) as qty from purchasedetail left join product on purchasedetail.pno1=product.pno1 where purchasedetail.sno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "PAC" Then
-            sqlvt = "select product.pname,product.noofcase,sum(packdetail.quantity+packdetail.freequantity) as qty from packdetail left join product on packdetail.pno1=product.pno1 where packdetail.invno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(packdetail.quantity+iif(isnull(packdetail.freequantity),0,packdetail.freequantity)) as qty from packdetail left join product on packdetail.pno1=product.pno1 where packdetail.invno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "SMP" Then
-            sqlvt = "select product.pname,product.noofcase,sum(sampledetail.quantity+sampledetail.freequantity) as qty from sampledetail left join product on sampledetail.pno1=product.pno1 where sampledetail.invno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(sampledetail.quantity+iif(isnull(sampledetail.freequantity),0,sampledetail.freequantity)) as qty from sampledetail left join product on sampledetail.pno1=product.pno1 where sampledetail.invno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "TOU" Then
-            sqlvt = "select product.pname,product.noofcase,sum(transferoutdetail.quantity+transferoutdetail.freequantity) as qty from transferoutdetail left join product on transferoutdetail.pno1=product.pno1 where transferoutdetail.invno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)) as qty from transferoutdetail left join product on transferoutdetail.pno1=product.pno1 where transferoutdetail.invno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "TIN" Then
-            sqlvt = "select product.pname,product.noofcase,sum(transferindetail.qtybilled+transferindetail.qtyfree) as qty from transferindetail left join product on transferindetail.pno1=product.pno1 where transferindetail.sno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(transferindetail.qtybilled+iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree)) as qty from transferindetail left join product on transferindetail.pno1=product.pno1 where transferindetail.sno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "CDT" Then
-            sqlvt = "select product.pname,product.noofcase,sum(creditdetail.quantity+creditdetail.quantityfree) as qty from creditdetail left join product on creditdetail.pno1=product.pno1 where creditdetail.creditno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(creditdetail.quantity+iif(isnull(creditdetail.quantityfree),0,creditdetail.quantityfree)) as qty from creditdetail left join product on creditdetail.pno1=product.pno1 where creditdetail.creditno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "DBT" Then
-            sqlvt = "select product.pname,product.noofcase,sum(debitdetail.quantity+debitdetail.quantityfree) as qty from debitdetail left join product on debitdetail.pno1=product.pno1 where debitdetail.creditno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(debitdetail.quantity+iif(isnull(debitdetail.quantityfree),0,debitdetail.quantityfree)) as qty from debitdetail left join product on debitdetail.pno1=product.pno1 where debitdetail.creditno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "CHL" Then
-            sqlvt = "select product.pname,product.noofcase,sum(challandetail.qtybilled+challandetail.qtyfree) as qty from challandetail left join product on challandetail.pno1=product.pno1 where challandetail.sno='" & type & "' group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(challandetail.qtybilled+iif(isnull(challandetail.qtyfree),0,challandetail.qtyfree)) as qty from challandetail left join product on challandetail.pno1=product.pno1 where challandetail.sno='" & type & "' group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "ROU" Then
             ' Replacement documents match on a numeric key, so the number goes in unquoted through
             ' Val.
-            sqlvt = "select product.pname,product.noofcase,sum(replaceoutdetail.quantity+replaceoutdetail.freequantity) as qty from replaceoutdetail left join product on replaceoutdetail.pno1=product.pno1 where replaceoutdetail.invno=" & Val(type) & " group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(replaceoutdetail.quantity+iif(isnull(replaceoutdetail.freequantity),0,replaceoutdetail.freequantity)) as qty from replaceoutdetail left join product on replaceoutdetail.pno1=product.pno1 where replaceoutdetail.invno=" & Val(type) & " group by product.pname,product.noofcase"
         ElseIf Left(invno, 3) = "RIN" Then
-            sqlvt = "select product.pname,product.noofcase,sum(replaceindetail.quantity+replaceindetail.quantityfree) as qty from replaceindetail left join product on replaceindetail.pno1=product.pno1 where replaceindetail.creditno=" & Val(type) & " group by product.pname,product.noofcase"
+            sqlvt = "select product.pname,product.noofcase,sum(replaceindetail.quantity+iif(isnull(replaceindetail.quantityfree),0,replaceindetail.quantityfree)) as qty from replaceindetail left join product on replaceindetail.pno1=product.pno1 where replaceindetail.creditno=" & Val(type) & " group by product.pname,product.noofcase"
         End If
         ' An unknown prefix returns Nothing, not "0-0".
         If sqlvt = "" Then
