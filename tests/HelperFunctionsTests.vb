@@ -297,10 +297,10 @@ Public Class HelperFunctionsTests
                 "insert into product(pno1, pname, noofcase) values(2, 'PARACET 500', 10);" &
                 "insert into saledetail(invno, pno1, quantity, freequantity) values('S1', 1, 20, 5);" &
                 "insert into saledetail(invno, pno1, quantity, freequantity) values('S1', 2, 7, 0);" &
-                "insert into purchasedetail(sno, pno1, qtybilled, qtyfree) values('P1', 1, 24, 0);")
+                "insert into purchasedetail(sno, pno1, qtybilled, qtyfree) values('P1', 1, 24, null);")
         Ui.Run(Sub()
                    Dim r As New ReportEssReport2Net
-                   ' Sale S1: AMOXY 25 = 2 cases + 1, PARACET 7 loose: 2 cases and 8 units.
+                   ' Sale S1: AMOXY 25 = 2 cases + 1, PARACET 7 loose: 2 cases and 8 units. Purchase P1 has no free quantity (Null).
                    Assert.Equal("2-8", r.RG_ReturnNoCase("SAL-S1", db.ConnectionString))
                    Assert.Equal("2-0", r.RG_ReturnNoCase("PUR-P1", db.ConnectionString))
                    Assert.Null(r.RG_ReturnNoCase("XYZ-1", db.ConnectionString))
