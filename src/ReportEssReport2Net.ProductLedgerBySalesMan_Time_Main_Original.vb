@@ -249,8 +249,8 @@ Partial Public Class ReportEssReport2Net
                 If OptAll = 1 Then
                     myString16 = "SELECT DISTINCT (OrderIndetail.pno1) AS pnO1, " & _
                              "product.pname AS prod, " & _
-                             "sum(OrderIndetail.quantity+OrderIndetail.free) AS qwe2, " & _
-                             "sum((OrderIndetail.quantity+OrderIndetail.free)* OrderIndetail.rate) AS qwe5, " & _
+                             "sum(OrderIndetail.quantity+iif(isnull(OrderIndetail.free),0,OrderIndetail.free)) AS qwe2, " & _
+                             "sum((OrderIndetail.quantity+iif(isnull(OrderIndetail.free),0,OrderIndetail.free))* OrderIndetail.rate) AS qwe5, " & _
                              "product.mrp as Msale, " & _
                              "product.noofcase AS noofcase " & _
                              "FROM (OrderIndetail LEFT JOIN OrderIn ON " & _
@@ -263,8 +263,8 @@ Partial Public Class ReportEssReport2Net
 
                     pp = "select distinct(companyorderdetail.pno1) as pnO1," & _
                              "product.pname as prod," & _
-                              "sum(companyorderdetail.quantity+companyorderdetail.free) as qwe2, " & _
-                              "sum((companyorderdetail.quantity+companyorderdetail.free)*companyorderdetail.rate) as qwe5,product.mrp as msale,product.noofcase as noofcase " & _
+                              "sum(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free)) as qwe2, " & _
+                              "sum((companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free))*companyorderdetail.rate) as qwe5,product.mrp as msale,product.noofcase as noofcase " & _
                               "from (companyorder left join companyorderdetail on companyorder.sno=companyorderdetail.sno)left join product on product.pno1=companyorderdetail.pno1 " & _
                               "where companyorder.salespersonno in (" & SalesMan_Nos & ") and " & _
                               "companyorder.[date] between # " & fromdate & "#" & _
@@ -274,15 +274,15 @@ Partial Public Class ReportEssReport2Net
 
                 ' The range uses the month-first fromdate and todate text built above.
                 myString1 = "select saledetail.pno1 as pno1,product.Pname as Prod, " & _
-                      "sum(quantity+freequantity+repqty) as qwe2," & _
-                      "sum((quantity+freequantity+repqty) * saledetail.rate) AS qwe5," & _
+                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2," & _
+                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * saledetail.rate) AS qwe5," & _
                       "saledetail.mrp as MSale,Product.NoofCase " & _
                       "from (saledetail left join sale on saledetail.invno = sale.invno)left join Product " & _
                       "on saledetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and sale.salespersonno in (" & SalesMan_Nos & ")) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
                 myString23 = "select transferoutdetail.pno1 as Pno1,product.Pname as Prod, " & _
-                      "sum(quantity+freequantity+repqty) as qwe2," & _
-                      "sum((quantity+freequantity+repqty) * transferoutdetail.rate) AS qwe5," & _
+                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2," & _
+                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * transferoutdetail.rate) AS qwe5," & _
                       "transferoutdetail.mrp as MSale,Product.NoofCase " & _
                       "from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno)left join Product " & _
                       "on transferoutdetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and transferout.salespersonno in (" & SalesMan_Nos & ")) group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
@@ -385,7 +385,7 @@ Partial Public Class ReportEssReport2Net
 
             Else
 
-                myString17 = "select saledetail.pno1 as PNO1,product.Pname as Prod, sum(quantity+freequantity+repqty) as qwe2,sum((quantity+freequantity+repqty) * saledetail.rate) AS qwe5,saledetail.mrp as MSale,Product.NoofCase from saledetail left join Product on saledetail.pno1 = product.pno1 where invno in (select dstring from temp) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
+                myString17 = "select saledetail.pno1 as PNO1,product.Pname as Prod, sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2,sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * saledetail.rate) AS qwe5,saledetail.mrp as MSale,Product.NoofCase from saledetail left join Product on saledetail.pno1 = product.pno1 where invno in (select dstring from temp) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
             End If
             Counter = 0

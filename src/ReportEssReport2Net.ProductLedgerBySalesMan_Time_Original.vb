@@ -204,11 +204,11 @@ Partial Public Class ReportEssReport2Net
 				rs3 = Nothing
 				rs3 = New ADODB.Recordset
 				If hhsale = "" Then
-					issueSql = "select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+					issueSql = "select sum(quantity+iif(isnull(free),0,free)) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
 					rs3.Open(issueSql, cn, 3, -1)
 				Else
 					issueSql = ""
-					issueSql = "select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (" & LTrim(hhsale) & ")) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
+					issueSql = "select sum(quantity+iif(isnull(free),0,free)) as qwe1 from companyorderdetail where ((sno in (" & LTrim(hhsale) & ")) and (pno1=" & LTrim(RTrim(Str(cno))) & "))"
 					rs3.Open(issueSql, cn, 3, -1)
 				End If
 				
@@ -461,34 +461,34 @@ Partial Public Class ReportEssReport2Net
 				
 				If hhsale = "" Then
 					If qtype = 1 Then
-						P_S = "select sum((saledetail.quantity+saledetail.freequantity+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+						P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 					Else
-						P_S = "select sum((transferoutdetail.quantity+transferoutdetail.freequantity+transferoutdetail.repqty)*transferoutdetail.rate) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
+						P_S = "select sum((transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty)*transferoutdetail.rate) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
 					End If
 				Else
 					'ONLY SPECIAL PRODUCT
-					P_S = "select sum((saledetail.quantity+saledetail.freequantity+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+					P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 				End If
 				rs5 = Nothing
 				rs5 = New ADODB.Recordset
 				rs5.Open(P_S, cn, 3, -1)
-				P_S = "select sum(OrderIndetail.quantity+OrderIndetail.free)as isqty from OrderIndetail left join OrderIn on OrderIn.sno=OrderIndetail.sno where OrderIn.salespersonno in(" & form11var & ") and OrderIn.date between # " & p_Dt1 & "# and # " & p_Dt2 & "# and OrderIndetail.pno1 in(" & cno & " )"
+				P_S = "select sum(OrderIndetail.quantity+iif(isnull(OrderIndetail.free),0,OrderIndetail.free))as isqty from OrderIndetail left join OrderIn on OrderIn.sno=OrderIndetail.sno where OrderIn.salespersonno in(" & form11var & ") and OrderIn.date between # " & p_Dt1 & "# and # " & p_Dt2 & "# and OrderIndetail.pno1 in(" & cno & " )"
 				rs6 = Nothing
 				rs6 = New ADODB.Recordset
 				rs6.Open(P_S, cn, 3, -1)
-				P_S = "select sum(companyorderdetail.quantity+companyorderdetail.free)as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and companyorderdetail.pno1 in(" & cno & ")"
+				P_S = "select sum(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free))as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and companyorderdetail.pno1 in(" & cno & ")"
 				rs8 = Nothing
 				rs8 = New ADODB.Recordset
 				rs8.Open(P_S, cn, 3, -1)
 				If hhsale = "" Then
 					If qtype = 1 Then
-						P_S = "select sum(saledetail.quantity+saledetail.freequantity+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+						P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 					Else
-						P_S = "select sum(transferoutdetail.quantity+transferoutdetail.freequantity+transferoutdetail.repqty) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
+						P_S = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
 					End If
 				Else
 					'ONLY SPECIAL PRODUCT
-					P_S = "select sum(saledetail.quantity+saledetail.freequantity+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+					P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 				End If
 				rs10en = Nothing
 				rs10en = New ADODB.Recordset
@@ -729,13 +729,13 @@ Partial Public Class ReportEssReport2Net
 				If hhsale = "" Then
 					rs3 = Nothing
 					rs3 = New ADODB.Recordset
-					rs3.Open("select sum(quantity+free) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
+					rs3.Open("select sum(quantity+iif(isnull(free),0,free)) as qwe1 from companyorderdetail where ((sno in (select companyorder.sno from companyorder where (date between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(cno))) & "))", cn, 3, -1)
 					If qtype = 3 Then
-						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+salesreturndetail.quantityfree) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
+						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+iif(isnull(salesreturndetail.quantityfree),0,salesreturndetail.quantityfree)) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
 								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
-						StSql2 = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
+						StSql2 = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+iif(isnull(toutreturndetail.quantityfree),0,toutreturndetail.quantityfree)) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((toutreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
 								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
@@ -743,7 +743,7 @@ Partial Public Class ReportEssReport2Net
 						rssaleordreport = New ADODB.Recordset
 						rssaleordreport.Open(StSql, cn, 3, -1)
 					ElseIf qtype = 1 Then
-						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+salesreturndetail.quantityfree) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
+						StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+iif(isnull(salesreturndetail.quantityfree),0,salesreturndetail.quantityfree)) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
 								"  where ((invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & "))))) ORDER BY PARTY.PNAME"
 						
@@ -751,7 +751,7 @@ Partial Public Class ReportEssReport2Net
 						rssaleordreport = New ADODB.Recordset
 						rssaleordreport.Open(StSql, cn, 3, -1)
 					ElseIf qtype = 2 Then
-						StSql = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
+						StSql = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+iif(isnull(toutreturndetail.quantityfree),0,toutreturndetail.quantityfree)) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer " & _
 								"from ((toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1)left join transferout on toutreturndetail.creditno = transferout.invno) left join Party on transferout.pcode = party.pcode " & _
 								"  where ((transferout.invno in (select transferout.invno from transferout where (invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
 						
@@ -761,7 +761,7 @@ Partial Public Class ReportEssReport2Net
 					End If
 				Else
 					'*** Billwise by copying temp file in temp.
-					StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+salesreturndetail.quantityfree) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
+					StSql = "select salesreturndetail.pno1,salesreturndetail.batchno,salesreturndetail.expdate,salesreturndetail.mrp,salesreturndetail.rate1,(salesreturndetail.quantity+iif(isnull(salesreturndetail.quantityfree),0,salesreturndetail.quantityfree)) as Qty,salesreturndetail.amount,product.pname,party.pname as Customer " & _
 							"from ((salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1)left join sale on salesreturndetail.creditno = sale.invno) left join Party on sale.pcode = party.pcode " & _
 							" where ( sale.invno in (select temp.dstring from temp))"
 					

@@ -138,7 +138,7 @@ Partial Public Class ReportEssReport2Net
         Dim cdt2 As String
         cdt1 = Format(yrfromdate, "MM\/dd\/yyyy")
         cdt2 = Format(cdt_2.AddDays(-1), "MM\/dd\/yyyy")
-        qstr2 = "select sum(companyorderdetail.quantity+companyorderdetail.free)as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & cdt1 & "# and # " & cdt2 & "#  and companyorderdetail.pno1 in(" & ppno & ")"
+        qstr2 = "select sum(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free))as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & cdt1 & "# and # " & cdt2 & "#  and companyorderdetail.pno1 in(" & ppno & ")"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)
@@ -149,7 +149,7 @@ Partial Public Class ReportEssReport2Net
             If orderRs3.State = 1 Then orderRs3.Close()
             orderRs3 = Nothing
         End If
-        qstr2 = "select sum(OrderIndetail.quantity+OrderIndetail.free)as isqty from OrderIndetail left join OrderIn on OrderIn.sno=OrderIndetail.sno where OrderIn.salespersonno in(" & form11var & ") and OrderIn.date between # " & cdt1 & "# and # " & cdt2 & "# and OrderIndetail.pno1 in(" & ppno & " )"
+        qstr2 = "select sum(OrderIndetail.quantity+iif(isnull(OrderIndetail.free),0,OrderIndetail.free))as isqty from OrderIndetail left join OrderIn on OrderIn.sno=OrderIndetail.sno where OrderIn.salespersonno in(" & form11var & ") and OrderIn.date between # " & cdt1 & "# and # " & cdt2 & "# and OrderIndetail.pno1 in(" & ppno & " )"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)
@@ -160,7 +160,7 @@ Partial Public Class ReportEssReport2Net
             If orderRs3.State = 1 Then orderRs3.Close()
             orderRs3 = Nothing
         End If
-        qstr2 = "select sum(saledetail.quantity+saledetail.freequantity+saledetail.repqty) as isqty from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & cdt1 & "# and # " & cdt2 & "# and saledetail.pno1 in (" & ppno & " )"
+        qstr2 = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as isqty from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & cdt1 & "# and # " & cdt2 & "# and saledetail.pno1 in (" & ppno & " )"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)
@@ -171,7 +171,7 @@ Partial Public Class ReportEssReport2Net
             If orderRs3.State = 1 Then orderRs3.Close()
             orderRs3 = Nothing
         End If
-        qstr2 = "select sum(transferoutdetail.quantity+transferoutdetail.freequantity+transferoutdetail.repqty) as isqty from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & cdt1 & "# and # " & cdt2 & "# and transferoutdetail.pno1 in (" & ppno & " )"
+        qstr2 = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty) as isqty from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & cdt1 & "# and # " & cdt2 & "# and transferoutdetail.pno1 in (" & ppno & " )"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)

@@ -576,6 +576,20 @@ Public Class SalesBillAndSalesmanReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("2-0", win.Cell(win.FindRow(0, "ALPHA MEDICALS") + 1, 7))
+                   ' A sale line and a return line with no free quantity (Null) keep their quantities: CROCIN 3 + 2 at 10, return 4.
+                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, mrp) values('1', 2, 2, null, 0, 10, 12);" &
+                           "insert into salesreturndetail(creditno, pno1, quantity, quantityfree, mrp, rate1, amount) values('1', 1, 4, null, 8, 5, 20);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 2, 3, 1)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"CROCIN", "50.00", "5"}, {win.Cell(1, 0), win.Cell(1, 1), win.Cell(1, 4)})
+                   Assert.Equal("4", win.Cell(win.FindRow(0, "ALPHA MEDICALS") + 2, 7))
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 2)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main_Original(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"CROCIN", "50.00", "5"}, {win.Cell(1, 0), win.Cell(1, 1), win.Cell(1, 4)})
                End Sub)
     End Sub
 
