@@ -486,6 +486,15 @@ Public Class SalesBillAndSalesmanReportsTests
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    Answer(Of FrmCusparty)(Sub(f) f.cmdReject.PerformClick())
                    Assert.Null(New ReportEssReport2Net().Sk_SalesmanSaleReport_250310_Fast_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP"))
+
+                   ' A load line and a sale line with no free quantity (Null): CROCIN given 6, sold 4, 2 undelivered.
+                   db.Exec("insert into companyorderdetail(sno, pno1, quantity, free) values('4', 2, 6, null);" &
+                           "insert into saledetail(invno, pno1, quantity, freequantity, repqty, amount) values('1', 2, 4, null, 0, 40);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1, 3, 1)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().Sk_SalesmanSaleReport_250310_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"CROCIN", "6", "4", "", "", "2"}, win.RowCells(win.FindRow(0, "PRODUCT NOT DELIVERED") + 1, 6))
                End Sub)
     End Sub
 
