@@ -377,7 +377,7 @@ Partial Public Class ReportEssReport2Net
                     End If
                     ''---------------------------------------------------------------------------------
 
-                    strsqlstring = "select sum(quantity+quantityfree) as ss, sum((amount)-discount) as sss from creditdetail where creditno in (select credit.creditno from credit where ((creditdate between # " & p_Dt1 & "#" & " And # " & p_Dt2 & "# ) " & _
+                    strsqlstring = "select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as ss, sum((amount)-discount) as sss from creditdetail where creditno in (select credit.creditno from credit where ((creditdate between # " & p_Dt1 & "#" & " And # " & p_Dt2 & "# ) " & _
                                 "And pcode in(select party.pcode from party where partydistrict =" & Microsoft.VisualBasic.LTrim(RTrim(Str(vgrpdistrictno))) & ")" & _
                                 ")) And (pno1= " & Microsoft.VisualBasic.LTrim(RTrim(Str(vjhpno1))) & " And status<>'P'" & ")"
 

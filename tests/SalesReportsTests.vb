@@ -67,6 +67,13 @@ Public Class SalesReportsTests
                    Assert.Equal({"7", "PARACIP", "50", "2", "1", "250.00", "10.00", "240.00", "3.00", "15.00", "50.00", "4-2"}, win.RowCells(win.FindRow(1, "PARACIP"), 12))
                    ' Its HQtr TOTAL and GRAND TOTAL count the full cases as well as the loose ones.
                    Assert.Equal({"4-2", "4-2"}, {win.Cell(win.FindRow(1, "TOTAL :"), 11), win.Cell(win.FindRow(1, "GRAND TOTAL :"), 11)})
+                   ' A credit line with no free quantity (Null) counts its 2: credit 5, net qty 48.
+                   db.Exec("insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, discount, status) values('C1', 7, 2, null, 10, 0, 'S');")
+                   win = New ReportWindow
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Original27032021(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"5.00", "25.00", "48.00"}, {8, 9, 10}.Select(Function(c) win.Cell(win.FindRow(1, "PARACIP"), c)).ToArray())
                End Sub)
     End Sub
 
