@@ -108,23 +108,23 @@ Partial Public Class ReportEssReport2Net
 
                 If P_RTYPE = 1 Then
 
-                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then purchase = rs2.Fields("Qty").Value Else purchase = 0
                     rs2.Close()
 
                 ElseIf P_RTYPE = 2 Then
 
-                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then purchase = rs2.Fields("Qty").Value Else purchase = 0
                     rs2.Close()
 
                 ElseIf P_RTYPE = 3 Then
 
-                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtypuropt1 = rs2.Fields("Qty").Value Else Qtypuropt1 = 0
                     rs2.Close()
 
-                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then QtyTopt1 = rs2.Fields("Qty").Value Else QtyTopt1 = 0
                     rs2.Close()
                     purchase = Val(Qtypuropt1) + Val(QtyTopt1)
@@ -141,19 +141,19 @@ Partial Public Class ReportEssReport2Net
                 rs2.Close()
 
                 If P_RTYPE = 1 Then
-                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then sales = rs2.Fields("Qty").Value Else sales = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 2 Then
-                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then sales = rs2.Fields("Qty").Value Else sales = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 3 Then
-                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtysalesopt1 = rs2.Fields("Qty").Value Else Qtysalesopt1 = 0
                     rs2.Close()
 
-                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtysaleopt2 = rs2.Fields("Qty").Value Else Qtysaleopt2 = 0
                     rs2.Close()
                     sales = Val(Qtysalesopt1) + Val(Qtysaleopt2)
@@ -162,38 +162,38 @@ Partial Public Class ReportEssReport2Net
                 opstk = Val(opstk) + Val(purchase) + Val(Qtycrd) - Val(sales) - Val(Qtyothd)
 
                 If P_RTYPE = 1 Then
-                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Tpurchase = rs2.Fields("Qty").Value Else Tpurchase = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 2 Then
-                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Tpurchase = rs2.Fields("Qty").Value Else Tpurchase = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 3 Then
-                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtypuropt2 = rs2.Fields("Qty").Value Else Qtypuropt2 = 0
                     rs2.Close()
 
-                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then QtyTopt2 = rs2.Fields("Qty").Value Else QtyTopt2 = 0
                     rs2.Close()
                     Tpurchase = Val(Qtypuropt2) + Val(QtyTopt2)
                 End If
 
                 If P_RTYPE = 1 Then
-                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Tsales = rs2.Fields("Qty").Value Else Tsales = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 2 Then
-                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Tsales = rs2.Fields("Qty").Value Else Tsales = 0
                     rs2.Close()
                 ElseIf P_RTYPE = 3 Then
-                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtysalesopt1 = rs2.Fields("Qty").Value Else Qtysalesopt1 = 0
                     rs2.Close()
 
-                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
+                    rs2.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Dnbk, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs2.Fields("Qty").Value) Then Qtysaleopt2 = rs2.Fields("Qty").Value Else Qtysaleopt2 = 0
                     rs2.Close()
                     Tsales = Val(Qtysalesopt1) + Val(Qtysaleopt2)
