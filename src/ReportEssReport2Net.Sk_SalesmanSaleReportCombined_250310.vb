@@ -101,7 +101,7 @@ Partial Public Class ReportEssReport2Net
             Rst = Nothing
             Rst = New ADODB.Recordset
             Rst.Open("SELECT party.pname As Salesman, district.districtname As HQR, " & varsaleword & " + sale.invno As Invno, sale.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, " & _
-                     "party_1.city As City, sale.invoicetype As Invtype, Product.pname As Product, saledetail.batchtoprint As Scheme, saledetail.discount As Dis,Saledetail.Quantity As Qty,iif(isnull(Saledetail.freeQuantity),0,Saledetail.freeQuantity)+saledetail.repqty As Free, " & _
+                     "party_1.city As City, sale.invoicetype As Invtype, Product.pname As Product, saledetail.batchtoprint As Scheme, saledetail.discount As Dis,Saledetail.Quantity As Qty,iif(isnull(Saledetail.freeQuantity),0,Saledetail.freeQuantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty) As Free, " & _
                      "sale.cashdiscount As Cashdis, sale.prodwisetax As Prodtax, sale.frieght As Freight,sale.Otheradj As Otheradj, sale.roundedoff As Rnd, sale.gross As Gross,Sale.total As total,Saledetail.Amount As Amount,Product.weight " & _
                      "As Weight,Sale.Paid As Paid,(" & varloadingcompanyorderquery & ") As CashP,(" & varloadingtcompanyorderquery & ") As ChqP,sale.invno As Invno1 " & _
                      " FROM ((((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) LEFT JOIN party ON sale.salespersonno = party.pcode) " & _
@@ -111,7 +111,7 @@ Partial Public Class ReportEssReport2Net
             Rst = Nothing
             Rst = New ADODB.Recordset
             Rst.Open("SELECT party.pname As Salesman, district.districtname As HQR, " & vartoutword & " + Transferout.invno As Invno, Transferout.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, " & _
-                     "party_1.city As City, Transferout.invoicetype As Invtype, Product.pname As Product, Transferoutdetail.batchtoprint As Scheme, Transferoutdetail.discount As Dis,Transferoutdetail.Quantity As Qty,iif(isnull(Transferoutdetail.FreeQuantity),0,Transferoutdetail.FreeQuantity)+Transferoutdetail.repqty As Free, " & _
+                     "party_1.city As City, Transferout.invoicetype As Invtype, Product.pname As Product, Transferoutdetail.batchtoprint As Scheme, Transferoutdetail.discount As Dis,Transferoutdetail.Quantity As Qty,iif(isnull(Transferoutdetail.FreeQuantity),0,Transferoutdetail.FreeQuantity)+iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty) As Free, " & _
                      "Transferout.cashdiscount As Cashdis, Transferout.prodwisetax As Prodtax, Transferout.frieght As Freight,Transferout.Otheradj As Otheradj, Transferout.roundedoff As Rnd, Transferout.gross As Gross,Transferout.total As total,Transferoutdetail.Amount As Amount,Product.weight " & _
                      "As Weight,Transferout.Paid As Paid,(" & varloadingtoutcompanyorderquery & ") As CashP,(" & varloadingttoutcompanyorderquery & ") As ChqP,Transferout.invno As Invno1 " & _
                      " FROM ((((Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) LEFT JOIN product ON Transferoutdetail.pno1 = product.pno1) LEFT JOIN party ON Transferout.salespersonno = party.pcode) " & _
@@ -119,14 +119,14 @@ Partial Public Class ReportEssReport2Net
                      " Where iif((" & VarToutQuery & ")<>null,(" & VarToutQuery & "),0) > (0) Order By Transferout.Invdate,Len(Transferout.Invno),Transferout.Invno", con2, 3, -1)
         ElseIf P_RTYPE = 3 Then
             ff1 = "SELECT '1' As Type4,party.pname As Salesman, district.districtname As HQR, " & varsaleword & " + sale.invno As Invno, sale.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, " & _
-                  "party_1.city As City, sale.invoicetype As Invtype, Product.pname As Product, saledetail.batchtoprint As Scheme, saledetail.discount As Dis,Saledetail.Quantity As Qty,iif(isnull(Saledetail.freeQuantity),0,Saledetail.freeQuantity)+saledetail.repqty As Free, " & _
+                  "party_1.city As City, sale.invoicetype As Invtype, Product.pname As Product, saledetail.batchtoprint As Scheme, saledetail.discount As Dis,Saledetail.Quantity As Qty,iif(isnull(Saledetail.freeQuantity),0,Saledetail.freeQuantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty) As Free, " & _
                   "sale.cashdiscount As Cashdis, sale.prodwisetax As Prodtax, sale.frieght As Freight,sale.Otheradj As Otheradj, sale.roundedoff As Rnd, sale.gross As Gross,Sale.total As total,Saledetail.Amount As Amount,Product.weight " & _
                   "As Weight,Sale.Paid As Paid,Len(Sale.Invno) As Linv,(" & varloadingcompanyorderquery & ") As CashP,(" & varloadingtcompanyorderquery & ") As ChqP,sale.invno As Invno1 " & _
                   " FROM ((((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) LEFT JOIN party ON sale.salespersonno = party.pcode) " & _
                   "LEFT JOIN party AS party_1 ON sale.pcode = party_1.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno" & _
                   " Where iif((" & VarQuery & ")<>null,(" & VarQuery & "),0) > (0)"
             ff2 = "SELECT '2' As Type4,party.pname As Salesman, district.districtname As HQR, " & vartoutword & " + Transferout.invno As Invno, Transferout.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, " & _
-                  "party_1.city As City, Transferout.invoicetype As Invtype, Product.pname As Product, Transferoutdetail.batchtoprint As Scheme, Transferoutdetail.discount As Dis,Transferoutdetail.Quantity As Qty,iif(isnull(Transferoutdetail.freeQuantity),0,Transferoutdetail.freeQuantity)+transferoutdetail.repqty As Free, " & _
+                  "party_1.city As City, Transferout.invoicetype As Invtype, Product.pname As Product, Transferoutdetail.batchtoprint As Scheme, Transferoutdetail.discount As Dis,Transferoutdetail.Quantity As Qty,iif(isnull(Transferoutdetail.freeQuantity),0,Transferoutdetail.freeQuantity)+iif(isnull(transferoutdetail.repqty),0,transferoutdetail.repqty) As Free, " & _
                   "Transferout.cashdiscount As Cashdis, Transferout.prodwisetax As Prodtax, Transferout.frieght As Freight,Transferout.Otheradj As Otheradj, Transferout.roundedoff As Rnd, Transferout.gross As Gross,Transferout.total As total,Transferoutdetail.Amount As Amount,Product.weight " & _
                   "As Weight,Transferout.Paid As Paid,Len(Transferout.Invno) As Linv,(" & varloadingtoutcompanyorderquery & ") As CashP,(" & varloadingttoutcompanyorderquery & ") As ChqP,Transferout.invno As Invno1 " & _
                   " FROM ((((Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) LEFT JOIN product ON Transferoutdetail.pno1 = product.pno1) LEFT JOIN party ON Transferout.salespersonno = party.pcode) " & _
@@ -998,11 +998,11 @@ Partial Public Class ReportEssReport2Net
                  "FROM ((companyorder INNER JOIN companyorderdetail ON companyorder.sno = companyorderdetail.sno) INNER JOIN product ON companyorderdetail.pno1 = product.pno1) Where CompanyOrder.Sno In (" & P_TCSno & ") GROUP BY product.pname"
 
 
-            ff2 = "SELECT '2' As Type4,product.pname As Product, '0' As Given, Sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) AS Sale " & _
+            ff2 = "SELECT '2' As Type4,product.pname As Product, '0' As Given, Sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty)) AS Sale " & _
                   "FROM ((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN party ON sale.salespersonno = party.pcode) " & _
                   "INNER JOIN product ON saledetail.pno1 = product.pno1 Where iif((" & VarQuery & ")<>null,(" & VarQuery & "),0) > (0) GROUP BY product.pname"
 
-            ff3 = "SELECT '3' As Type4,product.pname As Product, '0' As Given, Sum(Transferoutdetail.quantity+iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity)+Transferoutdetail.repqty) AS Sale " & _
+            ff3 = "SELECT '3' As Type4,product.pname As Product, '0' As Given, Sum(Transferoutdetail.quantity+iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity)+iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) AS Sale " & _
                  "FROM ((Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) INNER JOIN party ON Transferout.salespersonno = party.pcode) " & _
                  "INNER JOIN product ON Transferoutdetail.pno1 = product.pno1 Where iif((" & VarToutQuery & ")<>null,(" & VarToutQuery & "),0) > (0) GROUP BY product.pname"
             i1 = 0

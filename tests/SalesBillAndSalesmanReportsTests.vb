@@ -495,6 +495,8 @@ Public Class SalesBillAndSalesmanReportsTests
                    AnswerSelection()
                    Call New ReportEssReport2Net().Sk_SalesmanSaleReport_250310_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"CROCIN", "6", "4", "", "", "2"}, win.RowCells(win.FindRow(0, "PRODUCT NOT DELIVERED") + 1, 6))
+                   ' PARACETAMOL's bill lines have no replacement quantity (Null): sold 10 + 5, not CROCIN's 4.
+                   Assert.Equal({"PARACETAMOL", "0", "15", "", "", "-15"}, win.RowCells(win.FindRow(0, "PRODUCT NOT DELIVERED") + 2, 6))
                End Sub)
     End Sub
 
