@@ -274,15 +274,15 @@ Partial Public Class ReportEssReport2Net
 
                 ' The range uses the month-first fromdate and todate text built above.
                 myString1 = "select saledetail.pno1 as pno1,product.Pname as Prod, " & _
-                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2," & _
-                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * saledetail.rate) AS qwe5," & _
+                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as qwe2," & _
+                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) * saledetail.rate) AS qwe5," & _
                       "saledetail.mrp as MSale,Product.NoofCase " & _
                       "from (saledetail left join sale on saledetail.invno = sale.invno)left join Product " & _
                       "on saledetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and sale.salespersonno in (" & SalesMan_Nos & ")) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
                 myString23 = "select transferoutdetail.pno1 as Pno1,product.Pname as Prod, " & _
-                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2," & _
-                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * transferoutdetail.rate) AS qwe5," & _
+                      "sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as qwe2," & _
+                      "sum((quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) * transferoutdetail.rate) AS qwe5," & _
                       "transferoutdetail.mrp as MSale,Product.NoofCase " & _
                       "from (transferoutdetail left join transferout on transferoutdetail.invno = transferout.invno)left join Product " & _
                       "on transferoutdetail.pno1 = product.pno1 where (invdate between #" & fromdate & "# and #" & todate & "# and transferout.salespersonno in (" & SalesMan_Nos & ")) group by transferoutdetail.pno1,product.pname, transferoutdetail.mrp,noofcase "
@@ -385,7 +385,7 @@ Partial Public Class ReportEssReport2Net
 
             Else
 
-                myString17 = "select saledetail.pno1 as PNO1,product.Pname as Prod, sum(quantity+iif(isnull(freequantity),0,freequantity)+repqty) as qwe2,sum((quantity+iif(isnull(freequantity),0,freequantity)+repqty) * saledetail.rate) AS qwe5,saledetail.mrp as MSale,Product.NoofCase from saledetail left join Product on saledetail.pno1 = product.pno1 where invno in (select dstring from temp) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
+                myString17 = "select saledetail.pno1 as PNO1,product.Pname as Prod, sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as qwe2,sum((quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) * saledetail.rate) AS qwe5,saledetail.mrp as MSale,Product.NoofCase from saledetail left join Product on saledetail.pno1 = product.pno1 where invno in (select dstring from temp) group by saledetail.pno1,product.pname, saledetail.mrp,noofcase "
 
             End If
             Counter = 0

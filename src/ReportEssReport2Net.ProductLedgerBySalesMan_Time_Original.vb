@@ -461,13 +461,13 @@ Partial Public Class ReportEssReport2Net
 				
 				If hhsale = "" Then
 					If qtype = 1 Then
-						P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+						P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty))*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 					Else
-						P_S = "select sum((transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty)*transferoutdetail.rate) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
+						P_S = "select sum((transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+iif(isnull(transferoutdetail.repqty),0,transferoutdetail.repqty))*transferoutdetail.rate) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
 					End If
 				Else
 					'ONLY SPECIAL PRODUCT
-					P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty)*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+					P_S = "select sum((saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty))*saledetail.rate) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 				End If
 				rs5 = Nothing
 				rs5 = New ADODB.Recordset
@@ -482,13 +482,13 @@ Partial Public Class ReportEssReport2Net
 				rs8.Open(P_S, cn, 3, -1)
 				If hhsale = "" Then
 					If qtype = 1 Then
-						P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+						P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty)) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 					Else
-						P_S = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
+						P_S = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+iif(isnull(transferoutdetail.repqty),0,transferoutdetail.repqty)) as amount from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferoutdetail.pno1 in (" & cno & " )"
 					End If
 				Else
 					'ONLY SPECIAL PRODUCT
-					P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
+					P_S = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty)) as amount from (saledetail left join sale on sale.invno=saledetail.invno) where sale.invno in(select temp.dstring from temp) and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and saledetail.pno1 in (" & cno & " )"
 				End If
 				rs10en = Nothing
 				rs10en = New ADODB.Recordset

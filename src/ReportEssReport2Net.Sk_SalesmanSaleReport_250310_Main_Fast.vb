@@ -160,7 +160,7 @@ Partial Public Class ReportEssReport2Net
             If orderRs3.State = 1 Then orderRs3.Close()
             orderRs3 = Nothing
         End If
-        qstr2 = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+saledetail.repqty) as isqty from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & cdt1 & "# and # " & cdt2 & "# and saledetail.pno1 in (" & ppno & " )"
+        qstr2 = "select sum(saledetail.quantity+iif(isnull(saledetail.freequantity),0,saledetail.freequantity)+iif(isnull(saledetail.repqty),0,saledetail.repqty)) as isqty from (saledetail left join sale on sale.invno=saledetail.invno) where sale.salespersonno in(" & form11var & ") and sale.invdate between # " & cdt1 & "# and # " & cdt2 & "# and saledetail.pno1 in (" & ppno & " )"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)
@@ -171,7 +171,7 @@ Partial Public Class ReportEssReport2Net
             If orderRs3.State = 1 Then orderRs3.Close()
             orderRs3 = Nothing
         End If
-        qstr2 = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+transferoutdetail.repqty) as isqty from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & cdt1 & "# and # " & cdt2 & "# and transferoutdetail.pno1 in (" & ppno & " )"
+        qstr2 = "select sum(transferoutdetail.quantity+iif(isnull(transferoutdetail.freequantity),0,transferoutdetail.freequantity)+iif(isnull(transferoutdetail.repqty),0,transferoutdetail.repqty)) as isqty from (transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) where transferout.salespersonno in(" & form11var & ") and transferout.invdate between # " & cdt1 & "# and # " & cdt2 & "# and transferoutdetail.pno1 in (" & ppno & " )"
         orderRs3 = Nothing
         orderRs3 = New ADODB.Recordset
         orderRs3.Open(qstr2, cn, 3, -1)

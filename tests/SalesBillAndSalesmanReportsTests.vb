@@ -587,8 +587,8 @@ Public Class SalesBillAndSalesmanReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("2-0", win.Cell(win.FindRow(0, "ALPHA MEDICALS") + 1, 7))
-                   ' A sale line and a return line with no free quantity (Null) keep their quantities: CROCIN 3 + 2 at 10, return 4.
-                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, mrp) values('1', 2, 2, null, 0, 10, 12);" &
+                   ' A sale line with no free or replacement quantity (Null) and a return line with no free quantity keep their quantities: CROCIN 3 + 2 at 10, return 4.
+                   db.Exec("insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, mrp) values('1', 2, 2, null, null, 10, 12);" &
                            "insert into salesreturndetail(creditno, pno1, quantity, quantityfree, mrp, rate1, amount) values('1', 1, 4, null, 8, 5, 20);")
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(1, 2, 3, 1)
@@ -601,6 +601,19 @@ Public Class SalesBillAndSalesmanReportsTests
                    AnswerSelection(1, 1)
                    Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main_Original(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"CROCIN", "50.00", "5"}, {win.Cell(1, 0), win.Cell(1, 1), win.Cell(1, 4)})
+                   ' Ready stock (Check1) sums each product alone; a bill before the period whose line has no replacement quantity (Null) makes CROCIN's opening -1.
+                   db.Exec("insert into sale(type, invno, invdate, pcode, salespersonno) values('S', '0', '2024-04-20 00:00:00', 4, 30);" &
+                           "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, mrp) values('0', 2, 1, 0, null, 10, 12);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   Answer(Of FrmCusparty)(Sub(f)
+                                              f.MSHFlexGrid1.set_TextMatrix(2, 1, "1")
+                                              f.Check1.Checked = True
+                                              f.cmdOK.PerformClick()
+                                          End Sub)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().ProductLedgerBySalesMan_Time_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim crocin As Integer = win.FindRow(0, "CROCIN")
+                   Assert.Equal({"50", "-1", "5"}, {win.Cell(crocin, 1), win.Cell(crocin, 2), win.Cell(crocin, 6)})
                End Sub)
     End Sub
 
