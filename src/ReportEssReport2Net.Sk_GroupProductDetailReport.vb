@@ -126,7 +126,7 @@ Partial Public Class ReportEssReport2Net
             If P_RTYPE = 1 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : RET_PUR_Qty = RS1.Fields("Qty").Value : Else : RET_PUR_Qty = 0
 
@@ -138,7 +138,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 2 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : RET_PUR_Qty = RS1.Fields("Qty").Value : Else : RET_PUR_Qty = 0
@@ -153,7 +153,7 @@ Partial Public Class ReportEssReport2Net
                 RS1 = New ADODB.Recordset
 
                 '-----Purchase-----------
-                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : PCLQty = RS1.Fields("Qty").Value : Else : PCLQty = 0
 
@@ -165,7 +165,7 @@ Partial Public Class ReportEssReport2Net
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
                 'Purchase Ret TIN-----------
-                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : SBQty = RS1.Fields("Qty").Value : Else : SBQty = 0
@@ -213,7 +213,7 @@ Partial Public Class ReportEssReport2Net
             If P_RTYPE = 1 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : RET_SALE_Qty2 = RS1.Fields("Qty").Value : Else : RET_SALE_Qty2 = 0
@@ -226,7 +226,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 2 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : RET_SALE_Qty2 = RS1.Fields("Qty").Value : Else : RET_SALE_Qty2 = 0
@@ -239,7 +239,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 3 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : PBQty = RS1.Fields("Qty").Value : Else : PBQty = 0
@@ -252,7 +252,7 @@ Partial Public Class ReportEssReport2Net
 
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate < #" & p_Dt1 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : SBQty = RS1.Fields("Qty").Value : Else : SBQty = 0
@@ -271,7 +271,7 @@ Partial Public Class ReportEssReport2Net
             If P_RTYPE = 1 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : purQty = RS1.Fields("Qty").Value : Else : purQty = 0
@@ -284,7 +284,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 2 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : purQty = RS1.Fields("Qty").Value : Else : purQty = 0
@@ -297,7 +297,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 3 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + Purchasedetail.qtyrepl) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Purchasedetail.qtybilled + iif(isnull(Purchasedetail.qtyfree),0,Purchasedetail.qtyfree) + iif(isnull(Purchasedetail.qtyrepl),0,Purchasedetail.qtyrepl)) As Qty From Purchase INNER JOIN (Purchasedetail INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1) On Purchase.Sno = Purchasedetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Purchase.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : PCLQty = RS1.Fields("Qty").Value : Else : PCLQty = 0
@@ -309,7 +309,7 @@ Partial Public Class ReportEssReport2Net
                 End If
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + TransferIndetail.qtyrepl) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(TransferIndetail.qtybilled + iif(isnull(TransferIndetail.qtyfree),0,TransferIndetail.qtyfree) + iif(isnull(TransferIndetail.qtyrepl),0,TransferIndetail.qtyrepl)) As Qty From TransferIn INNER JOIN (TransferIndetail INNER JOIN Product On TransferIndetail.Pno1 = Product.Pno1) On TransferIn.Sno = TransferIndetail.Sno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And TransferIn.Sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : SBQty = RS1.Fields("Qty").Value : Else : SBQty = 0
@@ -325,7 +325,7 @@ Partial Public Class ReportEssReport2Net
             If P_RTYPE = 1 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : BillQty = RS1.Fields("Qty").Value : Else : BillQty = 0
@@ -338,7 +338,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 2 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : BillQty = RS1.Fields("Qty").Value : Else : BillQty = 0
@@ -351,7 +351,7 @@ Partial Public Class ReportEssReport2Net
             ElseIf P_RTYPE = 3 Then
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + Saledetail.repqty) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Saledetail.Quantity + iif(isnull(Saledetail.freequantity),0,Saledetail.freequantity) + iif(isnull(Saledetail.repqty),0,Saledetail.repqty)) As Qty From Sale INNER JOIN (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On Sale.Invno = Saledetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : PBQty = RS1.Fields("Qty").Value : Else : PBQty = 0
@@ -363,7 +363,7 @@ Partial Public Class ReportEssReport2Net
                 End If
                 RS1 = Nothing
                 RS1 = New ADODB.Recordset
-                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + Transferoutdetail.repqty) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
+                RS1.Open("Select Sum(Transferoutdetail.Quantity + iif(isnull(Transferoutdetail.freequantity),0,Transferoutdetail.freequantity) + iif(isnull(Transferoutdetail.repqty),0,Transferoutdetail.repqty)) As Qty From Transferout INNER JOIN (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Ltrim(Rtrim(Product.Groupname))IN ('" & GrpName & "') And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", Cn, 3, -1)
 
 
                 If IsDBNull(RS1.Fields("Qty").Value) = False Then : SBQty = RS1.Fields("Qty").Value : Else : SBQty = 0

@@ -304,12 +304,17 @@ Public Class StockReportsTests
                    Assert.Equal({"TABLETS", "112", "20", "0", "32", "5", "95"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(2, c)).ToArray())
                    Assert.Equal({"VIALS", "0", "0", "0", "0", "0", "0"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(3, c)).ToArray())
 
-                   ' A purchase and a sale line of SYRUP with no free quantity (Null) count: + 3 purchased, - 2 sold = 46.
-                   db.Exec("insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl) values('S2', 2, 3, null, 0);" &
-                           "insert into saledetail(invno, pno1, quantity, freequantity, repqty) values('A1', 2, 2, null, 0);")
+                   ' A purchase and a sale line of SYRUP with no free or replacement quantity (Null) count: + 3 purchased, - 2 sold = 46.
+                   db.Exec("insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl) values('S2', 2, 3, null, null);" &
+                           "insert into saledetail(invno, pno1, quantity, freequantity, repqty) values('A1', 2, 2, null, null);")
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(1, 1, 2, 1, 2, 2)
                    Call New ReportEssReport2Net().Sk_GroupProductDetailReport_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"SYRUP", "40", "9", "3", "6", "0", "46"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(1, c)).ToArray())
+                   ' The godown-wise body counts them too.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1)
+                   Call New ReportEssReport2Net().Sk_GroupProductDetailReport_main_g170318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"SYRUP", "40", "9", "3", "6", "0", "46"}, Enumerable.Range(0, 7).Select(Function(c) win.Cell(1, c)).ToArray())
                End Sub)
     End Sub
