@@ -47,6 +47,13 @@ Public Class PurchaseReportsTests
                    Call New ReportEssReport2Net().PurchaseReportAll_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("T-1|C3|BETA LABS|50.00|56.00|60|50.00", Row(win, 3, 0, 2, 4, 5, 6, 8, 9))
                    Assert.Equal("G Total : |3|350.00|392.00|450.00", Row(win, 5, 1, 2, 5, 6, 8))
+                   ' A line with no free or replacement quantity (Null) still counts at its MRP.
+                   db.Exec("insert into purchasedetail(sno, qtybilled, qtyfree, qtyrepl, Mrp, total, excisecstamt, discountamount, taxper) values('2', 1, null, null, 30, 0, 0, 0, 12);" &
+                           "insert into transferindetail(sno, qtybilled, qtyfree, qtyrepl, Mrp, total, excisecstamt, discountamount, taxper) values('1', 1, null, null, 15, 0, 0, 0, 12);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().PurchaseReportAll_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("P-2|180|T-1|75|495.00", Row(win, 2, 0, 8) & "|" & Row(win, 3, 0, 8) & "|" & win.Cell(5, 8))
                    ' The older body, called directly: with no tax account the G Total still adds the bills' amounts.
                    db.Exec("update party set accounttype = 2 where pcode = 50;")
                    Dim win2 As New ReportWindow
