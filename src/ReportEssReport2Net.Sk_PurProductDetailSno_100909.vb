@@ -59,7 +59,7 @@ Partial Public Class ReportEssReport2Net
         "Format(Purchasedetail.Salerate,'########0.00##') As Srate,  " & _
         "Format(Purchasedetail.Purchaserate,'########0.00##') As Prate,Format(Purchasedetail.Traderate,'########0.00##') As Trate,  " & _
         "Purchasedetail.Pno1 As Pno1  ,Party.Pname As Company,Product.Groupname As Groupname,Purchase.type + '-' + Purchase.Sno As PSno , " & _
-        "Sum(Purchasedetail.Qtybilled+Purchasedetail.QtyFree+Purchasedetail.QtyRepl) As Qty " & _
+        "Sum(Purchasedetail.Qtybilled+iif(isnull(Purchasedetail.QtyFree),0,Purchasedetail.QtyFree)+iif(isnull(Purchasedetail.QtyRepl),0,Purchasedetail.QtyRepl)) As Qty " & _
         "From ((Purchase Inner Join Purchasedetail On Purchase.Sno = Purchasedetail.Sno) " & _
         "INNER JOIN Product On Purchasedetail.Pno1 = Product.Pno1)LEFT JOIN Party On Product.Company = Party.Pcode " & _
         "Where Purchase.Type + '-' + Purchase.Sno In (" & P_TSno & ") " & _
@@ -68,7 +68,7 @@ Partial Public Class ReportEssReport2Net
         Sql1 = "Select Product.Pno As Pno, Product.Pname As Product,Format(Transferindetail.Mrp,'########0.00##') As Mrp," & _
         "Format(Transferindetail.Salerate,'########0.00##') As Srate,Format(Transferindetail.Purchaserate,'########0.00##') As Prate,Format(Transferindetail.Traderate,'########0.00##') As Trate," & _
         "Transferindetail.Pno1 As Pno1,Party.Pname As Company,Product.Groupname As Groupname,Transferin.type + '-' + Transferin.Sno As PSno," & _
-        "Sum(Transferindetail.Qtybilled+Transferindetail.QtyFree+Transferindetail.QtyRepl) As Qty " & _
+        "Sum(Transferindetail.Qtybilled+iif(isnull(Transferindetail.QtyFree),0,Transferindetail.QtyFree)+iif(isnull(Transferindetail.QtyRepl),0,Transferindetail.QtyRepl)) As Qty " & _
         "From ((Transferin Inner Join Transferindetail On Transferin.Sno = Transferindetail.Sno) " & _
         "INNER JOIN Product On Transferindetail.Pno1 =Product.Pno1) LEFT JOIN Party On Product.Company = Party.Pcode " & _
         "Where Transferin.Type + '-' + Transferin.Sno In (" & P_TSno & ") " & _

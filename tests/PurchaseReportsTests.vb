@@ -337,6 +337,15 @@ Public Class PurchaseReportsTests
                    Assert.Equal("COUGH SYRUP|40.00|P-2", Row(win, 1, 1, 2, 9))
                    Assert.Equal("ZINC TABS|8.00|BETA LABS|T-1", Row(win, 6, 1, 2, 7, 9))
                    Assert.Equal(8, win.MSHFlexGrid1.Rows)
+                   ' A line with no free or replacement quantity (Null) still gives one row per unit.
+                   db.Exec("insert into purchasedetail(sno, pno1, qtybilled, qtyfree, qtyrepl, Mrp, Salerate, purchaserate, Traderate) values('2', 101, 2, null, null, 15, 13.5, 10, 12);" &
+                           "insert into transferindetail(sno, pno1, qtybilled, qtyfree, qtyrepl, Mrp, Salerate, purchaserate, Traderate) values('1', 101, 1, null, null, 15, 13.5, 10, 12);")
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection()
+                   AnswerSelection()
+                   Call New ReportEssReport2Net().Sk_PurProductDetailSno_100909_main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Dim bills = Enumerable.Range(1, win.MSHFlexGrid1.Rows - 2).Select(Function(r) win.Cell(r, 1) & " " & win.Cell(r, 9)).ToArray()
+                   Assert.Equal({2, 1, 11}, {bills.Count(Function(b) b = "PARACETAMOL P-2"), bills.Count(Function(b) b = "PARACETAMOL T-1"), win.MSHFlexGrid1.Rows})
                End Sub)
     End Sub
 
