@@ -61,7 +61,7 @@ Partial Public Class ReportEssReport2Net
             SortByDate = "order by party.pname, product.pname"
 
             strsql = "SELECT party.pname AS CompanyName, companyorder.pcode, product.pname, product.pno1,product.pno, " & _
-               " SUM(companyorderdetail.quantity+companyorderdetail.free) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
+               " SUM(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free)) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
                " product.pack1, product.pack2 " & _
                "FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) " & _
                "RIGHT OUTER JOIN (party RIGHT OUTER JOIN companyorder ON party.pcode = " & _
@@ -126,11 +126,11 @@ Partial Public Class ReportEssReport2Net
                     GtOrdQty += rsc.Fields("ordqty").Value
                     Dim rowRecQty As Double = 0
                     rowRecQty = AS_GetDataFromPurchaseTIN_220511(rsc.Fields("pno1").Value, rsc.Fields("pcode").Value, _
-                                                               "purchasedetail", "SUM(purchasedetail.qtybilled + purchasedetail.qtyfree)", _
+                                                               "purchasedetail", "SUM(purchasedetail.qtybilled + iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree))", _
                                                                SearchOn, constring)
                     If includeTin = True Then
                         rowRecQty += AS_GetDataFromPurchaseTIN_220511(rsc.Fields("pno1").Value, rsc.Fields("pcode").Value, _
-                                                                    "transferindetail", "SUM(transferindetail.qtybilled + transferindetail.qtyfree)", _
+                                                                    "transferindetail", "SUM(transferindetail.qtybilled + iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree))", _
                                                                     SearchOn, constring)
                     End If
                     .TextMatrix(.Rows - 1, 6) = rowRecQty

@@ -103,7 +103,7 @@ Partial Public Class ReportEssReport2Net
                 cb3 = "order by party.pname, product.pname,stock.batchno"
 
                 Query = "SELECT party.pname AS CompanyName, companyorder.pcode, product.pname,stock.batchno, " & _
-                        "product.pno1,product.pno,  SUM(companyorderdetail.quantity+companyorderdetail.free) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
+                        "product.pno1,product.pno,  SUM(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free)) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
                         " product.pack1, product.pack2" & _
                         " FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN " & _
                         "(party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) ON companyorderdetail.sno = companyorder.sno) " & _
@@ -183,16 +183,16 @@ Partial Public Class ReportEssReport2Net
                         GTComQty = GTComQty + rs.Fields("ordqty").Value
                         Dim SQty As Double = 0
                         If pmsUseFastMode = True Then
-                            SQty = AS_GetDataFromPurchaseTIN_withbat_Cached(dataCache, CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "purchasedetail", "SUM(purchasedetail.qtybilled + purchasedetail.qtyfree)", SearchOn, constring)
+                            SQty = AS_GetDataFromPurchaseTIN_withbat_Cached(dataCache, CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "purchasedetail", "SUM(purchasedetail.qtybilled + iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree))", SearchOn, constring)
                         Else
-                            SQty = AS_GetDataFromPurchaseTIN_withbat(CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "purchasedetail", "SUM(purchasedetail.qtybilled + purchasedetail.qtyfree)", SearchOn, constring)
+                            SQty = AS_GetDataFromPurchaseTIN_withbat(CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "purchasedetail", "SUM(purchasedetail.qtybilled + iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree))", SearchOn, constring)
                         End If
 
                         If includeTin = True Then
                             If pmsUseFastMode = True Then
-                                SQty = SQty + AS_GetDataFromPurchaseTIN_withbat_Cached(dataCache, CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "transferindetail", "SUM(transferindetail.qtybilled + transferindetail.qtyfree)", SearchOn, constring)
+                                SQty = SQty + AS_GetDataFromPurchaseTIN_withbat_Cached(dataCache, CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "transferindetail", "SUM(transferindetail.qtybilled + iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree))", SearchOn, constring)
                             Else
-                                SQty = SQty + AS_GetDataFromPurchaseTIN_withbat(CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "transferindetail", "SUM(transferindetail.qtybilled + transferindetail.qtyfree)", SearchOn, constring)
+                                SQty = SQty + AS_GetDataFromPurchaseTIN_withbat(CInt(IsDBNull(rs.Fields("pno1").Value)), CStr(IsDBNull(rs.Fields("batchno").Value)), CInt(IsDBNull(rs.Fields("pcode").Value)), "transferindetail", "SUM(transferindetail.qtybilled + iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree))", SearchOn, constring)
                             End If
                         End If
 
