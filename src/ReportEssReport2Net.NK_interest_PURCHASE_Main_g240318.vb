@@ -12,7 +12,7 @@ Partial Public Class ReportEssReport2Net
         Dim Amount As Double
 		Dim Mainqry As String
 		Dim mdate As String
-		Dim Tot_interval As Integer
+		Dim Tot_interval As Double
 		Dim intorest As Double
 		Dim cn As New ADODB.Connection
 		If constring <> "" Then

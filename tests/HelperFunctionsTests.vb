@@ -339,6 +339,8 @@ Public Class HelperFunctionsTests
                    Dim cs As String = db.ConnectionString
                    ' 10000.00 at 18% from 01/04: 73 days to the payment of 4000.00 = 360.00, then 73 days on 6000.00 = 216.00.
                    Assert.Equal(576.0, r.nk_RetuRNPURINST("P1", #8/25/2024#, #4/1/2024#, 10000, 18, 1, 0, cs))
+                   ' 68 days on the 6000.00 left give 201.21, kept to the paisa: 561.21.
+                   Assert.Equal(561.21, r.nk_RetuRNPURINST("P1", #8/20/2024#, #4/1/2024#, 10000, 18, 1, 0, cs))
                    ' No payment: simple 73 days = 360.00; compound 25% for 365 days = 2500.00.
                    Assert.Equal(360.0, r.nk_RetuRNPURINST("P2", #6/13/2024#, #4/1/2024#, 10000, 18, 1, 0, cs))
                    Assert.Equal(2500.0, r.nk_RetuRNPURINST("P2", #4/1/2025#, #4/1/2024#, 10000, 25, 2, 0, cs))
