@@ -240,13 +240,13 @@ Partial Public Class ReportEssReport2Net
                         ' An invoice with three lines and freight 50 adds 50 to tfrieghttotal, not
                         ' 150. These reads must come after the previous invoice's total is written
                         ' above, since that total uses the same variables.
-                        tcashdisc = rSale.Fields("Cdisc").Value
+                        tcashdisc = IIf(IsDBNull(rSale.Fields("Cdisc").Value), 0, rSale.Fields("Cdisc").Value)
                         tcashdisctotal = Val(tcashdisctotal) + Val(tcashdisc)
-                        tfrieght = rSale.Fields("Frieght").Value
+                        tfrieght = IIf(IsDBNull(rSale.Fields("Frieght").Value), 0, rSale.Fields("Frieght").Value)
                         tfrieghttotal = Val(tfrieghttotal) + Val(tfrieght)
-                        troundedoff = rSale.Fields("Roundedoff").Value
+                        troundedoff = IIf(IsDBNull(rSale.Fields("Roundedoff").Value), 0, rSale.Fields("Roundedoff").Value)
                         troundofftotal = Val(troundofftotal) + Val(troundedoff)
-                        tgross = rSale.Fields("Gross").Value
+                        tgross = IIf(IsDBNull(rSale.Fields("Gross").Value), 0, rSale.Fields("Gross").Value)
                         grosstotal = Val(grosstotal) + Val(tgross)
                         ' The per-invoice sums restart only after the previous invoice's total has
                         ' been written.

@@ -333,7 +333,7 @@ Public Class SalesReportsTests
                 "insert into sale(invno, Type, invdate, pcode, Cashdiscount, frieght, Roundedoff, gross) values('S1', 'SL', '2024-05-10 00:00:00', 4, 1, 10, 0.4, 143.8);" &
                 "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S1', 1, 10, 5, 2, 2.4);" &
                 "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S1', 2, 4, 20, 0, 4);" &
-                "insert into transferout(invno, Type, invdate, pcode, Cashdiscount, frieght, Roundedoff, gross) values('T1', 'TO', '2024-05-12 00:00:00', 9, 0, 0, 0.5, 32);" &
+                "insert into transferout(invno, Type, invdate, pcode, Roundedoff, gross) values('T1', 'TO', '2024-05-12 00:00:00', 9, 0.5, 32);" &
                 "insert into transferoutdetail(invno, pno1, quantity, rate, discount, Tax) values('T1', 1, 6, 5, 0, 1.5);" &
                 "insert into sale(invno, Type, invdate, pcode, gross) values('S0', 'SL', '2024-04-20 00:00:00', 4, 50);" &
                 "insert into saledetail(invno, pno1, quantity, rate, discount, Tax) values('S0', 1, 10, 5, 0, 0);" &
@@ -353,7 +353,7 @@ Public Class SalesReportsTests
                    ' 10 x 5 - 2 = 48 plus tax 2.40; 4 x 20 = 80 plus tax 4. The lines of a bill come in no set order.
                    Assert.Equal({"PARACIP 1 10 48.00 2.40 50.40", "ZINCOVIT 2 4 80.00 4.00 84.00"}, {r, r + 1}.Select(Function(x) String.Join(" ", win.RowCells(x, 11).Skip(5))).OrderBy(Function(x) x).ToArray())
                    Assert.Equal({"INV TOTAL : ", "", "", "", "", "14", "128.00", "6.40", "134.40", "1.00", "10.00", "0.40", "143.80"}, win.RowCells(r + 2, 15).Skip(2).ToArray())
-                   ' A one-line invoice carries its own bill figures.
+                   ' A one-line invoice carries its own bill figures; no cash discount or freight (Null) is 0.
                    Assert.Equal({"BETA PHARMA", "STATION ROAD, ", "", "TO-T1", "12/05/24", "PARACIP", "1", "6", "30.00", "1.50", "31.50", "0.00", "0.00", "0.50", "32.00"}, win.RowCells(r + 3, 15))
                    Dim grand As Integer = win.FindRow(2, "GRAND TOTAL :")
                    Assert.Equal({"20", "158.00", "7.90", "165.90", "1.00", "10.00", "0.90", "175.80"}, win.RowCells(grand, 15).Skip(7).ToArray())
