@@ -262,10 +262,10 @@ Partial Public Class ReportEssReport2Net
                     ' Cash discount, freight, rounded off and gross are invoice-level columns
                     ' repeated on every joined detail row. They are read from the first row only,
                     ' so the grand totals add them once per invoice.
-                    dtotal1 = rs1.Fields("Cdisc").Value : gtotal1 = Val(gtotal1) + Val(dtotal1)
-                    dtotal6 = rs1.Fields("Frieght").Value : gtotal6 = Val(gtotal6) + Val(dtotal6)
-                    dtotal7 = rs1.Fields("Roundedoff").Value : gtotal7 = Val(gtotal7) + Val(dtotal7)
-                    dtotal2 = rs1.Fields("Gross").Value : gtotal2 = Val(gtotal2) + Val(dtotal2)
+                    dtotal1 = IIf(IsDBNull(rs1.Fields("Cdisc").Value), 0, rs1.Fields("Cdisc").Value) : gtotal1 = Val(gtotal1) + Val(dtotal1)
+                    dtotal6 = IIf(IsDBNull(rs1.Fields("Frieght").Value), 0, rs1.Fields("Frieght").Value) : gtotal6 = Val(gtotal6) + Val(dtotal6)
+                    dtotal7 = IIf(IsDBNull(rs1.Fields("Roundedoff").Value), 0, rs1.Fields("Roundedoff").Value) : gtotal7 = Val(gtotal7) + Val(dtotal7)
+                    dtotal2 = IIf(IsDBNull(rs1.Fields("Gross").Value), 0, rs1.Fields("Gross").Value) : gtotal2 = Val(gtotal2) + Val(dtotal2)
                     ' Line-level subtotals and the line count restart for the new invoice, after
                     ' the previous invoice's totals have been written above.
                     dtotal3 = 0 : dtotal4 = 0 : dtotal5 = 0 : dtotal8 = 0 : ProCount = 0

@@ -173,16 +173,16 @@ Partial Public Class ReportEssReport2Net
 
                         ' Invoice-level charges repeat on every detail record, so they are read
                         ' and added to the grand totals only once, on the invoice's first record.
-                        psr_cdisc = Rs1.Fields("Cdisc").Value
+                        psr_cdisc = IIf(IsDBNull(Rs1.Fields("Cdisc").Value), 0, Rs1.Fields("Cdisc").Value)
                         tot_cdisc = Val(tot_cdisc) + Val(psr_cdisc)
 
-                        psr_free = Rs1.Fields("Frieght").Value
+                        psr_free = IIf(IsDBNull(Rs1.Fields("Frieght").Value), 0, Rs1.Fields("Frieght").Value)
                         tot_free = Val(tot_free) + Val(psr_free)
 
-                        psr_rof = Rs1.Fields("Roundedoff").Value
+                        psr_rof = IIf(IsDBNull(Rs1.Fields("Roundedoff").Value), 0, Rs1.Fields("Roundedoff").Value)
                         tot_rof = Val(tot_rof) + Val(psr_rof)
 
-                        psr_gross = Rs1.Fields("Gross").Value
+                        psr_gross = IIf(IsDBNull(Rs1.Fields("Gross").Value), 0, Rs1.Fields("Gross").Value)
                         tot_gross = Val(tot_gross) + Val(psr_gross)
                         ' Invoice accumulators are cleared only after the previous invoice's
                         ' totals have been written above.

@@ -207,13 +207,13 @@ Partial Public Class ReportEssReport2Net
                         ' Cdisc, Frieght, Roundedoff and Gross come from the document header and
                         ' repeat on every detail row. They are taken once, here, so the grand
                         ' totals count each document once.
-                        tmpdisc = lrsPrint.Fields("Cdisc").Value
+                        tmpdisc = IIf(IsDBNull(lrsPrint.Fields("Cdisc").Value), 0, lrsPrint.Fields("Cdisc").Value)
                         totdisc = Val(totdisc) + Val(tmpdisc)
-                        tmpFrieght = lrsPrint.Fields("Frieght").Value
+                        tmpFrieght = IIf(IsDBNull(lrsPrint.Fields("Frieght").Value), 0, lrsPrint.Fields("Frieght").Value)
                         totFrieght = Val(totFrieght) + Val(tmpFrieght)
-                        tmpRoud = lrsPrint.Fields("Roundedoff").Value
+                        tmpRoud = IIf(IsDBNull(lrsPrint.Fields("Roundedoff").Value), 0, lrsPrint.Fields("Roundedoff").Value)
                         totRoud = Val(totRoud) + Val(tmpRoud)
-                        tmpGross = lrsPrint.Fields("Gross").Value
+                        tmpGross = IIf(IsDBNull(lrsPrint.Fields("Gross").Value), 0, lrsPrint.Fields("Gross").Value)
                         totGross = Val(totGross) + Val(tmpGross)
                         ' Per-document sums restart for the new document. The previous document's
                         ' sums have already been written above.

@@ -407,7 +407,7 @@ Public Class PurchaseReportsTests
                 "insert into purchase(type, sno, sdate, invno, invdate, pcode, cashdiscountamount, frieght, roundedoff, gross) values('P', '1', '2024-05-10 00:00:00', 'A1', '2024-05-09 00:00:00', 4, 2, 3, 0.2, 210);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 101, 10, 100, 5, 11.4);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 102, 3, 90, 0, 10.8);" &
-                "insert into transferin(type, sno, sdate, invno, invdate, pcode, cashdiscountamount, frieght, roundedoff, gross) values('T', '1', '2024-05-15 00:00:00', 'C3', '2024-05-14 00:00:00', 9, 0, 0, 0, 56);" &
+                "insert into transferin(type, sno, sdate, invno, invdate, pcode, gross) values('T', '1', '2024-05-15 00:00:00', 'C3', '2024-05-14 00:00:00', 9, 56);" &
                 "insert into transferindetail(sno, pno1, qtybilled, total, discountamount, tax) values('1', 103, 4, 50, 0, 6);" &
                 "insert into purchase(type, sno, sdate, invno, invdate, pcode, gross) values('P', '2', '2024-04-20 00:00:00', 'A0', '2024-04-20 00:00:00', 4, 100);" &
                 "insert into purchasedetail(sno, pno1, qtybilled, total, discountamount, tax) values('2', 101, 10, 100, 0, 0);" &
@@ -429,12 +429,18 @@ Public Class PurchaseReportsTests
                    Assert.Equal(-1, win.FindRow(3, "T-1"))
                    ' The period is read month first: the bills of 20 April are not in 1-31 May.
                    Assert.Equal(-1, win.FindRow(3, "P-2"))
+                   ' Both ticked: the transfer's cash discount, freight and round off, left blank (Null), are 0.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2)
+                   Call New ReportEssReport2Net().SK_PartyPurchTranSferInReport_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("0.00|0.00|0.00|56.00", Row(win, win.FindRow(3, "T-1"), 13, 14, 15, 16))
                    ' The 22 March 2018 version, nothing ticked: purchases and transfers in.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection()
                    Call New ReportEssReport2Net().SK_PartyPurchTranSferInReport_Main_g220318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("BETA LABS|T-1|ZINC TABS|4|50.00|6.00|56.00|56.00", Row(win, 4, 0, 3, 7, 9, 10, 11, 12, 16))
                    Assert.Equal("GRAND TOTAL|17|235.00|28.20|263.20|266.00", Row(win, 6, 2, 9, 10, 11, 12, 16))
+                   Assert.Equal("0.00|0.00|0.00", Row(win, 4, 13, 14, 15))
                    Assert.Equal(-1, win.FindRow(3, "P-2"))
                    Assert.Equal(-1, win.FindRow(3, "T-2"))
                    ' The 21 March 2018 version, TRANSFER IN ticked.
@@ -444,6 +450,11 @@ Public Class PurchaseReportsTests
                    Assert.Equal("BETA LABS|T-1|C3|ZINC TABS|4|50.00|6.00|56.00|56.00", Row(win, 1, 0, 3, 4, 7, 9, 10, 11, 12, 16))
                    Assert.Equal(-1, win.FindRow(3, "P-1"))
                    Assert.Equal(-1, win.FindRow(3, "T-2"))
+                   ' Both ticked: the blank figures of the transfer after the purchase are 0.
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(1, 1, 1, 2)
+                   Call New ReportEssReport2Net().SK_PartyPurchTranSferInReport_Main_210318(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal("0.00|0.00|0.00", Row(win, win.FindRow(3, "T-1"), 13, 14, 15))
                End Sub)
     End Sub
 
