@@ -318,7 +318,7 @@ Partial Public Class ReportEssReport2Net
             MonthName = " For 30 Days From " & VB.Format(cdt1, "dd/MM")
         End If
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
-        myform.Label3.Text = "Cap & upa Report From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
+        myform.Label3.Text = ReportName & MonthName
         myform.Text = "Cap & upa Report"
         myform.Text = ReportTitle1
         myform.Show()

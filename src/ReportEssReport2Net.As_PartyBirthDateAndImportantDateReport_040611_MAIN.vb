@@ -218,7 +218,7 @@ Partial Public Class ReportEssReport2Net
         ' connection.
         If con.State = 1 Then con.Close()
         DispStack = DispStack + 1
-        ' Slots 0 to 13 keep the inputs needed to run this report again on back-navigation.
+        ' Slots 0 to 14 keep the inputs needed to run this report again on back-navigation.
         DispRecord(DispStack, 0) = "OTHER REPORT->PARTY BIRTH DAY/IMP. DAY REPORT|PMS|" & 5
 
         DispRecord(DispStack, 1) = myForm
@@ -234,6 +234,7 @@ Partial Public Class ReportEssReport2Net
         DispRecord(DispStack, 11) = CStr(count)
         DispRecord(DispStack, 12) = ReportOn
         DispRecord(DispStack, 13) = groupstr
+        DispRecord(DispStack, 14) = codestr
         As_PartyBirthDateAndImportantDateReport_040611(myForm, constring, ReportFromDate, EndDate, fdate, tdate2, tempdate, monthstr, tempTodate, x, codestr, count, ReportOn, groupstr, LoginOperator)
         retval11.Clear()
         retval11.Add("1", DispStack)
