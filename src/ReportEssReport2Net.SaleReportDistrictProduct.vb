@@ -17,7 +17,7 @@ Partial Public Class ReportEssReport2Net
         Dim val1, val2, val3, val4, val6, val9, val10, val11, val12, val13, val14 As Double
         Dim sscr, scrqty, scrfree, noofcase As Double
         Dim grptotqty, grptotfree, grptotrepl, grptotfreeamt, grptotamt, grptotdisc, grptotnetamt, grptottax, grptotcrqty, grptotcrfree, grptotcramt, grptotgross As Double
-        Dim disttotqty, disttotfree, disttotrepl, disttotfreeamt, disttotamt, disttotdisc, disttotnetamt, disttottax, disttotcrqty, disttotcramt, disttotnetqty, disttotgross As Double
+        Dim disttotqty, disttotfree, disttotrepl, disttotfreeamt, disttotamt, disttotdisc, disttotnetamt, disttottax, disttotcrqty, disttotcrfree, disttotcramt, disttotnetqty, disttotgross As Double
         Dim grandtotqty, grandtotfree, grandtotrepl, grandtotfreeamt, grandtotamt, grandtotdisc, grandtotnetamt, grandtottax, grandtotcrqty, grandtotcrfree, grandtotcramt, grandtotnetqty, FullTotal As Double
         Dim TribTotRoundin, TribTotCase, tottribV, tottribP, tottribas, tottribvt As Double
         Dim grpcr, scrnet, tgrpss As Double
@@ -545,6 +545,7 @@ Partial Public Class ReportEssReport2Net
                         If Not IsDBNull(rs4.Fields("ssfree").Value) Then
                             scrfree = rs4.Fields("ssfree").Value
                             grptotcrfree = grptotcrfree + scrfree
+                            disttotcrfree = disttotcrfree + scrfree
                         End If
                         disttotcrqty = disttotcrqty + scrqty
                         grptotcrqty = grptotcrqty + scrqty
@@ -720,7 +721,7 @@ Partial Public Class ReportEssReport2Net
                     [myform].MSHFlexGrid1.Row = cols
                     [myform].MSHFlexGrid1.Col = 11
                     [myform].MSHFlexGrid1.CellFontBold = True
-                    [myform].MSHFlexGrid1.TextMatrix(cols, 11) = Format(grptotcrfree, "########0.00")
+                    [myform].MSHFlexGrid1.TextMatrix(cols, 11) = Format(disttotcrfree, "########0.00")
                     [myform].MSHFlexGrid1.Row = cols
                     [myform].MSHFlexGrid1.Col = 12
                     [myform].MSHFlexGrid1.CellFontBold = True
@@ -758,7 +759,7 @@ Partial Public Class ReportEssReport2Net
                     grandtotnetamt = grandtotnetamt + disttotnetamt
                     grandtotcrqty = grandtotcrqty + disttotcrqty
                     grandtotcramt = grandtotcramt + disttotcramt
-                    grandtotcrfree = grandtotcrfree + grptotcrfree
+                    grandtotcrfree = grandtotcrfree + disttotcrfree
                     FullTotal = FullTotal + disttotgross
                 End If
                 tottribas = 0
@@ -773,6 +774,7 @@ Partial Public Class ReportEssReport2Net
                 disttotnetamt = 0
                 disttotcrqty = 0
                 disttotcramt = 0
+                disttotcrfree = 0
                 disttotnetqty = 0
                 disttotgross = 0
 

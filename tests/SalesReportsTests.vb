@@ -74,6 +74,16 @@ Public Class SalesReportsTests
                    AnswerSelection(2, 1)
                    Call New ReportEssReport2Net().SaleReportDistrictProduct_Main_Original27032021(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({"5.00", "25.00", "48.00"}, {8, 9, 10}.Select(Function(c) win.Cell(win.FindRow(1, "PARACIP"), c)).ToArray())
+                   ' Credit free quantities in two groups of one HQtr: its TOTAL and the GRAND TOTAL add both, 1 + 2.
+                   db.Exec("insert into product(pno1, pname, groupname, saleable, noofcase) values(8, 'AMOXY', 'CAPS', 1, 10);" &
+                           "insert into saledetail(invno, pno1, quantity, freequantity, repqty, rate, discount, Tax, NetAmount) values('S1', 8, 10, 0, 0, 5, 0, 0, 50);" &
+                           "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, discount, status) values('C1', 8, 0, 1, 0, 0, 'S');" &
+                           "insert into creditdetail(creditno, pno1, quantity, quantityfree, amount, discount, status) values('C1', 7, 0, 2, 0, 0, 'S');")
+                   win = New ReportWindow
+                   AnswerDates(#5/1/2024#, #5/31/2024#)
+                   AnswerSelection(2, 1)
+                   Call New ReportEssReport2Net().SaleReportDistrictProduct_Main(win, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
+                   Assert.Equal({"3.00", "3.00"}, {win.Cell(win.FindRow(1, "PARACIP") + 1, 11), win.Cell(win.FindRow(1, "GRAND TOTAL :"), 11)})
                End Sub)
     End Sub
 
