@@ -38,13 +38,13 @@ Partial Public Class ReportEssReport2Net
 				Amount = ADORs_INT.Fields("amount").Value
 				
 				If ADORs_INT.Fields("type").Value = 4 Then
-					' Only payments dated on or after the due date are picked up, so amounts paid
-					' earlier carry no interest.
-					Mainqry = "select " & Amount & " as amount ,VOUCHER.mdate as mdate " & " from VOUCHER" & " where VOUCHER.mno='" & Replace(mno, "'", "''") & "' and mdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
+					' A payment made before the due date is dated on the due date, so it comes off
+					' the principal before any interest runs and carries none.
+					Mainqry = "select " & Amount & " as amount ,iif(VOUCHER.mdate < #" & Format(duedate, "MM\/dd\/yyyy") & "#, #" & Format(duedate, "MM\/dd\/yyyy") & "#, VOUCHER.mdate) as mdate " & " from VOUCHER" & " where VOUCHER.mno='" & Replace(mno, "'", "''") & "'"
 				ElseIf ADORs_INT.Fields("type").Value = 20 Then 
-					Mainqry = "select " & Amount & " as amount,journal.mdate as mdate" & " from journal" & " where journal.mno ='" & Replace(mno, "'", "''") & "'and mdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
+					Mainqry = "select " & Amount & " as amount,iif(journal.mdate < #" & Format(duedate, "MM\/dd\/yyyy") & "#, #" & Format(duedate, "MM\/dd\/yyyy") & "#, journal.mdate) as mdate" & " from journal" & " where journal.mno ='" & Replace(mno, "'", "''") & "'"
 				ElseIf ADORs_INT.Fields("type").Value = 11 Then 
-					Mainqry = "select " & Amount & " as amount,DEBIT.creditdate as mdate" & " from DEBIT" & " where DEBIT.creditno ='" & Replace(mno, "'", "''") & "'and creditdate >= #" & Format(duedate, "MM\/dd\/yyyy") & "#"
+					Mainqry = "select " & Amount & " as amount,iif(DEBIT.creditdate < #" & Format(duedate, "MM\/dd\/yyyy") & "#, #" & Format(duedate, "MM\/dd\/yyyy") & "#, DEBIT.creditdate) as mdate" & " from DEBIT" & " where DEBIT.creditno ='" & Replace(mno, "'", "''") & "'"
 				End If
 				
 				If SQL = "" Then
@@ -60,7 +60,7 @@ Partial Public Class ReportEssReport2Net
 			Loop 
 			ADORs_INT1 = Nothing
 			ADORs_INT1 = New ADODB.Recordset
-			ADORs_INT1.Open(SQL, cn, 3)
+			ADORs_INT1.Open(SQL & " order by mdate", cn, 3)
 
 			If ADORs_INT1.RecordCount > 0 Then
                 Do While Not ADORs_INT1.EOF

@@ -333,7 +333,10 @@ Public Class HelperFunctionsTests
     Public Sub PurchaseBillInterestRunsFromTheDueDateAndStepsAtEachPayment()
         Dim db As New TestDb
         db.Exec("insert into adjustvalue(tono, totype, type, fromno, amount) values('P1', 'Purchase', 4, 'V1', 4000);" &
-                "insert into voucher(mno, mdate) values('V1', '2024-06-13 00:00:00');")
+                "insert into voucher(mno, mdate) values('V1', '2024-06-13 00:00:00');" &
+                "insert into adjustvalue(tono, totype, type, fromno, amount) values('P3', 'Purchase', 4, 'V1', 4000);" &
+                "insert into adjustvalue(tono, totype, type, fromno, amount) values('P3', 'Purchase', 11, 'D1', 2000);" &
+                "insert into debit(creditno, creditdate) values('D1', '2024-03-20 00:00:00');")
         Ui.Run(Sub()
                    Dim r As New ReportEssReport2Net
                    Dim cs As String = db.ConnectionString
@@ -348,6 +351,8 @@ Public Class HelperFunctionsTests
                    Dim total As Object = 0
                    Assert.Equal(825.0, r.nk_RetuRNPURINST("P1", #8/25/2024#, #4/1/2024#, 10000, 25, 2, total, cs))
                    Assert.Equal(6825.0, total)
+                   ' A debit note of 2000.00 before the due date, adjusted after the payment, comes off first: 8000.00 earns 400.00 to the payment, 4400.00 then 220.00.
+                   Assert.Equal(620.0, r.nk_RetuRNPURINST("P3", #8/25/2024#, #4/1/2024#, 10000, 25, 2, 0, cs))
                End Sub)
     End Sub
 

@@ -337,9 +337,9 @@ Public Class OutstandingReportsTests
                    Assert.Equal("4380.00", win.Cell(7, 5))
                    Assert.Equal("38.40", win.Cell(7, 7))
                    Assert.Equal("4418.40", win.Cell(7, 8))
-                   ' ZYDUS LTD paid bill 15 on 20/04, before its due date of 01/05: no interest.
-                   Assert.Equal("0.00", win.Cell(win.FindRow(0, "15"), 7))
-                   Assert.Equal("5418.40", win.Cell(win.FindRow(2, "GRAND TOTAL : 3"), 8))
+                   ' ZYDUS LTD paid bill 15 in full on 20/04, before its due date of 01/05: paid, no interest, nothing due.
+                   Assert.Equal({"1000.00", "0.00", "0.00"}, {win.Cell(win.FindRow(0, "15"), 4), win.Cell(win.FindRow(0, "15"), 7), win.Cell(win.FindRow(0, "15"), 8)})
+                   Assert.Equal("4418.40", win.Cell(win.FindRow(2, "GRAND TOTAL : 3"), 8))
                    Assert.Equal(-1, win.FindRow(0, "14"))
                    ' The selection rejected: no report, Nothing returned.
                    AnswerDates(#5/1/2024#, #5/31/2024#)
@@ -352,7 +352,7 @@ Public Class OutstandingReportsTests
                    Call New ReportEssReport2Net().NK_interest_PURCHASE_Main_g240318(win3, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal("COMPANY WISE DUE DATE INTEREST", DispRecord(1, 0))
                    Assert.Equal("3686.00", win3.Cell(5, 8))
-                   Assert.Equal("5418.40", win3.Cell(win3.FindRow(2, "G TOTAL: 3"), 8))
+                   Assert.Equal("4418.40", win3.Cell(win3.FindRow(2, "G TOTAL: 3"), 8))
                    Assert.Equal("0.00", win3.Cell(win3.FindRow(0, "15"), 7))
                    ' ZODIAC PHARMA, no interest rate (Null), after ZETA LABS at 12%: left out, as one with rate 0 is.
                    db.Exec("insert into party(pcode, pname, address1, city, accounttype) values(23, 'ZODIAC PHARMA', 'FC ROAD', 'PUNE', 2);" &
@@ -362,13 +362,13 @@ Public Class OutstandingReportsTests
                    Dim win4 As New ReportWindow
                    Call New ReportEssReport2Net().NK_interest_PURCHASE_Main(win4, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({-1, -1}, {win4.FindRow(2, "ZODIAC PHARMA"), win4.FindRow(0, "16")})
-                   Assert.Equal("5418.40", win4.Cell(win4.FindRow(2, "GRAND TOTAL : 3"), 8))
+                   Assert.Equal("4418.40", win4.Cell(win4.FindRow(2, "GRAND TOTAL : 3"), 8))
                    AnswerDates(#5/1/2024#, #5/31/2024#)
                    AnswerSelection(1, 1, 2, 2, 3, 1)
                    Dim win5 As New ReportWindow
                    Call New ReportEssReport2Net().NK_interest_PURCHASE_Main_g240318(win5, db.ConnectionString, False, #5/1/2024#, #5/31/2024#, 0, DispRecord, "OP")
                    Assert.Equal({-1, -1}, {win5.FindRow(2, "ZODIAC PHARMA"), win5.FindRow(0, "16")})
-                   Assert.Equal("5418.40", win5.Cell(win5.FindRow(2, "G TOTAL: 3"), 8))
+                   Assert.Equal("4418.40", win5.Cell(win5.FindRow(2, "G TOTAL: 3"), 8))
                End Sub)
     End Sub
 
